@@ -1,0 +1,2 @@
+Public Class cUtilgem
+End Class
