@@ -1,0 +1,51 @@
+#!/usr/bin/env bash
+# Builds the program and serves src/ at http://127.0.0.1:${PORT:-8080}/ : PostgreSQL (db.sh),
+# mono-fastcgi-server4 (the ASP.NET 4 runtime under Mono) behind nginx, all on 127.0.0.1.
+set -euo pipefail
+here=$(cd "$(dirname "$0")" && pwd)
+PORT=${PORT:-8080}
+FCGI_PORT=${FCGI_PORT:-9000}
+need=""
+for p in mono-devel mono-fastcgi-server4 nginx-light postgresql; do
+  dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
+done
+if [ -n "$need" ]; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
+fi
+dotnet build "$here/src/App.vbproj" -nologo -v q
+"$here/db.sh"
+run=${APP_RUN:-/var/tmp/app-run}
+mkdir -p "$run"
+cat > "$run/nginx.conf" <<CONF
+worker_processes 1;
+pid $run/nginx.pid;
+error_log $run/nginx-error.log;
+events { worker_connections 64; }
+http {
+  access_log off;
+  client_body_temp_path $run;
+  fastcgi_temp_path $run;
+  server {
+    listen 127.0.0.1:$PORT;
+    root $here/src;
+    location / {
+      index Default.aspx;
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+    }
+  }
+}
+CONF
+[ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null || true
+pkill -f "fastcgi-mono-server4.exe.*$FCGI_PORT" 2>/dev/null || true
+export MONO_IOMAP=all
+cd "$here/src"
+nohup fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=false > "$run/fastcgi.log" 2>&1 &
+nginx -c "$run/nginx.conf"
+for i in $(seq 1 60); do
+  curl -s -o /dev/null "http://127.0.0.1:$PORT/" && break
+  sleep 1
+done
+echo "serving http://127.0.0.1:$PORT/"

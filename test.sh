@@ -1,0 +1,14 @@
+#!/usr/bin/env bash
+# Builds everything and runs the tests (xunit, net48 under Mono), with the project's PostgreSQL
+# started first (db.sh). Ends with the plain line "N passed, N failed".
+set -uo pipefail
+here=$(cd "$(dirname "$0")" && pwd)
+"$here/db.sh" || exit 1
+export MONO_IOMAP=all
+dotnet test "$here/tests/App.Tests/App.Tests.vbproj" -nologo 2>&1 | tee /tmp/app-test.log
+rc=${PIPESTATUS[0]}
+line=$(grep -E '(Passed|Failed)!' /tmp/app-test.log | tail -1)
+p=$(sed -nE 's/.*Passed: *([0-9]+).*/\1/p' <<<"$line"); f=$(sed -nE 's/.*Failed: *([0-9]+),.*/\1/p' <<<"$line")
+echo "${p:-0} passed, ${f:-0} failed"
+[ -n "$line" ] || exit 1
+exit $rc
