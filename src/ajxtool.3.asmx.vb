@@ -226,7 +226,7 @@ Partial Public Class ajxtool
         Try
             Dim f1 As Date
             Dim date2cnvt As Date
-            If Not Date.TryParseExact(strFullDate, formatoFecha, aCom.Cultura, Globalization.DateTimeStyles.None, date2cnvt) Then Return String.Empty
+            If Not Date.TryParseExact(strFullDate, formatoFecha, aCom.Cultura, System.Globalization.DateTimeStyles.None, date2cnvt) Then Return String.Empty
             f1 = aCom.MiEmpleadoObject.TimeZone.ConvertTimeZoneDateToUTC(date2cnvt)
 
             Dim t = cCom.Get_TimeZonesUtilizadas

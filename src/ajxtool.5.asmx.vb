@@ -372,14 +372,14 @@ Partial Public Class ajxtool
 
     'Recoge los valores del formulario que le llegan
     'ListaCamposXML
-    Private Function ActualizarDatosProcesoForm(ByRef F As cCatalogFormulario, ByVal ListaCamposXML As Xml.XmlNode) As Boolean
+    Private Function ActualizarDatosProcesoForm(ByRef F As cCatalogFormulario, ByVal ListaCamposXML As System.Xml.XmlNode) As Boolean
 
         ' Field ids not present in CamposFormulario are skipped without error. Values are stored
         ' as raw strings.
         Dim Todo_bien As Boolean = True
 
 
-        Dim nodo_campoform As Xml.XmlNode
+        Dim nodo_campoform As System.Xml.XmlNode
         Dim StrIDatributo As String
         Dim StrValor As String
         Dim cp As cCatalogProcesoCampo

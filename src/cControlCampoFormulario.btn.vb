@@ -6,23 +6,6 @@ Imports System.Web.UI.HtmlControls
 Partial Public Class cControlCampoformulario
     Inherits cControlCampoConFormularioModal
 
-    ''' <summary>
-    ''' Client script template. Display is read before the hide code runs, so clicking a row that
-    ''' was open only closes it. Clicking a closed row fetches its HTML and shows it. result.value
-    ''' is used at once, so the call must have its content ready when it returns.
-    ''' </summary>
-    Protected Const fCampoform_Cargar_contenidoAsincrono As String = "function fCampoform_Cargar_contenidoAsincrono[SUSTITUIRNOMBRECONTROL](RoW1,IdRow2,IdCell2,Idr,nbProc) { " & vbCrLf & _
-                                        " var Row2 = document.getElementById(IdRow2); " & vbCrLf & _
-                                        " var Cell2 = document.getElementById(IdCell2); " & vbCrLf & _
-                                        " var Display = Row2.style.display; " & vbCrLf & _
-                                        " [SUSTITUIRCODIGOOCULTAR] " & vbCrLf & _
-                                        " if (Display=='none') { " & vbCrLf & _
-                                        "    var result=Ajax_ContenidoHTMLAsincrono(Idr,nbProc); " & vbCrLf & _
-                                        "    Row2.style.display='';  " & vbCrLf & _
-                                        "    Cell2.innerHTML=result.value;" & vbCrLf & _
-                                        "  }" & vbCrLf & _
-                                        "  fAjustarTabExpandible_TB[SUSTITUIRTAB]_[SUSTITUIRIDENTIFFORMULARIO](); " & vbCrLf & _
-                                        " } "
 
     Public Overridable Function pCrearRowDeDatosVacio(ByVal aStrParaId As String,
                                             ByVal Par As Boolean, ByVal PermitirEditar As Boolean, ByVal PermitirBorrar As Boolean, ByVal PermitirAniadir As Boolean, ByVal VerSeleccion As Boolean, ByVal PermitirSeleccionar As Boolean) As TableRow

@@ -590,11 +590,6 @@ Partial Public Class cControlCampoformulario
         End If
     End Sub
 
-    ''' <summary>
-    ''' The placeholders are replaced with quoted element IDs before the script is queued.
-    ''' </summary>
-    Protected Const fCampoform_Ocultar_contenidoAsincronoXRow As String = " document.getElementById([SUSTITUIRIDROW]).style.display='none'; " & vbCrLf & _
-                                                                " document.getElementById([SUSTITUIRIDCELL]).innerHTML=''; " & vbCrLf
 
     ''' <summary>
     ''' This builds the same hidden row and cell as ConstruirAcordeon and queues script that hides

@@ -16,19 +16,6 @@ Partial Public Class cControlCampoformulario
 
 
     'javascript que carga por Ajax el contenido asíncrono de una fila de la tabla.
-    Protected Const fCampoform_Cargar_contenidoAsincrono As String = _
-    "function fCampoform_Cargar_contenidoAsincrono[SUSTITUIRNOMBRECONTROL](RoW1,IdRow2,IdCell2,Idr,nbProc) { " & vbCrLf & _
-            " var Row2 = document.getElementById(IdRow2); " & vbCrLf & _
-            " var Cell2 = document.getElementById(IdCell2); " & vbCrLf & _
-            " var Display = Row2.style.display; " & vbCrLf & _
-            " [SUSTITUIRCODIGOOCULTAR] " & vbCrLf & _
-            " if (Display=='none') { " & vbCrLf & _
-               "    var result=Ajax_ContenidoHTMLAsincrono(Idr,nbProc); " & vbCrLf & _
-               "    Row2.style.display='';  " & vbCrLf & _
-               "    Cell2.innerHTML=result.value;" & vbCrLf & _
-             "  }" & vbCrLf & _
-             "  fAjustarTabExpandible_TB[SUSTITUIRTAB]_[SUSTITUIRIDENTIFFORMULARIO](); " & vbCrLf & _
-     " } "
 
 
     ''' <summary>

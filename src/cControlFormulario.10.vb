@@ -307,86 +307,8 @@ Partial Public Class cControlFormulario
 
     End Sub
 
-    ''' <summary>
-    ''' Closes every section by setting maxHeight 0 and hiding overflow, then opens the clicked one.
-    ''' It marks the clicked header with the pushed class, writes its number to the hidden field,
-    ''' and calls PostChangeTab().
-    ''' </summary>
-    Protected Const ScriptVisibilidadTabJSAcUni__ As String = " function ScriptVisibilidadTabJSAcUni(NControl,ThisDiv,Maxtabs,HDIdCtRl_Id)" & vbCrLf & _
-" { " & vbCrLf & _
-"   var IdDiv='CAMPOFORM_DIVRREFERENCIA_AC_' + NControl + '_';" & vbCrLf & _
-"   TabVisto=document.getElementById(IdDiv+ThisDiv).parentNode; " & vbCrLf & _
-"   var ponervisible=true; " & vbCrLf & _
-"   var elementovisible = null; " & vbCrLf & _
-"   for (i=1; i<=Maxtabs+1; i++) { " & vbCrLf & _
-"       UNcTab=document.getElementById('TabsACFormulario_'+ NControl +'_'+(i-1));" & vbCrLf & _
-"       UNTab=document.getElementById(IdDiv+i); UNTab=UNTab.parentNode; " & vbCrLf & _
-"       if (UNTab) { " & vbCrLf & _
-"        UNTab.style.maxHeight=0; " & vbCrLf & _
-"        UNTab.style.overflow='hidden'; " & vbCrLf & _
-"        if (UNTab.id==TabVisto.id) { UNTab.style.display=='block'; } " & vbCrLf & _
-"         else {UNTab.style.display=='none';}" & vbCrLf & _
-"       }" & vbCrLf & _
-"       if (UNcTab && UNTab) { " & vbCrLf & _
-"        if (UNTab.id==TabVisto.id) { UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn','PWformularioAC_menu_btn_pushed'); } " & vbCrLf & _
-"        else { UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn_pushed','PWformularioAC_menu_btn'); }" & vbCrLf & _
-"       } " & vbCrLf & _
-"    }" & vbCrLf & _
-"   TabVisto.style.display='block';" & vbCrLf & _
-"   TabVisto.style.overflow='visible';" & vbCrLf & _
-"   TabVisto.style.maxHeight=TabVisto.style.height; " & vbCrLf & _
-"   HDIdCtRl=document.getElementById(HDIdCtRl_Id);" & vbCrLf & _
-"   if (HDIdCtRl) { HDIdCtRl.value=ThisDiv; }" & vbCrLf & _
-"   /*SUSTITUIR_EN_CHROME*/ " & vbCrLf & _
-"   PostChangeTab();" & vbCrLf & _
-" };" & vbCrLf
     '------------
-    Protected Const ScriptVisibilidadTabJSAcMul__ As String = " function ScriptVisibilidadTabJSAcMul(NControl,ThisDiv,Maxtabs,HDIdCtRl_Id)" & vbCrLf & _
-" {  " & vbCrLf & _
-"   var IdDiv='CAMPOFORM_DIVRREFERENCIA_AC_' + NControl + '_'; " & vbCrLf & _
-"   TabVisto=document.getElementById(IdDiv+ThisDiv).parentNode; " & vbCrLf & _
-"   var ponervisible=true; " & vbCrLf & _
-"   var elementovisible = null; " & vbCrLf & _
-"   HDIdCtRl=document.getElementById(HDIdCtRl_Id);" & vbCrLf & _
-"   " & vbCrLf & _
-"   UNcTab=document.getElementById('TabsACFormulario_'+ NControl +'_'+ (ThisDiv-1) );" & vbCrLf & _
-"   " & vbCrLf & _
-"   if (TabVisto.style.display=='none') {" & vbCrLf & _
-"      TabVisto.style.display='block';" & vbCrLf & _
-"      TabVisto.style.overflow='visible';" & vbCrLf & _
-"      try { var f = TabVisto.id; f = f.replace('CAMPOFORM_DIVREFERENCIAALTO_', 'fAjustarTabExpandible_TB'); eval(f+'();');} catch (err) {}; " & vbCrLf & _
-"      TabVisto.style.maxHeight=TabVisto.style.height; " & vbCrLf & _
-"      if (HDIdCtRl){ HDIdCtRl.value +='['+ThisDiv+']'; } " & vbCrLf & _
-"      if (UNcTab) { " & vbCrLf & _
-"        UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn','PWformularioAC_menu_btn_pushed'); " & vbCrLf & _
-"      } }" & vbCrLf & _
-"   else { " & vbCrLf & _
-"      TabVisto.style.maxHeight=0; " & vbCrLf & _
-"      TabVisto.style.overflow='hidden'; " & vbCrLf & _
-"      TabVisto.style.display='none'; " & vbCrLf & _
-"      if (HDIdCtRl){ HDIdCtRl.value = HDIdCtRl.value.replace('['+ThisDiv+']',''); } " & vbCrLf & _
-"      if (UNcTab) { " & vbCrLf & _
-"        UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn_pushed','PWformularioAC_menu_btn'); " & vbCrLf & _
-"      } }" & vbCrLf & _
-"   /*SUSTITUIR_EN_CHROME*/ " & vbCrLf & _
-"   PostChangeTab();" & vbCrLf & _
-" };" & vbCrLf
 
-    ''' <summary>
-    ''' The bracketed placeholders must be substituted before output. This fragment opens the
-    ''' function and leaves it open. It also reads the HiddenCurrentValueFormXPage element, which
-    ''' must exist on the page.
-    ''' </summary>
-    Public Const GETFORM_INI As String = "function GetForm[SUSTITUIR_X_NOMBRECONTROL](disparador) { var CValue=null;" & vbCrLf & _
-" var Bloque=new Object(); " & vbCrLf & _
-" Bloque.Formulario=new Object(); " & vbCrLf & _
-" Bloque.Formulario['@url']=window.location.href;" & vbCrLf & _
-" Bloque.Formulario['@nbform']='[SUSTITUIR_X_NOMBREFORMULARIO]';" & vbCrLf & _
-" Bloque.Formulario['@idvalue']='[SUSTITUIR_X_ID]';" & vbCrLf & _
-" Bloque.Formulario['@idvsesion']=document.getElementById('HiddenCurrentValueFormXPage').value; " & vbCrLf & _
-" Bloque.Formulario['@disparador']=disparador;" & vbCrLf & _
-" Bloque.Formulario.campo=[]; " & vbCrLf & _
-" Bloque.Formulario.subform=[]; "
 
 End Class
 

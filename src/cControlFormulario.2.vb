@@ -13,26 +13,11 @@ Partial Public Class cControlFormulario
     Inherits System.Web.UI.WebControls.Panel
 
 
-    Protected ButtonTouchedTab As Button
-
-    Protected NombreTab2NumOrden As Collection
-
-    Protected pAdicionalLeft As Integer
-
-    Public WithEvents CampoContenedor As cControlCampoConFormularioModal
 
 
-    ''' <summary>
-    ''' *SUSTITUIR* is replaced with NombreControl, so each form on the page gets its own function.
-    ''' The ID prefixes in this script must stay equal to IDHiddenINFO_TabVisible and
-    ''' IDButtonTouchedTab, or the lookups find nothing.
-    ''' </summary>
-    Protected Const ScriptVisibilidadTab As String = " function VisibilidadTab*SUSTITUIR*(IdDiv)" & vbCrLf &
-                                                     " { " & vbCrLf &
-                                                     "   HiddenTabVisto=document.getElementById('FORM_HiddenINFO_TabVisible*SUSTITUIR*') " & vbCrLf &
-                                                     "   HiddenTabVisto.value=IdDiv; " & vbCrLf &
-                                                     "   document.getElementById('FORM_ButtonTouchedTab*SUSTITUIR*').click(); " & vbCrLf &
-                                                     " };" & vbCrLf
+
+
+
 
     Protected Overridable Sub Inicializar_y_Construir_Controles_Marco()
 

@@ -13,23 +13,6 @@ Partial Public Class cControlFormulario
     'Espacio reservado mínimo a widthCtrlEst.CssClass en pixels para que aparezca el arbol en el DIV:CONTENEDORMENUTABS_  
 
 
-    ''' <summary>
-    ''' Client tab switcher. It hides every element whose id is IdDiv followed by 0 through Maxtabs
-    ''' inclusive, so callers pass Tabs.Count - 1. It then shows IdDiv+ThisDiv, which must exist. It
-    ''' stores ThisDiv in the hidden field so the selection survives a postback. The page must
-    ''' define PostChangeTab, which is called after every switch.
-    ''' </summary>
-    Protected Const ScriptVisibilidadTabJS As String = " function ScriptVisibilidadTabJS(IdDiv,ThisDiv,Maxtabs,HDIdCtRl_Id)" & vbCrLf &
-        "{TabVisto=document.getElementById(IdDiv+ThisDiv); " & vbCrLf &
-        " for (i=0; i<=Maxtabs; i++) { " & vbCrLf &
-        "  UNTab=document.getElementById(IdDiv+i); " & vbCrLf &
-        "  if (UNTab) { UNTab.style.display='none'; }" & vbCrLf &
-        "  }" & vbCrLf &
-        " TabVisto.style.display='block'; " & vbCrLf &
-        " HDIdCtRl=document.getElementById(HDIdCtRl_Id);" & vbCrLf &
-        " if (HDIdCtRl) { HDIdCtRl.value=ThisDiv; }" & vbCrLf &
-        " PostChangeTab();" & vbCrLf &
-        " };" & vbCrLf
 
 
     Protected Function CrearBarraLinksXTab(ByVal aTab As cCatalogFormularioTab, ByVal Num As Integer, ByRef PosicionTop As Integer, ByVal PositionLeft As Integer, ByVal Estilo As cCatalogFormulario.eEstiloTabs) As HtmlControls.HtmlControl

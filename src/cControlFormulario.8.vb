@@ -41,7 +41,6 @@ Imports System.Media
 Partial Public Class cControlFormulario
     Inherits Panel
 
-    Public WithEvents Ref2HiddenControlTouch As HiddenField
 #Region "Para posibles formularios modales"
     ''' <summary>
     ''' Returns True only when the visible tab actually changed; an unknown name, a missing hidden

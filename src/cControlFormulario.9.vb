@@ -86,39 +86,6 @@ Partial Public Class cControlFormulario
 
 #Region "Propiedades para obtener info del form "
 
-    ''' <summary>
-    ''' Client-side tab switcher. It hides every element whose id is IdDiv followed by 0 through
-    ''' Maxtabs, with Maxtabs included, and then shows IdDiv+ThisDiv. ThisDiv must name an existing
-    ''' div, because TabVisto is used without a null check. It then writes ThisDiv into the hidden
-    ''' field, if that field is found, and always calls PostChangeTab, so the page must define that
-    ''' function.
-    ''' </summary>
-    Protected Const ScriptVisibilidadTabJS As String = " function ScriptVisibilidadTabJS(IdDiv,ThisDiv,Maxtabs,HDIdCtRl_Id)" & vbCrLf &
-        "{TabVisto=document.getElementById(IdDiv+ThisDiv); " & vbCrLf &
-        " for (i=0; i<=Maxtabs; i++) { " & vbCrLf &
-        "  UNTab=document.getElementById(IdDiv+i); " & vbCrLf &
-        "  if (UNTab) { UNTab.style.display='none'; }" & vbCrLf &
-        "  }" & vbCrLf &
-        " TabVisto.style.display='block'; " & vbCrLf &
-        " HDIdCtRl=document.getElementById(HDIdCtRl_Id);" & vbCrLf &
-        " if (HDIdCtRl) { HDIdCtRl.value=ThisDiv; }" & vbCrLf &
-        " PostChangeTab();" & vbCrLf &
-        " };" & vbCrLf
-    ''' <summary>
-    ''' Start of a JS function template. The bracketed tokens are placeholders, and the text is left
-    ''' without a closing brace so more code can be appended. It reads the element
-    ''' 'HiddenCurrentValueFormXPage' without a null check, so the page must contain it.
-    ''' </summary>
-    Public Const GETFORM_INI As String = "function GetForm[SUSTITUIR_X_NOMBRECONTROL](disparador) { var CValue=null;" & vbCrLf &
-                         " var Bloque=new Object(); " & vbCrLf &
-                         " Bloque.Formulario=new Object(); " & vbCrLf &
-                         " Bloque.Formulario['@url']=window.location.href;" & vbCrLf &
-                         " Bloque.Formulario['@nbform']='[SUSTITUIR_X_NOMBREFORMULARIO]';" & vbCrLf &
-                         " Bloque.Formulario['@idvalue']='[SUSTITUIR_X_ID]';" & vbCrLf &
-                         " Bloque.Formulario['@idvsesion']=document.getElementById('HiddenCurrentValueFormXPage').value; " & vbCrLf &
-                         " Bloque.Formulario['@disparador']=disparador;" & vbCrLf &
-                         " Bloque.Formulario.campo=[]; " & vbCrLf &
-                         " Bloque.Formulario.subform=[]; "
 
 
 #Region "Funciones privadas renderizar Form2webs para los diferentes estilos de formulario"

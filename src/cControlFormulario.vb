@@ -121,7 +121,6 @@ Partial Public Class cControlFormulario
     Public AuxControlParaNoSeguirCreandoformulariosModales As Boolean = False
     Public pControlesDeLosTabs As Collection = New Collection 'control embebido en cada tab.
 
-    Public Delegate Sub DelCerrarVentana()
     Public DelegadoParaCerrarVentana As DelCerrarVentana = Nothing
     Public CreadoDesdeBotonDeCampoFormularioNormal As Boolean = False
     Public pSecuencialParalDiferenciarFormularios As String = Nothing

@@ -16,19 +16,19 @@ Public Class cInfoTabsVisiblesParaControlFormulario
     ''' Always discards the control's previous entry, so the result holds only NTabVisible.
     ''' AddFtab_ACx builds the same list but returns the item so the caller can add more tabs.
     ''' </summary>
-    Public Shared Sub AddFtab(ByRef ControlFormulario As _UtilCr.cControlFormulario _
+    Public Shared Sub AddFtab(ByRef ControlFormulario As cControlFormulario _
                             , ByRef Pagina As System.Web.UI.Page _
                             , ByVal NTabVisible As Integer)
         pAddFtab(ControlFormulario, Pagina, NTabVisible, True)
     End Sub
 
 
-    Public Shared Function AddFtab_ACx(ByRef ControlFormulario As _UtilCr.cControlFormulario _
+    Public Shared Function AddFtab_ACx(ByRef ControlFormulario As cControlFormulario _
                            , ByRef Pagina As System.Web.UI.Page _
                            , ByVal NTabVisible As Integer) As cInfoTabVisibleParaControlFormulario_Item
         AddFtab_ACx = pAddFtab(ControlFormulario, Pagina, NTabVisible, False)
     End Function
-    Protected Shared Function pAddFtab(ByRef ControlFormulario As _UtilCr.cControlFormulario _
+    Protected Shared Function pAddFtab(ByRef ControlFormulario As cControlFormulario _
                                 , ByRef Pagina As System.Web.UI.Page _
                                 , ByVal NTabVisible As Integer _
                                 , ByVal Reemplazar As Boolean) As cInfoTabVisibleParaControlFormulario_Item
@@ -107,7 +107,7 @@ Public Class cInfoTabsVisiblesParaControlFormulario
     ''' Never hands back a stored entry from another record; in that case, or when nothing is
     ''' stored, it returns freshly built defaults.
     ''' </summary>
-    Public Shared Function GetFListaTabs(ByVal ControlFormulario As _UtilCr.cControlFormulario _
+    Public Shared Function GetFListaTabs(ByVal ControlFormulario As cControlFormulario _
                                         , ByVal Pagina As System.Web.UI.Page _
                                         , ByVal aCom As _Apunte.cComunArea _
                                         , ByVal EstiloDelFormulario As _Apunte.cCatalogFormulario.eEstiloTabs) As cInfoTabVisibleParaControlFormulario_Item
@@ -143,7 +143,7 @@ Public Class cInfoTabsVisiblesParaControlFormulario
     ''' CONFIG_CAMPOFORMULARIO_ACORDEONDEPLEGARXDEFECTO, which start with nothing open. Accordion
     ''' with the flag off gives an empty list, so IsNull is True. A tab-style form gives [0].
     ''' </summary>
-    Protected Shared Function pGetFListaTabsSiNoExiste(ByVal ControlFormulario As _UtilCr.cControlFormulario, ByVal aCom As _Apunte.cComunArea, ByVal EstiloDelFormulario As _Apunte.cCatalogFormulario.eEstiloTabs) As cInfoTabVisibleParaControlFormulario_Item
+    Protected Shared Function pGetFListaTabsSiNoExiste(ByVal ControlFormulario As cControlFormulario, ByVal aCom As _Apunte.cComunArea, ByVal EstiloDelFormulario As _Apunte.cCatalogFormulario.eEstiloTabs) As cInfoTabVisibleParaControlFormulario_Item
         Dim DatosorFtab As New cInfoTabVisibleParaControlFormulario_Item
         If aCom.Habilitado("CONFIG_CAMPOFORMULARIO_ACORDEONDEPLEGARXDEFECTO") Or EstiloDelFormulario <> cCatalogFormulario.eEstiloTabs.Acordeon Then
             DatosorFtab.Add(0)
@@ -233,7 +233,7 @@ Public Class cInfoTabsVisiblesParaControlFormulario
             Call cUtilMisc.LogError(aCom, MensajeError)
         End Try
     End Sub
-    Public Shared Sub RemoveTab(ByRef ControlFormulario As _UtilCr.cControlFormulario _
+    Public Shared Sub RemoveTab(ByRef ControlFormulario As cControlFormulario _
                             , ByRef Pagina As System.Web.UI.Page)
         If ControlFormulario Is Nothing Or Pagina Is Nothing Then Exit Sub
         Try

@@ -17,7 +17,7 @@ Public Class cMiDropD
     Private Sub cMiDropD_Init([sender] As [Object], e As EventArgs) Handles Me.Init
         Dim IDX As [String] = ID
         Dim valor As [String] = HiddenDList.Value
-        Dim traza As [Integer] = 1
+        Dim traza As Integer = 1
     End Sub
 
     Public Sub cMiDropD_PreRender([sender] As [Object], e As EventArgs) Handles Me.PreRender
@@ -26,7 +26,7 @@ Public Class cMiDropD
         If PreRenderizado Then Return
         Dim IDX As [String] = ID
         Dim valor As [String] = HiddenDList.Value
-        Dim traza As [Integer] = 1
+        Dim traza As Integer = 1
         pHidden2ListaItems()
         PreRenderizado = True
     End Sub

@@ -14,7 +14,7 @@ Public Class cUtilWS
     Public Shared Function Get_CadCon(ByRef Mensaje As String) As String
         Dim CadenaConex As String
 
-        CadenaConex = cUtilMiravia.ConexionInicialALaBaseDeDatos(Configuration.ConfigurationManager.AppSettings, "", "", False, Mensaje)
+        CadenaConex = cUtilMiravia.ConexionInicialALaBaseDeDatos(System.Configuration.ConfigurationManager.AppSettings, "", "", False, Mensaje)
 
         Return CadenaConex
     End Function
@@ -25,7 +25,7 @@ Public Class cUtilWS
     Public Shared Function Get_CadCon() As String
         Dim CadenaConex As String
 
-        CadenaConex = cUtilMiravia.ConexionInicialALaBaseDeDatos(Configuration.ConfigurationManager.AppSettings, "", "", False, "")
+        CadenaConex = cUtilMiravia.ConexionInicialALaBaseDeDatos(System.Configuration.ConfigurationManager.AppSettings, "", "", False, "")
 
         Return CadenaConex
     End Function
@@ -36,7 +36,7 @@ Public Class cUtilWS
     Public Shared Function Get_CadCon_plusInfo(Optional ByVal App As String = "") As cCadenaConexInfo
         Dim CCI As cCadenaConexInfo
 
-        CCI = cUtilMiravia.ConexionInicialALaBaseDeDatos_plusInfo(Configuration.ConfigurationManager.AppSettings, App, "", False, "")
+        CCI = cUtilMiravia.ConexionInicialALaBaseDeDatos_plusInfo(System.Configuration.ConfigurationManager.AppSettings, App, "", False, "")
 
         Return CCI
     End Function
