@@ -18,6 +18,6 @@ if [ -z "$($psql -tAc "select 1 from pg_database where datname='app'")" ]; then
   $psql -c "create role app login password 'app'" 2>/dev/null || true
   $psql -c "create database app owner app"
   for f in "$here"/db/*.sql; do
-    [ -e "$f" ] && PGPASSWORD=app psql -h 127.0.0.1 -p "$PGPORT" -U app -d app -v ON_ERROR_STOP=1 -q -f "$f"
+    [ -e "$f" ] && PGPASSWORD=app psql -h 127.0.0.1 -p "$PGPORT" -U app -d app -v ON_ERROR_STOP=1 -q -o /dev/null -f "$f"
   done
 fi

@@ -44,8 +44,9 @@ export MONO_IOMAP=all
 cd "$here/src"
 nohup fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=false > "$run/fastcgi.log" 2>&1 &
 nginx -c "$run/nginx.conf"
-for i in $(seq 1 60); do
-  curl -s -o /dev/null "http://127.0.0.1:$PORT/" && break
+for i in $(seq 1 90); do
+  code=$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/ajxtool.asmx" || true)
+  [ "$code" != 000 ] && [ "$code" != 502 ] && break
   sleep 1
 done
 echo "serving http://127.0.0.1:$PORT/"

@@ -29,8 +29,8 @@ Public Class WSAspx
             motor.ArrancarDesdeWebConfig(ConfigurationManager.AppSettings, retorno.MensajeError)
 
             ' Relies on the order of the engine state values: any state at or past
-            ' EstadoWEBCONFIGOK is accepted.
-            If motor.Estado >= cMotorDeArranque.EnumEstadoMotor.EstadoWEBCONFIGOK Then
+            ' _2_Inicializado (set once web.config is read) is accepted.
+            If motor.Estado >= cMotorDeArranque.eEstadoMotorDeArranque._2_Inicializado Then
 
                 If motor.Autenticador.Autenticar_(aUsuario, aPassword, motor.MiCom, HttpContext.Current.Request.ServerVariables(), "PLANWEB", String.Empty, "API.SOAP.Auth") Then
                     Return retorno

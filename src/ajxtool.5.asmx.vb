@@ -329,7 +329,7 @@ Partial Public Class ajxtool
 
             ' There is no area to translate with yet, so the message goes through AddError instead
             ' of GetWord.
-            Return AddError("¬No fue posible realizar la conexión")
+            Return cUtilCadena.AddError("¬No fue posible realizar la conexión")
 
         End If
 
@@ -407,14 +407,14 @@ Partial Public Class ajxtool
 
         If AuxCom Is Nothing Then
 
-            Return AddError("end session")
+            Return cUtilCadena.AddError("end session")
 
         End If
 
 
         Dim perDaux As cAuxPage_
         perDaux = CType(Context.Session(idvsesion), cAuxPage_)
-        If perDaux Is Nothing Then Return AddError("end session")
+        If perDaux Is Nothing Then Return cUtilCadena.AddError("end session")
 
         F = perDaux.Formulario
         If F Is Nothing Then Return AuxCom.GetWord("¬Error: No se encuentra el formulario base")

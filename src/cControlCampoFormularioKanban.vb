@@ -457,7 +457,7 @@ Public Class cControlCampoFormularioKanban
             ' only when there is no parent record id.
             If pRec_Columnas Is Nothing Then
                 If cUtilCadena.IsNull(Datoform.IdRegistroDatos) Then
-                    DivContenedorTabla.Controls.Add(CrearTableRowAvisoNoSePuedenAniadirRegistros())
+                    DivContenedorTabla.Controls.Add(CrearTableRowAvisoNoSePuedenAniadirRegistros(1))
                 End If
                 Return DivContenedorTabla
             End If
@@ -1006,7 +1006,7 @@ Public Class cControlCampoFormularioKanban
             FilaPiedeformulario.Cells.Add(CeldaPieFormulario)
             controlformularioyBarra.Rows.Add(FilaPiedeformulario)
 
-            pControlFormularioMovimiento = cControlFormulario.GetApropiateControlFormulario(pPag, pFormularioMovimiento)
+            pControlFormularioMovimiento = cControlFormulario.GetApropiateControlFormulario(pPag, pFormularioMovimiento, Nothing)
             pControlFormularioMovimiento.IncluirControlDeCambiosPropioAlCrearElFormulario = True
             Dim TituloModal As String = MiCom.Get_ConfigValue2String("CONFIG_CAMPOFORMULARIO_TITULO_MODAL")
 
@@ -1327,7 +1327,7 @@ Public Class cControlCampoFormularioKanban
     ''' not in DivTablaDatos.
     ''' </summary>
     Public Function ErrorConHdIdSel(ByVal movimiento As Boolean) As Boolean
-        If Not movimiento Then Return ErrorConHdIdSel()
+        If Not movimiento Then Return MyBase.ErrorConHdIdSel()
         If HdIdSel.Value = "" Then
             Return False
         ElseIf EdicionrowInfo.EditandoUnRegistro And HdIdSel.Value = EdicionrowInfo.IdRowEditandose Then

@@ -409,7 +409,7 @@ Public Class cControlCampoFormularioVistaAgenda
     End Function
 #End Region
     Protected Sub pCrearCeldaOperaciones(ByVal aStrParaId As String, ByRef TR As TableRow, ByVal PermitirBorrar As Boolean, ByVal permitirAniadir As Boolean, ByVal verSeleccion As Boolean, ByVal PermitirSeleccionar As Boolean, ByVal aPermitirMarca As Boolean, ByVal aPermitirVisto As Boolean, ByVal aPermitirTipo As Boolean, ByVal aPermitirPreview As Boolean)
-        pCrearCeldaOperaciones(aStrParaId, TR, PermitirBorrar, permitirAniadir, verSeleccion, PermitirSeleccionar)
+        MyBase.pCrearCeldaOperaciones(aStrParaId, TR, PermitirBorrar, permitirAniadir, verSeleccion, PermitirSeleccionar)
         ' When an option is on for the control but not for this row, an empty icon cell is added.
         ' This keeps the row aligned with the header.
         If aPermitirMarca Then

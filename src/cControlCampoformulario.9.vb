@@ -478,7 +478,7 @@ Partial Public Class cControlCampoformulario
     Protected Sub ButtonRebuild_Click(sender As Object, e As EventArgs)
         If pControlFormulario Is Nothing OrElse pControlFormulario.pFormulario Is Nothing Then Exit Sub
 
-        pControlFormulario.ReConstruirControl()
+        pControlFormulario.ReConstruirControl(True, True)
     End Sub
 
     Protected Enum eModobotonEnCampoForm

@@ -175,7 +175,7 @@ Partial Public Class cControlFormulario
 
                             divExtVisible.Style("min-height") = DEFAULTPERSIANAHEIGHT.ToString & "px"
 
-                            tmpLinksView = CrearBarraLinksXTab(tab, NTabVisible - 1, LInicialDiv, Me.pAdicionalLeft, Me.pFormulario.Estilo)
+                            tmpLinksView = DirectCast(CrearBarraLinksXTab(tab, NTabVisible - 1, LInicialDiv, Me.pAdicionalLeft, Me.pFormulario.Estilo), HtmlGenericControl)
 
                             ArrayViews.Add(tmpLinksView)
 

@@ -418,7 +418,7 @@ Partial Public Class cControlFormulario
                             ' If the tab marked visible is hidden by its calculation, the next
                             ' position takes its place in the list. This does not happen for the
                             ' last tab.
-                            If MiCInfoTabsVisiblesParaControlFormulario.ListaTabs(TabDinActual - 1) = True Then
+                            If MiCInfoTabsVisiblesParaControlFormulario.Contains(TabDinActual - 1) = True Then
                                 If miCalcRes.Visible = CampoVisibleSi.NO Then
                                     If pFormulario.Tabs.Count > TabDinActual Then
                                         MiCInfoTabsVisiblesParaControlFormulario.Remove(TabDinActual - 1)

@@ -289,7 +289,7 @@ Partial Public Class cControlFormulario_Responsive
 			' the build failed.
 			If teniaCambiosdeglobales Then
 				'Si se ven cambiar las propiedades globales de Mètodo de pago, Botones o estilo hay que refrescar el formulario
-				Me.PONERmodoSoloLectura(False)
+				Me.SetSoloLectura = False
 
 			End If
 		End Try
@@ -492,7 +492,7 @@ Partial Public Class cControlFormulario_Responsive
 			cUtilMisc.LogExcepcionYAlert(Me, ex, MiCom, "Form2Web[" & NombreFormulario & "]", pPag)
 		Finally
 			'Si se ven cambiar las propiedades globales de Mètodo de pago, Botones o estilo hay que refrescar el formulario
-			Me.PONERmodoSoloLectura(teniaCambiosdeglobales)
+			Me.SetSoloLectura = teniaCambiosdeglobales
 		End Try
 	End Sub
 #End Region

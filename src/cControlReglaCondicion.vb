@@ -378,7 +378,7 @@ Public Class cControlReglaCondicion
             listaOrdenada.Add(Miobjeto.Nombre.ToLower.Trim, Miobjeto)
         Next
 
-        For Each str In listaOrdenada.Keys
+        For Each str As String In listaOrdenada.Keys
             Dim Miobjeto = listaOrdenada(str)
             aComboDatosOperador.Items.Add(New ListItem(MiCom.GetWord(Miobjeto.Titulo), Miobjeto.Nombre.ToLower.Trim))
         Next

@@ -21,6 +21,13 @@ Public Class cControlReglaFormularioCondicion
     Public ControlOperador3 As cControlCampoFormularioEditable
     Public ControlResultado As cControlCampoFormularioEditable
 
+    Public Sub New(ByRef aPage As Page, ByVal aCondicion As cReglaCondicion, ByVal aIdCampoFormContenedor As String, ByVal aSoloLectura As Boolean)
+        MyBase.New(aPage, aCondicion.FormularioCondicion, Nothing)
+        MiCondicion = aCondicion
+        IDCampoFormContenedor = aIdCampoFormContenedor
+        pSoloLectura = aSoloLectura
+    End Sub
+
     Public ReadOnly Property MiFormularioParaRegla As cReglaFormularioParaCampo
         Get
             Return pFormulario

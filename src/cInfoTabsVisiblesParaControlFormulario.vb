@@ -259,6 +259,7 @@ Public Class cInfoTabsVisiblesParaControlFormulario
     <Serializable()> _
     Public Class cInfoTabVisibleParaControlFormulario_Item
         Public Id As String = ""
+        Public Formname As String = ""
         Public Ntabs As New ArrayList
         Public ModificadoXElUsuario As Boolean = False
         ''' <summary>

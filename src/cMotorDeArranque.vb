@@ -62,7 +62,8 @@ Public Class cMotorDeArranque
         ' The connection IP is taken from the "Data Source" parameter of the connection string.
         com.IPConexion = baseDatos.ConnectionString.GetParametro("Data Source")
         com.LeerOpciones()
-        Dim vAutenticador As _UtilWS.cAutenticador = _UtilWS.cAutenticador.GetApropiateAutenticador("ASPX_DISABLED", Configuration.ConfigurationManager.AppSettings, Mensaje)
+        pCom = com
+        pAutenticador = _UtilWS.cAutenticador.GetApropiateAutenticador("ASPX_DISABLED", Configuration.ConfigurationManager.AppSettings, Mensaje)
         ' Inicializado is set only on this success path; this routine never moves the state to
         ' Autenticado.
         Me.pEstado = eEstadoMotorDeArranque._2_Inicializado

@@ -17,7 +17,7 @@ Public Class cResultado
             Return (Not _Comunes.cUtilCadena.IsNull(MensajeError))
         End Get
     End Property
-    Public Overridable Function ToJson(ByVal aCom As _Apunte.cComunArea, Log As Boolean, OcultarMensajeEror As Boolean) As String
+    Public Overridable Function ToJson(ByVal aCom As _Apunte.cComunArea, Log As Boolean, Optional OcultarMensajeEror As Boolean = False) As String
         Dim Res As String
         Dim js1 As New JavaScriptSerializer()
         ' This must run before serializing. The message is logged first and only then blanked, so
@@ -67,7 +67,7 @@ End Class
 Public Class cResultadoXML2JSON
     Inherits cResultado
     Public XMLValue As XmlDocument
-    Overrides Function ToJson(ByVal aCom As _Apunte.cComunArea, Log As Boolean, OcultarMensajeEror As Boolean) As String
+    Overrides Function ToJson(ByVal aCom As _Apunte.cComunArea, Log As Boolean, Optional OcultarMensajeEror As Boolean = False) As String
         Dim Res As String
         Dim aXML2STR As New cResultadoString()
         aXML2STR.MensajeError = MensajeError
@@ -104,7 +104,7 @@ Public Class cResultadoBifurcaciones
         End Set
     End Property
 
-    Public Overrides Function ToJson(aCom As cComunArea, Log As Boolean, OcultarMensajeEror As Boolean) As String
+    Public Overrides Function ToJson(aCom As cComunArea, Log As Boolean, Optional OcultarMensajeEror As Boolean = False) As String
         Dim Res As String
         Dim js1 As New JavaScriptSerializer()
         TratamientoRespuesta(aCom, Log, OcultarMensajeEror)

@@ -90,7 +90,7 @@ Imports _Utlxls
             Dim vRowAux As String
             Dim ItemRows As New Collection
 
-            While pAuxCondicionBucle()
+            While pAuxCondicionBucle(True)
 
                 vRowAux = String.Empty
                 ' When ColumnaId is null every record gets the key "", so only the first record is

@@ -64,7 +64,7 @@ Public Class cUtilWS
             BDCom.LeerOpciones()
             '======================================================
             Dim errorautenticador As String = String.Empty
-            Dim Autenticador As cAutenticador = cAutenticador.GetApropiateAutenticador(strModo, Configuration.ConfigurationManager.AppSettings, errorautenticador)
+            Dim Autenticador As cAutenticador = cAutenticador.GetApropiateAutenticador(strModo, System.Configuration.ConfigurationManager.AppSettings, errorautenticador)
             If Autenticador Is Nothing Then Return Nothing 'Error cargando el autenticador
 
             ' This reads HttpContext.Current, so outside a request it throws, and the Catch turns

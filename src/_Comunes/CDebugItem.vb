@@ -29,10 +29,13 @@ Namespace _Comunes
             ED_NominaRehacer
             ED_Reestructurar
             Edicion_Automatica
+            Ejecucion
+            ejecucionForm
             EjecutorProcedimientoAsincrono
             Formulario
             Lista
             ListaPreparar
+            OnClickLabel
             PrimerVistazo
             Rendimiento
             Repositorio

@@ -1,0 +1,139 @@
+Imports System.Web.UI
+Imports System.Web.UI.HtmlControls
+Imports System.Web.UI.WebControls
+Imports _Apunte
+Imports _Comunes
+
+''' <summary>
+''' WFFormulario.aspx?form=&amp;id=&amp;identif=: shows record id of form form (a new record when
+''' there is no id) with the product's form control, and saves it with the form's save button
+''' (readonly=1 shows it read-only). The form lives in the session in a cAuxPage_ under identif
+''' (by default "WFFormulario_" &amp; form &amp; "_" &amp; id), the key the ajax methods of
+''' ajxtool read from the hidden field HiddenCurrentValueFormXPage. The page is built in code:
+''' register it in web.config system.web/httpHandlers.
+''' </summary>
+Public Class WFFormulario
+    Inherits System.Web.UI.Page
+    Implements System.Web.SessionState.IRequiresSessionState
+
+    Private pCom As cComunArea
+    Private pAux As cAuxPage_
+    Private pNombreFormulario As String = String.Empty
+    Private pIdRegistro As String = String.Empty
+    Private pIdentif As String = String.Empty
+    Private pSoloLectura As Boolean
+    Private pFormularioWeb As HtmlForm
+    Private pMensaje As HtmlGenericControl
+    Private pTocado As HiddenField
+    Private pControlFormulario As cControlFormulario
+
+    ''' <summary>
+    ''' The page's frame and the hidden fields the form's controls look for, so that on a postback
+    ''' they hold the posted values (the open modal forms, the changes) before the form is built.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        MyBase.OnInit(e)
+        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        If pCom Is Nothing Then
+            Response.Redirect("./default.aspx", True)
+            Exit Sub
+        End If
+        pCom.Reabrir()
+        ' The field controls read and write numbers and dates in the thread's culture: the user's.
+        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
+        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
+        pNombreFormulario = If(Request.QueryString("form"), String.Empty).Trim
+        pIdRegistro = If(Request.QueryString("id"), String.Empty).Trim
+        pIdentif = If(Request.QueryString("identif"), String.Empty).Trim
+        If pIdentif = String.Empty Then pIdentif = "WFFormulario_" & pNombreFormulario.Replace(".", "_") & "_" & pIdRegistro
+        pSoloLectura = If(Request.QueryString("readonly"), String.Empty).Trim = "1"
+
+        ConstruirEsqueleto()
+    End Sub
+
+    ''' <summary>
+    ''' The form of the session (read again on a first visit), and its control: built here, as the
+    ''' product's pages do, so that the controls it shows on a postback (a subform's modal form)
+    ''' are there to take the posted values and the clicks, among them the save button's.
+    ''' </summary>
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
+        If pCom Is Nothing Then Exit Sub
+        If IsPostBack Then pAux = TryCast(Session(pIdentif), cAuxPage_)
+        If pAux Is Nothing OrElse pAux.Formulario Is Nothing Then
+            Dim F As New cCatalogFormulario(pCom)
+            If Not F.LoadXNombre(pNombreFormulario, Nothing, True, True, pIdRegistro) Then
+                pMensaje.InnerText = pCom.GetWord("¬No se puede abrir el formulario") & " [" & pNombreFormulario & "] [" & pIdRegistro & "]"
+                Exit Sub
+            End If
+            pAux = New cAuxPage_
+            pAux.Formulario = F
+            pAux.vSesionName = pIdentif
+        End If
+        pAux.pb_Com = pCom
+        Session(pIdentif) = pAux
+        ConstruirFormulario()
+    End Sub
+
+    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
+        If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
+        MyBase.OnUnload(e)
+    End Sub
+
+    Private Sub ConstruirEsqueleto()
+        Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
+        Dim Cabecera As New HtmlHead
+        Dim Titulo As New HtmlTitle
+        Titulo.Text = pCom.GetWord("¬Formulario", Nothing)
+        Cabecera.Controls.Add(Titulo)
+        Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
+        Controls.Add(Cabecera)
+        Controls.Add(New LiteralControl(vbCrLf & "<body id='MyBody'>" & vbCrLf))
+        pFormularioWeb = New HtmlForm
+        pFormularioWeb.ID = "FormWFFormulario"
+        Controls.Add(pFormularioWeb)
+        Controls.Add(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>"))
+
+        pMensaje = New HtmlGenericControl("div")
+        pMensaje.ID = "WFFormulario_Mensaje"
+        pMensaje.ClientIDMode = ClientIDMode.Static
+        pMensaje.Attributes("class") = " PWTextError "
+        pFormularioWeb.Controls.Add(pMensaje)
+
+        ' The controls the form's controls and scripts look for in the page.
+        Dim Identif As New HiddenField
+        Identif.ID = "HiddenCurrentValueFormXPage"
+        Identif.ClientIDMode = ClientIDMode.Static
+        Identif.Value = pIdentif
+        pFormularioWeb.Controls.Add(Identif)
+        Dim Modal As New HtmlInputHidden
+        Modal.ID = "Hidden_IndicativoModal"
+        pFormularioWeb.Controls.Add(Modal)
+        Dim Capa As New HtmlGenericControl("div")
+        Capa.ID = "DivCapaModal"
+        pFormularioWeb.Controls.Add(Capa)
+        ' Marked by the fields when the user changes them.
+        pTocado = New HiddenField
+        pTocado.ID = "WFFormulario_Tocado"
+        pFormularioWeb.Controls.Add(pTocado)
+    End Sub
+
+    ''' <summary>
+    ''' The form control for the session's form, with the save button unless read-only.
+    ''' </summary>
+    Private Sub ConstruirFormulario()
+        Try
+            Dim F As cCatalogFormulario = pAux.Formulario
+            Page.Title = pCom.GetWord(F.Titulo)
+            pControlFormulario = cControlFormulario.GetApropiateControlFormulario(Me, F, pTocado)
+            pControlFormulario.ID = "WFFormulario_" & F.Nombre.Replace(".", "_")
+            pControlFormulario.MostrarBotonDeGrabar = Not pSoloLectura
+            pFormularioWeb.Controls.Add(pControlFormulario)
+            pControlFormulario.ConstruirControl(pSoloLectura)
+        Catch ex As Exception
+            pControlFormulario = Nothing
+            pMensaje.InnerText = cClaseBase.TrataErrorSTATIC(ex, pCom, "WFFormulario.ConstruirFormulario", False).MensajeDeErrorAlUsuario
+        End Try
+    End Sub
+
+End Class

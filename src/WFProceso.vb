@@ -1,0 +1,330 @@
+Imports System.Web.UI
+Imports System.Web.UI.HtmlControls
+Imports System.Web.UI.WebControls
+Imports _Apunte
+Imports _Comunes
+
+''' <summary>
+''' WFProceso.aspx?Id=: opens an activity and, for a process, its workflow: the current phase
+''' with its form, the branches the user who holds the control may take (with an answer), the
+''' history of phases, the participants, documents and answers. It keeps a cWFProcesoAux_ in the
+''' session under "WFProceso" &amp; Id (the key the ajax methods of ajxtool read, given to the
+''' page's scripts in the hidden field "identif") and lists the activity among the open ones
+''' (COLECCION_DE_PROCESOS_ABIERTOS). The page is built in code: register it in web.config
+''' system.web/httpHandlers.
+''' </summary>
+Public Class WFProceso
+    Inherits System.Web.UI.Page
+    Implements System.Web.SessionState.IRequiresSessionState
+
+    Private pCom As cComunArea
+    Private pAux As cWFProcesoAux_
+    Private pIdAgenda As String = String.Empty
+    Private pFormularioWeb As HtmlForm
+    Private pMensaje As HtmlGenericControl
+    Private pTxtRespuesta As TextBox
+    Private pControlFormulario As cControlFormulario
+    Private pFormularioEditable As Boolean
+
+    Private ReadOnly Property Agenda As cAgenda
+        Get
+            Return pAux.pAgenda
+        End Get
+    End Property
+
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        MyBase.OnInit(e)
+        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        If pCom Is Nothing Then
+            Response.Redirect("./default.aspx", True)
+            Exit Sub
+        End If
+        pCom.Reabrir()
+        pIdAgenda = If(Request.QueryString("Id"), String.Empty).Trim
+
+        ConstruirEsqueleto()
+
+        Dim Clave As String = cWFProcesoAux_.ClaveSesion(pIdAgenda)
+        If IsPostBack Then pAux = TryCast(Session(Clave), cWFProcesoAux_)
+        If pAux Is Nothing OrElse pAux.pAgenda Is Nothing Then
+            Dim A As New cAgenda(pCom)
+            If Not A.LoadXId(pIdAgenda) Then
+                pMensaje.InnerText = A.UltimoError
+                Exit Sub
+            End If
+            pAux = New cWFProcesoAux_(pCom, A)
+        End If
+        pAux.pb_Com = pCom
+        Session(Clave) = pAux
+        RegistrarProcesoAbierto()
+        ConstruirPagina()
+    End Sub
+
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
+        If pAux Is Nothing Then Exit Sub
+        If Not IsPostBack Then
+            cUtilcomportamientoAlCerrarAgenda.COMPORTAMIENTO_ALCERRAR_ORIGEN_GuardarMemoriaDeOrigenAlAbrirUnaAgenda(pCom, Me, pIdAgenda)
+            cAgenda.CambiarVisto(pIdAgenda, pCom)
+        End If
+    End Sub
+
+    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
+        If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
+        MyBase.OnUnload(e)
+    End Sub
+
+    ''' <summary>
+    ''' Lists the activity among those open in the session ("id|subject" by id).
+    ''' </summary>
+    Private Sub RegistrarProcesoAbierto()
+        Dim Abiertas As Collection = TryCast(Session(cAppVSession.ColeccionDeProcesosAbiertos), Collection)
+        If Abiertas Is Nothing Then Abiertas = New Collection
+        If Abiertas.Contains(pIdAgenda) Then Abiertas.Remove(pIdAgenda)
+        Abiertas.Add(pIdAgenda & "|" & Agenda.Descripcion_, pIdAgenda)
+        Session(cAppVSession.ColeccionDeProcesosAbiertos) = Abiertas
+    End Sub
+
+    Private Sub ConstruirEsqueleto()
+        Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
+        Dim Cabecera As New HtmlHead
+        Dim Titulo As New HtmlTitle
+        Titulo.Text = pCom.GetWord("¬Actividad", Nothing)
+        Cabecera.Controls.Add(Titulo)
+        Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
+        Controls.Add(Cabecera)
+        Controls.Add(New LiteralControl(vbCrLf & "<body id='Mybody'>" & vbCrLf))
+        pFormularioWeb = New HtmlForm
+        pFormularioWeb.ID = "FormProceso"
+        Controls.Add(pFormularioWeb)
+        Controls.Add(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>"))
+
+        pMensaje = New HtmlGenericControl("div")
+        pMensaje.ID = "WFProceso_Mensaje"
+        pMensaje.ClientIDMode = ClientIDMode.Static
+        pMensaje.Attributes("class") = " PWTextError "
+        pFormularioWeb.Controls.Add(pMensaje)
+
+        ' The controls the form controls look for in the page.
+        Dim Modal As New HtmlInputHidden
+        Modal.ID = "Hidden_IndicativoModal"
+        pFormularioWeb.Controls.Add(Modal)
+        Dim Capa As New HtmlGenericControl("div")
+        Capa.ID = "DivCapaModal"
+        pFormularioWeb.Controls.Add(Capa)
+    End Sub
+
+    Private Function Seccion(ByVal aId As String, ByVal aTitulo As String) As HtmlGenericControl
+        Dim Grupo As New HtmlGenericControl("div")
+        Grupo.ID = aId
+        Grupo.ClientIDMode = ClientIDMode.Static
+        Grupo.Attributes("class") = " PWGrupo "
+        Dim T As New HtmlGenericControl("h4")
+        T.ID = aId & "_Titulo"
+        T.ClientIDMode = ClientIDMode.Static
+        T.InnerText = aTitulo
+        Grupo.Controls.Add(T)
+        pFormularioWeb.Controls.Add(Grupo)
+        Dim Contenido As New HtmlGenericControl("div")
+        Contenido.ID = aId & "_Contenido"
+        Contenido.ClientIDMode = ClientIDMode.Static
+        Grupo.Controls.Add(Contenido)
+        Return Contenido
+    End Function
+
+    Private Sub ConstruirPagina()
+        Dim Identif As New HtmlInputHidden
+        Identif.ID = "identif"
+        Identif.ClientIDMode = ClientIDMode.Static
+        Identif.Value = pAux.vSesionName
+        pFormularioWeb.Controls.Add(Identif)
+
+        Dim Titulo As New HtmlGenericControl("h3")
+        Titulo.Attributes("class") = " PWTitulo "
+        Titulo.InnerText = "[" & pIdAgenda & "] " & Agenda.Descripcion_
+        pFormularioWeb.Controls.Add(Titulo)
+
+        Dim Proceso As cProceso = Agenda.Proceso
+        Dim Fase As cCatalogProcesoFase = If(Proceso Is Nothing, Nothing, Proceso.CatalogFase(True))
+        If Fase IsNot Nothing Then
+            Dim Estado As New HtmlGenericControl("div")
+            Estado.ID = "WFProceso_Fase"
+            Estado.ClientIDMode = ClientIDMode.Static
+            Estado.Attributes("class") = " PWFaseActual "
+            Estado.InnerText = pCom.GetWord(cUtilCaracteresEspeciales.QuitarIndicadorDeIcono(Proceso.CatalogProceso.Nombre)) & ": " & pCom.GetWord(cUtilCaracteresEspeciales.QuitarIndicadorDeIcono(Fase.Texto)) &
+                IIf(Fase.EsFinal, " (" & pCom.GetWord("¬Fin del proceso") & ")", String.Empty)
+            pFormularioWeb.Controls.Add(Estado)
+
+            Dim TengoElControl As Boolean = Proceso.ContratosFaseActual(False).Contains(pCom.MiContratoId.ToString)
+            ConstruirFormularioDeFase(Fase, TengoElControl)
+            If TengoElControl AndAlso Not Fase.EsFinal Then ConstruirBifurcaciones(Fase)
+            ConstruirBotones(Proceso)
+        End If
+
+        Dim Cont As Control = Seccion("WFProceso_Participantes", pCom.GetWord("¬Participantes"))
+        cAuxProceso.CargarListaParticipantes(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False, pAux.vSesionName)
+        Cont = Seccion("WFProceso_Documentos", pCom.GetWord("¬Documentos"))
+        cAuxProceso.CargarListaArchivos(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False)
+        If Fase IsNot Nothing Then
+            Cont = Seccion("WFProceso_Fases", pCom.GetWord("¬Fases"))
+            cAuxProceso.CargaHistoricoFases(pCom, Agenda, Fase.ID, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False, True)
+        End If
+        Cont = Seccion("WFProceso_Respuestas", pCom.GetWord("¬Respuestas"))
+        Cont.Controls.Add(New LiteralControl(cAuxProceso.CargarRespuestas(pAux, String.Empty)))
+    End Sub
+
+    ''' <summary>
+    ''' The form of the phase for the activity's record, editable by who holds the control.
+    ''' </summary>
+    Private Sub ConstruirFormularioDeFase(ByVal aFase As cCatalogProcesoFase, ByVal aTengoElControl As Boolean)
+        Dim Contenedor As HtmlGenericControl = Seccion("WFProceso_Formulario", pCom.GetWord("¬Formulario"))
+        If aFase.Formulario Is Nothing Then
+            Contenedor.Parent.Visible = False
+            Exit Sub
+        End If
+        Try
+            Dim F As cCatalogFormulario = aFase.Formulario
+            F.CargarEstructuraFormulario()
+            If Not IsPostBack OrElse pAux.Formulario Is Nothing Then F.CargarDatosDelformularioXId(pIdAgenda)
+            pAux.Formulario = F
+            pFormularioEditable = aTengoElControl AndAlso Not aFase.EsFinal AndAlso Not aFase.FormularioXParaLaFaseEnSoloLectura
+            Dim Tocado As New HtmlInputHidden
+            Tocado.ID = "WFProceso_Tocado"
+            Contenedor.Controls.Add(Tocado)
+            pControlFormulario = cControlFormulario.GetApropiateControlFormulario(Me, F, Tocado)
+            Contenedor.Controls.Add(pControlFormulario)
+            pControlFormulario.ConstruirControl(Not pFormularioEditable)
+        Catch ex As Exception
+            pControlFormulario = Nothing
+            Contenedor.Controls.Add(New LiteralControl("<div class='PWTextError'>" & cUtilCadena.Str2InnerHtmlEncode(ex.Message) & "</div>"))
+            cClaseBase.TrataErrorSTATIC(ex, pCom, "WFProceso.ConstruirFormularioDeFase", False)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A button for each branch the user may take, and the answer that goes with it.
+    ''' </summary>
+    Private Sub ConstruirBifurcaciones(ByVal aFase As cCatalogProcesoFase)
+        Dim Contenedor As HtmlGenericControl = Seccion("WFProceso_Bifurcaciones", pCom.GetWord("¬Avanzar proceso"))
+        pTxtRespuesta = New TextBox
+        pTxtRespuesta.ID = "WFProceso_Respuesta"
+        pTxtRespuesta.ClientIDMode = ClientIDMode.Static
+        pTxtRespuesta.TextMode = TextBoxMode.MultiLine
+        pTxtRespuesta.Rows = 3
+        pTxtRespuesta.Attributes("placeholder") = pCom.GetWord("¬Respuesta")
+        Contenedor.Controls.Add(pTxtRespuesta)
+        For Each B As cCatalogProcesoRespuesta In aFase.Bifurcaciones_VisiblesLista
+            Dim Btn As New Button
+            Btn.ID = "WFProceso_Bif_" & B.Id
+            Btn.ClientIDMode = ClientIDMode.Static
+            Btn.CssClass = " btn btn-default PWButton PWBifurcacion "
+            Btn.Text = pCom.GetWord(cUtilCaracteresEspeciales.QuitarIndicadorDeIcono(B.Texto))
+            Btn.CommandArgument = B.Id
+            If Not cUtilCadena.IsNull(B.MsjAyuda) Then Btn.ToolTip = pCom.GetWord(B.MsjAyuda)
+            If B.ConfirmarAvanceFase Then
+                Dim Pregunta As String = If(cUtilCadena.IsNull(B.Msjconfirm), pCom.GetWord("¬¿Avanzar el proceso?"), pCom.GetWord(B.Msjconfirm))
+                Btn.OnClientClick = "return confirm(" & cUtilCadena.Str2JavascriptParametro(Pregunta, "'") & ");"
+            End If
+            AddHandler Btn.Click, AddressOf Bifurcacion_Click
+            Contenedor.Controls.Add(Btn)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The buttons of the process for the current phase (shown as links to their ajax actions).
+    ''' </summary>
+    Private Sub ConstruirBotones(ByVal aProceso As cProceso)
+        If pAux.SListBotones Is Nothing Then Exit Sub
+        Dim Barra As New HtmlGenericControl("div")
+        Barra.ID = "WFProceso_Botones"
+        Barra.ClientIDMode = ClientIDMode.Static
+        Barra.Attributes("class") = " PWcabecera_toolbar "
+        For Each PorFase As DictionaryEntry In pAux.SListBotones
+            For Each PorOrden As DictionaryEntry In CType(PorFase.Value, SortedList)
+                For Each B As cCatalogProcesoBoton In CType(PorOrden.Value, ArrayList)
+                    If Not B.Visible Then Continue For
+                    If B.IdTipo = eCatalogProceso.Proceso_AsumirControlProceso AndAlso Not aProceso.ElUsuarioActualPuedeAsumir(B) Then Continue For
+                    Dim Btn As New Button
+                    Btn.ID = "WFProceso_Boton_" & B.Id
+                    Btn.CssClass = " btn btn-default PWButton "
+                    Btn.Text = pCom.GetWord(cUtilCaracteresEspeciales.QuitarIndicadorDeIcono(B.Texto))
+                    Btn.CommandArgument = B.IdTipo.ToString
+                    AddHandler Btn.Click, AddressOf Boton_Click
+                    Barra.Controls.Add(Btn)
+                Next
+            Next
+        Next
+        If Barra.Controls.Count > 0 Then pFormularioWeb.Controls.Add(Barra)
+    End Sub
+
+    Private Sub Recargar()
+        Session.Remove(cWFProcesoAux_.ClaveSesion(pIdAgenda))
+        Response.Redirect("./WFProceso.aspx?Id=" & pIdAgenda, False)
+        Context.ApplicationInstance.CompleteRequest()
+    End Sub
+
+    ''' <summary>
+    ''' Saves the phase's form (when the user may edit it) and moves the process on through the
+    ''' branch of the button.
+    ''' </summary>
+    Private Sub Bifurcacion_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim Mensaje As String = String.Empty
+        Try
+            If pControlFormulario IsNot Nothing AndAlso pFormularioEditable Then
+                If Not pControlFormulario.Web2Form(Mensaje) OrElse Not pControlFormulario.SaveForm_(pIdAgenda, Mensaje) Then
+                    pMensaje.InnerText = pCom.GetWord(Mensaje)
+                    Exit Sub
+                End If
+            End If
+            Dim IdBifurcacion As String = CType(sender, Button).CommandArgument
+            Dim Nueva As cCatalogProcesoFase = Agenda.Proceso.AvanzarProceso(IdBifurcacion, pTxtRespuesta.Text, True, True, True, True, False, Me, Mensaje)
+            If Nueva Is Nothing Then
+                pMensaje.InnerText = Mensaje
+                Exit Sub
+            End If
+            pAux.CargarBotones()
+            Recargar()
+        Catch ex As Exception
+            pMensaje.InnerText = cClaseBase.TrataErrorSTATIC(ex, pCom, "WFProceso.Bifurcacion_Click", False).MensajeDeErrorAlUsuario
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A button of the process: taking over the control, or the button's own action.
+    ''' </summary>
+    Private Sub Boton_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim Mensaje As String = String.Empty
+        Try
+            Dim IdTipo As Integer = CInt(CType(sender, Button).CommandArgument)
+            Dim Boton As cCatalogProcesoBoton = Nothing
+            For Each B As cCatalogProcesoBoton In Agenda.Proceso.CatalogProceso.Botones(Agenda.Proceso.CatalogFase(False).ID)
+                If B.IdTipo = IdTipo Then Boton = B : Exit For
+            Next
+            If Boton Is Nothing Then Exit Sub
+            If IdTipo = eCatalogProceso.Proceso_AsumirControlProceso Then
+                If Agenda.Proceso.ElUsuarioActualPuedeAsumir(Boton) Then
+                    Agenda.Proceso.AsumirControlDelProceso(pCom.MiContratoId.ToString, pCom.MiNombre & " [%¬ha asumido el control%]")
+                End If
+            Else
+                Dim Validacion As cCalculo_ValidacionDeEtiqueta = Boton.EjecutarCalculo_ValidarAccion(Agenda, pAux.Formulario, Mensaje)
+                If Validacion IsNot Nothing AndAlso Not Validacion.ResultadoValidacion.Valido Then
+                    pMensaje.InnerText = pCom.GetWord(Validacion.ResultadoValidacion.MensajeValidador)
+                    Exit Sub
+                End If
+                Dim Accion As cCalculo_ConFuncionesComoResultados = Boton.EvaluarYEjecutaraccion(Agenda, pAux.Formulario, Mensaje)
+                If Accion.ContieneFunciones Then
+                    Dim Ejecutor As New cEjecutorDeFuncionesResultado_En_WFProceso_Al_AvanzarFase(pCom, Me, Agenda, False)
+                    Ejecutor.EjecutarFuncionesResultado(Accion.FuncionesResultadoCalculo, Mensaje)
+                End If
+                If Not cUtilCadena.IsNull(Mensaje) Then
+                    pMensaje.InnerText = pCom.GetWord(Mensaje)
+                    Exit Sub
+                End If
+            End If
+            Recargar()
+        Catch ex As Exception
+            pMensaje.InnerText = cClaseBase.TrataErrorSTATIC(ex, pCom, "WFProceso.Boton_Click", False).MensajeDeErrorAlUsuario
+        End Try
+    End Sub
+
+End Class
