@@ -1,10 +1,12 @@
 #!/usr/bin/env bash
 # Starts the project's PostgreSQL cluster on 127.0.0.1 (port PGPORT, default 5433) and, when the
-# database is new, loads db/*.sql into it. The data folder lies outside git (APP_PGDATA).
+# database APP_DB (default app) is new, loads db/*.sql into it. The data folder lies outside git
+# (APP_PGDATA).
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 PGPORT=${PGPORT:-5433}
 PGDATA=${APP_PGDATA:-/var/tmp/app-pgdata}
+DB=${APP_DB:-app}
 bin=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
 if [ ! -f "$PGDATA/PG_VERSION" ]; then
   mkdir -p "$PGDATA" && chown postgres "$PGDATA"
@@ -14,10 +16,10 @@ if ! su postgres -c "$bin/pg_ctl -D '$PGDATA' status" >/dev/null 2>&1; then
   su postgres -c "$bin/pg_ctl -D '$PGDATA' -l '$PGDATA/log' -w -o \"-h 127.0.0.1 -p $PGPORT -k /tmp\" start" >/dev/null
 fi
 psql="psql -h 127.0.0.1 -p $PGPORT -U postgres -v ON_ERROR_STOP=1 -q"
-if [ -z "$($psql -tAc "select 1 from pg_database where datname='app'")" ]; then
+if [ -z "$($psql -tAc "select 1 from pg_database where datname='$DB'")" ]; then
   $psql -c "create role app login password 'app'" 2>/dev/null || true
-  $psql -c "create database app owner app"
+  $psql -c "create database $DB owner app"
   for f in "$here"/db/*.sql; do
-    [ -e "$f" ] && PGPASSWORD=app psql -h 127.0.0.1 -p "$PGPORT" -U app -d app -v ON_ERROR_STOP=1 -q -o /dev/null -f "$f"
+    [ -e "$f" ] && PGPASSWORD=app psql -h 127.0.0.1 -p "$PGPORT" -U app -d "$DB" -v ON_ERROR_STOP=1 -q -o /dev/null -f "$f"
   done
 fi

@@ -39,7 +39,8 @@ http {
 }
 CONF
 [ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null || true
-pkill -f "fastcgi-mono-server4.exe.*$FCGI_PORT" 2>/dev/null || true
+pkill -f "fastcgi-mono-server4.exe.*127.0.0.1:$FCGI_PORT" 2>/dev/null || true
+while pgrep -f "fastcgi-mono-server4.exe.*127.0.0.1:$FCGI_PORT" >/dev/null; do sleep 0.5; done
 export MONO_IOMAP=all
 cd "$here/src"
 nohup fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=false > "$run/fastcgi.log" 2>&1 &

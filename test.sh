@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
-# Builds everything and runs the tests (xunit, net48 under Mono), with the project's PostgreSQL
-# started first (db.sh). Ends with the plain line "N passed, N failed".
+# Builds everything, starts the program (start.sh: PostgreSQL, mono-fastcgi-server4, nginx) and
+# runs the tests (xunit, net48 under Mono) against it. Ends with the plain line "N passed, N failed".
 set -uo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
-"$here/db.sh" || exit 1
+"$here/start.sh" || exit 1
 export MONO_IOMAP=all
 dotnet test "$here/tests/App.Tests/App.Tests.vbproj" -nologo 2>&1 | tee /tmp/app-test.log
 rc=${PIPESTATUS[0]}
