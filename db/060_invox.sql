@@ -78,3 +78,38 @@ VALUES (-1, 'LLAMADA', 'PT_CTI_ObtenerURL_Llamada', 'Página que se muestra al r
 INSERT INTO SYS_OPCION (CLAVE, HABILITADO, VALOR, DESCRIPCION)
 VALUES ('CONFIG_INVOX', true, NULL, 'INVOX telephony: WSInvoxToPLAN answers')
 ON CONFLICT (CLAVE) DO NOTHING;
+
+-- The sample form of telephony, ej_ficha.invox, over the sample record of 020_forms.sql
+-- (WFFormulario.aspx?form=ej_ficha.invox&id=1): its name and telephone, and three buttons whose
+-- OnClick asks INVOX (stubs/INVOX) for a call from extension 100 to that telephone, an SMS to it,
+-- and a contact to dial it from the automatic-dialling service VENTAS. These actions run in a
+-- postback of the form (a_TFR_TipoFuncionResultadoCalculo.TFR_ASINCRONA false).
+INSERT INTO WF_CATALOGFORMULARIO (NOMBRE, TITULO, TABLADATOS, NBCAMPOID, ESTILO, MODORENDERIZACION, ANCHO, ALTO) VALUES
+    ('ej_ficha.invox', 'Telefonía de ejemplo', 'ej_ficha', 'id', 0, 0, 560, 200);
+
+INSERT INTO WF_CATALOGFORMULARIOBLOQUE (IDFORMULARIO, TIPO, ORDEN, TITULO)
+SELECT ID, 0, 1, 'Telefonía' FROM WF_CATALOGFORMULARIO WHERE NOMBRE = 'ej_ficha.invox';
+
+INSERT INTO WF_CATALOGCAMPO (IDFORMULARIO, IDBLOQUE, NOMBRE, TITULO, COLUMNNAME, IDTIPODATOS, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT)
+SELECT F.ID, B.ID, C.NOMBRE, C.TITULO, C.NOMBRE, C.TIPO, C.ORDEN, 40, C.PLEFT, C.WIDTH, 0
+FROM WF_CATALOGFORMULARIO F
+JOIN WF_CATALOGFORMULARIOBLOQUE B ON B.IDFORMULARIO = F.ID AND B.ORDEN = 1
+CROSS JOIN (VALUES
+    ('nombre',   'Nombre',   1,  1,  20, 320),
+    ('telefono', 'Teléfono', 28, 2, 360, 160)
+) AS C (NOMBRE, TITULO, TIPO, ORDEN, PLEFT, WIDTH)
+WHERE F.NOMBRE = 'ej_ficha.invox';
+
+INSERT INTO WF_CATALOGELEMENTODISENO (IDFORMULARIO, IDBLOQUE, TIPO, NOMBRE, TITULO, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, ASINCRONO, CALCULO_ONCLICK)
+SELECT F.ID, B.ID, 1, E.NOMBRE, E.TITULO, E.ORDEN, 90, E.PLEFT, 160, 20, false, E.ONCLICK
+FROM WF_CATALOGFORMULARIO F
+JOIN WF_CATALOGFORMULARIOBLOQUE B ON B.IDFORMULARIO = F.ID AND B.ORDEN = 1
+CROSS JOIN (VALUES
+    ('ED_LLAMAR', 'Llamar', 10, 20,
+     'SELECT ''[@PGSFunc!Accion_Inbox_Call(1, '' || [@PGSCte!DNI] || '', , 100, '' || [@PGS!telefono] || '', ficha '' || [@PGSCte!IDREGISTRO] || '')]'''),
+    ('ED_SMS', 'Enviar SMS', 11, 200,
+     'SELECT ''[@PGSFunc!Accion_Inbox_SMS(1, '' || [@PGSCte!DNI] || '', ficha'' || [@PGSCte!IDREGISTRO] || '', '' || [@PGS!telefono] || '', PLAN, '' || to_char(CURRENT_DATE, ''DD/MM/YYYY'') || '', ''''Pedido de '' || replace([@PGS!nombre], '''''''', '''''''''''') || '' listo'''')]'''),
+    ('ED_CONTACTO', 'Contactar', 12, 380,
+     'SELECT ''[@PGSFunc!Accion_Invox_Contact(1, '' || [@PGSCte!DNI] || '', , '' || [@PGS!telefono] || '', VENTAS, ficha '' || [@PGSCte!IDREGISTRO] || '', '' || [@PGSCte!IDREGISTRO] || '', 3, '' || to_char(CURRENT_DATE, ''DD/MM/YYYY'') || '', '' || to_char(CURRENT_DATE + 7, ''DD/MM/YYYY'') || '')]''')
+) AS E (NOMBRE, TITULO, ORDEN, PLEFT, ONCLICK)
+WHERE F.NOMBRE = 'ej_ficha.invox';
