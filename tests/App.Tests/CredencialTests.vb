@@ -8,6 +8,7 @@ Imports Xunit
 ''' SYS_VERSION).
 ''' </summary>
 Public Class CredencialTests
+    Implements IDisposable
 
     Private Const NO_ENCONTRADO As String = "¬El recurso al que intenta acceder no se encuentra o está deshabilitado"
 
@@ -155,6 +156,16 @@ Public Class CredencialTests
 
 #Region " Helpers "
 
+    ' The common areas a test builds, whose connections go back to the pool when it ends (the
+    ' database serves the hosts and tests of others too).
+    Private ReadOnly pComs As New List(Of _Apunte.cComunArea)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each com As _Apunte.cComunArea In pComs
+            com.BaseDatos.Cerrar()
+        Next
+    End Sub
+
     Private Shared ReadOnly pAleatorio As New Random()
 
     Private Shared Function pAzar() As String
@@ -167,10 +178,11 @@ Public Class CredencialTests
     ''' The common area as the program builds it, signed in with a contract (1 admin, a
     ''' superadministrator; 2 agarcia).
     ''' </summary>
-    Private Shared Function pCom(ByVal aContrato As Integer) As _Apunte.cComunArea
+    Private Function pCom(ByVal aContrato As Integer) As _Apunte.cComunArea
         Dim mensaje As String = String.Empty
         Dim com As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(pAjustes(), mensaje)
         Assert.True(com IsNot Nothing, mensaje)
+        pComs.Add(com)
         com.BuscarDatosGenerales_ConIdContrato(aContrato)
         Return com
     End Function

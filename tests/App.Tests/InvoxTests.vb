@@ -10,6 +10,7 @@ Imports Xunit
 ''' INVOX stand-in (stubs/INVOX: one JSON line a request in the file of setting INVOX_Registro).
 ''' </summary>
 Public Class InvoxTests
+    Implements IDisposable
 
     ' The INVOX switchboard of db/060_invox.sql sends md5('INVOX').
     Private Const ORIGEN As String = "edacc845ca0356336e703062ac90c4ca"
@@ -136,6 +137,16 @@ Public Class InvoxTests
 
 #Region " Helpers "
 
+    ' The common areas a test builds, whose connections go back to the pool when it ends (the
+    ' database serves the hosts and tests of others too).
+    Private ReadOnly pComs As New List(Of _Apunte.cComunArea)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each com As _Apunte.cComunArea In pComs
+            com.BaseDatos.Cerrar()
+        Next
+    End Sub
+
     Private Shared ReadOnly pAzar As New Random()
 
     ''' <summary>
@@ -147,24 +158,25 @@ Public Class InvoxTests
         End SyncLock
     End Function
 
-    Private Shared Function pCom() As _Apunte.cComunArea
+    Private Function pCom() As _Apunte.cComunArea
         Dim mensaje As String = String.Empty
         Dim com As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(pAjustes(), mensaje)
         Assert.True(com IsNot Nothing, mensaje)
+        pComs.Add(com)
         Return com
     End Function
 
     ''' <summary>
     ''' The result of the trace of a request (CTI_WS_Trazabilidad), Nothing when it has none.
     ''' </summary>
-    Private Shared Function pTraza(ByVal aParametros As String) As String
+    Private Function pTraza(ByVal aParametros As String) As String
         Return CStr(pCom().BaseDatos.Escalar("SELECT RESULTADO FROM CTI_WS_Trazabilidad WHERE XMLEntrada = @p0 ORDER BY IdTraza DESC LIMIT 1", aParametros))
     End Function
 
     ''' <summary>
     ''' Runs the result functions of a calculation's text with the web executor of the program.
     ''' </summary>
-    Private Shared Function pEjecutar(ByVal aFunciones As String, ByRef aMensaje As String) As Boolean
+    Private Function pEjecutar(ByVal aFunciones As String, ByRef aMensaje As String) As Boolean
         Dim com As _Apunte.cComunArea = pCom()
         com.BuscarDatosGenerales_ConIdContrato(1)
         Dim ejecutor As New cEjecutorDeFuncionesResultado_Para_Usar_En_Web(com, Nothing, Nothing)
