@@ -180,7 +180,7 @@ Public Class CredencialTests
     ''' </summary>
     Private Function pCom(ByVal aContrato As Integer) As _Apunte.cComunArea
         Dim mensaje As String = String.Empty
-        Dim com As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(pAjustes(), mensaje)
+        Dim com As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(Ajustes(), mensaje)
         Assert.True(com IsNot Nothing, mensaje)
         pComs.Add(com)
         com.BuscarDatosGenerales_ConIdContrato(aContrato)
@@ -210,20 +210,6 @@ Public Class CredencialTests
         Return nombre
     End Function
 
-    ''' <summary>
-    ''' The appSettings of the tests' configuration file, read from the file: under Mono the first
-    ''' touch of System.Web's hosting (cComunArea does it) leaves ConfigurationManager.AppSettings
-    ''' empty for the rest of the process.
-    ''' </summary>
-    Private Shared Function pAjustes() As Specialized.NameValueCollection
-        Dim ajustes As New Specialized.NameValueCollection()
-        Dim config As New Xml.XmlDocument()
-        config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
-        For Each add As Xml.XmlElement In config.SelectNodes("/configuration/appSettings/add")
-            ajustes(add.GetAttribute("key")) = add.GetAttribute("value")
-        Next
-        Return ajustes
-    End Function
 
 #End Region
 

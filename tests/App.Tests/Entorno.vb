@@ -11,6 +11,21 @@ Public Module Entorno
     Public ReadOnly Property Host As String = If(Environment.GetEnvironmentVariable("APP_URL"), "http://127.0.0.1:8080")
 
     ''' <summary>
+    ''' The settings of the tests' config file, read from the file: under Mono the first touch of
+    ''' System.Web's hosting (cComunArea does it) leaves ConfigurationManager.AppSettings empty
+    ''' for the rest of the process.
+    ''' </summary>
+    Public Function Ajustes() As Specialized.NameValueCollection
+        Dim ajustesLeidos As New Specialized.NameValueCollection()
+        Dim config As New Xml.XmlDocument()
+        config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
+        For Each add As Xml.XmlElement In config.SelectNodes("/configuration/appSettings/add")
+            ajustesLeidos(add.GetAttribute("key")) = add.GetAttribute("value")
+        Next
+        Return ajustesLeidos
+    End Function
+
+    ''' <summary>
     ''' A POST to the host: JSON (aJson) or form fields; the answer's text, whatever its status.
     ''' </summary>
     Public Function Post(ByVal aRuta As String, ByVal aCuerpo As String, Optional ByVal aJson As Boolean = True, Optional ByVal aCookies As CookieContainer = Nothing) As String

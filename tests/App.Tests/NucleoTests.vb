@@ -30,7 +30,7 @@ Public Class NucleoTests
     <Fact>
     Public Sub J3_the_BBVATLE_registrar_writes_one_line_per_access()
         Dim mensaje As String = String.Empty
-        Dim com As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(System.Configuration.ConfigurationManager.AppSettings, mensaje)
+        Dim com As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(Ajustes(), mensaje)
         Dim ctx As New HttpContext(New HttpRequest("", "http://127.0.0.1/Default.aspx", ""), New HttpResponse(New StringWriter()))
         SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer("sesiontest", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         Dim pagina As New UI.Page()
@@ -40,6 +40,7 @@ Public Class NucleoTests
         Dim registrador As cRegistradorDeAccesos = cRegistradorDeAccesos.GetApropiateRegistrador(" bbvatle ", com)
         Assert.True(registrador.RegistrarAcceso(mensaje, pagina, "usuariotest", "Usuario Test"), mensaje)
         Dim fichero As String = com.Get_ConfigValue2("REGACCESOS_TLE_RUTA").Replace("[*SUSTITUIR_X_FECHA*]", Date.Now.ToString("yyyyMMdd"))
+        com.BaseDatos.Cerrar()
         Assert.Contains(File.ReadAllLines(fichero), Function(l) l.Contains("usuariotest") AndAlso l.Contains("sesiontest"))
     End Sub
 
