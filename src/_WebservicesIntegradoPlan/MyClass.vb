@@ -170,7 +170,8 @@ Namespace _WebservicesIntegradoPlan
 
         ''' <summary>
         ''' Ends the mobile sessions of contract aIdContrato: the tokens of its devices are disabled
-        ''' and the devices forgotten. resultado "1".
+        ''' and the devices forgotten; the web session that asks (Login14's) ends too, with the
+        ''' token it was given and its connection to the database. resultado "1".
         ''' </summary>
         Public Function GiveLogoutSesion(ByVal aIdContrato As Integer, ByVal aCadCon As String) As String
             Return pConContrato(aCadCon, aIdContrato, Nothing,
@@ -180,6 +181,14 @@ Namespace _WebservicesIntegradoPlan
                         If Token.Cargado Then Token.DeshabilitarToken()
                     Next
                     Com.BaseDatos.Ejecutar("DELETE FROM MOVIL_DISPOSITIVO WHERE IDCONTRATO = @p0", aIdContrato)
+                    Dim Sesion As System.Web.SessionState.HttpSessionState = If(System.Web.HttpContext.Current Is Nothing, Nothing, System.Web.HttpContext.Current.Session)
+                    If Sesion IsNot Nothing Then
+                        Dim TokenSesion As New _Apunte.cToken(Com, Convert.ToString(Sesion("tokenWebservice")))
+                        If TokenSesion.Cargado Then TokenSesion.DeshabilitarToken()
+                        Dim ComSesion As _Apunte.cComunArea = TryCast(Sesion("VariablesGlobales"), _Apunte.cComunArea)
+                        If ComSesion IsNot Nothing Then ComSesion.BaseDatos.Cerrar()
+                        Sesion.Abandon()
+                    End If
                     Com.Log("Logout", "LOGOUT", "Service.asmx")
                     Return pResultado("1", String.Empty)
                 End Function)
