@@ -73,8 +73,9 @@ Public Class WFDiseno
                 pMensaje.InnerText = pCom.GetWord("¬El formulario no existe") & ": " & Nombre
             End If
         End If
-        ' The folder where LeerXML leaves the forms' XML.
-        Dim Tmp As String = pCom.GetPhysycalTmpPath
+        ' The folder of the application where LeerXML leaves the forms' XML.
+        Dim Tmp As String = IO.Path.Combine(pCom.SessionAppPath, "TmpFiles")
+        If Not IO.Directory.Exists(Tmp) Then IO.Directory.CreateDirectory(Tmp)
         Session(cWFDisenoAux_.CLAVE_SESION) = pAux
     End Sub
 
@@ -122,6 +123,8 @@ Public Class WFDiseno
         Controls.Add(New LiteralControl(vbCrLf & "<body id='MyBody'>" & vbCrLf))
         pFormularioWeb = New HtmlForm
         pFormularioWeb.ID = "FormWFDiseno"
+        ' Everything goes through the web methods: the page never posts back.
+        pFormularioWeb.Attributes("onsubmit") = "return false;"
         Controls.Add(pFormularioWeb)
         Controls.Add(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>"))
 
@@ -455,6 +458,8 @@ function ShowResponsiveOptions(el, nbform, nbctrl, idform, type) {
   Array.prototype.slice.call(document.querySelectorAll('.PWDSel')).forEach(function (x) { x.classList.remove('PWDSel'); });
   el.classList.add('PWDSel');
   var t = parseInt(type, 10);
+  /* The block of the fields in no tab is the designer's own, not the catalog's. */
+  if (t === 3 && !nbctrl) return;
   PWD.resp = { el: el, nbform: nbform, nbctrl: nbctrl, idform: idform, type: t, orden: parseInt(el.getAttribute('orden'), 10) };
   document.getElementById('PWDResponsive').style.display = 'block';
   document.getElementById('PWDRespTab').style.display = 'none';
@@ -480,6 +485,7 @@ function ShowPropTAB(a) {
 }
 function tabOrden(d) { if (!PWD.resp || PWD.resp.type !== 4) return; var p = respParams(); p.value = d; resp('ChangeOrder', p, function (r) { if (r === true) refrescar(); else showError('?'); }); }
 function FORM_AJAXChanGeTaB() { }
+function PostChangeTab() { }
 function DeletePropMenuTABS() { document.getElementById('PWDRespTab').style.display = 'none'; }
 function Resizable() { }
 function bloqueDe(el) {

@@ -18,6 +18,12 @@ Namespace _Apunte
         Protected pPropiedadesAvanzadas As New cListaDePropiedades
         Protected pFormulario As cCatalogFormulario = Nothing
         Protected pBloqueContenedor As cCatalogFormularioBloque = Nothing
+        ''' <summary>
+        ''' What the responsive designer changed in memory for Save to store: the grid columns and
+        ''' the title (Nothing: unchanged).
+        ''' </summary>
+        Protected pNcolModificado As Boolean = False
+        Protected pTituloModificado As String = Nothing
 
         Public Sub New(ByVal aCom As cComunArea)
             MyBase.New(aCom)
@@ -118,6 +124,24 @@ Namespace _Apunte
                 pNcol = value
             End Set
         End Property
+
+        ''' <summary>
+        ''' The responsive designer sets the columns the component takes on the screens it shows
+        ''' (medium and large; the small ones keep theirs), from 1 to 12. Save stores them.
+        ''' </summary>
+        Public Sub setNColumns(ByVal aNcol As Integer)
+            Dim N As Integer = Math.Max(1, Math.Min(cNcol.MAXNCOL, aNcol))
+            Ncol.NcolMd = N
+            Ncol.NcolLg = N
+            pNcolModificado = True
+        End Sub
+
+        ''' <summary>
+        ''' Widens (aIncremento &gt; 0) or narrows the component on those screens, from 1 to 12.
+        ''' </summary>
+        Public Sub IncrementNColumns(ByVal aIncremento As Integer)
+            setNColumns(Ncol.NcolLg + aIncremento)
+        End Sub
 
         ''' <summary>
         ''' The properties stored for this component (wf_catalogpropiedad).
@@ -266,14 +290,24 @@ Namespace _Apunte
         End Sub
 
         ''' <summary>
-        ''' Stores the component's position: its container (idbloque) and order. A block also
-        ''' stores its children when aGuardarHijos is set.
+        ''' Stores the component's position: its container (idbloque) and order, and the grid
+        ''' columns and title the designer changed. A block also stores its children when
+        ''' aGuardarHijos is set.
         ''' </summary>
         Public Overridable Sub Save(ByVal aGuardarHijos As Boolean, Optional ByVal aGuardarOrden As Boolean = True)
             Dim IdB As Object = DBNull.Value
             If pBloqueContenedor IsNot Nothing AndAlso IsNumeric(pBloqueContenedor.Id) Then IdB = CInt(pBloqueContenedor.Id)
             If Not IsNumeric(pId) Then Exit Sub
             MiCom.BaseDatos.Ejecutar("UPDATE " & TablaCatalogo & " SET " & ColumnaContenedor & " = @p0, orden = @p1 WHERE id = @p2", IdB, pOrden, CInt(pId))
+            If pNcolModificado Then
+                MiCom.BaseDatos.Ejecutar("UPDATE " & TablaCatalogo & " SET ncolxs = @p0, ncolsm = @p1, ncolmd = @p2, ncollg = @p3 WHERE id = @p4",
+                                         Ncol.NcolXs, Ncol.NcolSm, Ncol.NcolMd, Ncol.NcolLg, CInt(pId))
+                pNcolModificado = False
+            End If
+            If pTituloModificado IsNot Nothing Then
+                MiCom.BaseDatos.Ejecutar("UPDATE " & TablaCatalogo & " SET titulo = @p0 WHERE id = @p1", pTituloModificado, CInt(pId))
+                pTituloModificado = Nothing
+            End If
         End Sub
 
         ''' <summary>

@@ -101,13 +101,18 @@ Namespace _Apunte
 
         ''' <summary>
         ''' The title shown: the one a calculation gave, else the catalog's, in the user's
-        ''' language and without the icon.
+        ''' language and without the icon. The responsive designer gives it a new one, which Save
+        ''' stores.
         ''' </summary>
-        Public ReadOnly Property Titulo As String
+        Public Property Titulo As String
             Get
                 If pTituloXCalculo IsNot Nothing Then Return pTituloXCalculo
                 Return cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, pTitulo)
             End Get
+            Set(ByVal value As String)
+                pTitulo = If(value, String.Empty)
+                pTituloModificado = pTitulo
+            End Set
         End Property
 
         Public Property TituloXCalculo As String

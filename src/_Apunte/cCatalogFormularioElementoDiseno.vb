@@ -183,12 +183,17 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' The text shown, in the user's language.
+        ''' The text shown, in the user's language. The responsive designer gives it a new one,
+        ''' which Save stores.
         ''' </summary>
-        Public ReadOnly Property Titulo As String
+        Public Property Titulo As String
             Get
                 Return cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, pTitulo)
             End Get
+            Set(ByVal value As String)
+                pTitulo = If(value, String.Empty)
+                pTituloModificado = pTitulo
+            End Set
         End Property
 
         Public ReadOnly Property Subtitulo As String

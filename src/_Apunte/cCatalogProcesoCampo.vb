@@ -254,12 +254,17 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' The label of the field, in the user's language and without its icon.
+        ''' The label of the field, in the user's language and without its icon. The responsive
+        ''' designer gives it a new one, which Save stores.
         ''' </summary>
-        Public ReadOnly Property Titulo As String
+        Public Property Titulo As String
             Get
                 Return cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, pTitulo)
             End Get
+            Set(ByVal value As String)
+                pTitulo = If(value, String.Empty)
+                pTituloModificado = pTitulo
+            End Set
         End Property
 
         ''' <summary>

@@ -212,10 +212,17 @@ Namespace _Apunte
                 ElseIf aAlmacenadas IsNot Nothing AndAlso aAlmacenadas.Contains(Nombre) Then
                     Valor = aAlmacenadas.Item(Nombre).Valor
                 End If
-                Res.Add(New cPropiedad(Nombre, Texto0(R("titulo"), Nombre), Texto0(R("grupo"), String.Empty), Texto0(R("descripcion"), String.Empty),
-                                       CType(If(IsDBNull(R("tipovalor")), 0, CInt(R("tipovalor"))), cPropiedad.eTipoValor), Valor,
-                                       Texto0(R("valoresparacombo"), String.Empty), Not IsDBNull(R("modificablexdisenio")) AndAlso CBool(R("modificablexdisenio")),
-                                       Not IsDBNull(R("refrescar")) AndAlso CBool(R("refrescar")), Columna))
+                Dim TipoValor As cPropiedad.eTipoValor = CType(If(IsDBNull(R("tipovalor")), 0, CInt(R("tipovalor"))), cPropiedad.eTipoValor)
+                Dim Modificable As Boolean = Not IsDBNull(R("modificablexdisenio")) AndAlso CBool(R("modificablexdisenio"))
+                Dim Refrescar As Boolean = Not IsDBNull(R("refrescar")) AndAlso CBool(R("refrescar"))
+                If TipoValor = cPropiedad.eTipoValor.ScriptSimple Then
+                    ' A calculation or an SQL: the designer's code editor shows its help.
+                    Res.Add(New cPropiedad_Calculo(Nombre, Texto0(R("titulo"), Nombre), Texto0(R("grupo"), String.Empty), Texto0(R("descripcion"), String.Empty),
+                                                   Valor, Modificable, Refrescar, Columna))
+                Else
+                    Res.Add(New cPropiedad(Nombre, Texto0(R("titulo"), Nombre), Texto0(R("grupo"), String.Empty), Texto0(R("descripcion"), String.Empty),
+                                           TipoValor, Valor, Texto0(R("valoresparacombo"), String.Empty), Modificable, Refrescar, Columna))
+                End If
             Next
             ' Stored properties with no definition are kept as they are.
             If aAlmacenadas IsNot Nothing Then
