@@ -653,9 +653,9 @@ Namespace _Apunte
 
         ''' <summary>
         ''' The calculation run when card aIdRegistro moves to group aValorDestino (the move is
-        ''' first validated by sql_validaralmovercard, whose result is the refusal message). It
-        ''' writes aValorDestino in column aCampoAgrupacion; aContinuar is cleared when nothing
-        ''' more is to be done.
+        ''' first validated by sql_validaralmovercard, whose result is the refusal message): its
+        ''' text sees the card as [@PGSCte!IDREGISTRO] and the new group as [@PGSCte!DESTINO];
+        ''' aContinuar is cleared when nothing more is to be done.
         ''' </summary>
         Public Function AccionesAlMoverCard(ByVal aIdRegistro As String, ByVal aValorDestino As String, ByVal aCampoAgrupacion As String, ByRef aMensaje As String, ByRef aContinuar As Boolean) As cCalculo_EdicionCampoFormularioKanban_MoverCard
             Dim Valores As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"IDREGISTRO", aIdRegistro}, {"DESTINO", aValorDestino}}
@@ -669,7 +669,7 @@ Namespace _Apunte
             End If
             aContinuar = False
             If cUtilCadena.IsNull(TxtSQLAccionAlMoverCard) Then Return Nothing
-            Dim C As New cCalculo_EdicionCampoFormularioKanban_MoverCard(MiCom, cUtilSustituirVariables.Sustituir(MiCom, TxtSQLAccionAlMoverCard, Nothing, Valores, Nothing, cUtilSustituirVariables.eModoLiteral.SQL, False, False, 0), Me)
+            Dim C As New cCalculo_EdicionCampoFormularioKanban_MoverCard(MiCom, cUtilSustituirVariables.Sustituir(MiCom, TxtSQLAccionAlMoverCard, Nothing, Valores, Nothing, cUtilSustituirVariables.eModoLiteral.SQL, True, False, 0), Me)
             C.ActualizarResultadoCalculo(Nothing, MiCatalogProceso(), FormularioConFila(aIdRegistro), aMensaje, _Comunes.CDebugItem.eTipoCodigo.CampoForm, TrazaParaDebug & " [ Al mover ]")
             Return C
         End Function
