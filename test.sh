@@ -5,7 +5,13 @@ set -uo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 "$here/start.sh" || exit 1
 export MONO_IOMAP=all
-dotnet test "$here/tests/App.Tests/App.Tests.vbproj" -nologo 2>&1 | tee /tmp/app-test.log
+dotnet build "$here/tests/App.Tests/App.Tests.vbproj" -nologo -v q || exit 1
+for i in $(seq 1 90); do
+  code=$(curl -s -o /dev/null -w '%{http_code}' "${APP_URL:-http://127.0.0.1:${PORT:-8080}}/ajxtool.asmx" || true)
+  [ "$code" = 200 ] && break
+  sleep 1
+done
+dotnet test "$here/tests/App.Tests/App.Tests.vbproj" -nologo --no-build 2>&1 | tee /tmp/app-test.log
 rc=${PIPESTATUS[0]}
 line=$(grep -E '(Passed|Failed)!' /tmp/app-test.log | tail -1)
 p=$(sed -nE 's/.*Passed: *([0-9]+).*/\1/p' <<<"$line"); f=$(sed -nE 's/.*Failed: *([0-9]+),.*/\1/p' <<<"$line")
