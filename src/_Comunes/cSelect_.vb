@@ -109,9 +109,13 @@ Namespace _Comunes
             Return If(v Is Nothing OrElse Not IsNumeric(v), aPorDefecto, v)
         End Function
 
-        Public Function CampoNumSiExiste(ByVal aColumna As String, Optional ByVal aPorDefecto As Integer = 0) As Integer
+        ''' <summary>
+        ''' The number of a column as it is (a decimal keeps its decimals), or aPorDefecto when
+        ''' there is no such column or it is NULL or not a number.
+        ''' </summary>
+        Public Function CampoNumSiExiste(ByVal aColumna As String, Optional ByVal aPorDefecto As Integer = 0) As Object
             Dim v As Object = CampoSiExiste(aColumna, Nothing)
-            Return If(v Is Nothing OrElse Not IsNumeric(v), aPorDefecto, CInt(v))
+            Return If(v Is Nothing OrElse Not IsNumeric(v), aPorDefecto, v)
         End Function
 
         ''' <summary>
