@@ -15,18 +15,27 @@ Public Class RepositorioTests
 
     Private Const PRIMER_VISTAZO As String = "/WFPrimerVistazoForm.aspx?Id=1"
     Private Const REPOSITORIO As String = "/WFRepositorioForm.aspx?id=2"
-    Private Const FICHA_INFORME As String = "/WFFormulario.aspx?form=ej_ficha.informe&id=1"
+    Private Const FICHA_INFORME As String = "/WFFormulario.aspx?form=ej_ficha.informe&id="
 
 #Region " J26 First glance and repository trees "
 
     <Fact>
     Public Sub J26_the_first_glance_page_shows_the_tree_the_menu_and_the_list_of_its_first_attribute()
         Dim html As String = [Get](PRIMER_VISTAZO, Sesion())
-        Assert.Equal({"Mis actividades", "Pendientes [4]", "Para hoy [3]", "Atrasadas [0]", "Clientes", "Por cliente y proyecto [6]", "Todas [6]"}, TextosDelArbol(html))
+        Assert.Equal(ArbolDelPrimerVistazo(1), TextosDelArbol(html))
         Assert.Contains("location.href=&#39;./WFRepositorioForm.aspx?id=2&#39;", html)
         Assert.Contains("BtnExportarExcel_pImageButton", html)
-        Assert.Equal("Mis actividades / Pendientes (4)", Titulo(html))
-        Assert.Equal({"7", "2", "3", "4"}, Filas(html))
+        Dim pendientes As Integer = Cuenta(1, "ESTADO = 0")
+        Assert.Equal("Mis actividades / Pendientes (" & pendientes & ")", Titulo(html))
+        Assert.Equal(Math.Min(pendientes, 20), Filas(html).Length)
+        Assert.Equal({"7", "2", "3", "4"}, Filas(html).Take(4))
+    End Sub
+
+    <Fact>
+    Public Sub J26_the_first_glance_counts_the_activities_of_the_signed_in_user()
+        Dim html As String = [Get](PRIMER_VISTAZO, Sesion("agarcia", "agarcia"))
+        Assert.Equal(ArbolDelPrimerVistazo(2), TextosDelArbol(html))
+        Assert.Equal({"1", "7", "2", "4"}, Filas(html).Take(4))
     End Sub
 
     <Fact>
@@ -50,61 +59,98 @@ Public Class RepositorioTests
     End Sub
 
     <Fact>
-    Public Sub J26_the_first_glance_counts_the_activities_of_the_signed_in_user()
-        Dim html As String = [Get](PRIMER_VISTAZO, Sesion("agarcia", "agarcia"))
-        Assert.Equal({"Mis actividades", "Pendientes [4]", "Para hoy [2]", "Atrasadas [1]", "Clientes", "Por cliente y proyecto [4]", "Todas [4]"}, TextosDelArbol(html))
-        Assert.Equal({"1", "7", "2", "4"}, Filas(html))
+    Public Sub J26_the_repository_pages_send_a_visitor_without_a_session_to_the_start_page()
+        For Each ruta As String In {PRIMER_VISTAZO, REPOSITORIO}
+            Dim req As HttpWebRequest = CType(WebRequest.Create(Host & ruta), HttpWebRequest)
+            req.AllowAutoRedirect = False
+            Using r As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
+                Assert.Equal(HttpStatusCode.Found, r.StatusCode)
+                Assert.EndsWith("/Default.aspx", r.Headers("Location"))
+            End Using
+        Next
     End Sub
 
     <Fact>
     Public Sub J26_DesplegarPrimerVistazoItem_loads_the_groupings_of_an_attribute_once()
         Dim cookies As CookieContainer = Sesion()
         [Get](PRIMER_VISTAZO, cookies)
-        Dim arbol As String = CStr(DesplegarPrimerVistazo("A6", True, cookies))
-        Assert.Equal({"Por cliente y proyecto[6]", "Construcciones Norte S.L. [2]", "Reforma de oficinas [2]", "Distribuciones Levante S.A. [3]",
-                      "Catálogo online [2]", "(Sin valor) [1]", "Hotel Mirador [1]", "Renovación de la web [1]"}, TextosDelArbol(arbol))
-        Assert.Contains("<li id='A6_2_2'", arbol)
-        Assert.Equal(String.Empty, DesplegarPrimerVistazo("A6", True, cookies))
+        Dim arbol As String = CStr(DesplegarPrimerVistazo("1", "A6", True, cookies))
+        Dim textos As String() = TextosDelArbol(arbol)
+        Assert.Equal("Por cliente y proyecto[" & Cuenta(1, "TRUE") & "]", textos(0))
+        Assert.Equal("Construcciones Norte S.L. [" & Cuenta(1, "NBCLIENTE = 'Construcciones Norte S.L.'") & "]", textos(1))
+        Assert.Contains("<li id='A6_1_1'", arbol)
+        Assert.Equal(String.Empty, DesplegarPrimerVistazo("1", "A6", True, cookies))
+    End Sub
+
+    <Fact>
+    Public Sub J26_the_groupings_split_by_each_column_in_turn_with_a_node_for_no_value()
+        Dim IdRep As String = NuevoPrimerVistazoDeMuestra()
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            [Get]("/WFPrimerVistazoForm.aspx?Id=" & IdRep, cookies)
+            Dim nodo As String = "A" & (pIdItem + 2).ToString()
+            Dim arbol As String = CStr(DesplegarPrimerVistazo(IdRep, nodo, True, cookies))
+            Assert.Equal({"Por cliente y proyecto[6]", "Construcciones Norte S.L. [2]", "Reforma de oficinas [2]", "Distribuciones Levante S.A. [3]",
+                          "Catálogo online [2]", "(Sin valor) [1]", "Hotel Mirador [1]", "Renovación de la web [1]"}, TextosDelArbol(arbol))
+            Assert.Equal({nodo & "_1", nodo & "_1_1", nodo & "_2", nodo & "_2_1", nodo & "_2_2", nodo & "_3", nodo & "_3_1"}, NodosDelArbol(arbol))
+        Finally
+            BorrarRepositorio(IdRep)
+        End Try
     End Sub
 
     <Fact>
     Public Sub J26_DesplegarPrimerVistazoItem_answers_nothing_without_the_page_and_empty_for_an_unknown_node()
         Dim cookies As CookieContainer = Sesion()
-        Assert.Null(DesplegarPrimerVistazo("A6", True, cookies))
+        Assert.Null(DesplegarPrimerVistazo("1", "A6", True, cookies))
         [Get](PRIMER_VISTAZO, cookies)
-        Assert.Equal(String.Empty, DesplegarPrimerVistazo("A99", True, cookies))
+        Assert.Equal(String.Empty, DesplegarPrimerVistazo("1", "A99", True, cookies))
     End Sub
 
     <Fact>
     Public Sub J26_the_page_keeps_a_node_expanded_or_collapsed_as_the_tree_left_it()
-        Dim cookies As CookieContainer = Sesion()
-        Dim html As String = [Get](PRIMER_VISTAZO, cookies)
-        DesplegarPrimerVistazo("A6", True, cookies)
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HiddenSelected=A7", "HiddenSelector=")
-        Assert.DoesNotContain("PWArbolOculto", ClaseDelNodo(html, "A6"))
-        Assert.Contains("<li id='A6_3_1'", html)
-        Assert.Equal(String.Empty, DesplegarPrimerVistazo("A6", False, cookies))
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HiddenSelected=A7", "HiddenSelector=")
-        Assert.Contains(" PWArbolOculto ", ClaseDelNodo(html, "A6"))
+        Dim IdRep As String = NuevoPrimerVistazoDeMuestra()
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim ruta As String = "/WFPrimerVistazoForm.aspx?Id=" & IdRep
+            Dim nodo As String = "A" & (pIdItem + 2).ToString()
+            Dim html As String = [Get](ruta, cookies)
+            Assert.Contains(" PWArbolOculto ", ClaseDelNodo(html, nodo))
+            DesplegarPrimerVistazo(IdRep, nodo, True, cookies)
+            html = PostBack(ruta, html, cookies, "HiddenSelected=A" & (pIdItem + 3).ToString(), "HiddenSelector=")
+            Assert.DoesNotContain("PWArbolOculto", ClaseDelNodo(html, nodo))
+            Assert.Contains("<li id='" & nodo & "_3_1'", html)
+            Assert.Equal(String.Empty, DesplegarPrimerVistazo(IdRep, nodo, False, cookies))
+            html = PostBack(ruta, html, cookies, "HiddenSelected=A" & (pIdItem + 3).ToString(), "HiddenSelector=")
+            Assert.Contains(" PWArbolOculto ", ClaseDelNodo(html, nodo))
+        Finally
+            BorrarRepositorio(IdRep)
+        End Try
     End Sub
 
     <Fact>
     Public Sub J26_choosing_a_grouping_lists_its_activities_and_sorting_by_a_column_turns_round()
-        Dim cookies As CookieContainer = Sesion()
-        Dim html As String = [Get](PRIMER_VISTAZO, cookies)
-        DesplegarPrimerVistazo("A6", True, cookies)
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HiddenSelected=A6_2_1", "HiddenSelector=")
-        Assert.Equal("Clientes / Por cliente y proyecto / Distribuciones Levante S.A. / Catálogo online (2)", Titulo(html))
-        Assert.Equal({"2", "4"}, Filas(html))
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HiddenSelected=A6_2_2", "HiddenSelector=")
-        Assert.Equal({"6"}, Filas(html))
+        Dim IdRep As String = NuevoPrimerVistazoDeMuestra()
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim ruta As String = "/WFPrimerVistazoForm.aspx?Id=" & IdRep
+            Dim nodo As String = "A" & (pIdItem + 2).ToString()
+            Dim html As String = [Get](ruta, cookies)
+            DesplegarPrimerVistazo(IdRep, nodo, True, cookies)
+            html = PostBack(ruta, html, cookies, "HiddenSelected=" & nodo & "_2_1", "HiddenSelector=")
+            Assert.Equal("Por cliente y proyecto / Distribuciones Levante S.A. / Catálogo online (2)", Titulo(html))
+            Assert.Equal({"2", "4"}, Filas(html))
+            html = PostBack(ruta, html, cookies, "HiddenSelected=" & nodo & "_2_2", "HiddenSelector=")
+            Assert.Equal({"6"}, Filas(html))
 
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HiddenSelected=A7", "HiddenSelector=")
-        Assert.Equal({"1", "7", "2", "3", "4", "6"}, Filas(html))
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HdOrdenListaActividades=Asunto", "BtnOrdenListaActividades=")
-        Assert.Equal({"7", "3", "4", "2", "6", "1"}, Filas(html))
-        html = PostBack(PRIMER_VISTAZO, html, cookies, "HdOrdenListaActividades=Asunto", "BtnOrdenListaActividades=")
-        Assert.Equal({"1", "6", "2", "4", "3", "7"}, Filas(html))
+            html = PostBack(ruta, html, cookies, "HiddenSelected=A" & (pIdItem + 3).ToString(), "HiddenSelector=")
+            Assert.Equal({"1", "7", "2", "3", "4", "6"}, Filas(html))
+            html = PostBack(ruta, html, cookies, "HdOrdenListaActividades=Asunto", "BtnOrdenListaActividades=")
+            Assert.Equal({"7", "3", "4", "2", "6", "1"}, Filas(html))
+            html = PostBack(ruta, html, cookies, "HdOrdenListaActividades=Asunto", "BtnOrdenListaActividades=")
+            Assert.Equal({"1", "6", "2", "4", "3", "7"}, Filas(html))
+        Finally
+            BorrarRepositorio(IdRep)
+        End Try
     End Sub
 
     <Fact>
@@ -166,7 +212,9 @@ Public Class RepositorioTests
         Assert.Contains("PWArbolOculto", ClaseDelNodo(html, "2:2:3"))
 
         Dim rama As String = CStr(DesplegarRepositorio("2:2:3", True, cookies))
-        Assert.Equal({"3:3:2", "3:3:4"}, NodosDelArbol(rama))
+        Assert.Contains("3:3:2", NodosDelArbol(rama))
+        Assert.Contains("3:3:4", NodosDelArbol(rama))
+        Assert.All(NodosDelArbol(rama), Sub(n) Assert.StartsWith("3:3:", n))
         Assert.Contains("Presentación del catálogo", HttpUtility.HtmlDecode(rama))
         Assert.Equal(String.Empty, DesplegarRepositorio("2:2:5", True, cookies))
         Assert.Equal(String.Empty, DesplegarRepositorio("2:2:3", False, cookies))
@@ -271,20 +319,26 @@ Public Class RepositorioTests
 
     <Fact>
     Public Sub J28_the_report_element_of_a_form_shows_the_report_of_its_record_in_ReportViewer()
-        Dim html As String = HttpUtility.HtmlDecode([Get](FICHA_INFORME, Sesion()))
-        Dim informe As String = Regex.Match(html, "<div id=""ReportViewer_ej_ficha_informe__INFORME__TAB_80"".*?<span id=""LBL_ej_ficha_informe__nombre""", RegexOptions.Singleline).Value
-        Assert.Contains("<span class='ReportViewerTitulo'>/Fichas/Resumen</span>", informe)
-        Assert.Contains("/stubs/ReportServer.ashx?/Fichas/Resumen&rs:Command=Render&rs:Format=PDF&ficha=1&nombre=Papeler%C3%ADa%20Central", informe)
-        Assert.Contains("<p>Solicitado por: informes</p>", informe)
-        Assert.Matches("<td>ficha</td>\s*<td>1</td>\s*</tr>\s*<tr>\s*<td>nombre</td>\s*<td>Papelería Central</td>", informe)
+        Dim id As String = NuevaFicha()
+        Try
+            Dim html As String = HttpUtility.HtmlDecode([Get](FICHA_INFORME & id, Sesion()))
+            Dim informe As String = Regex.Match(html, "<div id=""ReportViewer_ej_ficha_informe__INFORME__TAB_80"".*?<span id=""LBL_ej_ficha_informe__nombre""", RegexOptions.Singleline).Value
+            Assert.Contains("<span class='ReportViewerTitulo'>/Fichas/Resumen</span>", informe)
+            Assert.Contains("/stubs/ReportServer.ashx?/Fichas/Resumen&rs:Command=Render&rs:Format=PDF&ficha=" & id & "&nombre=Librer%C3%ADa%20J28", informe)
+            Assert.Contains("<p>Solicitado por: informes</p>", informe)
+            Assert.Matches("<td>ficha</td>\s*<td>" & id & "</td>\s*</tr>\s*<tr>\s*<td>nombre</td>\s*<td>Librería J28</td>", informe)
+        Finally
+            BorrarFicha(id)
+        End Try
     End Sub
 
     <Fact>
     Public Sub J28_a_report_element_with_a_format_sends_the_report_as_a_file_named_after_its_title()
         Dim calculo As String = CStr(Escalar("SELECT CALCULO_ONLOAD FROM WF_CATALOGELEMENTODISENO WHERE IDFORMULARIO = 80 AND NOMBRE = 'INFORME'"))
         Ejecutar("UPDATE WF_CATALOGELEMENTODISENO SET CALCULO_ONLOAD = @p0 WHERE IDFORMULARIO = 80 AND NOMBRE = 'INFORME'", calculo.Replace("'showtoolbar=1'", "'format=EXCELOPENXML'"))
+        Dim id As String = NuevaFicha()
         Try
-            Dim req As HttpWebRequest = CType(WebRequest.Create(Host & FICHA_INFORME), HttpWebRequest)
+            Dim req As HttpWebRequest = CType(WebRequest.Create(Host & FICHA_INFORME & id), HttpWebRequest)
             req.CookieContainer = Sesion()
             Dim respuesta As Fichero
             Using r As WebResponse = req.GetResponse(), m As New MemoryStream()
@@ -295,27 +349,37 @@ Public Class RepositorioTests
             Dim hoja As ISheet = Libro(respuesta).GetSheetAt(0)
             Dim textos As String() = Enumerable.Range(0, hoja.LastRowNum + 1).Where(Function(i) hoja.GetRow(i) IsNot Nothing).SelectMany(Function(i) Celdas(hoja.GetRow(i))).ToArray()
             Assert.Contains("/Fichas/Resumen", textos)
-            Assert.Contains("Papelería Central", textos)
+            Assert.Contains("Librería J28", textos)
         Finally
+            BorrarFicha(id)
             Ejecutar("UPDATE WF_CATALOGELEMENTODISENO SET CALCULO_ONLOAD = @p0 WHERE IDFORMULARIO = 80 AND NOMBRE = 'INFORME'", calculo)
         End Try
     End Sub
 
     <Fact>
     Public Sub J28_with_Jasper_the_report_element_loads_visualize_js_signed_by_user_or_by_token()
+        Dim id As String = NuevaFicha()
+        Try
+            ComprobarJasperConUsuarioYConToken(id)
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    Private Shared Sub ComprobarJasperConUsuarioYConToken(ByVal id As String)
         Dim cookies As CookieContainer = SesionConOpciones({"CONFIG_REPORTING_TIPO", "jasper reports"})
-        Dim html As String = HttpUtility.HtmlDecode([Get](FICHA_INFORME, cookies))
+        Dim html As String = HttpUtility.HtmlDecode([Get](FICHA_INFORME & id, cookies))
         Assert.Contains("<div id=""JasperDiv_ej_ficha_informe__INFORME__TAB_80""", html)
         Assert.Contains("<script id=""JasperLib"" type=""text/javascript"" src=""" & Host & "/stubs/ReportServer.ashx?v=20181128"">", html)
         Dim script As String = Regex.Match(html, "<script id=""ScRJasperRpt_ej_ficha_informe__INFORME__TAB_80"".*?</script>", RegexOptions.Singleline).Value
         Assert.Contains("auth: {name:'informes',password:'informes'}", script)
         Assert.Contains("v('#JasperDiv_ej_ficha_informe__INFORME__TAB_80').report({", script)
         Assert.Contains("resource: '/Fichas/Resumen'", script)
-        Assert.Contains("'ficha':['1']", script)
-        Assert.Contains("'nombre':['Papelería Central']", script)
+        Assert.Contains("'ficha':['" & id & "']", script)
+        Assert.Contains("'nombre':['Librería J28']", script)
 
         cookies = SesionConOpciones({"CONFIG_REPORTING_TIPO", "jasper reports"}, {"CONFIG_REPORTING_PASSWORD", Nothing})
-        html = HttpUtility.HtmlDecode([Get](FICHA_INFORME, cookies))
+        html = HttpUtility.HtmlDecode([Get](FICHA_INFORME & id, cookies))
         Dim caduca As String = Regex.Match(html, "auth: \{ token: encodeURIComponent\('u=informes_admin\|r=ROLE_USER\|o=\|exp=([0-9]{14})'\),preAuth:true,tokenName:'pp'\}").Groups(1).Value
         Dim fecha As Date = Date.ParseExact(caduca, "yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture)
         Dim ahora As Date = CDate(Escalar("SELECT LOCALTIMESTAMP"))
@@ -328,17 +392,22 @@ Public Class RepositorioTests
 
     <Fact>
     Public Sub J29_the_subform_button_sends_its_rows_as_an_Excel_workbook()
-        Dim cookies As CookieContainer = Sesion()
-        Dim html As String = [Get](FICHA_INFORME, cookies)
-        Dim boton As String = Regex.Match(html, "name=""(CAMPOFORM_BTEXPXLS[^""]*)""").Groups(1).Value
-        Dim respuesta As Fichero = PostBackFichero(FICHA_INFORME, html, cookies, boton & ".x=5", boton & ".y=5")
-        Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", respuesta.Tipo)
-        Dim hoja As ISheet = Libro(respuesta).GetSheetAt(0)
-        Assert.Equal({"Concepto", "Cantidad", "Precio"}, Celdas(hoja.GetRow(0)))
-        Assert.Equal({"Folios A4 (caja)", "4", "21"}, Celdas(hoja.GetRow(1)))
-        Assert.Equal({"Bolígrafos (paquete)", "2", "6.5"}, Celdas(hoja.GetRow(2)))
-        Assert.Equal(CellType.Numeric, hoja.GetRow(2).GetCell(2).CellType)
-        Assert.Equal(2, hoja.LastRowNum)
+        Dim id As String = NuevaFicha()
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim html As String = [Get](FICHA_INFORME & id, cookies)
+            Dim boton As String = Regex.Match(html, "name=""(CAMPOFORM_BTEXPXLS[^""]*)""").Groups(1).Value
+            Dim respuesta As Fichero = PostBackFichero(FICHA_INFORME & id, html, cookies, boton & ".x=5", boton & ".y=5")
+            Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", respuesta.Tipo)
+            Dim hoja As ISheet = Libro(respuesta).GetSheetAt(0)
+            Assert.Equal({"Concepto", "Cantidad", "Precio"}, Celdas(hoja.GetRow(0)))
+            Assert.Equal({"Cuadernos", "4", "21"}, Celdas(hoja.GetRow(1)))
+            Assert.Equal({"Lápices", "2", "6.5"}, Celdas(hoja.GetRow(2)))
+            Assert.Equal(CellType.Numeric, hoja.GetRow(2).GetCell(2).CellType)
+            Assert.Equal(2, hoja.LastRowNum)
+        Finally
+            BorrarFicha(id)
+        End Try
     End Sub
 
     <Fact>
@@ -349,8 +418,11 @@ Public Class RepositorioTests
         Assert.Contains("filename=""Pendientes.xlsx""", respuesta.Disposicion)
         Dim hoja As ISheet = Libro(respuesta).GetSheetAt(0)
         Assert.Equal({"Id", "Fecha", "Asunto", "Proyecto", "Cliente", "Creador", "F.Actualización", "Detalle"}, Celdas(hoja.GetRow(0)))
-        Assert.Equal({"7", "15/12/2026 10:00", "Compra de material de oficina", "Reforma de oficinas", "Construcciones Norte S.L.", "Administrador del Sistema", "15/12/2026 10:00", "Proceso"}, Celdas(hoja.GetRow(1)))
-        Assert.Equal({"7", "2", "3", "4"}, Enumerable.Range(1, hoja.LastRowNum).Select(Function(i) Celdas(hoja.GetRow(i))(0)).ToArray())
+        Dim fila As String() = Celdas(hoja.GetRow(1))
+        Assert.Equal({"7", "Compra de material de oficina", "Reforma de oficinas", "Construcciones Norte S.L.", "Administrador del Sistema", "Proceso"}, {fila(0), fila(2), fila(3), fila(4), fila(5), fila(7)})
+        Assert.StartsWith(CStr(Escalar("SELECT TO_CHAR(FECHA, 'DD/MM/YYYY') FROM AGENDA WHERE IDAGENDA = 7")) & " ", fila(1))
+        Assert.Equal(Cuenta(1, "ESTADO = 0"), hoja.LastRowNum)
+        Assert.Equal({"7", "2", "3", "4"}, Enumerable.Range(1, 4).Select(Function(i) Celdas(hoja.GetRow(i))(0)))
     End Sub
 
     <Fact>
@@ -504,6 +576,52 @@ Public Class RepositorioTests
         Return Id
     End Function
 
+    ''' <summary>
+    ''' A first glance of its own over the sample activities (ids up to 7) of the user: a folder
+    ''' with the pending ones, the ones split by client and project, and all of them.
+    ''' </summary>
+    Private Function NuevoPrimerVistazoDeMuestra() As String
+        Dim Id As String = NuevoRepositorio("PRIMERVISTAZO")
+        pIdItem = 900000000 + New Random().Next(0, 99000000)
+        Const MIAS As String = "WHERE IDCONTRATO = [@PGSCte!IDCONTRATO] AND ID <= 7"
+        Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLCOND, SQLGROUP) VALUES " &
+                 "(@p0, @p4, NULL, 'C', 'Mis actividades', 1, NULL, NULL), (@p1, @p4, @p0, 'A', 'Pendientes', 1, @p5, NULL), " &
+                 "(@p2, @p4, NULL, 'A', 'Por cliente y proyecto', 2, @p6, 'NBCLIENTE;NBPROYECTO'), (@p3, @p4, NULL, 'A', 'Todas', 3, @p6, NULL)",
+                 pIdItem, pIdItem + 1, pIdItem + 2, pIdItem + 3, Id, MIAS & " AND ESTADO = 0", MIAS)
+        Return Id
+    End Function
+
+    ''' <summary>
+    ''' The rows of the short view of the activities of a contract that meet aCondicion.
+    ''' </summary>
+    Private Shared Function Cuenta(ByVal aIdContrato As Integer, ByVal aCondicion As String) As Integer
+        Return CInt(Escalar("SELECT COUNT(*) FROM VW_TAREA_TRABAJO_CORTA WHERE IDCONTRATO = @p0 AND " & aCondicion, aIdContrato))
+    End Function
+
+    ''' <summary>
+    ''' The texts of the tree of the sample first glance (repository 1) for a contract: its
+    ''' folders and attributes, each attribute with its number of activities.
+    ''' </summary>
+    Private Shared Function ArbolDelPrimerVistazo(ByVal aIdContrato As Integer) As String()
+        Return {"Mis actividades", "Pendientes [" & Cuenta(aIdContrato, "ESTADO = 0") & "]",
+                "Para hoy [" & Cuenta(aIdContrato, "ESTADO = 0 AND ATRASADAHOYPLANIFICADA = 1") & "]",
+                "Atrasadas [" & Cuenta(aIdContrato, "ESTADO = 0 AND ATRASADAHOYPLANIFICADA = 0") & "]", "Clientes",
+                "Por cliente y proyecto [" & Cuenta(aIdContrato, "TRUE") & "]", "Todas [" & Cuenta(aIdContrato, "TRUE") & "]"}
+    End Function
+
+    ''' <summary>
+    ''' A record of ej_ficha of its own, with two lines; its id.
+    ''' </summary>
+    Private Shared Function NuevaFicha() As String
+        Dim Id As String = CStr(Escalar("INSERT INTO EJ_FICHA (NOMBRE) VALUES ('Librería J28') RETURNING CAST(ID AS varchar(20))"))
+        Ejecutar("INSERT INTO EJ_FICHALINEA (IDFICHA, CONCEPTO, CANTIDAD, PRECIO) VALUES (@p0, 'Cuadernos', 4, 21), (@p0, 'Lápices', 2, 6.5)", CInt(Id))
+        Return Id
+    End Function
+
+    Private Shared Sub BorrarFicha(ByVal aId As String)
+        Ejecutar("DELETE FROM EJ_FICHA WHERE ID = @p0", CInt(aId))
+    End Sub
+
     Private Shared Sub BorrarRepositorio(ByVal aId As String)
         Ejecutar("DELETE FROM PRIMERVISTAZO_ITEM WHERE IDREPOSITORIO = @p0 AND IDPADRE IS NOT NULL", aId)
         Ejecutar("DELETE FROM PRIMERVISTAZO_ITEM WHERE IDREPOSITORIO = @p0", aId)
@@ -543,8 +661,8 @@ Public Class RepositorioTests
         Return r("d")
     End Function
 
-    Private Shared Function DesplegarPrimerVistazo(ByVal aIdItem As String, ByVal aExpandir As Boolean, ByVal aCookies As CookieContainer) As Object
-        Return Respuesta(Post("/ws/ajxtool.asmx/DesplegarPrimerVistazoItem", "{""IdRepositorio"":""1"",""IdItem"":""" & aIdItem & """,""Expandir"":" & aExpandir.ToString().ToLower() & ",""CONFIG_ARBOL_MAXCHAR_LINEA"":100}", True, aCookies))
+    Private Shared Function DesplegarPrimerVistazo(ByVal aIdRep As String, ByVal aIdItem As String, ByVal aExpandir As Boolean, ByVal aCookies As CookieContainer) As Object
+        Return Respuesta(Post("/ws/ajxtool.asmx/DesplegarPrimerVistazoItem", "{""IdRepositorio"":""" & aIdRep & """,""IdItem"":""" & aIdItem & """,""Expandir"":" & aExpandir.ToString().ToLower() & ",""CONFIG_ARBOL_MAXCHAR_LINEA"":100}", True, aCookies))
     End Function
 
     Private Shared Function DesplegarRepositorio(ByVal aIdItem As String, ByVal aExpandir As Boolean, ByVal aCookies As CookieContainer, Optional ByVal aClave As String = "WFRepositorioForm_2") As Object
