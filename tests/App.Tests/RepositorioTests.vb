@@ -139,6 +139,8 @@ Public Class RepositorioTests
             html = PostBack(ruta, html, cookies, "HiddenSelected=" & nodo & "_2_1", "HiddenSelector=")
             Assert.Equal("Por cliente y proyecto / Distribuciones Levante S.A. / Catálogo online (2)", Titulo(html))
             Assert.Equal({"2", "4"}, Filas(html))
+            Dim hoja As ISheet = Libro(PostBackFichero(ruta, html, cookies, "BtnExportarExcel_pImageButton=")).GetSheetAt(0)
+            Assert.Equal({"2", "4"}, Enumerable.Range(1, hoja.LastRowNum).Select(Function(i) Celdas(hoja.GetRow(i))(0)))
             html = PostBack(ruta, html, cookies, "HiddenSelected=" & nodo & "_2_2", "HiddenSelector=")
             Assert.Equal({"6"}, Filas(html))
 
@@ -183,10 +185,11 @@ Public Class RepositorioTests
             Dim html As String = [Get](ruta, cookies)
             Assert.Equal({"Muchas [25]", "Rota [?]"}, TextosDelArbol(html))
             Assert.Equal("Rota", Titulo(html))
-            Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLSELECT) VALUES (@p0, @p1, @p2, 'A', 'Nueva', 1, 'SELECT 1 AS ID')", pIdItem + 3, IdRep, pIdItem + 2)
+            Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLSELECT, ACTUALIZARNUMERO) VALUES " &
+                     "(@p0, @p2, @p3, 'A', 'Nueva', 1, 'SELECT 1 AS ID', true), (@p1, @p2, @p3, 'A', 'Sin número', 2, 'SELECT 1 AS ID', false)", pIdItem + 3, pIdItem + 4, IdRep, pIdItem + 2)
             Assert.Equal({"Muchas [25]", "Rota [?]"}, TextosDelArbol(PostBack(ruta, html, cookies, "HiddenSelected=A" & pIdItem.ToString(), "HiddenSelector=")))
             html = PostBack(ruta, html, cookies, "BtnRefrescar_pImageButton=")
-            Assert.Equal({"Muchas [25]", "Rota [?]", "Vacía", "Nueva [1]"}, TextosDelArbol(html))
+            Assert.Equal({"Muchas [25]", "Rota [?]", "Vacía", "Nueva [1]", "Sin número"}, TextosDelArbol(html))
         Finally
             BorrarRepositorio(IdRep)
         End Try
