@@ -434,19 +434,12 @@ Public Class AgendaTests
 
     ''' <summary>
     ''' The first value of a query, through the program's database access (a common area started
-    ''' from the tests' settings file, read from the file itself: under Mono the settings may be
-    ''' gone once System.Web's hosting has been touched).
+    ''' from the tests' settings, Entorno.Ajustes).
     ''' </summary>
     Private Shared Function Bd(ByVal aSQL As String, ByVal ParamArray aValores As Object()) As Object
         If pCom Is Nothing Then
-            Dim ajustes As New Specialized.NameValueCollection()
-            Dim config As New Xml.XmlDocument()
-            config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
-            For Each add As Xml.XmlElement In config.SelectNodes("/configuration/appSettings/add")
-                ajustes(add.GetAttribute("key")) = add.GetAttribute("value")
-            Next
             Dim mensaje As String = String.Empty
-            pCom = New cMotorDeArranque().ArrancarDesdeWebConfig(ajustes, mensaje)
+            pCom = New cMotorDeArranque().ArrancarDesdeWebConfig(Ajustes(), mensaje)
         End If
         Try
             Return pCom.BaseDatos.Escalar(aSQL, aValores)

@@ -516,23 +516,9 @@ Public Class RepositorioTests
     ''' <summary>The id of the first item of the first glance that NuevoPrimerVistazo makes.</summary>
     Private pIdItem As Integer
 
-    ''' <summary>
-    ''' The appSettings of the tests' config file, read from the file: in process, the program's
-    ''' first start puts System.Web's configuration in place of it, and ConfigurationManager then
-    ''' answers no settings.
-    ''' </summary>
-    Private Shared ReadOnly pAjustes As New Lazy(Of Specialized.NameValueCollection)(
-        Function()
-            Dim ajustes As New Specialized.NameValueCollection()
-            For Each e As Xml.Linq.XElement In Xml.Linq.XDocument.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Descendants("appSettings").Elements("add")
-                ajustes(CStr(e.Attribute("key"))) = CStr(e.Attribute("value"))
-            Next
-            Return ajustes
-        End Function)
-
     Private Shared Function Com() As _Apunte.cComunArea
         Dim mensaje As String = String.Empty
-        Dim c As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(pAjustes.Value, mensaje)
+        Dim c As _Apunte.cComunArea = New cMotorDeArranque().ArrancarDesdeWebConfig(Ajustes(), mensaje)
         If c Is Nothing Then Throw New InvalidOperationException("ArrancarDesdeWebConfig: " & mensaje)
         Return c
     End Function
