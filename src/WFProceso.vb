@@ -23,6 +23,7 @@ Public Class WFProceso
     Private pFormularioWeb As HtmlForm
     Private pMensaje As HtmlGenericControl
     Private pTxtRespuesta As TextBox
+    Private pIdArchivo As HiddenField
     Private pControlFormulario As cControlFormulario
     Private pFormularioEditable As Boolean
 
@@ -40,10 +41,22 @@ Public Class WFProceso
             Exit Sub
         End If
         pCom.Reabrir()
+        ' The phase's form reads and writes numbers and dates in the thread's culture: the user's.
+        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
+        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
         pIdAgenda = If(Request.QueryString("Id"), String.Empty).Trim
 
         ConstruirEsqueleto()
+    End Sub
 
+    ''' <summary>
+    ''' The activity of the session (read again on a first visit) and the page: built here, once
+    ''' the hidden fields hold the posted values, so that the controls the phase's form shows on a
+    ''' postback (a subform's modal form) are there to take the posted values and the clicks.
+    ''' </summary>
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
+        If pCom Is Nothing Then Exit Sub
         Dim Clave As String = cWFProcesoAux_.ClaveSesion(pIdAgenda)
         If IsPostBack Then pAux = TryCast(Session(Clave), cWFProcesoAux_)
         If pAux Is Nothing OrElse pAux.pAgenda Is Nothing Then
@@ -56,13 +69,10 @@ Public Class WFProceso
         End If
         pAux.pb_Com = pCom
         Session(Clave) = pAux
+        ' The user's preferences the page's ajax methods keep (the pinned menu of branches).
+        If Session(cAppVSession.PreferenciasDeUsuario) Is Nothing Then Session(cAppVSession.PreferenciasDeUsuario) = New cPreferenciasDeUsuario(pCom)
         RegistrarProcesoAbierto()
         ConstruirPagina()
-    End Sub
-
-    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
-        MyBase.OnLoad(e)
-        If pAux Is Nothing Then Exit Sub
         If Not IsPostBack Then
             cUtilcomportamientoAlCerrarAgenda.COMPORTAMIENTO_ALCERRAR_ORIGEN_GuardarMemoriaDeOrigenAlAbrirUnaAgenda(pCom, Me, pIdAgenda)
             cAgenda.CambiarVisto(pIdAgenda, pCom)
@@ -138,6 +148,12 @@ Public Class WFProceso
         Identif.ClientIDMode = ClientIDMode.Static
         Identif.Value = pAux.vSesionName
         pFormularioWeb.Controls.Add(Identif)
+        ' The same key, where the scripts of the phase's form look for it (as on WFFormulario.aspx).
+        Dim ClaveFormulario As New HiddenField
+        ClaveFormulario.ID = "HiddenCurrentValueFormXPage"
+        ClaveFormulario.ClientIDMode = ClientIDMode.Static
+        ClaveFormulario.Value = pAux.vSesionName
+        pFormularioWeb.Controls.Add(ClaveFormulario)
 
         Dim Titulo As New HtmlGenericControl("h3")
         Titulo.Attributes("class") = " PWTitulo "
@@ -165,6 +181,17 @@ Public Class WFProceso
         cAuxProceso.CargarListaParticipantes(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False, pAux.vSesionName)
         Cont = Seccion("WFProceso_Documentos", pCom.GetWord("¬Documentos"))
         cAuxProceso.CargarListaArchivos(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False)
+        ' What the download icon of a document clicks: the document's id and the button that sends it.
+        pIdArchivo = New HiddenField
+        pIdArchivo.ID = "ButtonDFicheroH"
+        pIdArchivo.ClientIDMode = ClientIDMode.Static
+        pFormularioWeb.Controls.Add(pIdArchivo)
+        Dim Descargar As New Button
+        Descargar.ID = "ButtonDFichero"
+        Descargar.ClientIDMode = ClientIDMode.Static
+        Descargar.Style("display") = "none"
+        AddHandler Descargar.Click, AddressOf DescargarArchivo_Click
+        pFormularioWeb.Controls.Add(Descargar)
         If Fase IsNot Nothing Then
             Cont = Seccion("WFProceso_Fases", pCom.GetWord("¬Fases"))
             cAuxProceso.CargaHistoricoFases(pCom, Agenda, Fase.ID, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False, True)
@@ -188,7 +215,7 @@ Public Class WFProceso
             If Not IsPostBack OrElse pAux.Formulario Is Nothing Then F.CargarDatosDelformularioXId(pIdAgenda)
             pAux.Formulario = F
             pFormularioEditable = aTengoElControl AndAlso Not aFase.EsFinal AndAlso Not aFase.FormularioXParaLaFaseEnSoloLectura
-            Dim Tocado As New HtmlInputHidden
+            Dim Tocado As New HiddenField
             Tocado.ID = "WFProceso_Tocado"
             Contenedor.Controls.Add(Tocado)
             pControlFormulario = cControlFormulario.GetApropiateControlFormulario(Me, F, Tocado)
@@ -287,6 +314,21 @@ Public Class WFProceso
         Catch ex As Exception
             pMensaje.InnerText = cClaseBase.TrataErrorSTATIC(ex, pCom, "WFProceso.Bifurcacion_Click", False).MensajeDeErrorAlUsuario
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sends the document of the activity whose id the download icon left in ButtonDFicheroH.
+    ''' </summary>
+    Private Sub DescargarArchivo_Click(ByVal sender As Object, ByVal e As EventArgs)
+        If Not Agenda.Archivos(False).Contains(pIdArchivo.Value) Then Exit Sub
+        Dim Archivo As cAgendaArchivo = CType(Agenda.Archivos(False).Item(pIdArchivo.Value), cAgendaArchivo)
+        Dim Ruta As String = pCom.CrearRutaTmpFile
+        If Not Archivo.ExtractFichero(Ruta) Then
+            pMensaje.InnerText = pCom.GetWord("¬Error al descargar el archivo")
+            Exit Sub
+        End If
+        cUtilMisc.OpenFile(Me, Ruta, Archivo.Nombre)
+        IO.File.Delete(Ruta)
     End Sub
 
     ''' <summary>
