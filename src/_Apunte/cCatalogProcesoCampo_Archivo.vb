@@ -15,8 +15,8 @@ Namespace _Apunte
         End Sub
 
         ''' <summary>
-        ''' The extensions allowed, separated by "," (property extensiones; images and PDF fields
-        ''' allow theirs by default; empty: any that the program does not forbid).
+        ''' The extensions allowed, separated by "," (property extensiones; images (the control
+        ''' IMAGEN) and PDF fields allow theirs by default; empty: any that the program does not forbid).
         ''' </summary>
         Public ReadOnly Property ListaPermitidos As String
             Get
@@ -25,7 +25,7 @@ Namespace _Apunte
                 Dim T As cCatalogFormularioTipoDatos = Tipo(False)
                 If T IsNot Nothing Then
                     If T.TipoCampo = eTipoCampoformulario.PDF Then Return "pdf"
-                    If T.TipoCampo = eTipoCampoformulario.Imagen Then Return "jpg,jpeg,png,gif,bmp"
+                    If T.CatalogTipoControl.ToUpperInvariant = "IMAGEN" Then Return "jpg,jpeg,png,gif,bmp"
                 End If
                 Return String.Empty
             End Get
