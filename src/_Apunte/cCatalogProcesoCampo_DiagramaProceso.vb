@@ -200,7 +200,8 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' Removes phase aId with its branches. Refused for the process's initial phase and for a
+        ''' Removes phase aId with its branches and those that lead to it (as the diagram drops the
+        ''' links of a node it removes). Refused for the process's initial phase and for a
         ''' phase some process has already gone through (its history keeps it).
         ''' </summary>
         Public Function BorrarFase(ByVal aId As String, ByRef aMensaje As String) As Boolean
@@ -214,6 +215,7 @@ Namespace _Apunte
                 aMensaje = MiCom.GetWord("¬No se puede borrar una fase por la que ya han pasado procesos")
                 Return False
             End If
+            MiCom.BaseDatos.Ejecutar("DELETE FROM WF_CATALOGRESPUESTA WHERE IDFASEDESTINO = @p0", CInt(F.ID))
             MiCom.BaseDatos.Ejecutar("DELETE FROM WF_CATALOGFASE WHERE ID = @p0", CInt(F.ID))
             Recargar()
             Return True
