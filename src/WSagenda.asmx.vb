@@ -765,6 +765,12 @@ Public Class WSagenda
 
 #Region " Código generado por el Diseñador de Servicios de componentes "
 
+    ' Mono's handler of the script (JSON) calls does not dispose the service after the call, as
+    ' ASP.NET's does, and WSagenda_Disposed is what closes micom: the request disposes it then.
+    Public Sub New()
+        Stubs.Servicios.cDesechoDeServicios.DesecharAlAcabar(Me)
+    End Sub
+
     Private Sub WSagenda_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Disposed
 
         Call cUtilMisc.SalirDeLaPagina(micom, Session)
