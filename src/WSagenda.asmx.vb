@@ -597,7 +597,8 @@ Public Class WSagenda
     Public Sub WSProceso_GetFormFile(ByVal aControlInfo As String, _
                                      ByVal aFormName As String, _
                                      ByVal aField As String, ByVal aIdRowvalue As String)
-        WSProceso_GetFormFileApp(String.Empty, aControlInfo, aFormName, aField, aIdRowvalue)
+        Dim Res As cResultadoBase64File = WSProceso_GetFormFileApp(String.Empty, aControlInfo, aFormName, aField, aIdRowvalue)
+        If cUtilCadena.IsNull(Res.MensajeError) Then Context.Response.BinaryWrite(Convert.FromBase64String(Res.Base64File)) Else Context.Response.Write("error")
     End Sub
     <WebMethod(EnableSession:=True)> _
     Public Function WSProceso_GetFormFileApp(ByVal app As String, _
