@@ -597,7 +597,8 @@ Public Class WSagenda
     Public Sub WSProceso_GetFormFile(ByVal aControlInfo As String, _
                                      ByVal aFormName As String, _
                                      ByVal aField As String, ByVal aIdRowvalue As String)
-        WSProceso_GetFormFileApp(String.Empty, aControlInfo, aFormName, aField, aIdRowvalue)
+        Dim Res As cResultadoBase64File = WSProceso_GetFormFileApp(String.Empty, aControlInfo, aFormName, aField, aIdRowvalue)
+        If cUtilCadena.IsNull(Res.MensajeError) Then Context.Response.BinaryWrite(Convert.FromBase64String(Res.Base64File)) Else Context.Response.Write("error")
     End Sub
     <WebMethod(EnableSession:=True)> _
     Public Function WSProceso_GetFormFileApp(ByVal app As String, _
@@ -764,6 +765,12 @@ Public Class WSagenda
     End Function
 
 #Region " Código generado por el Diseñador de Servicios de componentes "
+
+    ' Mono's handler of the script (JSON) calls does not dispose the service after the call, as
+    ' ASP.NET's does, and WSagenda_Disposed is what closes micom: the request disposes it then.
+    Public Sub New()
+        Stubs.Servicios.cDesechoDeServicios.DesecharAlAcabar(Me)
+    End Sub
 
     Private Sub WSagenda_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Disposed
 
