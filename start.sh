@@ -43,11 +43,14 @@ pkill -f "fastcgi-mono-server4.exe.*127.0.0.1:$FCGI_PORT" 2>/dev/null || true
 while pgrep -f "fastcgi-mono-server4.exe.*127.0.0.1:$FCGI_PORT" >/dev/null; do sleep 0.5; done
 export MONO_IOMAP=all
 cd "$here/src"
-nohup fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=false > "$run/fastcgi.log" 2>&1 &
 nginx -c "$run/nginx.conf"
+# The port of a server just stopped may not be free yet: the server is started again until it listens.
 for i in $(seq 1 90); do
-  code=$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/ajxtool.asmx" || true)
-  [ "$code" != 000 ] && [ "$code" != 502 ] && break
+  if ! pgrep -f "fastcgi-mono-server4.exe.*127.0.0.1:$FCGI_PORT" >/dev/null; then
+    nohup fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=false > "$run/fastcgi.log" 2>&1 &
+  fi
   sleep 1
+  code=$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/ajxtool.asmx" || true)
+  [ "$code" = 200 ] && break
 done
 echo "serving http://127.0.0.1:$PORT/"

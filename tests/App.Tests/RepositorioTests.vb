@@ -28,14 +28,14 @@ Public Class RepositorioTests
         Dim pendientes As Integer = Cuenta(1, "ESTADO = 0")
         Assert.Equal("Mis actividades / Pendientes (" & pendientes & ")", Titulo(html))
         Assert.Equal(Math.Min(pendientes, 20), Filas(html).Length)
-        Assert.Equal({"7", "2", "3", "4"}, Filas(html).Take(4))
+        Assert.Equal({"7", "2", "3", "4"}, Filas(html).Where(AddressOf DeMuestra).Take(4))
     End Sub
 
     <Fact>
     Public Sub J26_the_first_glance_counts_the_activities_of_the_signed_in_user()
         Dim html As String = [Get](PRIMER_VISTAZO, Sesion("agarcia", "agarcia"))
         Assert.Equal(ArbolDelPrimerVistazo(2), TextosDelArbol(html))
-        Assert.Equal({"1", "7", "2", "4"}, Filas(html).Take(4))
+        Assert.Equal({"1", "7", "2", "4"}, Filas(html).Where(AddressOf DeMuestra).Take(4))
     End Sub
 
     <Fact>
@@ -421,11 +421,12 @@ Public Class RepositorioTests
         Assert.Contains("filename=""Pendientes.xlsx""", respuesta.Disposicion)
         Dim hoja As ISheet = Libro(respuesta).GetSheetAt(0)
         Assert.Equal({"Id", "Fecha", "Asunto", "Proyecto", "Cliente", "Creador", "F.Actualización", "Detalle"}, Celdas(hoja.GetRow(0)))
-        Dim fila As String() = Celdas(hoja.GetRow(1))
+        Dim ids As String() = Enumerable.Range(1, hoja.LastRowNum).Select(Function(i) Celdas(hoja.GetRow(i))(0)).ToArray()
+        Dim fila As String() = Celdas(hoja.GetRow(Array.IndexOf(ids, "7") + 1))
         Assert.Equal({"7", "Compra de material de oficina", "Reforma de oficinas", "Construcciones Norte S.L.", "Administrador del Sistema", "Proceso"}, {fila(0), fila(2), fila(3), fila(4), fila(5), fila(7)})
         Assert.StartsWith(CStr(Escalar("SELECT TO_CHAR(FECHA, 'DD/MM/YYYY') FROM AGENDA WHERE IDAGENDA = 7")) & " ", fila(1))
         Assert.Equal(Cuenta(1, "ESTADO = 0"), hoja.LastRowNum)
-        Assert.Equal({"7", "2", "3", "4"}, Enumerable.Range(1, 4).Select(Function(i) Celdas(hoja.GetRow(i))(0)))
+        Assert.Equal({"7", "2", "3", "4"}, ids.Where(AddressOf DeMuestra).Take(4))
     End Sub
 
     <Fact>
@@ -776,6 +777,13 @@ Public Class RepositorioTests
     ''' <summary>
     ''' The ids of the rows of the list of activities, in order.
     ''' </summary>
+    ''' <summary>
+    ''' An activity of the sample data (db/070_agenda.sql): other tests add their own to the lists.
+    ''' </summary>
+    Private Shared Function DeMuestra(ByVal aId As String) As Boolean
+        Return CInt(aId) <= 7
+    End Function
+
     Private Shared Function Filas(ByVal aHtml As String) As String()
         Return Regex.Matches(aHtml, "<tr id=""TRListaActiv([^""]*)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
     End Function
