@@ -967,13 +967,16 @@ Namespace _Apunte
         ''' <summary>
         ''' Copies into this form the definition of form aOrigen: its layout (tabs, blocks, fields
         ''' and design elements, replacing this form's) and, as asked, its properties and
-        ''' calculations and those of its fields. Err gets the reason when it fails.
+        ''' calculations (with those of its tabs and blocks) and those of its fields (with those of
+        ''' its design elements). Err gets the reason when it fails.
         ''' </summary>
         Public Sub CopiarFormularioDesde(ByVal aOrigen As cCatalogFormulario, ByVal aPropiedadesForm As Boolean, ByVal aCalculosForm As Boolean, ByVal aPropiedadesCampos As Boolean, ByVal aCalculosCampos As Boolean, ByRef Err As String)
             Dim BD As _Comunes.cbasedatos = MiCom.BaseDatos
             Try
                 Dim IdD As Integer = CInt(Id)
                 Dim IdO As Integer = CInt(aOrigen.Id)
+                ' Onto itself the form already is its copy (the deletes below would leave it empty).
+                If IdD = IdO Then Exit Sub
                 BD.begintransaction()
                 BD.Ejecutar("DELETE FROM wf_catalogpropiedad WHERE idformulario = @p0 AND tipocomponente <> @p1", IdD, TIPO_COMPONENTE)
                 BD.Ejecutar("DELETE FROM wf_catalogelementodiseno WHERE idformulario = @p0", IdD)
@@ -985,6 +988,9 @@ Namespace _Apunte
                 For Each R As DataRow In TB.Rows
                     Mapa(R("id").ToString) = CInt(BD.Escalar("INSERT INTO wf_catalogformulariobloque (idformulario, tipo, orden, titulo, visible, sololectura, estatico, cssclass, cssclasspulsado, primeroenlinea, ncolxs, ncolsm, ncolmd, ncollg, calculo_onload) " &
                                                              "SELECT @p0, tipo, orden, titulo, visible, sololectura, estatico, cssclass, cssclasspulsado, primeroenlinea, ncolxs, ncolsm, ncolmd, ncollg, " & If(aCalculosForm, "calculo_onload", "NULL") & " FROM wf_catalogformulariobloque WHERE id = @p1 RETURNING id", IdD, CInt(R("id"))))
+                    If aPropiedadesForm Then
+                        BD.Ejecutar("INSERT INTO wf_catalogpropiedad (tipocomponente, idcomponente, idformulario, nombre, valor) SELECT tipocomponente, @p0, @p1, nombre, valor FROM wf_catalogpropiedad WHERE tipocomponente IN ('B', 'T') AND idcomponente = @p2", Mapa(R("id").ToString), IdD, CInt(R("id")))
+                    End If
                 Next
                 For Each R As DataRow In TB.Rows
                     Dim P As String = cCatalogComponentePlan.Texto(R, "idbloquepadre")
@@ -1004,9 +1010,12 @@ Namespace _Apunte
                     End If
                 Next
                 For Each R As DataRow In BD.Tabla("SELECT id, idbloque FROM wf_catalogelementodiseno WHERE idformulario = @p0 ORDER BY id", IdO).Rows
-                    BD.Ejecutar("INSERT INTO wf_catalogelementodiseno (idformulario, idbloque, tipo, nombre, titulo, subtitulo, orden, ptop, pleft, width, height, cssclass, visible, primeroenlinea, msjayuda, msjconfirm, fontfamily, fontsize, fontcolor, fontbold, fontitalic, fontunderline, color, html, url, datos, asincrono, calculo_onload, calculo_onclick, calculo_onhover, calculo_validar, ncolxs, ncolsm, ncolmd, ncollg) " &
+                    Dim NuevoId As Object = BD.Escalar("INSERT INTO wf_catalogelementodiseno (idformulario, idbloque, tipo, nombre, titulo, subtitulo, orden, ptop, pleft, width, height, cssclass, visible, primeroenlinea, msjayuda, msjconfirm, fontfamily, fontsize, fontcolor, fontbold, fontitalic, fontunderline, color, html, url, datos, asincrono, calculo_onload, calculo_onclick, calculo_onhover, calculo_validar, ncolxs, ncolsm, ncolmd, ncollg) " &
                                 "SELECT @p0, @p1, tipo, nombre, titulo, subtitulo, orden, ptop, pleft, width, height, cssclass, visible, primeroenlinea, msjayuda, msjconfirm, fontfamily, fontsize, fontcolor, fontbold, fontitalic, fontunderline, color, html, url, datos, asincrono, " &
-                                If(aCalculosCampos, "calculo_onload, calculo_onclick, calculo_onhover, calculo_validar", "NULL, NULL, NULL, NULL") & ", ncolxs, ncolsm, ncolmd, ncollg FROM wf_catalogelementodiseno WHERE id = @p2", IdD, IdBloque(R), CInt(R("id")))
+                                If(aCalculosCampos, "calculo_onload, calculo_onclick, calculo_onhover, calculo_validar", "NULL, NULL, NULL, NULL") & ", ncolxs, ncolsm, ncolmd, ncollg FROM wf_catalogelementodiseno WHERE id = @p2 RETURNING id", IdD, IdBloque(R), CInt(R("id")))
+                    If aPropiedadesCampos Then
+                        BD.Ejecutar("INSERT INTO wf_catalogpropiedad (tipocomponente, idcomponente, idformulario, nombre, valor) SELECT tipocomponente, @p0, @p1, nombre, valor FROM wf_catalogpropiedad WHERE tipocomponente = 'E' AND idcomponente = @p2", CInt(NuevoId), IdD, CInt(R("id")))
+                    End If
                 Next
                 If aPropiedadesForm Then
                     BD.Ejecutar("DELETE FROM wf_catalogpropiedad WHERE tipocomponente = @p0 AND idcomponente = @p1", TIPO_COMPONENTE, IdD)
