@@ -435,7 +435,13 @@ Namespace _Apunte
                     If String.Equals(C.ColumnName, aColumna, StringComparison.OrdinalIgnoreCase) Then Original = C : Exit For
                 Next
                 If Original Is Nothing Then ScriptError = MiCom.GetWord("¬El campo no pertenece al formulario") & ": " & aColumna : Return Nothing
-                Dim Nombre As String = aColumna.ToLower & "_" & (pFormulario.CamposFormulario.Count + 1).ToString
+                ' The next number after the form's fields, or the first one after it that no field's
+                ' name takes (the count drops when a field is deleted).
+                Dim N As Integer = pFormulario.CamposFormulario.Count + 1
+                Do While pFormulario.CamposFormulario.Contains(aColumna.ToLower & "_" & N.ToString)
+                    N += 1
+                Loop
+                Dim Nombre As String = aColumna.ToLower & "_" & N.ToString
                 Dim Id As Object = MiCom.BaseDatos.Escalar("INSERT INTO wf_catalogcampo (idformulario, idbloque, nombre, titulo, columnname, idtipodatos, orden, visible, sololectura) " &
                                                            "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, true, true) RETURNING id",
                                                            CInt(pFormulario.Id), CInt(pId), Nombre, aTitulo, Original.ColumnName, CInt(Original.Tipo(False).Id), pControles.Count + 1)
