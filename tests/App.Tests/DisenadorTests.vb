@@ -135,6 +135,19 @@ Public Class DisenadorTests
     End Sub
 
     <Fact>
+    Public Sub J20_a_copy_of_a_field_takes_a_name_no_field_of_the_form_has_also_after_a_field_is_deleted()
+        Dim cookies As CookieContainer = pDisenador()
+        Dim nombre As String = pFormularioNuevo(cookies)
+        Dim tab As String = pBloque(nombre, "Diseño " & nombre.Substring(9))
+        pDisenar("AddNewElem", cookies, "nbelem", "2*nombre*1*true*nombre***false*false", "idvsesion", CLAVE, "idbloque", tab, "type", 1)
+        pDisenar("AddNewElem", cookies, "nbelem", "2*email*15*true*correo***false*false", "idvsesion", CLAVE, "idbloque", tab, "type", 1)
+        pDisenar("AddNewElem", cookies, "nbelem", "3*email*1*true*correo (1)***false*false", "idvsesion", CLAVE, "idbloque", tab, "type", 1)
+        Assert.Equal(True, pDisenar("DeleteElem", cookies, "idvsesion", CLAVE, "idelem", "nombre", "type", 1))
+        Assert.Matches("^\d+$", CStr(pDisenar("AddNewElem", cookies, "nbelem", "3*email*1*true*correo (2)***false*false", "idvsesion", CLAVE, "idbloque", tab, "type", 1)))
+        Assert.Equal("email:Correo|email_3:Correo (1)|email_4:Correo (2)", pFila("SELECT string_agg(c.nombre || ':' || c.titulo, '|' ORDER BY c.id) FROM wf_catalogcampo c JOIN wf_catalogformulario f ON f.id = c.idformulario WHERE f.nombre = @p0", nombre))
+    End Sub
+
+    <Fact>
     Public Sub J20_fields_texts_and_blocks_are_deleted_and_a_tab_only_when_its_blocks_are_empty()
         Dim cookies As CookieContainer = pDisenador()
         Dim nombre As String = pFormularioNuevo(cookies)
