@@ -10,7 +10,8 @@ Imports Xunit
 ''' opened (it keeps the designer in the session under "WFDisenoForm", the idvsesion of the
 ''' methods), then JSON calls. Every test designs forms of its own, made with the designer's own
 ''' new form (and CopyForm from the samples, which are only read); WFFormulario.aspx then shows
-''' what was designed. The forms, tables, data types and processes a test makes go at its end.
+''' what was designed, with a record of the test's own. The forms, tables, records, data types
+''' and processes a test makes go at its end.
 ''' </summary>
 Public Class DisenadorTests
     Implements IDisposable
@@ -43,11 +44,11 @@ Public Class DisenadorTests
         Assert.Equal("", pDisenar("changeProp", cookies, "TpElem", "C", "IdElem", "nombre", "IdProp", "placeholder", "val", "Escriba la razón social"))
         Assert.Equal("Escriba la razón social", pValor("SELECT p.valor FROM wf_catalogpropiedad p JOIN wf_catalogcampo c ON c.id = p.idcomponente AND p.tipocomponente = 'C' JOIN wf_catalogformulario f ON f.id = c.idformulario WHERE f.nombre = @p0 AND c.nombre = 'nombre' AND p.nombre = 'placeholder'", nombre))
 
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies))
+        Dim formulario As String = pVer(nombre, cookies)
         Assert.Contains("Ficha rediseñada", formulario)
         Assert.Contains("Razón social", formulario)
         Assert.Contains("placeholder=""Escriba la razón social""", formulario)
-        Assert.Contains("Papelería Central", formulario)
+        Assert.Contains("Librería del Puerto", formulario)
     End Sub
 
     <Fact>
@@ -79,7 +80,7 @@ Public Class DisenadorTests
         Assert.Equal("Refresh();", pDisenar("changeProp", cookies, "TpElem", "TD", "IdElem", CStr(tipo), "IdProp", "sqlitems", "val", "SELECT 'k2', 'Opción dos'"))
         Assert.Equal(6, CInt(pValor("SELECT ncollg FROM wf_catalogformulariobloque WHERE id = @p0", CInt(bloque))))
 
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies))
+        Dim formulario As String = pVer(nombre, cookies)
         Assert.Contains("Condiciones", formulario)
         Assert.Contains("Lea las condiciones", formulario)
         Assert.Contains("data-value=""k2""", formulario)
@@ -108,12 +109,12 @@ Public Class DisenadorTests
         Dim existentes As Object() = CType(pDisenar("CargarCampoExistente", cookies, "idvsesion", CLAVE, "nbform", nombre), Object())
         Assert.Contains(existentes, Function(c) CStr(CType(c, Object())(0)) = "telefono" AndAlso CStr(CType(c, Object())(5)) = "Teléfono de contacto")
 
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies))
+        Dim formulario As String = pVer(nombre, cookies)
         Assert.Contains("Teléfono de contacto", formulario)
         Assert.Contains("Teléfono (copia)", formulario)
         Assert.Contains("Nuevo tab", formulario)
         Assert.Contains("Nuevo texto", formulario)
-        Assert.Equal(2, Regex.Matches(formulario, "value=""910000000""").Count)
+        Assert.Equal(2, Regex.Matches(formulario, "value=""928000000""").Count)
     End Sub
 
     <Fact>
@@ -173,9 +174,9 @@ Public Class DisenadorTests
         Dim tab3 As String = CStr(pDisenar("AddNewElem", cookies, "nbelem", "", "idvsesion", CLAVE, "idbloque", "", "type", 4))
         Assert.Equal(True, pDisenar("DeleteElem", cookies, "idvsesion", CLAVE, "idelem", tab3, "type", 4))
         Assert.Equal(0, CInt(pValor("SELECT count(*) FROM wf_catalogformulariobloque WHERE id = @p0", CInt(tab3))))
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies))
-        Assert.Contains("compras@papeleria.example", formulario)
-        Assert.DoesNotContain("https://papeleria.example", formulario)
+        Dim formulario As String = pVer(nombre, cookies)
+        Assert.Contains("pedidos@libreria.example", formulario)
+        Assert.DoesNotContain("https://libreria.example", formulario)
     End Sub
 
     <Fact>
@@ -197,12 +198,15 @@ Public Class DisenadorTests
         Assert.EndsWith("|0", pFila(BOTONES, sinCalculos))
         Assert.Equal("", pFila("SELECT calculo FROM wf_catalogformulario WHERE nombre = @p0", sinCalculos))
         Dim titulos As String = pFila("SELECT string_agg(titulo, '|' ORDER BY orden, id) FROM wf_catalogcampo c WHERE c.idformulario = (SELECT id FROM wf_catalogformulario WHERE nombre = @p0)", "ej_ficha.calculos")
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & sinCalculos & "&id=1", cookies))
+        Dim formulario As String = pVer(sinCalculos, cookies)
         For Each titulo As String In titulos.Split("|"c)
             Assert.Contains(titulo, formulario)
         Next
 
-        ' The form open in the designer goes, unless a phase of a process shows it.
+        ' The form open in the designer goes, unless a phase of a process shows it; the page then
+        ' no longer opens it again.
+        pDisenar("CargarFormDiseno", cookies, "nbForm", conCalculos)
+        Assert.Matches("id=""WFDiseno_FormularioInicial""[^>]*value=""" & Regex.Escape(conCalculos) & """", [Get]("/WFDiseno.aspx", cookies))
         Dim proceso As Integer = CInt(pValor("INSERT INTO wf_catalogproceso (nombre) VALUES (@p0) RETURNING id", "Proceso " & conCalculos))
         pLimpiar.Add("DELETE FROM wf_catalogproceso WHERE id = " & proceso)
         pEjecutar("INSERT INTO wf_catalogfase (idcatalogproceso, nombre, catalogformulariodesigner) VALUES (@p0, 'Fase', @p1)", proceso, conCalculos)
@@ -213,6 +217,7 @@ Public Class DisenadorTests
         Assert.Equal(True, pDisenar("DeleteElem", cookies, "idvsesion", CLAVE, "idelem", conCalculos, "type", 0))
         Assert.Equal("0|0|0", pFila("SELECT (SELECT count(*) FROM wf_catalogformulario WHERE id = @p0) || '|' || (SELECT count(*) FROM wf_catalogcampo WHERE idformulario = @p0) || '|' || (SELECT count(*) FROM wf_catalogformulariobloque WHERE idformulario = @p0)", id))
         Assert.Equal("no data", pDisenar("ActualizarFormulario", cookies, "vsesion", CLAVE, "nbform", conCalculos, "idform", ""))
+        Assert.Matches("id=""WFDiseno_FormularioInicial"" name=""WFDiseno_FormularioInicial"" />", [Get]("/WFDiseno.aspx", cookies))
     End Sub
 
     <Fact>
@@ -228,7 +233,7 @@ Public Class DisenadorTests
         Const PROPIEDADES As String = "SELECT string_agg(p.tipocomponente || ':' || p.nombre || '=' || p.valor, ',' ORDER BY p.tipocomponente) FROM wf_catalogpropiedad p JOIN wf_catalogformulario f ON f.id = p.idformulario WHERE f.nombre = @p0 AND p.tipocomponente IN ('B', 'E')"
         Dim todo As String = pFormularioNuevo(cookies, origen)
         Assert.Equal("B:min_height=150,E:touch=1", pFila(PROPIEDADES, todo))
-        Assert.Contains("min-height:150px", [Get]("/WFFormulario.aspx?form=" & todo & "&id=1", cookies))
+        Assert.Contains("min-height:150px", pVer(todo, cookies))
         Dim nada As String = pFormularioNuevo(cookies)
         Assert.Equal("", pDisenar("CopyForm", cookies, "nbformOrigen", origen, "nbFormDestino", nada, "PACampo", 0, "CalcCampo", 1, "PAForm", 0, "CalcForm", 1, "idvsesion", CLAVE))
         Assert.Equal("", pFila(PROPIEDADES, nada))
@@ -347,14 +352,14 @@ Public Class DisenadorTests
         Assert.Contains("<span class=""PWDNodeTreeResponsive"">" & nombre & "</span></li>", CStr(pDisenar("CargarTablasForm", cookies, "filtro", nombre)))
         Assert.Contains("id=""DIVControlFormulario""", CStr(pDisenar("CargarFormDiseno", cookies, "nbForm", nombre)))
 
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies))
+        Dim formulario As String = pVer(nombre, cookies)
         Assert.Equal(" col-xs-12 col-sm-6 col-md-6 col-lg-6  PWResponsiveCell ", pCelda(formulario, "nombre"))
-        Assert.Contains("Papelería Central", formulario)
+        Assert.Contains("Librería del Puerto", formulario)
 
         Assert.Equal(True, pResponsive("ConvertToResponsive", cookies, nombre, Nothing, 0, "mode", "0"))
-        formulario = [Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies)
+        formulario = pVer(nombre, cookies)
         Assert.DoesNotContain("PWResponsiveCell", formulario)
-        Assert.Contains("Papeler", formulario)
+        Assert.Contains("Librería del Puerto", formulario)
     End Sub
 
     <Fact>
@@ -379,7 +384,7 @@ Public Class DisenadorTests
         Assert.Equal(True, pResponsive("ChangeBlock", cookies, nombre, "web", 1, "nbBloqueOrigen", tab, "nbBloqueDestino", bloque, "orden", 0))
         Assert.Equal(bloque, pFila("SELECT c.idbloque FROM wf_catalogcampo c JOIN wf_catalogformulario f ON f.id = c.idformulario WHERE f.nombre = @p0 AND c.nombre = 'web'", nombre))
 
-        Dim formulario As String = HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies))
+        Dim formulario As String = pVer(nombre, cookies)
         Assert.Contains("Razón social", formulario)
         Assert.Contains("Obligatorios en negrita", formulario)
         Assert.Contains("Contacto en la web", formulario)
@@ -416,7 +421,7 @@ Public Class DisenadorTests
         ' A field with no block is left out of the form.
         Assert.Equal(True, pResponsive("ChangeBlock", cookies, nombre, "nif", 1, "nbBloqueOrigen", tab, "nbBloqueDestino", "", "orden", 0))
         Assert.Equal("", pFila("SELECT c.idbloque FROM wf_catalogcampo c JOIN wf_catalogformulario f ON f.id = c.idformulario WHERE f.nombre = @p0 AND c.nombre = 'nif'", nombre))
-        Dim formulario As String = [Get]("/WFFormulario.aspx?form=" & nombre & "&id=1", cookies)
+        Dim formulario As String = pVer(nombre, cookies)
         Assert.DoesNotContain("id=""CNcol_nif_", formulario)
         Assert.Contains("id=""CNcol_ccc_", formulario)
 
@@ -531,6 +536,21 @@ Public Class DisenadorTests
     End Function
 
     Private Shared ReadOnly pAzar As New Random()
+
+    Private pIdRegistro As Integer = 0
+
+    ''' <summary>
+    ''' WFFormulario.aspx showing form aFormulario (over ej_ficha) with a record of the test's own
+    ''' (Librería del Puerto, 928000000, pedidos@libreria.example, https://libreria.example), its
+    ''' text decoded.
+    ''' </summary>
+    Private Function pVer(ByVal aFormulario As String, ByVal aCookies As CookieContainer) As String
+        If pIdRegistro = 0 Then
+            pIdRegistro = CInt(pValor("INSERT INTO ej_ficha (nombre, telefono, email, web) VALUES ('Librería del Puerto', '928000000', 'pedidos@libreria.example', 'https://libreria.example') RETURNING id"))
+            pLimpiar.Add("DELETE FROM ej_ficha WHERE id = " & pIdRegistro)
+        End If
+        Return HttpUtility.HtmlDecode([Get]("/WFFormulario.aspx?form=" & aFormulario & "&id=" & pIdRegistro, aCookies))
+    End Function
 
     ''' <summary>
     ''' The CSS class of the cell of field aCampo in a responsive form.
