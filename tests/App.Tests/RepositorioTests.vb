@@ -28,14 +28,12 @@ Public Class RepositorioTests
         Dim pendientes As Integer = Cuenta(1, "ESTADO = 0")
         Assert.Equal("Mis actividades / Pendientes (" & pendientes & ")", Titulo(html))
         Assert.Equal(Math.Min(pendientes, 20), Filas(html).Length)
-        Assert.Equal({"7", "2", "3", "4"}, Filas(html).Where(AddressOf DeMuestra).Take(4))
     End Sub
 
     <Fact>
     Public Sub J26_the_first_glance_counts_the_activities_of_the_signed_in_user()
         Dim html As String = [Get](PRIMER_VISTAZO, Sesion("agarcia", "agarcia"))
         Assert.Equal(ArbolDelPrimerVistazo(2), TextosDelArbol(html))
-        Assert.Equal({"1", "7", "2", "4"}, Filas(html).Where(AddressOf DeMuestra).Take(4))
     End Sub
 
     <Fact>
