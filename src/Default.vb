@@ -190,13 +190,9 @@ Public Class [Default]
             End If
             ' The authenticators that only prove who it is (an outside service, the bank's token)
             ' leave the person to be signed in here.
-            If Com.MiContratoId = 0 Then
-                Dim Nombre As String = aUsuario
-                If TypeOf Autenticador Is CAutenticadorVelnoLia Then Nombre = CType(Autenticador, CAutenticadorVelnoLia).ValidUser
-                If Not Autenticador.CompletarEntrada(Nombre, String.Empty, True, Desde, Datos, Lugar) Then
-                    MostrarError(Autenticador.MensajeError)
-                    Return False
-                End If
+            If Not Autenticador.CompletarEntradaSiFalta(Com, aUsuario, Desde, Datos, Lugar) Then
+                MostrarError(Autenticador.MensajeError)
+                Return False
             End If
         End If
 

@@ -62,7 +62,8 @@ Public Class WSPlan
             Autenticador = _UtilWS.cAutenticador.GetApropiateAutenticador(TipoDeValidacion, ConfigurationManager.AppSettings, MiResultado.MensajeError)
             If Autenticador Is Nothing Then
             Else
-                If Autenticador.Autenticar_(Usr, Password, MiCom, Context.Request.ServerVariables, _UtilWS.cAutenticador.AccesComesFrom.UserWeb, String.Empty, _UtilWS.cAutenticador.ValidationContext & ".SOAP." & AdicionalInfo) Then
+                If Autenticador.Autenticar_(Usr, Password, MiCom, Context.Request.ServerVariables, _UtilWS.cAutenticador.AccesComesFrom.UserWeb, String.Empty, _UtilWS.cAutenticador.ValidationContext & ".SOAP." & AdicionalInfo) AndAlso
+                   Autenticador.CompletarEntradaSiFalta(MiCom, Usr, _UtilWS.cAutenticador.AccesComesFrom.UserWeb, String.Empty, _UtilWS.cAutenticador.ValidationContext & ".SOAP." & AdicionalInfo) Then
                     MiResultado.strValue = _Apunte.cToken.CrearToken(MiCom, MiCom.MiContratoId.ToString,
                                        _Apunte.cToken.TiposDeAutenticacion.Plan, False, IIf(UsarSesiones, False, True), IIf(UsarSesiones, 0, 1))
                 Else
@@ -112,6 +113,7 @@ Public Class WSPlan
     <WebMethod(EnableSession:=True)>
     Public Function WSPlan_Login(parametro1 As String, parametro2 As String, parametro3 As Integer, app As String, idioma As String) As cResultadoString
         WSPlan_Login = Login(parametro1, parametro2, parametro3 = 1, app, idioma, "WSPlan_Login")
+        Finalizar_MiCom()
     End Function
 
     <WebMethod(EnableSession:=True)>
@@ -152,6 +154,7 @@ Public Class WSPlan
 
             Context.Response.Write("error")
         End Try
+        Finalizar_MiCom()
 
     End Sub
 

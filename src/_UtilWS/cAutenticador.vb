@@ -239,7 +239,7 @@ Namespace _UtilWS
                 Dim Comprobador As String = String.Empty
                 If ComprobadoresDePassword.Contains(pTipo) Then
                     Comprobador = pTipo
-                ElseIf pTipo = ASPX_DEFAULT Then
+                ElseIf pTipo = ASPX_DEFAULT OrElse pTipo = ASPX_DISABLED Then
                     For Each Nombre As String In ComprobadoresDePassword
                         If acom.Habilitado(Nombre) Then
                             Comprobador = Nombre
@@ -304,6 +304,20 @@ Namespace _UtilWS
             MiCom.BuscarDatosGenerales_ConPersonalId_(Usuario.DNI)
             MiCom.CargarConfiguracionYVisibilidades(System.Configuration.ConfigurationManager.AppSettings, False)
             Return True
+        End Function
+
+        ''' <summary>
+        ''' After Autenticar_ of an authenticator that only proves who it is (an outside service,
+        ''' the bank's token, a library of its own) and leaves the common area without a person:
+        ''' signs in the person it proved (its ValidUser, else aUsuario). True when aCom already
+        ''' holds a person.
+        ''' </summary>
+        Public Function CompletarEntradaSiFalta(ByVal aCom As cComunArea, ByVal aUsuario As String, ByVal Desde_ParaLog As String, ByVal Datos_ParaLog As String, ByVal LugarAcceso_ParaLog As String) As Boolean
+            If aCom.MiContratoId <> 0 Then Return True
+            MiCom = aCom
+            Dim Nombre As String = pCampoPublico("ValidUser")
+            If Nombre = String.Empty Then Nombre = aUsuario
+            Return CompletarEntrada(Nombre, String.Empty, True, Desde_ParaLog, Datos_ParaLog, LugarAcceso_ParaLog)
         End Function
 
         ''' <summary>
