@@ -23,9 +23,9 @@ Public Class WSAspx
     <ScriptMethod(ResponseFormat:=ResponseFormat.Json)> _
     Public Function Auth(ByVal aUsuario As String, ByVal aPassword As String) As cResultadoString
         Dim retorno As New cResultadoString()
+        Dim motor As New cMotorDeArranque
         Try
 
-            Dim motor As New cMotorDeArranque
             motor.ArrancarDesdeWebConfig(ConfigurationManager.AppSettings, retorno.MensajeError)
 
             ' Relies on the order of the engine state values: any state at or past
@@ -44,6 +44,8 @@ Public Class WSAspx
         Catch ex As Exception
             retorno.MensajeError = ex.Message
             Return Nothing
+        Finally
+            If motor.MiCom IsNot Nothing Then motor.MiCom.BaseDatos.Cerrar()
         End Try
 
     End Function
