@@ -3,10 +3,10 @@ Imports System.DirectoryServices
 Namespace _Comunes
 
     ''' <summary>
-    ''' Sign-in against the company's directory (an Active Directory, through
-    ''' System.DirectoryServices): each Login binds with the person's name and password in one of
-    ''' the forms the directory takes, and then finds the person's entry. OK: the directory accepted
-    ''' them; Credenciales_No_Validas: it refused them, or the entry is not there;
+    ''' Sign-in against the company's directory (an Active Directory, through the LDAP library of
+    ''' Mono's System.DirectoryServices): each Login binds with the person's name and password in
+    ''' one of the forms the directory takes, and then finds the person's entry. OK: the directory
+    ''' accepted them; Credenciales_No_Validas: it refused them, or the entry is not there;
     ''' Modo_Contingencia: the directory could not be reached; Error_Validacion: anything else.
     ''' Mensaje gets the reason; Trazas gets what was asked, for the log (never the password).
     ''' </summary>
@@ -77,20 +77,30 @@ Namespace _Comunes
                 Mensaje = "No se ha indicado el directorio"
                 Return eLoginResult.Error_Validacion
             End If
+            ' Through the LDAP library under Mono's System.DirectoryServices (Novell.Directory.Ldap),
+            ' whose connections System.DirectoryServices leaves to the finalizer: a finalizer that
+            ' disconnects while the directory closes the idle connection races the library's reader
+            ' thread and kills the process, and so does closing it right after the last answer. This
+            ' connection is never finalized nor closed here: the directory closes it when idle, which
+            ' ends its reader thread.
+            Dim Conexion As New Novell.Directory.Ldap.LdapConnection()
+            GC.SuppressFinalize(Conexion)
             Try
-                ' Not disposed: under Mono, closing the connection right after the last answer can
-                ' kill the process (the LDAP library's reader thread then reads a closed stream);
-                ' the directory closes idle connections itself.
-                Dim Entrada As New DirectoryEntry(Ruta.Trim(), NombreBind, Password, Modo)
-                Dim Buscador As New DirectorySearcher(Entrada, Filtro)
-                Buscador.PropertiesToLoad.Add("distinguishedName")
-                Dim Resultado As SearchResult = Buscador.FindOne()
-                If Resultado Is Nothing Then
+                Dim Url As New Novell.Directory.Ldap.LdapUrl(Ruta.Trim())
+                Conexion.Connect(Url.Host, Url.Port)
+                Conexion.Bind(NombreBind, Password, CType(Modo, Novell.Directory.Ldap.AuthenticationTypes))
+                Dim Resultados As Novell.Directory.Ldap.LdapSearchResults = Conexion.Search(If(Url.getDN(), String.Empty), Novell.Directory.Ldap.LdapConnection.SCOPE_SUB, Filtro, New String() {"distinguishedName"}, False)
+                Dim Dn As String = Nothing
+                While Resultados.hasMore()
+                    Dim Entrada As Novell.Directory.Ldap.LdapEntry = Resultados.next()
+                    If Dn Is Nothing Then Dn = Entrada.DN
+                End While
+                If Dn Is Nothing Then
                     Mensaje = "El usuario no está en el directorio"
                     Trazas &= "[sin entrada]"
                     Return eLoginResult.Credenciales_No_Validas
                 End If
-                Trazas &= "[" & Resultado.Path & "]"
+                Trazas &= "[" & Dn & "]"
                 Mensaje = String.Empty
                 Return eLoginResult.OK
             Catch ex As Exception

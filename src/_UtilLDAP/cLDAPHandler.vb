@@ -48,10 +48,11 @@ Namespace _UtilLDAP
                 Filtro = "(&" & Filtro & pEntreParentesis(FiltroAdicional) & ")"
             End If
 
-            ' The connection is left to the directory to close when idle: under Mono, Disconnect
-            ' right after the last answer can kill the process (the library's reader thread then
-            ' reads a closed stream).
+            ' The connection is left to the directory to close when idle, and never finalized: under
+            ' Mono, Disconnect right after the last answer, or a finalizer that disconnects while the
+            ' directory closes it, can kill the process (the library's reader thread races it).
             Dim Conexion As New LdapConnection()
+            GC.SuppressFinalize(Conexion)
             Conexion.Connect(Ruta.Host, Puerto)
             Dim Resultados As LdapSearchResults = Conexion.Search(Base, LdapConnection.SCOPE_SUB, Filtro, New String() {Atributo, "memberOf"}, False)
             If Not Resultados.hasMore() Then Return New Byte() {}
