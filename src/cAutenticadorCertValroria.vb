@@ -170,6 +170,7 @@ Public Class cAutenticadorCertValroria
 
 
             iRespuesta = New StreamReader(iResponse.GetResponseStream).ReadToEnd()
+            iResponse.Close()
 
             ' Success is tested first, so a reply containing both success and error tags counts as
             ' valid.
