@@ -203,7 +203,7 @@ Public Class cAutenticador_DALRETRA_MELVEVEL
                             Dim cookieSinFirma As String = ""
                             cookieSinFirma = dataCookie.Substring(0, indice + 1)
 
-                            Me.verificacionCookie(cookieSinFirma, cuerpoBinario, certificadoLDAP, userCorp)
+                            Return Me.verificacionCookie(cookieSinFirma, cuerpoBinario, certificadoLDAP, userCorp)
 
                         Else
                             Mensaje = ""
@@ -316,14 +316,14 @@ Public Class cAutenticador_DALRETRA_MELVEVEL
             Dim certificadoPublico As System.Security.Cryptography.X509Certificates.X509Certificate2
             certificadoPublico = New X509Certificate2(certificadoLDAP)
 
-            Dim lRSA As RSACryptoServiceProvider = mumPO.Key
+            Dim lRSA As RSACryptoServiceProvider = certificadoPublico.PublicKey.Key
             Dim lSHA1 As SHA1Managed = New SHA1Managed
             Dim lUnicodeE As UnicodeEncoding = New UnicodeEncoding
             Dim lBytes() As Byte = lUnicodeE.GetBytes(cookiehastalafirma)
 
             Dim lfirma() As Byte = firma
             Dim lhash() As Byte = lSHA1.ComputeHash(lBytes)
-            lRSA.VerifyHash(lhash, System.Security.Cryptography.CryptoConfig.MapNameToOID(tipoFirma), lfirma)
+            Return lRSA.VerifyHash(lhash, System.Security.Cryptography.CryptoConfig.MapNameToOID(tipoFirma), lfirma)
         Catch ex As Exception
 
             Return False
