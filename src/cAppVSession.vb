@@ -120,7 +120,8 @@ Public Const ParametroResultado As String = "ParametroResultado"
                                                                   ByVal aCom As cComunArea)
         Dim N As Object
         p.Session(cAppVSession.VariablesGlobales) = aCom
-        For Each N In p.Session
+        For Each Clave As String In p.Session.Keys
+            N = p.Session(Clave)
             If TypeOf N Is cClaseBaseConCCom Then
                 DirectCast(N, cClaseBaseConCCom).MiCom = aCom
             ElseIf TypeOf N Is cAuxPage_ Then
@@ -148,7 +149,8 @@ Public Const ParametroResultado As String = "ParametroResultado"
         Dim F2 As cCatalogFormulario
         Dim CIBEx As cCIBException
 
-        For Each N In p.Session
+        For Each Clave As String In p.Session.Keys
+            N = p.Session(Clave)
             If TypeOf N Is cAuxPage_ Then
                 F = DirectCast(N, cAuxPage_).Formulario
                 If F Is Nothing Then Continue For
