@@ -99,6 +99,7 @@ INSERT INTO SYS_OPCION (CLAVE, HABILITADO, VALOR, DESCRIPCION) VALUES
     ('ASPX_DEFUF',       false, 'PLAN|srv-logon.example|', 'Password checked by LogonServices: Acronimo|Servidor|URL (no URL: appSettings LOGONSERVICES_URL)'),
     ('ASPX_DEFSOLVAREN', false, NULL, 'Password checked by the SOLVAREN servlet (SOLVAREN_URL_ISUSERGROUP_EX)'),
     ('SOLVAREN_URL_ISUSERGROUP_EX', true, 'http://127.0.0.1:8080/stubs/Solvaren.ashx?usuario=[SUSTITUIRXUSUARIO]&password=[SUSTITUIRXPASSWORD]', 'URL of the SOLVAREN servlet'),
+    ('ASPX_DEFCUSTOM',   false, 'App.dll|cMELVEMEXPrueba|UnaPrueba', 'A library of its own checks the person (cAutenticadorReflection): dll|class|method|option; the program''s test class cMELVEMEXPrueba answers no sign-in'),
     ('ASPX_DEFLCALRETIA', false, 'http://127.0.0.1:8080/stubs/LdapCalretia.ashx', 'Calretia''s LDAP service: its URL'),
     ('ASPX_DEFBC',       false, 'tokenbc|DESENCRIPTAR_TOKEN_BC|TipoConexion=PostgreSQL;Host=127.0.0.1;Port=5433;Database=app;Username=app;Password=app', 'Token of the bank''s portal: form field|function|connection'),
     ('ASPX_DEFANAVWIN',  false, 'LOCALHOST', 'Windows user: domains admitted, separated by |'),
