@@ -84,11 +84,10 @@ Namespace _Comunes
         End Property
 
         ''' <summary>
-        ''' The value of a column of the current row, by name or index (Nothing for NULL).
+        ''' The value of a column of the current row, by name or index (DBNull for NULL).
         ''' </summary>
         Public Function Campo(ByVal aColumna As Object) As Object
-            Dim v As Object = If(TypeOf aColumna Is String, pTabla.Rows(pFila)(CStr(aColumna)), pTabla.Rows(pFila)(CInt(aColumna)))
-            Return If(IsDBNull(v), Nothing, v)
+            Return If(TypeOf aColumna Is String, pTabla.Rows(pFila)(CStr(aColumna)), pTabla.Rows(pFila)(CInt(aColumna)))
         End Function
 
         Private Function ExisteColumna(ByVal aColumna As Object) As Boolean
@@ -101,12 +100,13 @@ Namespace _Comunes
         ''' </summary>
         Public Function CampoSiExiste(ByVal aColumna As Object, Optional ByVal aPorDefecto As Object = "") As Object
             If EOF OrElse Not ExisteColumna(aColumna) Then Return aPorDefecto
-            Return If(Campo(aColumna), aPorDefecto)
+            Dim v As Object = Campo(aColumna)
+            Return If(IsDBNull(v), aPorDefecto, v)
         End Function
 
         Public Function CampoNum(ByVal aColumna As Object, ByVal aPorDefecto As Object) As Object
             Dim v As Object = Campo(aColumna)
-            Return If(v Is Nothing OrElse Not IsNumeric(v), aPorDefecto, v)
+            Return If(IsNumeric(v), v, aPorDefecto)
         End Function
 
         ''' <summary>
