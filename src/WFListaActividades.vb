@@ -230,9 +230,10 @@ Public Class WFListaActividades
         & ".pagination{list-style:none;padding:0}.pagination li{display:inline;margin-right:6px}.PWTextError{color:#c00}"
 
     ''' <summary>
-    ''' What the rows, marks, previews and headers of the list call: each asks ajxtool.asmx.
+    ''' What the rows, marks, previews and headers of the lists of activities call (here and in
+    ''' WFPrimerVistazoForm): each asks ajxtool.asmx.
     ''' </summary>
-    Private Const SCRIPT As String = "
+    Friend Const SCRIPT As String = "
 function pwLlamar(metodo, datos, hecho) {
   var x = new XMLHttpRequest();
   x.open('POST', './ajxtool.asmx/' + metodo, true);

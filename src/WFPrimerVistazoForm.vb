@@ -94,7 +94,7 @@ Public Class WFPrimerVistazoForm
         BtnOrden.Style("display") = "none"
         AddHandler BtnOrden.Click, AddressOf BtnOrden_Click
         pColumnaContenido.Controls.Add(BtnOrden)
-        pColumnaContenido.Controls.Add(New LiteralControl("<script type='text/javascript'>" & SCRIPT_LISTA & "</script>"))
+        pColumnaContenido.Controls.Add(New LiteralControl("<script type='text/javascript'>" & WFListaActividades.SCRIPT & "</script>"))
     End Sub
 
     ''' <summary>
@@ -250,55 +250,5 @@ Public Class WFPrimerVistazoForm
             End If
         Next
     End Sub
-
-    ''' <summary>
-    ''' What the rows, marks, previews and headers of the list call: each asks ajxtool.asmx.
-    ''' </summary>
-    Private Const SCRIPT_LISTA As String = "
-function pwLlamar(metodo, datos, hecho) {
-  var x = new XMLHttpRequest();
-  x.open('POST', cUtilUrlPathName + '/ajxtool.asmx/' + metodo, true);
-  x.setRequestHeader('Content-Type', 'application/json; charset=utf-8');
-  x.onreadystatechange = function () {
-    if (x.readyState != 4) return;
-    if (x.status != 200) { alert(x.status + ' ' + x.statusText); return; }
-    hecho(Resd(JSON.parse(x.responseText)));
-  };
-  x.send(JSON.stringify(datos));
-}
-function primerVistazoSelecionar(ag) {
-  pwLlamar('primerVistazoSelecionar', { ag: String(ag), modo: 0, busqueda: 0, URLOrigen: location.href }, function (r) {
-    if (r && r[0]) { if (r[0] == 'end session') location.href = './Default.aspx'; else alert(r[0]); return; }
-    if (r && r[1]) eval(r[1]);
-  });
-}
-function CerrarSiAbierta(nombre) { }
-function Seleccion2HiddenValue() { }
-function OrdenarListaActividades(clave) {
-  document.getElementById('HdOrdenListaActividades').value = clave;
-  ShowPantallaEnEspera();
-  document.getElementById('BtnOrdenListaActividades').click();
-}
-function MarcaDeSeguimiento(img, valor, id, otro) {
-  pwLlamar('agendaMarcaCampoForm', { idagenda: String(id), marca: valor == 1 }, function (r) {
-    if (r !== true) return;
-    img.style.display = 'none';
-    document.getElementById(otro).style.display = 'inline';
-    var tr = document.getElementById('TRListaActiv' + id);
-    if (tr) tr.className = valor == 1 ? tr.className + ' rowmarcado ' : tr.className.replace(/ rowmarcado /g, ' ');
-  });
-}
-function PreviewAgendaIfr(id) {
-  var tr = document.getElementById('TRPrevieW' + id), td = document.getElementById('TDPrevieW' + id);
-  if (!tr) return;
-  if (tr.style.display != 'none') { tr.style.display = 'none'; td.innerHTML = ''; return; }
-  td.innerHTML = ""<iframe style='width:100%;height:300px;border:0' src='./WFProcesoPrint.aspx?id="" + encodeURIComponent(id) + ""&preview=1'></iframe>"";
-  tr.style.display = '';
-  pwLlamar('agendaVistoCampoForm', { idagenda: String(id) }, function (r) {
-    var fila = document.getElementById('TRListaActiv' + id);
-    if (r === true && fila) fila.className = fila.className.replace(/ rowdestacado /g, ' ');
-  });
-}
-"
 
 End Class
