@@ -181,7 +181,7 @@ Public Class WFListaActividades
         Try
             If ActualizarLista(False) Then
                 pLista.InsertarTabla(pContenedor, False, False)
-                PrepararOrdenacion()
+                PrepararOrdenacion(pContenedor, pLista)
                 ConstruirPaginador()
                 pTitulo.InnerText = pCom.GetWord("¬Lista de actividades", Nothing) & " (" & pLista.Sel.Count.ToString & ")"
             Else
@@ -195,24 +195,25 @@ Public Class WFListaActividades
     End Sub
 
     ''' <summary>
-    ''' Clicking a column's header sorts by it (again: the other way round).
+    ''' Clicking a column's header sorts by it (again: the other way round); here and in
+    ''' WFPrimerVistazoForm.
     ''' </summary>
-    Private Sub PrepararOrdenacion()
-        If pContenedor.Controls.Count = 0 OrElse Not TypeOf pContenedor.Controls(0) Is Table Then Exit Sub
-        Dim Tabla As Table = CType(pContenedor.Controls(0), Table)
-        If Tabla.Rows.Count = 0 OrElse pLista.Columnas.Count = 0 Then Exit Sub
+    Friend Shared Sub PrepararOrdenacion(ByVal aContenedor As Control, ByVal aLista As cTablaListaActividades)
+        If aContenedor.Controls.Count = 0 OrElse Not TypeOf aContenedor.Controls(0) Is Table Then Exit Sub
+        Dim Tabla As Table = CType(aContenedor.Controls(0), Table)
+        If Tabla.Rows.Count = 0 OrElse aLista.Columnas.Count = 0 Then Exit Sub
         Dim Cabecera As TableRow = Tabla.Rows(0)
-        Dim Primera As Integer = Cabecera.Cells.Count - pLista.Columnas.Count
+        Dim Primera As Integer = Cabecera.Cells.Count - aLista.Columnas.Count
         If Primera < 0 Then Exit Sub
-        For i As Integer = 1 To pLista.Columnas.Count
-            Dim Columna As cColumnaListaActividades = CType(pLista.Columnas(i), cColumnaListaActividades)
+        For i As Integer = 1 To aLista.Columnas.Count
+            Dim Columna As cColumnaListaActividades = CType(aLista.Columnas(i), cColumnaListaActividades)
             Dim Celda As TableCell = Cabecera.Cells(Primera + i - 1)
             If Celda.Attributes("onclick") = String.Empty Then
                 Celda.Attributes("onclick") = "OrdenarListaActividades(" & HttpUtility.JavaScriptStringEncode(Columna.Clave, True) & ");"
                 Celda.Style("cursor") = "pointer"
             End If
-            If String.Equals(Columna.Clave, pLista.UltimoOrden, StringComparison.OrdinalIgnoreCase) Then
-                Celda.CssClass &= If(pLista.UltimoAsc, " PWOrdenAsc ", " PWOrdenDesc ")
+            If String.Equals(Columna.Clave, aLista.UltimoOrden, StringComparison.OrdinalIgnoreCase) Then
+                Celda.CssClass &= If(aLista.UltimoAsc, " PWOrdenAsc ", " PWOrdenDesc ")
             End If
         Next
     End Sub

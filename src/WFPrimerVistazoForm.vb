@@ -216,7 +216,7 @@ Public Class WFPrimerVistazoForm
             pContenedorLista.Controls.Clear()
             If pLista IsNot Nothing AndAlso ActualizarLista(False) Then
                 pLista.InsertarTabla(pContenedorLista, False, False)
-                PrepararOrdenacion()
+                WFListaActividades.PrepararOrdenacion(pContenedorLista, pLista)
                 ConstruirPaginador()
                 pTitulo.InnerText &= " (" & pLista.Sel.Count.ToString(CultureInfo.InvariantCulture) & ")"
             End If
@@ -226,29 +226,6 @@ Public Class WFPrimerVistazoForm
         End Try
         Session(pAux.vSesionName) = pAux
         Session(ClaveSesionLista) = pLista
-    End Sub
-
-    ''' <summary>
-    ''' Clicking a column's header sorts by it (again: the other way round).
-    ''' </summary>
-    Private Sub PrepararOrdenacion()
-        If pContenedorLista.Controls.Count = 0 OrElse Not TypeOf pContenedorLista.Controls(0) Is Table Then Exit Sub
-        Dim Tabla As Table = CType(pContenedorLista.Controls(0), Table)
-        If Tabla.Rows.Count = 0 OrElse pLista.Columnas.Count = 0 Then Exit Sub
-        Dim Cabecera As TableRow = Tabla.Rows(0)
-        Dim Primera As Integer = Cabecera.Cells.Count - pLista.Columnas.Count
-        If Primera < 0 Then Exit Sub
-        For i As Integer = 1 To pLista.Columnas.Count
-            Dim Columna As cColumnaListaActividades = CType(pLista.Columnas(i), cColumnaListaActividades)
-            Dim Celda As TableCell = Cabecera.Cells(Primera + i - 1)
-            If Celda.Attributes("onclick") = String.Empty Then
-                Celda.Attributes("onclick") = "OrdenarListaActividades(" & HttpUtility.JavaScriptStringEncode(Columna.Clave, True) & ");"
-                Celda.Style("cursor") = "pointer"
-            End If
-            If String.Equals(Columna.Clave, pLista.UltimoOrden, StringComparison.OrdinalIgnoreCase) Then
-                Celda.CssClass &= If(pLista.UltimoAsc, " PWOrdenAsc ", " PWOrdenDesc ")
-            End If
-        Next
     End Sub
 
 End Class
