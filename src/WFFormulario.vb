@@ -75,6 +75,14 @@ Public Class WFFormulario
         ConstruirFormulario()
     End Sub
 
+    ''' <summary>
+    ''' The page's writer, with no indentation: Mono's writer indents the text of a textarea
+    ''' (a multiline field) with tabs, which the browser posts back as part of its value.
+    ''' </summary>
+    Protected Overrides Function CreateHtmlTextWriter(ByVal aEscritor As IO.TextWriter) As HtmlTextWriter
+        Return New HtmlTextWriter(aEscritor, String.Empty)
+    End Function
+
     Protected Overrides Sub OnUnload(ByVal e As EventArgs)
         If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
         MyBase.OnUnload(e)
