@@ -138,6 +138,12 @@ CREATE INDEX IX_WF_HISTORIALPROCESO_REGLA ON WF_HISTORIALPROCESO_REGLA (IDHISTOR
 
 -- Plain data ---------------------------------------------------------------------------------
 
+-- The buttons marked ASINCRONO run their OnClick without a postback (EjecutarCalculoAsincrono*);
+-- the actions they can't answer with script go through the form's hidden button.
+INSERT INTO SYS_OPCION (CLAVE, HABILITADO, VALOR, DESCRIPCION) VALUES
+    ('CONFIG_FORM_BOTONES_ASINCRONOS', true, NULL, 'Buttons of forms marked asynchronous run their OnClick without a postback')
+ON CONFLICT (CLAVE) DO NOTHING;
+
 -- A macro: a new purchase request (the sample process of 040_process.sql, agenda type 5).
 INSERT INTO MACRO (NOMBRE, TIPO, WF_PROCESO) VALUES ('Nueva solicitud de compra', 5, '1');
 
@@ -203,6 +209,29 @@ INSERT INTO WF_CATALOGCAMPO (IDFORMULARIO, IDBLOQUE, NOMBRE, TITULO, COLUMNNAME,
 SELECT F.ID, B.ID, 'web', 'Web', 'web', 25, 5, 40, 380, 320, 0
 FROM WF_CATALOGFORMULARIO F JOIN WF_CATALOGFORMULARIOBLOQUE B ON B.IDFORMULARIO = F.ID AND B.ORDEN = 1
 WHERE F.NOMBRE = 'ej_ficha.calculos';
+
+-- A field worked out in JScript (kept in no column): the VAT of importe, calculated again
+-- whenever importe is (so a change of unidades or precio reaches it through importe's own
+-- calculation).
+INSERT INTO WF_CATALOGCAMPO (IDFORMULARIO, IDBLOQUE, NOMBRE, TITULO, COLUMNNAME, IDTIPODATOS, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, CALCULO, CALCULO_ASINCRONO)
+SELECT F.ID, B.ID, 'iva', 'IVA (21%)', NULL, 26, 6, 90, 560, 120, 0,
+       '/*[type=jscript]*/ ({resultado: Math.round(Number($F.getValue(''importe'')) * 21) / 100, escritura: 0})', true
+FROM WF_CATALOGFORMULARIO F JOIN WF_CATALOGFORMULARIOBLOQUE B ON B.IDFORMULARIO = F.ID AND B.ORDEN = 1
+WHERE F.NOMBRE = 'ej_ficha.calculos';
+
+-- Tab "Condiciones" also lists the record's lines with a box to pick each one (property
+-- modoseleccion 4: several rows, each with its box); a pick is kept at once, without saving the
+-- form (ajxtool.SeleccionaEnBD), in the lines' column SELECCIONADA (property columnaseleccion).
+ALTER TABLE EJ_FICHALINEA ADD COLUMN SELECCIONADA boolean NOT NULL DEFAULT false;
+INSERT INTO WF_CATALOGCAMPO (IDFORMULARIO, IDBLOQUE, NOMBRE, TITULO, COLUMNNAME, IDTIPODATOS, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, FORMULARIO, CAMPOPADREID)
+SELECT F.ID, B.ID, 'lineassel', 'Líneas a pedir', NULL, 20, 2, 90, 20, 700, 160, 'ej_fichalinea.linea', 'idficha'
+FROM WF_CATALOGFORMULARIO F JOIN WF_CATALOGFORMULARIOBLOQUE B ON B.IDFORMULARIO = F.ID AND B.ORDEN = 2
+WHERE F.NOMBRE = 'ej_ficha.calculos';
+INSERT INTO WF_CATALOGPROPIEDAD (TIPOCOMPONENTE, IDCOMPONENTE, IDFORMULARIO, NOMBRE, VALOR)
+SELECT 'C', C.ID, C.IDFORMULARIO, P.NOMBRE, P.VALOR
+FROM WF_CATALOGCAMPO C JOIN WF_CATALOGFORMULARIO F ON F.ID = C.IDFORMULARIO
+CROSS JOIN (VALUES ('modoseleccion', '4'), ('columnaseleccion', 'seleccionada')) AS P (NOMBRE, VALOR)
+WHERE F.NOMBRE = 'ej_ficha.calculos' AND C.NOMBRE = 'lineassel';
 
 -- A button that runs another: ExecButton(element, record) runs ED_GUARDAR's OnClick.
 INSERT INTO WF_CATALOGELEMENTODISENO (IDFORMULARIO, IDBLOQUE, TIPO, NOMBRE, TITULO, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, CALCULO_ONCLICK)

@@ -318,7 +318,7 @@ Partial Public Class ajxtool
 	Protected ReadOnly Property BD() As _Comunes.cbasedatos
 		Get
 			If (cCom Is Nothing) Then Return Nothing
-			Return pAux.pb_Com.BaseDatos
+			Return cCom.BaseDatos
 		End Get
 	End Property
 

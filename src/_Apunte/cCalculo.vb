@@ -242,10 +242,8 @@ Namespace _Apunte
 
 
         ''' <summary>
-        ''' Runs the JScript of a calculation. The language is not part of .NET here: the
-        ''' calculation is run by the JavaScript interpreter Jint when the program is deployed with
-        ''' it (bin/Jint.dll, found at run time); without it a JScript calculation fails with a
-        ''' message that says so. The script sees the form's fields through $F.getValue('Campo');
+        ''' Runs the JScript of a calculation with the JavaScript interpreter Jint (the package the
+        ''' program references). The script sees the form's fields through $F.getValue('Campo');
         ''' its last value is the result: an object gives one row with a column per property, an
         ''' array of objects one row per item, any other value one row with the column RESULTADO.
         ''' </summary>
@@ -273,39 +271,9 @@ Namespace _Apunte
             End Class
 
             Public Shared Function Ejecutar(ByVal aScript As String, ByVal aFormulario As cCatalogFormulario, ByVal aAdicionales As Dictionary(Of String, String)) As DataTable
-                Dim tipoMotor As Type = TipoDelMotor()
-                If tipoMotor Is Nothing Then Throw New NotSupportedException("¬No hay motor JScript (Jint) instalado para ejecutar el cálculo")
-                Dim motor As Object = Activator.CreateInstance(tipoMotor)
-                motor.SetValue("$F", CObj(New cValoresFormulario(aFormulario, aAdicionales)))
-                Dim valor As Object
-                If tipoMotor.GetMethod("Evaluate", New Type() {GetType(String)}) IsNot Nothing Then
-                    valor = motor.Evaluate(aScript).ToObject()
-                Else
-                    valor = motor.Execute(aScript).GetCompletionValue().ToObject()
-                End If
-                Return ATabla(valor)
-            End Function
-
-            ''' <summary>
-            ''' Jint's engine: by its assembly name, else from the program's folder (the package
-            ''' ships the file as jint.dll, which a case-sensitive file system does not find by
-            ''' name). Nothing when it is not there.
-            ''' </summary>
-            Private Shared Function TipoDelMotor() As Type
-                Dim t As Type = Type.GetType("Jint.Engine, Jint", False)
-                If t IsNot Nothing Then Return t
-                Dim dominio As AppDomain = AppDomain.CurrentDomain
-                Dim carpetas As New List(Of String) From {dominio.BaseDirectory}
-                If Not String.IsNullOrEmpty(dominio.RelativeSearchPath) Then carpetas.Insert(0, IO.Path.Combine(dominio.BaseDirectory, dominio.RelativeSearchPath))
-                For Each carpeta As String In carpetas
-                    If Not IO.Directory.Exists(carpeta) Then Continue For
-                    For Each fichero As String In IO.Directory.GetFiles(carpeta, "*.dll")
-                        If String.Equals(IO.Path.GetFileName(fichero), "Jint.dll", StringComparison.OrdinalIgnoreCase) Then
-                            Return Reflection.Assembly.LoadFrom(fichero).GetType("Jint.Engine", False)
-                        End If
-                    Next
-                Next
-                Return Nothing
+                Dim motor As New Jint.Engine()
+                motor.SetValue("$F", New cValoresFormulario(aFormulario, aAdicionales))
+                Return ATabla(motor.Execute(aScript).GetCompletionValue().ToObject())
             End Function
 
             ''' <summary>

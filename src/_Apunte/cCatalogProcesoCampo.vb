@@ -684,13 +684,15 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' Whether text aTexto uses this field's value ([@PGS!name] or the column's name).
+        ''' Whether text aTexto uses this field's value ([@PGS!name] or the column's name; in
+        ''' JScript also $F.getValue('name')).
         ''' </summary>
         Friend Function EsLeidoPor(ByVal aTexto As String) As Boolean
             If cUtilCadena.IsNull(aTexto) Then Return False
             Dim T As String = aTexto.ToLowerInvariant
             Return T.Contains((cUtilSustituirVariables.MARCA_CAMPO & pNombre & "]").ToLowerInvariant) _
-                OrElse (pColumnName <> pNombre AndAlso T.Contains((cUtilSustituirVariables.MARCA_CAMPO & pColumnName & "]").ToLowerInvariant))
+                OrElse (pColumnName <> pNombre AndAlso T.Contains((cUtilSustituirVariables.MARCA_CAMPO & pColumnName & "]").ToLowerInvariant)) _
+                OrElse T.Contains(("$f.getvalue('" & pNombre & "')").ToLowerInvariant) OrElse T.Contains(("$f.getvalue(""" & pNombre & """)").ToLowerInvariant)
         End Function
 
         ''' <summary>

@@ -185,7 +185,23 @@ Namespace _Apunte
                 Return Nothing
             End Try
             If dato Is Nothing Then Return Nothing
+            If TypeOf dato.ObjValor Is String Then Return ValorComoTexto(NumeroDelTexto(aFormulario, dato.MiCampo, CStr(dato.ObjValor)))
             Return ValorComoTexto(dato.ObjValor)
+        End Function
+
+        ''' <summary>
+        ''' The value of a number field as the page sends it (text in the user's culture, with its
+        ''' group separators, or with a decimal point), as a number; any other text as it is.
+        ''' </summary>
+        Private Shared Function NumeroDelTexto(ByVal aFormulario As cCatalogFormulario, ByVal aCampo As cCatalogProcesoCampo, ByVal aTexto As String) As Object
+            If aCampo Is Nothing OrElse TypeOf aCampo Is cCatalogProcesoCampo_Combo OrElse aCampo.Tipo(False) Is Nothing Then Return aTexto
+            Dim tipo As eTipoCampoformulario = aCampo.Tipo(False).TipoCampo
+            If tipo <> eTipoCampoformulario.Num_Entero AndAlso tipo <> eTipoCampoformulario.Num_Decimal AndAlso tipo <> eTipoCampoformulario.Moneda Then Return aTexto
+            Dim cultura As Globalization.CultureInfo = aFormulario.MiCom.Cultura
+            Dim n As Decimal
+            If tipo <> eTipoCampoformulario.Num_Entero AndAlso aTexto.Contains(".") AndAlso Not aTexto.Contains(",") Then cultura = Globalization.CultureInfo.InvariantCulture
+            If Decimal.TryParse(aTexto.Trim, Globalization.NumberStyles.Number, cultura, n) Then Return n
+            Return aTexto
         End Function
 
         ''' <summary>
