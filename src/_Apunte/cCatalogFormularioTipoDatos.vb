@@ -199,11 +199,17 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' The SQL that gives a child combo's options for a parent value ([@PGSCte!VALORPADRE]).
+        ''' The SQL that gives a child combo's options for a parent value ([@PGSCte!VALORPADRE]):
+        ''' the type's own (sqlinithijo), else, for a child whose options are kept in the catalog,
+        ''' the options that name that parent option.
         ''' </summary>
         Public ReadOnly Property SqlInitHijo As String
             Get
-                Return cCatalogComponentePlan.Texto(pFila, "sqlinithijo")
+                Dim SQL As String = cCatalogComponentePlan.Texto(pFila, "sqlinithijo")
+                If cUtilCadena.IsNull(SQL) AndAlso Not cUtilCadena.IsNull(IdTipoDatosPadre) AndAlso cUtilCadena.IsNull(cCatalogComponentePlan.Texto(pFila, "sqlitems")) Then
+                    SQL = "SELECT clave, nombre, clavepadre, idicon FROM wf_catalogtipodatositem WHERE idtipodatos = " & CInt(pId).ToString & " AND clavepadre = '[@PGSCte!VALORPADRE]' ORDER BY orden, nombre"
+                End If
+                Return SQL
             End Get
         End Property
 

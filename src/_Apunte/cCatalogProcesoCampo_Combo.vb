@@ -112,12 +112,19 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' The options the combo lists (a new collection the caller may change).
+        ''' The options the combo lists (a new collection the caller may change). A dependent
+        ''' combo lists those under the parent option of its value (with no value, those under its
+        ''' parent field's value; with neither, all).
         ''' </summary>
         Public Function GetItems(ByVal aRefrescar As Boolean) As Collection
             Dim T As cCatalogFormularioTipoDatos = Tipo(False)
             If T Is Nothing Then Return New Collection
-            Return T.ComboItems(aRefrescar)
+            Dim Todos As Collection = T.ComboItems(aRefrescar)
+            If CampoPadre Is Nothing OrElse pDatoProceso Is Nothing Then Return Todos
+            If Not cUtilCadena.IsNull(pDatoProceso.ObjValor) Then Return T.ObtenerComboItemsXValor(pDatoProceso.ObjValor.ToString)
+            Dim DatoPadre As cDatoProceso = CampoPadre.MiDatoProceso
+            If DatoPadre IsNot Nothing AndAlso Not cUtilCadena.IsNull(DatoPadre.ObjValor) Then Return T.ObtenerComboItemsXValorPadre(DatoPadre.ObjValor.ToString, pFormulario)
+            Return Todos
         End Function
 
         ''' <summary>
