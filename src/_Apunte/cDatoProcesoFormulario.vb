@@ -218,19 +218,26 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' The query that reads the selection of row aIdRegistro (every row of the parent when
-        ''' it is empty); with aMultiple the other selected rows stay selected.
+        ''' The statement that selects row aIdRegistro or not ([@PGSCte!VALOR], true or false)
+        ''' in the selection column of the rows (property columnaseleccion of the field), which
+        ''' ajxtool.SeleccionaEnBD runs: with aMultiple only that row changes; otherwise (one row
+        ''' selected at most) the other rows of the parent are unselected, and with no row all are.
         ''' </summary>
         Public Function SQLSeleccion2(ByVal aIdRegistro As String, ByVal aMultiple As Boolean) As String
             Dim F As cCatalogFormulario = DatoFormularioParaColumnas
-            If F Is Nothing Then Return String.Empty
-            Dim SQL As String = "SELECT " & NombreIdColumn & " FROM " & F.TablaDatos
-            Dim Padre As String = If(CampoForm Is Nothing, String.Empty, CampoForm.NombreCampoPadreId)
+            If F Is Nothing OrElse CampoForm Is Nothing Then Return String.Empty
+            Dim Columna As String = CampoForm.PropiedadesAvanzadas.ItemValueSTR("columnaseleccion", String.Empty)
+            If cUtilCadena.IsNull(Columna) Then Return String.Empty
+            Dim Fila As String = "CAST(" & NombreIdColumn & " AS text) = '" & If(aIdRegistro, String.Empty).Replace("'", "''") & "'"
+            Dim Valor As String = cUtilSustituirVariables.MARCA_CONSTANTE & "VALOR]"
+            If Not aMultiple Then Valor = If(cUtilCadena.IsNull(aIdRegistro), "false", "(" & Fila & " AND " & Valor & ")")
             Dim Condiciones As New List(Of String)
-            If Not cUtilCadena.IsNull(Padre) Then Condiciones.Add(Padre & " = '" & IdRegistroDatos.Replace("'", "''") & "'")
-            If Not cUtilCadena.IsNull(aIdRegistro) Then Condiciones.Add(NombreIdColumn & " = '" & aIdRegistro.Replace("'", "''") & "'")
+            Dim Padre As String = CampoForm.NombreCampoPadreId
+            If Not cUtilCadena.IsNull(Padre) Then Condiciones.Add("CAST(" & Padre & " AS text) = '" & IdRegistroDatos.Replace("'", "''") & "'")
+            If aMultiple Then Condiciones.Add(Fila)
+            Dim SQL As String = "UPDATE " & F.TablaDatos & " SET " & Columna & " = " & Valor
             If Condiciones.Count > 0 Then SQL &= " WHERE " & String.Join(" AND ", Condiciones)
-            Return SQL & If(aMultiple, " /*MULTIPLE*/", String.Empty)
+            Return SQL
         End Function
 
     End Class
