@@ -1429,6 +1429,8 @@ Namespace _Apunte
                 For Each C As cCatalogProcesoCampo In pCampos
                     If Not SeGuardaEnColumna(C) OrElse Not pDatos.Contains(C.Nombre) Then Continue For
                     If Not EsNuevo AndAlso Not aGrabarSiempre AndAlso Not CampoHaCambiado(C) Then Continue For
+                    ' A new record takes its table's default where a field has no value.
+                    If EsNuevo AndAlso cUtilCadena.IsNull(CType(pDatos(C.Nombre), cDatoProceso).ObjValor) Then Continue For
                     If Columnas.Contains(C.ColumnName.ToLowerInvariant) Then Continue For
                     Try
                         Valores.Add(Dato2ValorBD(CType(pDatos(C.Nombre), cDatoProceso).ObjValor, TiposDeColumna(C.ColumnName)))
