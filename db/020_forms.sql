@@ -266,7 +266,8 @@ INSERT INTO WF_CATALOGTIPODATOS (ID, NOMBRE, TIPOCAMPO, CATALOGTIPOCONTROL, IDTI
     (106, 'Categoría',       12, NULL,   NULL, 100, false),
     (107, 'Tamaño',          11, NULL,   NULL, 100, false),
     (108, 'CIF/NIF',         1,  'CIFNIF', NULL, 15, false),
-    (109, 'Texto con sugerencias', 1, 'AUTOCOMPLETE', NULL, 100, false);
+    (109, 'Texto con sugerencias', 1, 'AUTOCOMPLETE', NULL, 100, false),
+    (110, 'Empleado',        1,  'EMPLEADOAUTOCOMPLETE', NULL, 20, false);
 SELECT setval('wf_catalogtipodatos_id_seq', 1000, false);
 
 INSERT INTO WF_CATALOGTIPODATOSITEM (IDTIPODATOS, CLAVE, NOMBRE, ORDEN, CLAVEPADRE) VALUES
@@ -339,7 +340,8 @@ CREATE TABLE EJ_FICHA (
     CONTRATO      varchar(255),
     DOCUMENTO     varchar(255),
     CONSULTA      text,
-    MAPA          integer
+    MAPA          integer,
+    RESPONSABLE   varchar(20)
 );
 
 CREATE TABLE EJ_FICHALINEA (
@@ -405,6 +407,7 @@ INSERT INTO WF_CATALOGCAMPO (IDFORMULARIO, IDBLOQUE, NOMBRE, TITULO, COLUMNNAME,
     (1, 3, 'municipio',    'Municipio',              'municipio',    105, 4,  90, 380, 240, 0,   false, NULL, 'provincia', NULL, NULL),
     (1, 3, 'categoria',    'Categoría',              'categoria',    106, 5, 140,  20, 200, 24,  false, NULL, NULL, NULL, NULL),
     (1, 3, 'tamano',       'Tamaño',                 'tamano',       107, 6, 140, 380, 200, 0,   false, NULL, NULL, NULL, NULL),
+    (1, 3, 'responsable',  'Responsable',            'responsable',  110, 7, 190,  20, 240, 0,   false, 'Empleado que lleva la ficha', NULL, NULL, NULL),
     -- Documentos
     (1, 4, 'notas',        'Notas',                  'notas',        16,  1,  40,  20, 700, 120, false, NULL, NULL, NULL, NULL),
     (1, 4, 'foto',         'Foto',                   'foto',         17,  2, 200,  20, 200, 120, false, NULL, NULL, NULL, NULL),
