@@ -79,6 +79,14 @@ Public Class WFProceso
         End If
     End Sub
 
+    ''' <summary>
+    ''' The page's writer, with no indentation (see WFFormulario): the phase form's multiline
+    ''' fields would come back with Mono's tabs before their text.
+    ''' </summary>
+    Protected Overrides Function CreateHtmlTextWriter(ByVal aEscritor As IO.TextWriter) As HtmlTextWriter
+        Return New HtmlTextWriter(aEscritor, String.Empty)
+    End Function
+
     Protected Overrides Sub OnUnload(ByVal e As EventArgs)
         If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
         MyBase.OnUnload(e)
