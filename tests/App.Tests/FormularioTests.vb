@@ -46,6 +46,25 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
+    Public Sub J14_an_image_field_shows_the_picture_stored_for_the_record()
+        Dim id As String = NuevaFicha("Ficha J14 imagen")
+        Dim png As Byte() = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC")
+        Try
+            Bd.Ejecutar("UPDATE ej_ficha SET foto = 'punto.png' WHERE id = @p0", CInt(id))
+            Bd.Ejecutar("INSERT INTO wf_archivocampo (tabla, columna, idregistro, nombre, tamano, contenido) VALUES ('ej_ficha', 'foto', @p0, 'punto.png', @p1, @p2)", id, png.Length, png)
+            Dim html As String = [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=" & id, Sesion())
+            Dim src As String = Regex.Match(html, "<img id=""CTRLIMAGEN_ej_ficha_ficha__foto""[^>]* src=""\./([^""?]+)").Groups(1).Value
+            Assert.StartsWith("TmpFiles/", src)
+            Using cliente As New WebClient()
+                Assert.Equal(png, cliente.DownloadData(Host & "/" & src))
+            End Using
+        Finally
+            Bd.Ejecutar("DELETE FROM wf_archivocampo WHERE tabla = 'ej_ficha' AND columna = 'foto' AND idregistro = @p0", id)
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J14_a_new_record_is_inserted_by_the_page_without_an_id()
         Dim c As CookieContainer = Sesion()
         Dim ruta As String = "/WFFormulario.aspx?form=" & FICHA
@@ -438,14 +457,8 @@ Public Class FormularioTests
     ''' </summary>
     Private Shared Function Bd() As _Comunes.cbasedatos
         If pBd Is Nothing Then
-            Dim ajustes As New Specialized.NameValueCollection
-            Dim config As New Xml.XmlDocument()
-            config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
-            For Each ajuste As Xml.XmlElement In config.SelectNodes("/configuration/appSettings/add")
-                ajustes(ajuste.GetAttribute("key")) = ajuste.GetAttribute("value")
-            Next
             Dim mensaje As String = String.Empty
-            Dim info As _Apunte.cCadenaConexInfo = _UtilPactiv.cUtilPactiv.ConexionInicialALaBaseDeDatos_plusInfo(ajustes, "", "", False, mensaje)
+            Dim info As _Apunte.cCadenaConexInfo = _UtilPactiv.cUtilPactiv.ConexionInicialALaBaseDeDatos_plusInfo(Ajustes(), "", "", False, mensaje)
             Assert.True(mensaje = String.Empty, mensaje)
             pBd = _Comunes.cbasedatos.GetApropiateBDObject(New _Comunes.cConexionString(info.cadenaconex, info.estilo, info.tipoConex, info.tipoBD_))
         End If
