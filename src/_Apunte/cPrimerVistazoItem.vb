@@ -20,7 +20,6 @@ Namespace _Apunte
         Protected pNombre As String = String.Empty
         Protected pIdIcono As String = String.Empty
         Protected pInferiores As New Collection
-        Protected pSuperior As cPrimerVistazoItem
 
         Public Sub New(ByVal aCom As cComunArea)
             MyBase.New(aCom)
@@ -86,17 +85,7 @@ Namespace _Apunte
             End Get
         End Property
 
-        ''' <summary>
-        ''' The folder or attribute it hangs from; Nothing at the top of the first glance.
-        ''' </summary>
-        Public ReadOnly Property Superior As cPrimerVistazoItem
-            Get
-                Return pSuperior
-            End Get
-        End Property
-
         Friend Sub AniadirInferior(ByVal aItem As cPrimerVistazoItem)
-            aItem.pSuperior = Me
             pInferiores.Add(aItem, aItem.Key)
         End Sub
 

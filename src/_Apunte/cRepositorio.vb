@@ -45,12 +45,10 @@ Namespace _Apunte
         Private pDescripcion As String = String.Empty
         Private pTipo As eTipo = eTipo.ESTRUCTURA
         Private pIdPadre As String = String.Empty
-        Private pOrden As Integer
         Private pOrdenGrupo As Integer
         Private pModo As eModoPresentacionHijos = eModoPresentacionHijos.Desplegable
         Private pIdIcono As String = String.Empty
         Private pNivel2Expand As Integer = 1
-        Private pDesarrollo As Boolean
         Private pCargado As Boolean
         Private ReadOnly pHijos As New List(Of cRepositorio)
         Private pElementos As cRepositorioElemento.cListaElementos
@@ -76,12 +74,10 @@ Namespace _Apunte
             pDescripcion = Convert.ToString(R("DESCRIPCION"))
             If Not [Enum].TryParse(Convert.ToString(R("TIPO")).Trim(), True, pTipo) Then pTipo = eTipo.ESTRUCTURA
             pIdPadre = Convert.ToString(R("IDPADRE")).Trim()
-            pOrden = CInt(R("ORDEN"))
             pOrdenGrupo = CInt(R("ORDENGRUPO"))
             pModo = CType(CInt(R("MODOPRESENTACIONHIJOS")), eModoPresentacionHijos)
             pIdIcono = Convert.ToString(R("ICONO")).Trim()
             pNivel2Expand = CInt(R("NIVEL2EXPAND"))
-            pDesarrollo = CBool(R("DESARROLLO"))
             pCargado = True
         End Sub
 
@@ -179,12 +175,6 @@ Namespace _Apunte
         Public ReadOnly Property Nivel2Expand As Integer
             Get
                 Return pNivel2Expand
-            End Get
-        End Property
-
-        Public ReadOnly Property Desarrollo As Boolean
-            Get
-                Return pDesarrollo
             End Get
         End Property
 

@@ -48,13 +48,11 @@ Namespace _Apunte
         Private ReadOnly pIdIcono As String
         Private ReadOnly pSqlNodos As String
         Private ReadOnly pNivel As Integer
-        Private ReadOnly pPadre As cRepositorioElemento
         Private ReadOnly pHijos As New cListaElementos
 
         Private Sub New(ByVal aRepositorio As cRepositorio, ByVal aPadre As cRepositorioElemento, ByVal R As DataRow)
             MyBase.New(aRepositorio.MiCom)
             pRepositorio = aRepositorio
-            pPadre = aPadre
             pNivel = If(aPadre Is Nothing, 0, aPadre.NivelDeRepositorio + 1)
             pId = Convert.ToString(R("ID"), CultureInfo.InvariantCulture)
             pNombre = Convert.ToString(R("NOMBRE"))
@@ -101,12 +99,6 @@ Namespace _Apunte
             End Get
         End Property
 
-        Public ReadOnly Property SqlNodos As String
-            Get
-                Return pSqlNodos
-            End Get
-        End Property
-
         Public ReadOnly Property NivelDeRepositorio As Integer
             Get
                 Return pNivel
@@ -116,15 +108,6 @@ Namespace _Apunte
         Public ReadOnly Property MiRepositorio As cRepositorio
             Get
                 Return pRepositorio
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' The element it hangs from; Nothing at the top.
-        ''' </summary>
-        Public ReadOnly Property ElementoPadre As cRepositorioElemento
-            Get
-                Return pPadre
             End Get
         End Property
 

@@ -53,16 +53,6 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' The characters of a line of the tree's texts (CONFIG_REPOSITORIO_ARBOL_MAXCHAR_LINEA,
-        ''' 100 when not set).
-        ''' </summary>
-        Public ReadOnly Property MaxCaracteresLinea As Integer
-            Get
-                Return pMaxCaracteresLinea
-            End Get
-        End Property
-
-        ''' <summary>
         ''' Reads the first glance again and builds its tree: a node per folder (a folder with
         ''' nothing inside is not drawn) and per attribute, with the number of its activities where
         ''' the attribute asks for it. An attribute with groupings starts collapsed, its groupings
