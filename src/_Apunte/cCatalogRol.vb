@@ -57,7 +57,7 @@ Namespace _Apunte
                     pContratosRol = New List(Of cContratoRolInfo)
                     If pId <> String.Empty Then
                         For Each R As DataRow In MiCom.BaseDatos.Tabla("SELECT IDCONTRATO FROM SYS_ROL_CONTRATO WHERE IDROL = @p0 ORDER BY IDCONTRATO", CInt(pId)).Rows
-                            pContratosRol.Add(New cContratoRolInfo(pId, Convert.ToString(R("IDCONTRATO"))))
+                            pContratosRol.Add(New cContratoRolInfo(Convert.ToString(R("IDCONTRATO"))))
                         Next
                     End If
                 End If

@@ -5,19 +5,11 @@ Namespace _Apunte
     ''' </summary>
     Public Class cContratoRolInfo
 
-        Private ReadOnly pIdRol As String
         Private ReadOnly pIdContrato As String
 
-        Public Sub New(ByVal aIdRol As String, ByVal aIdContrato As String)
-            pIdRol = aIdRol
+        Public Sub New(ByVal aIdContrato As String)
             pIdContrato = aIdContrato
         End Sub
-
-        Public ReadOnly Property IdRol As String
-            Get
-                Return pIdRol
-            End Get
-        End Property
 
         Public ReadOnly Property IdContrato As String
             Get

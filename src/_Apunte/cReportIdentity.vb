@@ -21,15 +21,6 @@ Namespace _Apunte
         End Sub
 
         ''' <summary>
-        ''' The contract the identity stands for (once IdentidadValida has accepted it).
-        ''' </summary>
-        Public ReadOnly Property IdContrato As Integer
-            Get
-                Return pIdContrato
-            End Get
-        End Property
-
-        ''' <summary>
         ''' True when the identity is a token that exists, is enabled and has not expired; the
         ''' common area then takes that contract's data.
         ''' </summary>
