@@ -79,12 +79,6 @@ Namespace _Utlxls
             End Get
         End Property
 
-        Public ReadOnly Property Workbook As XSSFWorkbook
-            Get
-                Return pWorkbook
-            End Get
-        End Property
-
         ''' <summary>
         ''' The sheet the rows are written to.
         ''' </summary>
