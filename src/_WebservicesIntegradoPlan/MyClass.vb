@@ -564,13 +564,7 @@ Namespace _WebservicesIntegradoPlan
                 & "FROM cadena c INNER JOIN AGENDA a ON a.IDAGENDA = c.IDAGENDA LEFT JOIN CATALOGAGENDA ca ON ca.TIPO = a.TIPO " _
                 & "ORDER BY c.NIVEL, a.FECHA, a.IDAGENDA", aIdAgenda)
             If T.Rows.Count = 0 Then Return pResultado("-1", Com.GetWord("¬No existe la actividad") & " (" & aIdAgenda & ")")
-            pEditable(T)
-            T.Columns.Add("nbestado")
-            For Each R As DataRow In T.Rows
-                R("nbactividad") = Com.GetWord(Convert.ToString(R("nbactividad")))
-                R("nbestado") = Com.GetWord(_Apunte.cAgenda.strXEstadoActividad(CType(CInt(R("estado")), _Apunte.eEstadoActividad)))
-            Next
-            Return pDataSet(T)
+            Return pDataSet(pActividades(Com, T))
         End Function
 
         ''' <summary>
@@ -1232,7 +1226,8 @@ Namespace _WebservicesIntegradoPlan
         End Function
 
         ''' <summary>
-        ''' The list rows with the kind and the state in the user's words (nbactividad, nbestado).
+        ''' The rows of a list or of the phases, with the kind and the state in the user's words
+        ''' (nbactividad, nbestado).
         ''' </summary>
         Private Shared Function pActividades(ByVal Com As _Apunte.cComunArea, ByVal T As DataTable) As DataTable
             pEditable(T)
