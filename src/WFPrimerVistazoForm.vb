@@ -144,7 +144,7 @@ Public Class WFPrimerVistazoForm
         If pCom Is Nothing Then Exit Sub
         If Not IsPostBack Then cUtilcomportamientoAlCerrarAgenda.COMPORTAMIENTO_ALCERRAR_ANTERIOR_RegistrarPaginaenHistorico(pCom, Me)
         ' The pager's buttons must exist, as the user saw them, before their click is raised.
-        If pLista IsNot Nothing AndAlso ActualizarLista(False) Then ConstruirPaginador()
+        If pLista IsNot Nothing AndAlso ActualizarLista() Then ConstruirPaginador()
     End Sub
 
     Protected Overrides Sub NodoSeleccionado_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -181,12 +181,12 @@ Public Class WFPrimerVistazoForm
         End If
     End Sub
 
-    Private Function ActualizarLista(ByVal aParaExcel As Boolean) As Boolean
+    Private Function ActualizarLista() As Boolean
         If Not pLista.ActualizarDatos() Then
             pMensaje.InnerText = pCom.GetWord("¬Error al cargar la lista de actividades", Nothing)
             Return False
         End If
-        pLista.CargarColumnas(aParaExcel)
+        pLista.CargarColumnas(False)
         Return True
     End Function
 
@@ -214,7 +214,7 @@ Public Class WFPrimerVistazoForm
             Dim Nodo As cMemoriaNodo = pAux.FalsoArbol.BuscarNodo(pHdSeleccionado.Value)
             pTitulo.InnerText = If(Nodo Is Nothing, pCom.GetWord("¬Primer vistazo", Nothing), Nodo.TituloCompleto())
             pContenedorLista.Controls.Clear()
-            If pLista IsNot Nothing AndAlso ActualizarLista(False) Then
+            If pLista IsNot Nothing AndAlso ActualizarLista() Then
                 pLista.InsertarTabla(pContenedorLista, False, False)
                 WFListaActividades.PrepararOrdenacion(pContenedorLista, pLista)
                 ConstruirPaginador()
