@@ -8,32 +8,16 @@ Namespace _Comunes
     Public Class cConexionString
 
         Private ReadOnly pCadena As String
-        Private ReadOnly pEstilo As String
         Private ReadOnly pTipoConexion As enumtipoconexion
-        Private ReadOnly pTipoBD As String
 
         Public Sub New(ByVal aCadena As String, ByVal aEstilo As String, ByVal aTipoConex As String, ByVal aTipoBD As String)
             pCadena = If(aCadena, String.Empty)
-            pEstilo = aEstilo
-            pTipoBD = aTipoBD
             If Not [Enum].TryParse(If(aTipoConex, String.Empty), True, pTipoConexion) Then pTipoConexion = enumtipoconexion.SQLServer
         End Sub
 
         Public ReadOnly Property TipoConexion As enumtipoconexion
             Get
                 Return pTipoConexion
-            End Get
-        End Property
-
-        Public ReadOnly Property Estilo As String
-            Get
-                Return pEstilo
-            End Get
-        End Property
-
-        Public ReadOnly Property TipoBD As String
-            Get
-                Return pTipoBD
             End Get
         End Property
 
