@@ -16,15 +16,11 @@ Namespace _Comunes
 
         Private ReadOnly pTablasDesplegadas As New List(Of String)
 
-        Public Sub New()
-            vSesionName = CLAVE_SESION
-        End Sub
-
         ''' <summary>
         ''' The designer of the user of aCom.
         ''' </summary>
         Public Sub New(ByVal aCom As cComunArea)
-            Me.New()
+            vSesionName = CLAVE_SESION
             pb_Com = aCom
         End Sub
 
