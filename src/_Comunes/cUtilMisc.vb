@@ -681,23 +681,19 @@ Namespace _Comunes
         End Function
 
         Public Function EsExplorer7_O_Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 7
+            Return pEsExplorerHasta(aPagina, 7)
         End Function
 
         Public Function EsExplorer8_O__Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 8
+            Return pEsExplorerHasta(aPagina, 8)
         End Function
 
         Public Function EsExplorer9_O__Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 9
+            Return pEsExplorerHasta(aPagina, 9)
         End Function
 
         Public Function EsExplorer10_O__Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 10
+            Return pEsExplorerHasta(aPagina, 10)
         End Function
 
         ''' <summary>
@@ -961,6 +957,14 @@ Namespace _Comunes
             If M.Success Then Return CInt(M.Groups(1).Value)
             If Agente.Contains("Trident/") Then Return 11
             Return 0
+        End Function
+
+        ''' <summary>
+        ''' Internet Explorer of version Maxima or earlier.
+        ''' </summary>
+        Private Function pEsExplorerHasta(ByVal aPagina As Page, ByVal Maxima As Integer) As Boolean
+            Dim Version As Integer = pVersionExplorer(aPagina)
+            Return Version > 0 AndAlso Version <= Maxima
         End Function
 
         ''' <summary>
