@@ -818,8 +818,7 @@ Namespace _Comunes
         ''' A value for a URL parameter, encoded in full.
         ''' </summary>
         Public Function SaniticeParametro(ByVal Valor As String) As String
-            If Valor Is Nothing Then Return String.Empty
-            Return Uri.EscapeDataString(Valor)
+            Return cUtilCadena.Str2URLParam(Valor)
         End Function
 
 #End Region
