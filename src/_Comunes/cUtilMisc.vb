@@ -624,12 +624,7 @@ Namespace _Comunes
         ''' </summary>
         Public Function Control2HTML(ByVal aControl As Control) As String
             If aControl Is Nothing Then Return String.Empty
-            Using Escritor As New IO.StringWriter()
-                Using EscritorHtml As New HtmlTextWriter(Escritor)
-                    aControl.RenderControl(EscritorHtml)
-                End Using
-                Return Escritor.ToString()
-            End Using
+            Return cUtilHTML.RenderControl(aControl)
         End Function
 
         Public Function RenderControl(ByVal aControl As HtmlGenericControl) As String
