@@ -25,8 +25,6 @@ Namespace Microsoft.Reporting.WebForms
     ''' A warning of the rendering; the report server stand-in gives none.
     ''' </summary>
     Public Class Warning
-        Public Property Code As String = String.Empty
-        Public Property Message As String = String.Empty
     End Class
 
     ''' <summary>
@@ -35,12 +33,10 @@ Namespace Microsoft.Reporting.WebForms
     Public Class ReportParameter
         Private ReadOnly pNombre As String
         Private ReadOnly pValores As New Specialized.StringCollection
-        Private ReadOnly pVisible As Boolean
 
         Public Sub New(ByVal name As String, ByVal value As String, ByVal visible As Boolean)
             pNombre = If(name, String.Empty)
             pValores.Add(value)
-            pVisible = visible
         End Sub
 
         Public ReadOnly Property Name As String
@@ -52,12 +48,6 @@ Namespace Microsoft.Reporting.WebForms
         Public ReadOnly Property Values As Specialized.StringCollection
             Get
                 Return pValores
-            End Get
-        End Property
-
-        Public ReadOnly Property Visible As Boolean
-            Get
-                Return pVisible
             End Get
         End Property
     End Class
@@ -87,19 +77,6 @@ Namespace Microsoft.Reporting.WebForms
                 pParametros.Add(P)
             Next
         End Sub
-
-        Public Sub SetParameters(ByVal parameter As ReportParameter)
-            SetParameters(New ReportParameter() {parameter})
-        End Sub
-
-        ''' <summary>
-        ''' The parameters given so far.
-        ''' </summary>
-        Public ReadOnly Property Parametros As IList(Of ReportParameter)
-            Get
-                Return pParametros.AsReadOnly()
-            End Get
-        End Property
 
         ''' <summary>
         ''' The URL access address that renders the report in format aFormato.
