@@ -18,18 +18,14 @@ Namespace Ajax
             Dim m As MethodInfo = t.GetMethod(context.Request("_method"), BindingFlags.Public Or BindingFlags.Static Or BindingFlags.IgnoreCase)
             Dim attr As AjaxMethodAttribute = If(m Is Nothing, Nothing, DirectCast(Attribute.GetCustomAttribute(m, GetType(AjaxMethodAttribute)), AjaxMethodAttribute))
             If attr Is Nothing Then Throw New HttpException(404, "No Ajax method " & context.Request("_method"))
-            Select Case attr.SessionState
-                Case HttpSessionStateRequirement.Read : Return New ReadOnlySessionHandler(m)
-                Case HttpSessionStateRequirement.ReadWrite : Return New SessionHandler(m)
-                Case Else : Return New MethodHandler(m)
-            End Select
+            Return New MethodHandler(m)
         End Function
 
         Public Sub ReleaseHandler(handler As IHttpHandler) Implements IHttpHandlerFactory.ReleaseHandler
         End Sub
 
         Private Class MethodHandler
-            Implements IHttpHandler
+            Implements IHttpHandler, IReadOnlySessionState
 
             Private ReadOnly pMethod As MethodInfo
 
@@ -52,24 +48,6 @@ Namespace Ajax
                 Next
                 context.Response.ContentType = "application/json"
                 context.Response.Write(New JavaScriptSerializer().Serialize(pMethod.Invoke(Nothing, args)))
-            End Sub
-        End Class
-
-        Private Class ReadOnlySessionHandler
-            Inherits MethodHandler
-            Implements IReadOnlySessionState
-
-            Public Sub New(m As MethodInfo)
-                MyBase.New(m)
-            End Sub
-        End Class
-
-        Private Class SessionHandler
-            Inherits MethodHandler
-            Implements IRequiresSessionState
-
-            Public Sub New(m As MethodInfo)
-                MyBase.New(m)
             End Sub
         End Class
     End Class
