@@ -39,9 +39,9 @@ Namespace Stubs.Ldap
         Private ReadOnly pDominio As String
 
         ''' <summary>
-        ''' The directory already serving in this process, or a new one on aPuerto (127.0.0.1).
+        ''' Starts the directory on aPuerto (127.0.0.1), unless it already serves in this process.
         ''' </summary>
-        Public Shared Function Arrancar(ByVal aPuerto As Integer) As cDirectorioLDAP
+        Public Shared Sub Arrancar(ByVal aPuerto As Integer)
             SyncLock pCandado
                 If pServidor Is Nothing Then
                     Dim s As New cDirectorioLDAP(aPuerto, EntradasIncluidas())
@@ -51,14 +51,6 @@ Namespace Stubs.Ldap
                     t.Start()
                     pServidor = s
                 End If
-                Return pServidor
-            End SyncLock
-        End Function
-
-        Public Shared Sub Parar()
-            SyncLock pCandado
-                If pServidor IsNot Nothing Then pServidor.pEscucha.Stop()
-                pServidor = Nothing
             End SyncLock
         End Sub
 
@@ -69,18 +61,6 @@ Namespace Stubs.Ldap
             Dim raiz As cEntrada = aEntradas.Find(Function(e) e.Atributos.ContainsKey("dc"))
             pDominio = If(raiz Is Nothing, String.Empty, raiz.Valor("dc"))
         End Sub
-
-        Public ReadOnly Property Puerto As Integer
-            Get
-                Return CType(pEscucha.LocalEndpoint, IPEndPoint).Port
-            End Get
-        End Property
-
-        Public ReadOnly Property Entradas As List(Of cEntrada)
-            Get
-                Return pEntradas
-            End Get
-        End Property
 
         Private Shared pEntradasIncluidas As List(Of cEntrada)
 
