@@ -57,10 +57,16 @@ Namespace Stubs.Ldap
         Private Sub New(ByVal aPuerto As Integer, ByVal aEntradas As List(Of cEntrada))
             pEscucha = New TcpListener(IPAddress.Loopback, aPuerto)
             pEntradas = aEntradas
-            ' The NetBIOS name of the domain is the first dc= part of the base entry.
-            Dim raiz As cEntrada = aEntradas.Find(Function(e) e.Atributos.ContainsKey("dc"))
-            pDominio = If(raiz Is Nothing, String.Empty, raiz.Valor("dc"))
+            pDominio = Dominio()
         End Sub
+
+        ''' <summary>
+        ''' The NetBIOS name of the domain: the first dc= part of the base entry.
+        ''' </summary>
+        Public Shared Function Dominio() As String
+            Dim raiz As cEntrada = EntradasIncluidas().Find(Function(e) e.Atributos.ContainsKey("dc"))
+            Return If(raiz Is Nothing, String.Empty, raiz.Valor("dc"))
+        End Function
 
         Private Shared pEntradasIncluidas As List(Of cEntrada)
 

@@ -45,10 +45,7 @@ Namespace Stubs.Windows
         End Sub
 
         Private Shared Function DominioDelDirectorio() As String
-            For Each e As Ldap.cDirectorioLDAP.cEntrada In Ldap.cDirectorioLDAP.EntradasIncluidas()
-                If e.Atributos.ContainsKey("dc") Then Return e.Valor("dc").ToUpperInvariant()
-            Next
-            Return String.Empty
+            Return Ldap.cDirectorioLDAP.Dominio().ToUpperInvariant()
         End Function
 
         Public Sub Dispose() Implements IHttpModule.Dispose
