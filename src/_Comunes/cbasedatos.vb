@@ -201,9 +201,13 @@ Namespace _Comunes
         End Function
 
         Public Function Ejecutar(ByVal aSQL As String, ByVal ParamArray aValores() As Object) As Integer
-            Return Registrar(aSQL, CDebugItem.eTipoCodigo.Command, String.Empty,
+            Return EjecutarConTipo(aSQL, CDebugItem.eTipoCodigo.Command, String.Empty, -1, aValores)
+        End Function
+
+        Private Function EjecutarConTipo(ByVal aSQL As String, ByVal aTipo As CDebugItem.eTipoCodigo, ByVal aInfo As String, ByVal aTimeOut As Integer, ByVal aValores() As Object) As Integer
+            Return Registrar(aSQL, aTipo, aInfo,
                 Function()
-                    Using cmd As DbCommand = NuevoComando(aSQL, aValores)
+                    Using cmd As DbCommand = NuevoComando(aSQL, aValores, aTimeOut)
                         Return cmd.ExecuteNonQuery()
                     End Using
                 End Function)
@@ -214,12 +218,7 @@ Namespace _Comunes
         ''' and thrown.
         ''' </summary>
         Public Sub EjecutarComando(ByVal aSQL As String, Optional ByVal aTimeOut As Integer = -1, Optional ByVal aEnTransaccion As Boolean = False, Optional ByVal aTipo As CDebugItem.eTipoCodigo = CDebugItem.eTipoCodigo.Command, Optional ByVal aInfo As String = "")
-            Registrar(aSQL, aTipo, aInfo,
-                Function()
-                    Using cmd As DbCommand = NuevoComando(aSQL, Nothing, aTimeOut)
-                        Return cmd.ExecuteNonQuery()
-                    End Using
-                End Function)
+            EjecutarConTipo(aSQL, aTipo, aInfo, aTimeOut, Nothing)
         End Sub
 
         ''' <summary>
