@@ -624,12 +624,7 @@ Namespace _Comunes
         ''' </summary>
         Public Function Control2HTML(ByVal aControl As Control) As String
             If aControl Is Nothing Then Return String.Empty
-            Using Escritor As New IO.StringWriter()
-                Using EscritorHtml As New HtmlTextWriter(Escritor)
-                    aControl.RenderControl(EscritorHtml)
-                End Using
-                Return Escritor.ToString()
-            End Using
+            Return cUtilHTML.RenderControl(aControl)
         End Function
 
         Public Function RenderControl(ByVal aControl As HtmlGenericControl) As String
@@ -681,23 +676,19 @@ Namespace _Comunes
         End Function
 
         Public Function EsExplorer7_O_Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 7
+            Return pEsExplorerHasta(aPagina, 7)
         End Function
 
         Public Function EsExplorer8_O__Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 8
+            Return pEsExplorerHasta(aPagina, 8)
         End Function
 
         Public Function EsExplorer9_O__Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 9
+            Return pEsExplorerHasta(aPagina, 9)
         End Function
 
         Public Function EsExplorer10_O__Menor(ByVal aPagina As Page) As Boolean
-            Dim Version As Integer = pVersionExplorer(aPagina)
-            Return Version > 0 AndAlso Version <= 10
+            Return pEsExplorerHasta(aPagina, 10)
         End Function
 
         ''' <summary>
@@ -822,8 +813,7 @@ Namespace _Comunes
         ''' A value for a URL parameter, encoded in full.
         ''' </summary>
         Public Function SaniticeParametro(ByVal Valor As String) As String
-            If Valor Is Nothing Then Return String.Empty
-            Return Uri.EscapeDataString(Valor)
+            Return cUtilCadena.Str2URLParam(Valor)
         End Function
 
 #End Region
@@ -961,6 +951,14 @@ Namespace _Comunes
             If M.Success Then Return CInt(M.Groups(1).Value)
             If Agente.Contains("Trident/") Then Return 11
             Return 0
+        End Function
+
+        ''' <summary>
+        ''' Internet Explorer of version Maxima or earlier.
+        ''' </summary>
+        Private Function pEsExplorerHasta(ByVal aPagina As Page, ByVal Maxima As Integer) As Boolean
+            Dim Version As Integer = pVersionExplorer(aPagina)
+            Return Version > 0 AndAlso Version <= Maxima
         End Function
 
         ''' <summary>

@@ -39,9 +39,9 @@ Namespace Stubs.Ldap
         Private ReadOnly pDominio As String
 
         ''' <summary>
-        ''' The directory already serving in this process, or a new one on aPuerto (127.0.0.1).
+        ''' Starts the directory on aPuerto (127.0.0.1), unless it already serves in this process.
         ''' </summary>
-        Public Shared Function Arrancar(ByVal aPuerto As Integer) As cDirectorioLDAP
+        Public Shared Sub Arrancar(ByVal aPuerto As Integer)
             SyncLock pCandado
                 If pServidor Is Nothing Then
                     Dim s As New cDirectorioLDAP(aPuerto, EntradasIncluidas())
@@ -51,36 +51,22 @@ Namespace Stubs.Ldap
                     t.Start()
                     pServidor = s
                 End If
-                Return pServidor
-            End SyncLock
-        End Function
-
-        Public Shared Sub Parar()
-            SyncLock pCandado
-                If pServidor IsNot Nothing Then pServidor.pEscucha.Stop()
-                pServidor = Nothing
             End SyncLock
         End Sub
 
         Private Sub New(ByVal aPuerto As Integer, ByVal aEntradas As List(Of cEntrada))
             pEscucha = New TcpListener(IPAddress.Loopback, aPuerto)
             pEntradas = aEntradas
-            ' The NetBIOS name of the domain is the first dc= part of the base entry.
-            Dim raiz As cEntrada = aEntradas.Find(Function(e) e.Atributos.ContainsKey("dc"))
-            pDominio = If(raiz Is Nothing, String.Empty, raiz.Valor("dc"))
+            pDominio = Dominio()
         End Sub
 
-        Public ReadOnly Property Puerto As Integer
-            Get
-                Return CType(pEscucha.LocalEndpoint, IPEndPoint).Port
-            End Get
-        End Property
-
-        Public ReadOnly Property Entradas As List(Of cEntrada)
-            Get
-                Return pEntradas
-            End Get
-        End Property
+        ''' <summary>
+        ''' The NetBIOS name of the domain: the first dc= part of the base entry.
+        ''' </summary>
+        Public Shared Function Dominio() As String
+            Dim raiz As cEntrada = EntradasIncluidas().Find(Function(e) e.Atributos.ContainsKey("dc"))
+            Return If(raiz Is Nothing, String.Empty, raiz.Valor("dc"))
+        End Function
 
         Private Shared pEntradasIncluidas As List(Of cEntrada)
 
