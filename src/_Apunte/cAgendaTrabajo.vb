@@ -209,10 +209,6 @@ Namespace _Apunte
             End Get
         End Property
 
-        Friend Sub MarcarNoVisto()
-            pVisto = False
-        End Sub
-
         ''' <summary>
         ''' Stores the participation in an activity that is already stored.
         ''' </summary>

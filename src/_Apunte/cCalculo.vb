@@ -61,12 +61,6 @@ Namespace _Apunte
             End Get
         End Property
 
-        Public ReadOnly Property TipoMotor As eTipoMotorCalculo
-            Get
-                Return StrScript2TipoCalculo(pStrCalculo)
-            End Get
-        End Property
-
         ''' <summary>
         ''' The result of the last run (Nothing before the first, or when it failed): a
         ''' cCalculoResultado_ParaTabOnload; a cCalculoFormularioResultado for a form's general

@@ -34,12 +34,6 @@ Namespace _Apunte
             End Get
         End Property
 
-        Public ReadOnly Property RutaTmp As String
-            Get
-                Return pRutaTmp
-            End Get
-        End Property
-
         ''' <summary>
         ''' Whether the actions after the current one may run. An action may clear it; after a
         ''' sequence it says whether the sequence ran to its end.
