@@ -174,10 +174,18 @@ Namespace _Apunte
             pHistorial = Nothing
         End Sub
 
+        ''' <summary>
+        ''' aIdContrato as the contract to take the control of the process; Nothing with aMensaje
+        ''' when it is no contract or the process has finished.
+        ''' </summary>
         Private Function ContratoValido(ByVal aIdContrato As Object, ByRef aMensaje As String) As String
             Dim Id As Integer
             If Not Integer.TryParse(Convert.ToString(aIdContrato).Trim, Id) Then
                 aMensaje = "¬No existe"
+                Return Nothing
+            End If
+            If Finalizado Then
+                aMensaje = "¬proceso finalizado"
                 Return Nothing
             End If
             Return Id.ToString
@@ -190,7 +198,7 @@ Namespace _Apunte
         Public Function AsumirControlDelProceso(ByVal aIdContrato As String, ByVal aMensaje As String) As Boolean
             Dim Err As String = String.Empty
             Dim Id As String = ContratoValido(aIdContrato, Err)
-            If Id Is Nothing OrElse Finalizado Then Return False
+            If Id Is Nothing Then Return False
             PonerTitular(Id)
             If Not cUtilCadena.IsNull(aMensaje) Then pAgenda.AddRespuesta(aMensaje, True, False)
             pAgenda.Participantes(True)
@@ -204,10 +212,6 @@ Namespace _Apunte
         Public Function DelegarControlDelProceso(ByVal aIdContratoActual As String, ByVal aIdContratoNuevo As Object, ByRef aMensaje As String) As Boolean
             Dim Id As String = ContratoValido(aIdContratoNuevo, aMensaje)
             If Id Is Nothing Then Return False
-            If Finalizado Then
-                aMensaje = "¬proceso finalizado"
-                Return False
-            End If
             If Id = aIdContratoActual Then
                 aMensaje = "¬El usuario ya tiene el control del proceso"
                 Return False
@@ -225,10 +229,6 @@ Namespace _Apunte
         Public Function AniadirDelegadoControlDelProceso(ByVal aIdContratoActual As String, ByVal aIdContratoNuevo As Object, ByRef aMensaje As String) As Boolean
             Dim Id As String = ContratoValido(aIdContratoNuevo, aMensaje)
             If Id Is Nothing Then Return False
-            If Finalizado Then
-                aMensaje = "¬proceso finalizado"
-                Return False
-            End If
             If ContratosFaseActual(True).Contains(Id) Then
                 aMensaje = "¬El usuario ya tiene el control del proceso"
                 Return False
