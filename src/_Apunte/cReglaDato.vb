@@ -15,7 +15,7 @@ Namespace _Apunte
         Public Sub New()
         End Sub
 
-        Public Sub New(ByVal aNombre As String, ByVal aTitulo As String, Optional ByVal aCampo As cCatalogProcesoCampo = Nothing)
+        Public Sub New(ByVal aNombre As String, ByVal aTitulo As String, ByVal aCampo As cCatalogProcesoCampo)
             pNombre = If(aNombre, String.Empty)
             pTitulo = If(String.IsNullOrEmpty(aTitulo), pNombre, aTitulo)
             pCampo = aCampo

@@ -23,7 +23,7 @@ Namespace _Apunte
         ''' <param name="aFormulario">The name of the rule's form.</param>
         ''' <param name="aFormularioDefinicion">The form's definition, when loaded, to give each
         ''' datum its field.</param>
-        Public Sub New(ByVal aCom As cComunArea, ByVal aTipo As eTipo, ByVal aFormulario As String, Optional ByVal aFormularioDefinicion As cCatalogFormulario = Nothing)
+        Public Sub New(ByVal aCom As cComunArea, ByVal aTipo As eTipo, ByVal aFormulario As String, ByVal aFormularioDefinicion As cCatalogFormulario)
             MyBase.New(aCom)
             pTipo = aTipo
             pFormulario = If(aFormulario, String.Empty)
