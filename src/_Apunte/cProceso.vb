@@ -408,13 +408,13 @@ Namespace _Apunte
                 Exit Sub
             End If
             If Not C.ContieneFunciones Then Exit Sub
+            Dim E As cEjecutorDeFuncionesResultado
             If aPagina IsNot Nothing Then
-                Dim E As New cEjecutorDeFuncionesResultado_En_WFProceso_Al_AvanzarFase(MiCom, aPagina, pAgenda, False)
-                E.EjecutarFuncionesResultado(C.FuncionesResultadoCalculo, Msj)
+                E = New cEjecutorDeFuncionesResultado_En_WFProceso_Al_AvanzarFase(MiCom, aPagina, pAgenda, False)
             Else
-                Dim E As New cEjecutorDeFuncionesResultado(MiCom, MiCom.RutaFicherosTemporales)
-                E.EjecutarFuncionesResultado(C.FuncionesResultadoCalculo, Msj)
+                E = New cEjecutorDeFuncionesResultado(MiCom, MiCom.RutaFicherosTemporales)
             End If
+            E.EjecutarFuncionesResultado(C.FuncionesResultadoCalculo, Msj)
             If Not cUtilCadena.IsNull(Msj) Then MensajeError &= Msj
         End Sub
 
