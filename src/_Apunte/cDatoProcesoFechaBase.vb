@@ -68,23 +68,23 @@ Namespace _Apunte
         ''' The date in the user's format (in the user's time zone with aZonaHorariaUsuario).
         ''' </summary>
         Public Function ToStringSoloFecha(ByVal aZonaHorariaUsuario As Boolean) As String
-            Dim F As cCIBFechaHoraSegundos = FechaValor(aZonaHorariaUsuario)
-            If F.IsNothing Then Return String.Empty
-            Return F.ToString(If(MiCom Is Nothing, "dd/MM/yyyy", MiCom.FormatoFecha))
+            Return Formateada(aZonaHorariaUsuario, If(MiCom Is Nothing, "dd/MM/yyyy", MiCom.FormatoFecha))
         End Function
 
         ''' <summary>The time, "HH:mm" (in the user's time zone with aZonaHorariaUsuario).</summary>
         Public Function ToStringSoloHora(ByVal aZonaHorariaUsuario As Boolean) As String
-            Dim F As cCIBFechaHoraSegundos = FechaValor(aZonaHorariaUsuario)
-            If F.IsNothing Then Return String.Empty
-            Return F.ToString(If(MiCom Is Nothing, "HH:mm", MiCom.FormatoHora))
+            Return Formateada(aZonaHorariaUsuario, If(MiCom Is Nothing, "HH:mm", MiCom.FormatoHora))
         End Function
 
         ''' <summary>The time with seconds, "HH:mm:ss".</summary>
         Public Function ToStringSoloHoraConSegundos(ByVal aZonaHorariaUsuario As Boolean) As String
+            Return Formateada(aZonaHorariaUsuario, If(MiCom Is Nothing, "HH:mm:ss", MiCom.FormatoHoraSegundos))
+        End Function
+
+        Private Function Formateada(ByVal aZonaHorariaUsuario As Boolean, ByVal aFormato As String) As String
             Dim F As cCIBFechaHoraSegundos = FechaValor(aZonaHorariaUsuario)
             If F.IsNothing Then Return String.Empty
-            Return F.ToString(If(MiCom Is Nothing, "HH:mm:ss", MiCom.FormatoHoraSegundos))
+            Return F.ToString(aFormato)
         End Function
 
     End Class
