@@ -183,7 +183,6 @@ Namespace _Apunte
         Protected pIdRegistroDatos As String = String.Empty
         Protected pIdRegistroDatosPadre As String = String.Empty
         Protected pEstadoDeCarga As Integer = eEstadoDeCargaDelFormulario.noinicializado
-        Protected pEstadoDeCargaCondicional As Integer = eEstadoDeCargaDelFormulario.noinicializado
         Protected pLoHanTocado As Boolean = False
         Protected pRenderizadoSoloLectura As Boolean = False
         Protected pAjaxJSInfoNombreControl As String = String.Empty
@@ -198,7 +197,6 @@ Namespace _Apunte
         Protected pFormularioAsociadoRefrescarPadre As Boolean = False
         Protected pFormularioAsociadoIdPadre As String = String.Empty
         Protected pAuxTab As String = String.Empty
-        Protected pFechaDefinicion As String = String.Empty
 
         Public Sub New(ByVal aCom As cComunArea)
             MyBase.New(aCom)
@@ -413,7 +411,6 @@ Namespace _Apunte
             Dim T As DataTable = MiCom.BaseDatos.Tabla("SELECT * FROM wf_catalogformulario WHERE lower(nombre) = lower(@p0)", aNombre)
             If T.Rows.Count = 0 Then Return False
             pFila = T.Rows(0)
-            pFechaDefinicion = cCatalogComponentePlan.Texto(pFila, "fechamodificacion")
             Dim P As Dictionary(Of String, cListaDePropiedades) = cListaDePropiedades.AgruparXComponente(MiCom.BaseDatos.Tabla("SELECT tipocomponente, idcomponente, nombre, valor FROM wf_catalogpropiedad WHERE tipocomponente = @p0 AND idcomponente = @p1", TIPO_COMPONENTE, CInt(pFila("id"))))
             pPropiedades = New cListaDePropiedades
             If P.ContainsKey(TIPO_COMPONENTE & "|" & Id) Then pPropiedades = P(TIPO_COMPONENTE & "|" & Id)
