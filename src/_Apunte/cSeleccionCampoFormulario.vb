@@ -19,32 +19,13 @@ Namespace _Apunte
         End Class
 
         Private ReadOnly pItems As New Dictionary(Of String, cItemSeleccionado)
-        Private ReadOnly pIdRegistroPadre As String
 
         ''' <summary>
-        ''' An empty selection of the rows of parent aIdRegistroPadre; aItemInicial, when it is an
-        ''' item, is its first row.
+        ''' An empty selection; aIdRegistroPadre, when it is an item, is its first row.
         ''' </summary>
         Public Sub New(ByVal aIdRegistroPadre As Object, ByVal aSeleccionado As Boolean)
-            If TypeOf aIdRegistroPadre Is cItemSeleccionado Then
-                Add(CType(aIdRegistroPadre, cItemSeleccionado))
-                pIdRegistroPadre = String.Empty
-            Else
-                pIdRegistroPadre = If(aIdRegistroPadre, String.Empty).ToString
-            End If
+            If TypeOf aIdRegistroPadre Is cItemSeleccionado Then Add(CType(aIdRegistroPadre, cItemSeleccionado))
         End Sub
-
-        Public ReadOnly Property IdRegistroPadre As String
-            Get
-                Return pIdRegistroPadre
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return pItems.Count
-            End Get
-        End Property
 
         Public Sub Add(ByVal aItem As cItemSeleccionado)
             If aItem Is Nothing Then Exit Sub
