@@ -88,38 +88,49 @@ Public Class WFFormulario
         MyBase.OnUnload(e)
     End Sub
 
-    Private Sub ConstruirEsqueleto()
-        Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
+    ''' <summary>
+    ''' The frame of a page that shows a form (here and in WFProceso): the document with its title,
+    ''' the page's form (the answer), in it the message (aMensaje) and the controls that the form
+    ''' controls look for in the page.
+    ''' </summary>
+    Friend Shared Function ConstruirMarco(ByVal aPagina As Page, ByVal aTitulo As String, ByVal aIdFormulario As String, ByVal aIdMensaje As String, ByRef aMensaje As HtmlGenericControl) As HtmlForm
+        aPagina.Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
         Dim Cabecera As New HtmlHead
         Dim Titulo As New HtmlTitle
-        Titulo.Text = pCom.GetWord("¬Formulario", Nothing)
+        Titulo.Text = aTitulo
         Cabecera.Controls.Add(Titulo)
         Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
-        Controls.Add(Cabecera)
-        Controls.Add(New LiteralControl(vbCrLf & "<body id='MyBody'>" & vbCrLf))
-        pFormularioWeb = New HtmlForm
-        pFormularioWeb.ID = "FormWFFormulario"
-        Controls.Add(pFormularioWeb)
-        Controls.Add(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>"))
+        aPagina.Controls.Add(Cabecera)
+        aPagina.Controls.Add(New LiteralControl(vbCrLf & "<body id='MyBody'>" & vbCrLf))
+        Dim FormularioWeb As New HtmlForm
+        FormularioWeb.ID = aIdFormulario
+        aPagina.Controls.Add(FormularioWeb)
+        aPagina.Controls.Add(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>"))
 
-        pMensaje = New HtmlGenericControl("div")
-        pMensaje.ID = "WFFormulario_Mensaje"
-        pMensaje.ClientIDMode = ClientIDMode.Static
-        pMensaje.Attributes("class") = " PWTextError "
-        pFormularioWeb.Controls.Add(pMensaje)
+        aMensaje = New HtmlGenericControl("div")
+        aMensaje.ID = aIdMensaje
+        aMensaje.ClientIDMode = ClientIDMode.Static
+        aMensaje.Attributes("class") = " PWTextError "
+        FormularioWeb.Controls.Add(aMensaje)
 
-        ' The controls the form's controls and scripts look for in the page.
+        Dim Modal As New HtmlInputHidden
+        Modal.ID = "Hidden_IndicativoModal"
+        FormularioWeb.Controls.Add(Modal)
+        Dim Capa As New HtmlGenericControl("div")
+        Capa.ID = "DivCapaModal"
+        FormularioWeb.Controls.Add(Capa)
+        Return FormularioWeb
+    End Function
+
+    Private Sub ConstruirEsqueleto()
+        pFormularioWeb = ConstruirMarco(Me, pCom.GetWord("¬Formulario", Nothing), "FormWFFormulario", "WFFormulario_Mensaje", pMensaje)
+
+        ' The form's scripts look for it in the page.
         Dim Identif As New HiddenField
         Identif.ID = "HiddenCurrentValueFormXPage"
         Identif.ClientIDMode = ClientIDMode.Static
         Identif.Value = pIdentif
         pFormularioWeb.Controls.Add(Identif)
-        Dim Modal As New HtmlInputHidden
-        Modal.ID = "Hidden_IndicativoModal"
-        pFormularioWeb.Controls.Add(Modal)
-        Dim Capa As New HtmlGenericControl("div")
-        Capa.ID = "DivCapaModal"
-        pFormularioWeb.Controls.Add(Capa)
         ' Marked by the fields when the user changes them.
         pTocado = New HiddenField
         pTocado.ID = "WFFormulario_Tocado"

@@ -104,32 +104,7 @@ Public Class WFProceso
     End Sub
 
     Private Sub ConstruirEsqueleto()
-        Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
-        Dim Cabecera As New HtmlHead
-        Dim Titulo As New HtmlTitle
-        Titulo.Text = pCom.GetWord("¬Actividad", Nothing)
-        Cabecera.Controls.Add(Titulo)
-        Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
-        Controls.Add(Cabecera)
-        Controls.Add(New LiteralControl(vbCrLf & "<body id='Mybody'>" & vbCrLf))
-        pFormularioWeb = New HtmlForm
-        pFormularioWeb.ID = "FormProceso"
-        Controls.Add(pFormularioWeb)
-        Controls.Add(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>"))
-
-        pMensaje = New HtmlGenericControl("div")
-        pMensaje.ID = "WFProceso_Mensaje"
-        pMensaje.ClientIDMode = ClientIDMode.Static
-        pMensaje.Attributes("class") = " PWTextError "
-        pFormularioWeb.Controls.Add(pMensaje)
-
-        ' The controls the form controls look for in the page.
-        Dim Modal As New HtmlInputHidden
-        Modal.ID = "Hidden_IndicativoModal"
-        pFormularioWeb.Controls.Add(Modal)
-        Dim Capa As New HtmlGenericControl("div")
-        Capa.ID = "DivCapaModal"
-        pFormularioWeb.Controls.Add(Capa)
+        pFormularioWeb = WFFormulario.ConstruirMarco(Me, pCom.GetWord("¬Actividad", Nothing), "FormProceso", "WFProceso_Mensaje", pMensaje)
     End Sub
 
     Private Function Seccion(ByVal aId As String, ByVal aTitulo As String) As HtmlGenericControl
