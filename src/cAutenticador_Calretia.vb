@@ -25,6 +25,7 @@ Public Class cAutenticador_Calretia
         pTipo = "ASPX_DEFLCALRETIA"
     End Sub
     Public Overrides Function Autenticar_(ByVal aUsuario As String, ByVal aPassword As String, ByVal acom As cComunArea, ByVal aReqVariables As Collections.Specialized.NameValueCollection, ByVal Desde_ParaLog As String, ByVal Datos_ParaLog As String, ByVal LugarAcceso_ParaLog As String) As Boolean
+        MiCom = acom
         Dim urlServicio As String = acom.Get_ConfigValue2("ASPX_DEFLCALRETIA")
         Return ValidarUsuarioInterno(aUsuario, aPassword, urlServicio)
 

@@ -123,14 +123,15 @@ Namespace _UtilWS
 
         ''' <summary>
         ''' The code of the last refusal (the text shown to the caller of the web service): this
-        ''' class's code, or the error the authenticator kept for the user.
+        ''' class's code, or the error the authenticator kept for the user, in the person's language.
         ''' </summary>
         Public ReadOnly Property CodigoError As String
             Get
-                If pCodigoError_ <> String.Empty Then Return pCodigoError_
-                Dim ParaElUsuario As String = pCampoPublico("ErrorParaMostrarAlUsuario")
-                If ParaElUsuario <> String.Empty Then Return ParaElUsuario
-                Return "¬Error de autenticación"
+                Dim Codigo As String = pCodigoError_
+                If Codigo = String.Empty Then Codigo = pCampoPublico("ErrorParaMostrarAlUsuario")
+                If Codigo = String.Empty Then Codigo = "¬Error de autenticación"
+                If pMiCom IsNot Nothing AndAlso Codigo.Contains(cComunArea.MARCA_TRADUCCION) Then Codigo = pMiCom.GetWord(Codigo)
+                Return Codigo
             End Get
         End Property
 
@@ -188,6 +189,11 @@ Namespace _UtilWS
                     Return New CAutenticadorVelnoLia(Peticion)
                 Case ASPX_DEFANAVWIN
                     Dim Windows As New cAutenticador_TALNEREX()
+                    If Pagina Is Nothing AndAlso Contexto IsNot Nothing Then
+                        ' A web service has no page: its refusals are traced with a page of the request.
+                        Pagina = New System.Web.UI.Page()
+                        Pagina.ProcessRequest(Contexto)
+                    End If
                     Windows.Pag = Pagina
                     If Peticion IsNot Nothing Then Windows.MiUser = pUsuarioWindows(Peticion.ServerVariables)
                     Return Windows

@@ -135,6 +135,7 @@ Public Class AccesoTests
                 Assert.Equal(2, ContratoDe(Entrar("agarcia", "agarcia.ldap")))
                 Assert.Contains("""EsError"":true", Entrar("agarcia", "agarcia"))
                 Assert.Contains("""MensajeError"":""USUARIO""", Entrar("pperez", "pperez.ldap"))
+                Assert.DoesNotContain("¬", Entrar("nadie", "nadie"))
             End Sub)
     End Sub
 
@@ -159,8 +160,14 @@ Public Class AccesoTests
             Sub()
                 Assert.Equal(2, ContratoDe(EntrarComoWindows("LOCALHOST\agarcia", "agarcia.ldap")))
                 Assert.Contains("""MensajeError"":""USUARIO""", EntrarComoWindows("LOCALHOST\pperez", "pperez.ldap"))
-                Assert.DoesNotContain("strValue", EntrarComoWindows("LOCALHOST\agarcia", "mala"))
+                Assert.Equal("401", EntrarComoWindows("LOCALHOST\agarcia", "mala"))
                 Assert.Contains("""EsError"":true", Entrar("admin", "admin"))
+                ConOpcion("ASPX_DEFANAVWIN", "CORP|OTRA",
+                    Sub()
+                        Dim desde As Long = UltimoLog()
+                        Assert.Contains("""MensajeError"":""NOAUTH""", EntrarComoWindows("LOCALHOST\agarcia", "agarcia.ldap"))
+                        Assert.EndsWith("|Error: El usuario pertenece a un dominio no autorizado", CStr(Com.BaseDatos.Escalar("SELECT TEXTO FROM SYS_LOG WHERE ID > @p0 AND TIPO = 'LOGINERR' AND TEXTO LIKE '|ASPX_DEFANAVWIN|%'", desde)))
+                    End Sub)
             End Sub)
     End Sub
 
