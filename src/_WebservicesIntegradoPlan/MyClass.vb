@@ -544,7 +544,13 @@ Namespace _WebservicesIntegradoPlan
         End Function
 
         Public Function GiveFasesSesion(ByVal aIdAgenda As Integer, ByVal aCadCon As String) As String
-            Return pSinUsuario(aCadCon, Function(Com As _Apunte.cComunArea) pFases(Com, aIdAgenda))
+            Dim ComSesion As _Apunte.cComunArea = TryCast(System.Web.HttpContext.Current.Session("VariablesGlobales"), _Apunte.cComunArea)
+            Return pConContrato(aCadCon, If(ComSesion Is Nothing, 0, CInt(ComSesion.MiContratoId)), Nothing,
+                Function(Com As _Apunte.cComunArea) As DataSet
+                    Dim Mensaje As String = String.Empty
+                    If pCargarAgenda(Com, aIdAgenda.ToString(), Mensaje) Is Nothing Then Return pResultado("-1", Mensaje)
+                    Return pFases(Com, aIdAgenda)
+                End Function)
         End Function
 
         Private Function pFases(ByVal Com As _Apunte.cComunArea, ByVal aIdAgenda As Integer) As DataSet
@@ -931,13 +937,15 @@ Namespace _WebservicesIntegradoPlan
 
         ''' <summary>
         ''' The documents of activity aIdElemento, oldest first: id, name, description, date, size
-        ''' and who added them (the session that asks has its user).
+        ''' and who added them, for the user of the session that asks.
         ''' </summary>
         Public Function GiveDocumentacionAgenda(ByVal aIdElemento As Integer, ByVal aCadCon As String) As String
-            Return pSinUsuario(aCadCon,
+            Dim ComSesion As _Apunte.cComunArea = TryCast(System.Web.HttpContext.Current.Session("VariablesGlobales"), _Apunte.cComunArea)
+            Return pConContrato(aCadCon, If(ComSesion Is Nothing, 0, CInt(ComSesion.MiContratoId)), Nothing,
                 Function(Com As _Apunte.cComunArea) As DataSet
-                    Dim Agenda As New _Apunte.cAgenda(Com)
-                    If Not Agenda.LoadXId(aIdElemento.ToString()) Then Return pResultado("-1", Agenda.UltimoError)
+                    Dim Mensaje As String = String.Empty
+                    Dim Agenda As _Apunte.cAgenda = pCargarAgenda(Com, aIdElemento.ToString(), Mensaje)
+                    If Agenda Is Nothing Then Return pResultado("-1", Mensaje)
                     Dim T As DataTable = pNuevaTabla("idarchivo", "nombre", "descripcion", "fecha", "tamano", "idcontrato", "quienincorpora")
                     pEnteras(T, "idarchivo", "idcontrato")
                     T.Columns("fecha").DataType = GetType(Date)

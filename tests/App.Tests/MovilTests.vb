@@ -127,6 +127,8 @@ Public Class MovilTests
             Assert.Equal("-1", r.Value(Of String)("resultado"))
             Assert.Equal("No tiene acceso a la actividad", r.Value(Of String)("mensaje"))
             Assert.Equal(0, Fila(Llamar("Visibilidad14", c, "token", tk, "idelemento", ajena)).Value(Of Integer)("visible"))
+            Assert.Equal("No tiene acceso a la actividad", Fila(Llamar("Fases14", c, "agenda", ajena, "token", tk)).Value(Of String)("mensaje"))
+            Assert.Equal("No tiene acceso a la actividad", Fila(Llamar("documentacionAgenda", c, "idElemento", ajena)).Value(Of String)("mensaje"))
             Assert.Equal("No existe la actividad (987654)", Fila(Llamar("Detalle14", c, "token", tk, "idElem", "987654")).Value(Of String)("mensaje"))
         Finally
             Cancelar(cOtro, tkOtro, ajena)
