@@ -222,7 +222,7 @@ Public Class [Default]
         Com.CargarConfiguracionYVisibilidades(ConfigurationManager.AppSettings, False)
         Com.MiToken = Tk.ClaveToken
         Aux.pToken = Tk
-        Session("VariablesGlobales") = Com
+        GuardarSesion()
         Com.Log("Token " & Tk.Autenticar.ToString(), "LOGIN", "Default.aspx")
         Dim Mensaje As String = String.Empty
         If Not Tk.EjecutarAccionToken(Mensaje, Me) Then
@@ -242,7 +242,7 @@ Public Class [Default]
     ''' </summary>
     Protected Sub SesionIniciada(ByVal aUsuario As String)
         Dim Com As cComunArea = Aux.pb_Com
-        Session("VariablesGlobales") = Com
+        GuardarSesion()
         Dim Registrador As cRegistradorDeAccesos = cRegistradorDeAccesos.GetApropiateRegistrador(Com.Get_ConfigValue2("REGACCESOS"), Com)
         If Registrador IsNot Nothing Then
             Dim Mensaje As String = String.Empty
@@ -259,6 +259,20 @@ Public Class [Default]
         End If
         PanelBienvenida.Visible = True
         LblBienvenida.Text = Com.GetWord("¬Bienvenido") & ", " & Com.MiNombre
+    End Sub
+
+    ''' <summary>
+    ''' The session of a sign-in: the variables of an earlier one go, the signed-in common area is
+    ''' kept (and handed to what stays), with the cleaner of the variables the pages keep and, with
+    ''' option SEGURIDAD_CUSTOMICSESSIONID, the cookie the pages ask for (cUtilAdCookie).
+    ''' </summary>
+    Protected Sub GuardarSesion()
+        Dim Com As cComunArea = Aux.pb_Com
+        cAppVSession.LimpiarTodasLasVariablesDeSesion(Me)
+        cAppVSession.RefrescarTodosLosCcomEnLasVariablesDeSesion(Me, Com)
+        Session(cAppVSession.Cleaner) = New cLimpiarVariablesDeSesionEnDesuso(cLimpiarVariablesDeSesionEnDesuso.ExtractTimeOut(Com))
+        Dim Mensaje As String = String.Empty
+        If Com.Habilitado("SEGURIDAD_CUSTOMICSESSIONID") AndAlso Not cUtilAdCookie.Create(Com, Me, cAutenticador.AccesComesFrom.UserWeb, Mensaje) Then Com.Log("Cookie de sesión: " & Mensaje, "ERROR", "Default.aspx")
     End Sub
 
     Protected Sub MostrarError(ByVal aMensaje As String)

@@ -30,7 +30,7 @@ Public Class WFDiseno
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
         If pCom Is Nothing Then
             Response.Redirect("./default.aspx", True)
             Exit Sub
@@ -77,6 +77,7 @@ Public Class WFDiseno
         Dim Tmp As String = IO.Path.Combine(pCom.SessionAppPath, "TmpFiles")
         If Not IO.Directory.Exists(Tmp) Then IO.Directory.CreateDirectory(Tmp)
         Session(cWFDisenoAux_.CLAVE_SESION) = pAux
+        cLimpiarVariablesDeSesionEnDesuso.Registrar(cWFDisenoAux_.CLAVE_SESION, Me, pCom)
     End Sub
 
     Protected Overrides Sub OnUnload(ByVal e As EventArgs)

@@ -33,7 +33,7 @@ Public Class WFFormulario
     ''' </summary>
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
         If pCom Is Nothing Then
             Response.Redirect("./default.aspx", True)
             Exit Sub
@@ -72,6 +72,7 @@ Public Class WFFormulario
         End If
         pAux.pb_Com = pCom
         Session(pIdentif) = pAux
+        cLimpiarVariablesDeSesionEnDesuso.Registrar(pIdentif, Me, pCom)
         ConstruirFormulario()
     End Sub
 

@@ -37,7 +37,7 @@ Public Class WFListaActividades
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
         If pCom Is Nothing Then
             Response.Redirect("./default.aspx", True)
             Exit Sub

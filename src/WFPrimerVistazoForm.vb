@@ -63,6 +63,7 @@ Public Class WFPrimerVistazoForm
         End If
         pAux.pb_Com = pCom
         Session(pAux.vSesionName) = pAux
+        cLimpiarVariablesDeSesionEnDesuso.Registrar(pAux.vSesionName, Me, pCom)
         If pLista IsNot Nothing Then pLista.pPag = Me
     End Sub
 

@@ -35,7 +35,7 @@ Public Class WFProceso
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
         If pCom Is Nothing Then
             Response.Redirect("./default.aspx", True)
             Exit Sub
@@ -69,6 +69,7 @@ Public Class WFProceso
         End If
         pAux.pb_Com = pCom
         Session(Clave) = pAux
+        cLimpiarVariablesDeSesionEnDesuso.Registrar(Clave, Me, pCom)
         ' The user's preferences the page's ajax methods keep (the pinned menu of branches).
         If Session(cAppVSession.PreferenciasDeUsuario) Is Nothing Then Session(cAppVSession.PreferenciasDeUsuario) = New cPreferenciasDeUsuario(pCom)
         RegistrarProcesoAbierto()

@@ -60,6 +60,7 @@ Public Class WFRepositorioForm
         pAux.pb_Com = pCom
         pAux.Rep.MiCom = pCom
         Session(pAux.vSesionName) = pAux
+        cLimpiarVariablesDeSesionEnDesuso.Registrar(pAux.vSesionName, Me, pCom)
     End Sub
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)

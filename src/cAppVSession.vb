@@ -110,6 +110,19 @@ Public Const ParametroDeUnUso As String = "ParametroDeUnUso"
 Public Const ReloadFormDesigner As String = "ReloadformDesigner"
 Public Const ParametroResultado As String = "ParametroResultado"
 
+    ''' <summary>
+    ''' The signed-in common area of the session of page p, or Nothing (the page sends the person
+    ''' to Default.aspx) when there is none or, with option SEGURIDAD_CUSTOMICSESSIONID, when the
+    ''' browser does not bring the cookie that the sign-in made for this session (cUtilAdCookie).
+    ''' </summary>
+    Public Shared Function ComunAreaDeLaSesion(ByVal p As System.Web.UI.Page) As cComunArea
+        Dim Com As cComunArea = TryCast(p.Session(VariablesGlobales), cComunArea)
+        If Com Is Nothing OrElse Not Com.Habilitado("SEGURIDAD_CUSTOMICSESSIONID") Then Return Com
+        Dim Mensaje As String = String.Empty
+        If cUtilAdCookie.Valida(Com, p, _UtilWS.cAutenticador.AccesComesFrom.UserWeb, Mensaje) Then Return Com
+        Return Nothing
+    End Function
+
 #Region "Refrescar contenedores ComunArea en variables de sesion"
 
     ''' <summary>

@@ -51,6 +51,18 @@
         Next
     End Sub
 
+    ''' <summary>
+    ''' Registers the session variable Key of page P with the cleaner that the sign-in keeps in the
+    ''' session (cAppVSession.Cleaner), and puts in the page's form the keep-alive that renews it
+    ''' while the page is open. A session without a cleaner keeps its variables as they are.
+    ''' </summary>
+    Public Shared Sub Registrar(ByVal Key As String, ByVal P As System.Web.UI.Page, ByVal aCom As _Apunte.cComunArea)
+        Dim Limpiador As cLimpiarVariablesDeSesionEnDesuso = TryCast(P.Session(cAppVSession.Cleaner), cLimpiarVariablesDeSesionEnDesuso)
+        If Limpiador Is Nothing Then Exit Sub
+        Limpiador.RegistraVariableDeSesion(Key, P)
+        P.Form.Controls.Add(CreateControl(Key, aCom))
+    End Sub
+
     Public Shared Function CreateControl(ByVal Key As String, ByRef aCom As _Apunte.cComunArea) As System.Web.UI.Control
         Dim TimeOut As Integer = ExtractTimeOut(aCom)
         ' The zero-size hidden div and iframe load the keep-alive page without showing anything.

@@ -29,7 +29,7 @@ Public MustInherit Class cPaginaRepositorioBase_
     ''' The common area of the session; Nothing sends the user to sign in.
     ''' </summary>
     Protected Function AbrirComunArea() As Boolean
-        pCom = CType(Session("VariablesGlobales"), cComunArea)
+        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
         If pCom Is Nothing Then
             Response.Redirect("./Default.aspx", False)
             Context.ApplicationInstance.CompleteRequest()

@@ -328,6 +328,40 @@ Public Class AccesoTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub J7_with_the_session_cookie_required_a_page_sends_a_session_without_it_to_sign_in()
+        Com.BaseDatos.Ejecutar("INSERT INTO SYS_OPCION (CLAVE, HABILITADO, VALOR) VALUES ('SEGURIDAD_CUSTOMICSESSIONID', true, '')")
+        Try
+            Assert.Contains("id=""FormDefault""", [Get]("/WFFormulario.aspx?form=ej_ficha.ficha&id=1", Sesion()))
+        Finally
+            Com.BaseDatos.Ejecutar("DELETE FROM SYS_OPCION WHERE CLAVE = 'SEGURIDAD_CUSTOMICSESSIONID'")
+        End Try
+        Assert.Contains("id=""FormWFFormulario""", [Get]("/WFFormulario.aspx?form=ej_ficha.ficha&id=1", Sesion()))
+    End Sub
+
+    <Fact>
+    Public Sub J7_a_form_page_puts_its_form_in_the_cleaners_care_and_its_keep_alive_renews_it()
+        Const CLAVE As String = "WFFormulario_ej_ficha_ficha_1"
+        Dim sesion As HttpSessionStateContainer = NuevaSesion()
+        Dim limpiador As New cLimpiarVariablesDeSesionEnDesuso(cLimpiarVariablesDeSesionEnDesuso.ExtractTimeOut(Com))
+        Try
+            Dim previa As UI.Page = Pagina(New cPeticion(), sesion)
+            previa.Session(cAppVSession.VariablesGlobales) = Com
+            previa.Session(cAppVSession.Cleaner) = limpiador
+            HttpContext.Current = Nothing
+            Dim pag As UI.Page = Pagina(New cPeticion(aConsulta:="form=ej_ficha.ficha&id=1"), sesion, aPagina:=New WFFormulario())
+            Dim marco As UI.HtmlControls.HtmlGenericControl = pag.Form.Controls.OfType(Of UI.HtmlControls.HtmlGenericControl)().SelectMany(Function(d) d.Controls.OfType(Of UI.HtmlControls.HtmlGenericControl)()).Single(Function(f) f.TagName = "iframe")
+            Assert.Equal("./WFKeepThisAlive.aspx?check=" & CLAVE, marco.Attributes("src"))
+            CType(limpiador.VariablesDeSesion(CLAVE), cLimpiarVariablesDeSesionEnDesuso.cItem).DT = Date.Now.AddMinutes(-20)
+            HttpContext.Current = Nothing
+
+            Pagina(New cPeticion(aConsulta:="check=" & CLAVE), sesion, aPagina:=New WFKeepThisAlive())
+            Assert.True(CType(limpiador.VariablesDeSesion(CLAVE), cLimpiarVariablesDeSesionEnDesuso.cItem).DT > Date.Now.AddMinutes(-1))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
 #End Region
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -605,11 +639,11 @@ Public Class AccesoTests
     End Function
 
     ''' <summary>
-    ''' The page of aPeticion as the server runs it, current in this thread, with the session
-    ''' aSesion (a new one when Nothing), the cookies aCookies the browser sends and the Windows
-    ''' user (DOMINIO\alias) the server authenticated.
+    ''' The page of aPeticion as the server runs it (aPagina, an empty one when Nothing), current
+    ''' in this thread, with the session aSesion (a new one when Nothing), the cookies aCookies the
+    ''' browser sends and the Windows user (DOMINIO\alias) the server authenticated.
     ''' </summary>
-    Private Shared Function Pagina(ByVal aPeticion As cPeticion, Optional ByVal aSesion As HttpSessionStateContainer = Nothing, Optional ByVal aCookies As HttpCookie() = Nothing, Optional ByVal aUsuarioWindows As String = Nothing) As UI.Page
+    Private Shared Function Pagina(ByVal aPeticion As cPeticion, Optional ByVal aSesion As HttpSessionStateContainer = Nothing, Optional ByVal aCookies As HttpCookie() = Nothing, Optional ByVal aUsuarioWindows As String = Nothing, Optional ByVal aPagina As UI.Page = Nothing) As UI.Page
         ' The application of the requests: the root of a site here, without a web.config.
         If HttpRuntime.AppDomainAppVirtualPath Is Nothing Then
             AppDomain.CurrentDomain.SetData(".appVPath", "/")
@@ -621,7 +655,7 @@ Public Class AccesoTests
         Next
         SessionStateUtility.AddHttpSessionStateToContext(ctx, If(aSesion, NuevaSesion()))
         If aUsuarioWindows IsNot Nothing Then ctx.User = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity(aUsuarioWindows, "Negotiate"), New String() {})
-        Dim pag As New UI.Page()
+        Dim pag As UI.Page = If(aPagina, New UI.Page())
         ctx.Handler = pag
         HttpContext.Current = ctx
         pag.ProcessRequest(ctx)
