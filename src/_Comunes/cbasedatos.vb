@@ -97,7 +97,10 @@ Namespace _Comunes
                     If TipoConexion = enumtipoconexion.Oracle Then Throw New NotSupportedException("Oracle")
                     pConexion = New Npgsql.NpgsqlConnection(pConexionString.ToString())
                 End If
-                If pConexion.State <> ConnectionState.Open Then pConexion.Open()
+                If pConexion.State <> ConnectionState.Open Then
+                    pConexion.Open()
+                    cCierreDeConexiones.Anotar(Me)
+                End If
                 Return True
             Catch ex As Exception
                 pUltimoError = ex.Message

@@ -362,6 +362,19 @@ Public Class AccesoTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub J7_signed_in_sessions_keep_no_database_connection_between_their_requests()
+        Const CONEXIONES As String = "SELECT COUNT(*) FROM pg_stat_activity WHERE datname = current_database()"
+        Dim antes As Integer = CInt(Com.BaseDatos.Escalar(CONEXIONES))
+        For i As Integer = 1 To 10
+            Assert.Contains("TXT_ej_ficha_ficha__nombre", [Get]("/WFFormulario.aspx?form=ej_ficha.ficha&id=1", Sesion()))
+            ' a refused sign-in leaves no connection either
+            Assert.Throws(Of InvalidOperationException)(Function() Sesion("admin", "mala"))
+        Next
+        Assert.True(CInt(Com.BaseDatos.Escalar(CONEXIONES)) <= antes + 3)
+        Sesion()
+    End Sub
+
 #End Region
 
     Public Sub Dispose() Implements IDisposable.Dispose
