@@ -13,7 +13,7 @@ if [ ! -f "$PGDATA/PG_VERSION" ]; then
   su postgres -c "$bin/initdb -D '$PGDATA' -A trust -U postgres" >/dev/null
 fi
 if ! su postgres -c "$bin/pg_ctl -D '$PGDATA' status" >/dev/null 2>&1; then
-  su postgres -c "$bin/pg_ctl -D '$PGDATA' -l '$PGDATA/log' -w -o \"-h 127.0.0.1 -p $PGPORT -k /tmp -c max_connections=500\" start" >/dev/null
+  su postgres -c "$bin/pg_ctl -D '$PGDATA' -l '$PGDATA/log' -w -o \"-h 127.0.0.1 -p $PGPORT -k /tmp\" start" >/dev/null
 fi
 psql="psql -h 127.0.0.1 -p $PGPORT -U postgres -v ON_ERROR_STOP=1 -q"
 if [ "${APP_DB_RESET:-}" = 1 ]; then
