@@ -549,12 +549,17 @@ Namespace _Apunte
         End Sub
 
         ''' <summary>
-        ''' Removes row aIdRegistro (with aDarDeBaja, marks it removed in column fechabaja).
-        ''' aMensaje gets the reason when it fails.
+        ''' Removes row aIdRegistro (with aDarDeBaja, marks it removed in column fechabaja), only
+        ''' a row of the form's own record. aMensaje gets the reason when it fails.
         ''' </summary>
         Public Function EliminarRegistro(ByVal aIdRegistro As String, ByVal aDarDeBaja As Boolean, ByRef aMensaje As String) As Boolean
             Dim F As cCatalogFormulario = FormularioParaDatos
             If F Is Nothing Then aMensaje = MiCom.GetWord("¬El formulario no existe") : Return False
+            Dim IdPadre As String = If(pFormulario IsNot Nothing, pFormulario.IdRegistroDatos, String.Empty)
+            If Not cUtilCadena.IsNull(NombreCampoPadreId) AndAlso Not AuxOmitirPadreIdEnSQLColumnas(IdPadre) AndAlso
+                CLng(MiCom.BaseDatos.Escalar("SELECT COUNT(*) FROM " & F.TablaDatos & " WHERE CAST(" & F.NbCampoID & " AS text) = @p0 AND CAST(" & NombreCampoPadreId & " AS text) = @p1", aIdRegistro, IdPadre)) = 0 Then
+                aMensaje = MiCom.GetWord("¬El registro no pertenece al formulario") & " [" & aIdRegistro & "]" : Return False
+            End If
             Dim Ok As Boolean
             If aDarDeBaja Then
                 Ok = F.DarDeBajaRegistroDelFormulario(aIdRegistro, aMensaje, False)

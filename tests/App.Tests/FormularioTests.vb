@@ -288,6 +288,7 @@ Public Class FormularioTests
     <Fact>
     Public Sub J15_a_row_of_a_subform_is_opened_and_deleted_without_a_postback()
         Dim id As String = NuevaFicha("Ficha J15 líneas")
+        Dim otraFicha As String = NuevaFicha("Otra ficha J15")
         Try
             Dim linea As String = NuevaLinea(id, "Sobres")
             Dim c As CookieContainer = Sesion()
@@ -300,11 +301,17 @@ Public Class FormularioTests
             r = Json(CStr(Ajax("DeleteRegistroCampoForm", New With {.JSONDatos = FormJson(FICHA, id, "lineas", Nothing), .idsel = linea}, c)))
             Assert.Equal("", r("mensajeError"))
             Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM ej_fichalinea WHERE id = @p0", CInt(linea))))
+            ' A line of another record is not the form's to delete.
+            Dim otra As String = NuevaLinea(otraFicha, "Grapas")
+            r = Json(CStr(Ajax("DeleteRegistroCampoForm", New With {.JSONDatos = FormJson(FICHA, id, "lineas", Nothing), .idsel = otra}, c)))
+            Assert.Contains("El registro no pertenece al formulario [" & otra & "]", CStr(r("mensajeError")))
+            Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM ej_fichalinea WHERE id = @p0", CInt(otra))))
             ' A field that is not a subform can't delete rows.
             r = Json(CStr(Ajax("DeleteRegistroCampoForm", New With {.JSONDatos = FormJson(FICHA, id, "noexiste", Nothing), .idsel = linea}, c)))
             Assert.Contains("No se encuentra el campo disparador del cálculo", CStr(r("mensajeError")))
         Finally
             BorrarFicha(id)
+            BorrarFicha(otraFicha)
         End Try
     End Sub
 
