@@ -233,8 +233,8 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' All the options, by key, read once (the same option objects every time, so that a tree
-        ''' remembers which are open).
+        ''' All the options, by key, read once (the same option objects until read again, so that a
+        ''' tree remembers which are open).
         ''' </summary>
         Public ReadOnly Property pComboItems As Collection
             Get
@@ -272,10 +272,16 @@ Namespace _Apunte
 
         ''' <summary>
         ''' A new collection of the options (the option objects are shared), which the caller may
-        ''' change. aRecargar reads them again from the catalog.
+        ''' change. aRecargar reads them again from the catalog, each keeping whether it was open.
         ''' </summary>
         Public Function ComboItems(Optional ByVal aRecargar As Boolean = False) As Collection
+            Dim Antes As Collection = If(aRecargar, pItems, Nothing)
             If aRecargar Then pItems = Nothing
+            If Antes IsNot Nothing Then
+                For Each I As cCatalogItem In pComboItems
+                    If Antes.Contains(I.Clave) Then I.Open = CType(Antes(I.Clave), cCatalogItem).Open
+                Next
+            End If
             Return Copia(pComboItems, Function(I) True)
         End Function
 

@@ -122,6 +122,26 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
+    Public Sub J14_a_tree_combo_keeps_the_node_the_user_opened_on_the_postback()
+        Dim id As String = NuevaFicha("Ficha J14 árbol")
+        Try
+            Bd.Ejecutar("UPDATE wf_catalogtipodatos SET vistaenarbol = true WHERE id = 102")
+            Bd.Ejecutar("UPDATE wf_catalogtipodatositem SET clavepadre = 'R' WHERE idtipodatos = 102 AND clave = 'V'")
+            Dim c As CookieContainer = Sesion()
+            Dim ruta As String = "/WFFormulario.aspx?form=" & FICHA & "&id=" & id
+            Dim html As String = [Get](ruta, c)
+            Assert.Matches("id=""LI_ej_ficha_ficha__color_R""[^>]*PWArbolCerrado", html)
+            Ajax("DesplegarDropDownItem", New With {.nbform = FICHA, .nbcampo = "color", .IdValue = id, .idvsesion = "WFFormulario_ej_ficha_ficha_" & id, .Nodeid = "R", .Value = True}, c)
+            html = PostBack(ruta, html, New Dictionary(Of String, String), "FORM_ButtonGuardarFormej_ficha_ficha0", c)
+            Assert.Matches("id=""LI_ej_ficha_ficha__color_R""[^>]*PWArbolAbierto", html)
+        Finally
+            Bd.Ejecutar("UPDATE wf_catalogtipodatositem SET clavepadre = NULL WHERE idtipodatos = 102 AND clave = 'V'")
+            Bd.Ejecutar("UPDATE wf_catalogtipodatos SET vistaenarbol = false WHERE id = 102")
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J14_autocompletes_suggest_the_values_a_field_takes()
         Dim id As String = NuevaFicha("Ficha J14 sugerencias")
         Try
