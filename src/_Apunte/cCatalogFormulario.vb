@@ -1271,12 +1271,14 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' A field's value as text, as it is compared to see whether it changed.
+        ''' A field's value as text, as it is compared to see whether it changed (a date day first,
+        ''' as Texto2Fecha reads it).
         ''' </summary>
         Private Shared Function Dato2Texto(ByVal aDato As cDatoProceso) As String
             If aDato Is Nothing Then Return String.Empty
             Dim V As Object = aDato.ObjValor
             If V Is Nothing OrElse IsDBNull(V) Then Return String.Empty
+            If TypeOf V Is Date Then Return CDate(V).ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             Return V.ToString
         End Function
 

@@ -368,6 +368,7 @@ Public Class FormularioTests
     Public Sub J16_WSFormulario_gives_the_record_as_XML_and_the_updates_save_it()
         Dim id As String = NuevaFicha("Ficha J16", 5, 1.25D)
         Try
+            Bd.Ejecutar("UPDATE ej_ficha SET fecha = '2024-07-05' WHERE id = @p0", CInt(id))
             Dim token As String = Nothing
             Dim c As CookieContainer = SesionConToken(token)
             Dim xml As New Xml.XmlDocument()
@@ -375,8 +376,11 @@ Public Class FormularioTests
             Assert.Equal("Ficha J16", xml.SelectSingleNode("/formulario/campo[@nombre='nombre']/@valor").Value)
             Assert.Equal("1.25", xml.SelectSingleNode("/formulario/campo[@nombre='precio']/@valor").Value)
 
+            ' The date goes back as it was read.
+            Dim fecha As String = xml.SelectSingleNode("/formulario/campo[@nombre='fecha']/@valor").Value
             Assert.True(CBool(Servicio("WSFormulario_ActualizaXML", New With {.aControlInfo = token, .NBFormulario = FICHA, .IdRegistroDatos = id, .IdRegistroDatosPadre = "",
-                                       .aXMLDatos = "<formulario><campo nombre=""telefono"" valor=""911111111""/><campo nombre=""precio"" valor=""4.25""/></formulario>"}, c)("BoolValue")))
+                                       .aXMLDatos = "<formulario><campo nombre=""telefono"" valor=""911111111""/><campo nombre=""precio"" valor=""4.25""/><campo nombre=""fecha"" valor=""" & fecha & """/></formulario>"}, c)("BoolValue")))
+            Assert.Equal(New Date(2024, 7, 5), CDate(Bd.Escalar("SELECT fecha FROM ej_ficha WHERE id = @p0", CInt(id))))
             Assert.True(CBool(Servicio("WSFormulario_ActualizaXMLForm", New With {.aControlInfo = token,
                                        .aXMLForm = "<formulario nombre=""ej_ficha.ficha"" id=""" & id & """><campo nombre=""email"" valor=""j16@example.com""/></formulario>"}, c)("BoolValue")))
             Assert.True(CBool(Servicio("WSFormulario_ActualizaJSON", New With {.aControlInfo = token,
