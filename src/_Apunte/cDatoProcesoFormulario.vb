@@ -222,18 +222,20 @@ Namespace _Apunte
         ''' in the selection column of the rows (property columnaseleccion of the field), which
         ''' ajxtool.SeleccionaEnBD runs: with aMultiple only that row changes; otherwise (one row
         ''' selected at most) the other rows of the parent are unselected, and with no row all are.
+        ''' The row's and the parent's ids go in as numbers.
         ''' </summary>
         Public Function SQLSeleccion2(ByVal aIdRegistro As String, ByVal aMultiple As Boolean) As String
             Dim F As cCatalogFormulario = DatoFormularioParaColumnas
             If F Is Nothing OrElse CampoForm Is Nothing Then Return String.Empty
             Dim Columna As String = CampoForm.PropiedadesAvanzadas.ItemValueSTR("columnaseleccion", String.Empty)
             If cUtilCadena.IsNull(Columna) Then Return String.Empty
-            Dim Fila As String = "CAST(" & NombreIdColumn & " AS text) = '" & If(aIdRegistro, String.Empty).Replace("'", "''") & "'"
+            Dim Numero As Func(Of String, String) = Function(S) If(cUtilCadena.IsNull(S), String.Empty, CLng(S).ToString)
+            Dim Fila As String = "CAST(" & NombreIdColumn & " AS text) = '" & Numero(aIdRegistro) & "'"
             Dim Valor As String = cUtilSustituirVariables.MARCA_CONSTANTE & "VALOR]"
             If Not aMultiple Then Valor = If(cUtilCadena.IsNull(aIdRegistro), "false", "(" & Fila & " AND " & Valor & ")")
             Dim Condiciones As New List(Of String)
             Dim Padre As String = CampoForm.NombreCampoPadreId
-            If Not cUtilCadena.IsNull(Padre) Then Condiciones.Add("CAST(" & Padre & " AS text) = '" & IdRegistroDatos.Replace("'", "''") & "'")
+            If Not cUtilCadena.IsNull(Padre) Then Condiciones.Add("CAST(" & Padre & " AS text) = '" & Numero(IdRegistroDatos) & "'")
             If aMultiple Then Condiciones.Add(Fila)
             Dim SQL As String = "UPDATE " & F.TablaDatos & " SET " & Columna & " = " & Valor
             If Condiciones.Count > 0 Then SQL &= " WHERE " & String.Join(" AND ", Condiciones)
