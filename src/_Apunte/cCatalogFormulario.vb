@@ -342,12 +342,11 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' The form's XML schema (its version, and whether the program is in development).
+        ''' The form's XML schema (its version, and whether the form is in design: DisenoDesdeWeb).
         ''' </summary>
         Public ReadOnly Property MiEsquemaXML As cSys_EsquemaXMLBase
             Get
-                Return New cSys_EsquemaXMLBase(CType(cCatalogComponentePlan.Entero(pFila, "versionesquema", cSys_EsquemaXMLBase.eVersionEsquemaXML.V1), cSys_EsquemaXMLBase.eVersionEsquemaXML),
-                                               MiCom IsNot Nothing AndAlso MiCom.DesarrolloVisible)
+                Return New cSys_EsquemaXMLBase(CType(cCatalogComponentePlan.Entero(pFila, "versionesquema", cSys_EsquemaXMLBase.eVersionEsquemaXML.V1), cSys_EsquemaXMLBase.eVersionEsquemaXML), pDisenoDesdeWeb)
             End Get
         End Property
 

@@ -751,11 +751,11 @@ Namespace _Apunte
 
         ''' <summary>
         ''' The XML schema the program works with: its version (option CONFIG_VERSIONESQUEMAXML,
-        ''' 1 when off) and whether it runs in development (DesarrolloVisible).
+        ''' 1 when off), not in design (a form in design has its own).
         ''' </summary>
         Public ReadOnly Property MiEsquemaXML As cSys_EsquemaXMLBase
             Get
-                Return New cSys_EsquemaXMLBase(CType(Get_ConfigValue2LongValue("CONFIG_VERSIONESQUEMAXML", 1), cSys_EsquemaXMLBase.eVersionEsquemaXML), DesarrolloVisible)
+                Return New cSys_EsquemaXMLBase(CType(Get_ConfigValue2LongValue("CONFIG_VERSIONESQUEMAXML", 1), cSys_EsquemaXMLBase.eVersionEsquemaXML), False)
             End Get
         End Property
 

@@ -1,8 +1,8 @@
 Namespace _Apunte
 
     ''' <summary>
-    ''' The XML schema a form (or the program) works with: its version, and whether the program
-    ''' runs in development (the forms then offer their designer).
+    ''' The XML schema a form (or the program) works with: its version, and whether the form is
+    ''' in design (drawn for the designer, which then offers no "design this form").
     ''' </summary>
     Public Class cSys_EsquemaXMLBase
 

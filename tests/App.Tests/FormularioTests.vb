@@ -216,7 +216,10 @@ Public Class FormularioTests
     <Fact>
     Public Sub J14_the_form_put_in_the_session_is_the_one_the_designer_opens()
         Dim c As CookieContainer = Sesion()
-        [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=1", c)
+        ' The form page offers admin its "design this form" buttons; it is not drawn as in design.
+        Dim html As String = [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=1", c)
+        Assert.Matches("<span id=""DisthisForm_\w+"" data-nbform=""ej_ficha.ficha"" class="" PWDiseniar form ", html)
+        Assert.DoesNotContain("PWDISENO", html)
         Dim s As String = "WFFormulario_ej_ficha_ficha_1"
         Assert.True(CBool(Ajax("CargarFormularioSession", New With {.idvsesion = s}, c)))
         Assert.Equal(FICHA, FormularioDelDisenador(c))
