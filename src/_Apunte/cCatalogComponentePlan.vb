@@ -290,15 +290,15 @@ Namespace _Apunte
         End Sub
 
         ''' <summary>
-        ''' Stores the component's position: its container (idbloque) and order, and the grid
-        ''' columns and title the designer changed. A block also stores its children when
-        ''' aGuardarHijos is set.
+        ''' Stores the component's position: its container (idbloque) and, with aGuardarOrden, its
+        ''' order; and the grid columns and title the designer changed. A block also stores its
+        ''' children when aGuardarHijos is set.
         ''' </summary>
         Public Overridable Sub Save(ByVal aGuardarHijos As Boolean, Optional ByVal aGuardarOrden As Boolean = True)
             Dim IdB As Object = DBNull.Value
             If pBloqueContenedor IsNot Nothing AndAlso IsNumeric(pBloqueContenedor.Id) Then IdB = CInt(pBloqueContenedor.Id)
             If Not IsNumeric(pId) Then Exit Sub
-            MiCom.BaseDatos.Ejecutar("UPDATE " & TablaCatalogo & " SET " & ColumnaContenedor & " = @p0, orden = @p1 WHERE id = @p2", IdB, pOrden, CInt(pId))
+            MiCom.BaseDatos.Ejecutar("UPDATE " & TablaCatalogo & " SET " & ColumnaContenedor & " = @p0" & If(aGuardarOrden, ", orden = @p1", String.Empty) & " WHERE id = @p2", IdB, pOrden, CInt(pId))
             If pNcolModificado Then
                 MiCom.BaseDatos.Ejecutar("UPDATE " & TablaCatalogo & " SET ncolxs = @p0, ncolsm = @p1, ncolmd = @p2, ncollg = @p3 WHERE id = @p4",
                                          Ncol.NcolXs, Ncol.NcolSm, Ncol.NcolMd, Ncol.NcolLg, CInt(pId))

@@ -337,10 +337,11 @@ Namespace _Apunte
 
         ''' <summary>
         ''' Stores the block (container, order, and the fields of its row); with aGuardarHijos,
-        ''' also the container and order of everything it holds.
+        ''' the container and order of everything it holds instead of its own order (the
+        ''' designer numbers its tabs and blocks in memory as it draws them).
         ''' </summary>
         Public Overrides Sub Save(ByVal aGuardarHijos As Boolean, Optional ByVal aGuardarOrden As Boolean = True)
-            MyBase.Save(False, aGuardarOrden)
+            MyBase.Save(False, aGuardarOrden AndAlso Not aGuardarHijos)
             If aGuardarHijos Then
                 For Each O As cCatalogComponentePlan In pControles
                     If O.MiTabBloqueContenedor Is Me Then O.Save(False, aGuardarOrden)

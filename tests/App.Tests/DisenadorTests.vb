@@ -432,6 +432,10 @@ Public Class DisenadorTests
         Assert.Equal("Datos generales|Listas|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
         Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, tab, 4, "value", 0))
         Assert.Equal("Listas|Datos generales|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
+        ' A field moved in a tab, once the designer has drawn the tabs again, leaves them in turn.
+        pDisenar("CargarFormDiseno", cookies, "nbForm", nombre)
+        Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, "telefono", 1, "value", 1))
+        Assert.Equal("Listas|Datos generales|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
     End Sub
 
 #Region " Helpers "
