@@ -34,6 +34,13 @@ Partial Public Class cControlCampoformulario
         Dim nbF As String = Me.CampoForm.NombreFormularioColumnas.ToLower.Trim
         Dim nbFFE As String = Me.CampoForm.NombreFormulario.ToLower.Trim
         Dim s As System.Web.UI.HtmlControls.HtmlGenericControl
+        ' A Label with child controls renders them instead of its Text: the text goes in a span first.
+        If cUtilCadena.IsNotNull(aL.Text) Then
+            s = New System.Web.UI.HtmlControls.HtmlGenericControl("span")
+            s.InnerHtml = aL.Text
+            aL.Text = String.Empty
+            aL.Controls.Add(s)
+        End If
 
         ' Each button is added only when its form name is non-empty. data-nbform carries the
         ' lower-cased, trimmed name.
