@@ -130,18 +130,18 @@ Namespace _Apunte
 
         ''' <summary>
         ''' Adds a phase after phase aOrigen (one level further, to its right) with a branch from
-        ''' aOrigen to it; with no origin, a phase alone. Nothing (and aMensaje) on failure.
+        ''' aOrigen to it; with no origin, a phase alone. A refusal is raised (and left in aMensaje).
         ''' </summary>
         Public Function CrearNuevaFase(ByVal aOrigen As String, ByRef aMensaje As String) As cCatalogProcesoFase
             Dim P As cCatalogProceso = MiCatalogProcesoParaDiagrama
             If P Is Nothing Then
                 aMensaje = MiCom.GetWord("¬No hay ningún proceso para el diagrama")
-                Return Nothing
+                Throw New ApplicationException(aMensaje)
             End If
             Dim Origen As cCatalogProcesoFase = Nothing
             If Not cUtilCadena.IsNull(aOrigen) Then
                 Origen = FaseDelProceso(aOrigen, aMensaje)
-                If Origen Is Nothing Then Return Nothing
+                If Origen Is Nothing Then Throw New ApplicationException(aMensaje)
             End If
             Dim Nivel As Integer = If(Origen Is Nothing, P.Fases.Count + 1, Origen.Nivel + 1)
             Dim PosX As Integer = 40, PosY As Integer = 60
@@ -169,21 +169,21 @@ Namespace _Apunte
             Catch ex As Exception
                 MiCom.BaseDatos.rollbacktransaction()
                 aMensaje = ex.Message
-                Return Nothing
+                Throw New ApplicationException(aMensaje)
             End Try
         End Function
 
         ''' <summary>
         ''' Adds a branch from phase aOrigen to phase aDestino (the last of aOrigen's branches).
-        ''' Nothing (and aMensaje) on failure.
+        ''' A refusal is raised (and left in aMensaje).
         ''' </summary>
         Public Function CrearNuevaBifurcacion(ByVal aOrigen As String, ByVal aDestino As String, ByRef aMensaje As String) As cCatalogProcesoRespuesta
             Dim Origen As cCatalogProcesoFase = FaseDelProceso(aOrigen, aMensaje)
-            If Origen Is Nothing Then Return Nothing
+            If Origen Is Nothing Then Throw New ApplicationException(aMensaje)
             Dim Destino As cCatalogProcesoFase = Nothing
             If Not cUtilCadena.IsNull(aDestino) Then
                 Destino = FaseDelProceso(aDestino, aMensaje)
-                If Destino Is Nothing Then Return Nothing
+                If Destino Is Nothing Then Throw New ApplicationException(aMensaje)
             End If
             Try
                 Dim IdNueva As Integer = CInt(MiCom.BaseDatos.Escalar(
@@ -195,7 +195,7 @@ Namespace _Apunte
                 Return CType(F.Bifurcaciones(IdNueva.ToString), cCatalogProcesoRespuesta)
             Catch ex As Exception
                 aMensaje = ex.Message
-                Return Nothing
+                Throw New ApplicationException(aMensaje)
             End Try
         End Function
 

@@ -308,6 +308,8 @@ Public Class ProcesoTests
         Dim f1 = pNodo(pDiagrama(cookies, p, "WFDiagram_createNode", """tipo"":""fs"",""origen"":"""",""destino"":"""""))
         Assert.Equal("No se puede borrar la fase inicial del proceso", pDiagrama(cookies, p, "WFDiagram_deleteNode", """tipo"":""fs"",""id"":""" & CStr(f1("id")) & """"))
         Assert.Equal("La fase no pertenece al proceso [f2]", pDiagrama(cookies, p, "WFDiagram_deleteNode", """tipo"":""fs"",""id"":""f2"""))
+        Dim r As String = Post("/ajxtool.asmx/WFDiagram_createNode", "{""fCont"":""wf_catalogproceso.diagrama"",""cpCont"":""" & p & """,""idVsesion"":""WFFormulario_wf_catalogproceso_diagrama_" & p & """,""cCont"":""diagrama"",""tipo"":""fs"",""origen"":""f999"",""destino"":""""}", True, cookies)
+        Assert.Equal("La fase no pertenece al proceso [f999]", pSerializador.Deserialize(Of Dictionary(Of String, Object))(r)("Message"))
         Assert.Equal("La bifurcación no pertenece al proceso [b1]", pDiagrama(cookies, p, "WFDiagram_changeDest", """rsid"":""b1"",""fsid"":""" & CStr(f1("id")) & """"))
 
         ' Phase 5 (Revisión) of the expense note, once a note has gone through it.
