@@ -222,6 +222,15 @@ Public Class WFProceso
         pTxtRespuesta.TextMode = TextBoxMode.MultiLine
         pTxtRespuesta.Rows = 3
         pTxtRespuesta.Attributes("placeholder") = pCom.GetWord("¬Respuesta")
+        ' The pin of the menu as the user left it (DesplegarMenuBifurcaciones keeps the preference).
+        Dim Fijo As Boolean = CType(Session(cAppVSession.PreferenciasDeUsuario), cPreferenciasDeUsuario).DesplegarBifurcaciones
+        Dim Chincheta As New HtmlGenericControl("span")
+        Chincheta.ID = "WFProceso_Bifurcaciones_Chincheta"
+        Chincheta.ClientIDMode = ClientIDMode.Static
+        Chincheta.Attributes("class") = If(Fijo, " PWBifurcaciones_Chincheta fijo ", " PWBifurcaciones_Chincheta ")
+        Chincheta.Attributes("style") = "display:inline-block;width:16px;height:16px;cursor:pointer;background-image:url(" & cAppIco.UrlIcoXNombre(If(Fijo, "cabecera_chincheta_fijo.png", "cabecera_chincheta.png"), pCom) & ")"
+        Chincheta.Attributes("onclick") = SCRIPT_CHINCHETA.Replace("[IDAGENDA]", CInt(pIdAgenda).ToString)
+        Contenedor.Controls.Add(Chincheta)
         Contenedor.Controls.Add(pTxtRespuesta)
         For Each B As cCatalogProcesoRespuesta In aFase.Bifurcaciones_VisiblesLista
             Dim Btn As New Button
@@ -239,6 +248,13 @@ Public Class WFProceso
             Contenedor.Controls.Add(Btn)
         Next
     End Sub
+
+    ''' <summary>
+    ''' The pin's click: DesplegarMenuBifurcaciones keeps the other state and answers the pin's
+    ''' class and icon.
+    ''' </summary>
+    Private Const SCRIPT_CHINCHETA As String = "var e = this; fetch('ajxtool.asmx/DesplegarMenuBifurcaciones', { method: 'POST', credentials: 'same-origin', headers: { 'Content-Type': 'application/json; charset=utf-8' }, " &
+        "body: JSON.stringify({ Value: !/\bfijo\b/.test(e.className), idAgenda: [IDAGENDA] }) }).then(function (r) { return r.json(); }).then(function (r) { e.className = r.d[0]; e.style.backgroundImage = r.d[1]; });"
 
     ''' <summary>
     ''' The buttons of the process for the current phase (shown as links to their ajax actions).

@@ -180,6 +180,8 @@ Public Class ProcesoTests
         Dim r As Object() = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":true,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta fijo ", CStr(r(0)))
         Assert.Equal("1", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
+        ' The page draws the menu pinned from then on.
+        Assert.Matches("id=""WFProceso_Bifurcaciones_Chincheta"" class="" PWBifurcaciones_Chincheta fijo ""[^>]*cabecera_chincheta_fijo.png", [Get]("/WFProceso.aspx?Id=" & pNuevaActividad(cookies, 1), cookies))
         r = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":false,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta ", CStr(r(0)))
         Assert.Equal("0", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
