@@ -142,6 +142,7 @@ Public Class WFProceso
         Titulo.Attributes("class") = " PWTitulo "
         Titulo.InnerText = "[" & pIdAgenda & "] " & Agenda.Descripcion_
         pFormularioWeb.Controls.Add(Titulo)
+        ConstruirAcciones()
 
         Dim Proceso As cProceso = Agenda.Proceso
         Dim Fase As cCatalogProcesoFase = If(Proceso Is Nothing, Nothing, Proceso.CatalogFase(True))
@@ -162,8 +163,11 @@ Public Class WFProceso
 
         Dim Cont As Control = Seccion("WFProceso_Participantes", pCom.GetWord("¬Participantes"))
         cAuxProceso.CargarListaParticipantes(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False, pAux.vSesionName)
+        If pCom.EsVisible("AGENDA_PARTICIPANTES_HORARIO") And Agenda.Tipo <> eCatalogAgenda.Incidencias Then cAuxProceso.CargarHorarioParticipantes_(pCom, Agenda, Cont, Me, pAux.Fecha_Horario)
+        ConstruirBuscadoresDeParticipantes(Cont.Parent)
         Cont = Seccion("WFProceso_Documentos", pCom.GetWord("¬Documentos"))
         cAuxProceso.CargarListaArchivos(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False)
+        ConstruirSubidaDeArchivos(Cont.Parent)
         ' What the download icon of a document clicks: the document's id and the button that sends it.
         pIdArchivo = New HiddenField
         pIdArchivo.ID = "ButtonDFicheroH"
@@ -181,6 +185,7 @@ Public Class WFProceso
         End If
         Cont = Seccion("WFProceso_Respuestas", pCom.GetWord("¬Respuestas"))
         Cont.Controls.Add(New LiteralControl(cAuxProceso.CargarRespuestas(pAux, String.Empty)))
+        ConstruirRespuesta(Cont.Parent)
     End Sub
 
     ''' <summary>
