@@ -13,6 +13,26 @@ if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
 fi
 dotnet build "$here/src/App.vbproj" -nologo -v q
+# The script libraries the pages include: from npm (package.json), each file laid at the path the
+# code names under src/ (js/, JsLibs/; neither is tracked).
+command -v npm >/dev/null || { apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq nodejs npm >/dev/null; }
+(cd "$here" && npm ci --no-audit --no-fund --loglevel=error >/dev/null)
+lay() { mkdir -p "$(dirname "$here/src/$2")"; rm -rf "$here/src/$2"; cp -r "$here/node_modules/$1" "$here/src/$2"; }
+lay jquery/dist/jquery.min.js js/jquery.min.js
+lay jquery-ui/dist/jquery-ui.min.js JsLibs/jquery-ui/jquery-ui.min.js
+lay jquery-ui/dist/themes/base/jquery-ui.min.css JsLibs/jquery-ui/jquery-ui.min.css
+lay jquery-ui/dist/themes/base/images JsLibs/jquery-ui/images
+lay bootstrap/dist JsLibs/bootstrap
+lay jquery-mask-plugin/dist/jquery.mask.min.js JsLibs/jQueryMask/jquery.mask.min.js
+lay lodash/index.js JsLibs/lodash/3.10.1/loadsh.min.js
+lay backbone/backbone-min.js JsLibs/backbone/1.3.3/backbone-min.js
+lay jointjs/dist/joint.js JsLibs/jointJs/joint.js
+lay jointjs/dist/joint.css JsLibs/jointJs/joint.css
+lay dom-to-image/src/dom-to-image.js JsLibs/dom2image/dom-to-image.js
+lay ace-builds/src-min-noconflict JsLibs/aceEditor
+lay tinymce JsLibs/tinymce
+# The package is built for Node: the browser has no module to export it to.
+grep -v '^module.exports' "$here/node_modules/jshashtable/jshashtable.js" > "$here/src/JsLibs/jshashtable-3.0.js"
 "$here/db.sh"
 run=${APP_RUN:-/var/tmp/app-run}
 mkdir -p "$run"

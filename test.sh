@@ -5,6 +5,8 @@ set -uo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 "$here/start.sh" || exit 1
 export MONO_IOMAP=all
+# The tests that look at a page as a person does drive Debian's chromium through chromium-driver.
+dpkg -s chromium-driver >/dev/null 2>&1 || { apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq chromium chromium-driver >/dev/null; }
 dotnet build "$here/tests/App.Tests/App.Tests.vbproj" -nologo -v q || exit 1
 for i in $(seq 1 90); do
   code=$(curl -s -o /dev/null -w '%{http_code}' "${APP_URL:-http://127.0.0.1:${PORT:-8080}}/ajxtool.asmx" || true)

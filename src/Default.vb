@@ -37,7 +37,9 @@ Public Class [Default]
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html><head><meta charset=""utf-8""/><title>PLAN</title></head><body id=""MyBody"">"))
+        Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html><head><meta charset=""utf-8""/><title>PLAN</title>"))
+        Controls.Add(cScriptCliente.Cabecera(Me))
+        Controls.Add(New LiteralControl("</head><body id=""MyBody"">"))
         Formulario = New HtmlForm() With {.ID = "FormDefault"}
         Controls.Add(Formulario)
         Controls.Add(New LiteralControl("</body></html>"))
@@ -95,7 +97,7 @@ Public Class [Default]
         If Com.Habilitado("SEGURIDAD_CAPTCHA") Then
             DivCaptcha.Visible = True
             Captcha = New cCaptcha()
-            For Each Script As String In {"js/jquery.min.js", "js/jquery.plugin.min.js", "js/jquery.realperson.min.js"}
+            For Each Script As String In {"js/jquery.plugin.min.js", "js/jquery.realperson.min.js"}
                 ClientScript.RegisterClientScriptInclude(Script, ResolveUrl(Script))
             Next
             ClientScript.RegisterStartupScript(Me.GetType(), "PWCaptcha", Captcha(Com.GetWord("¬Otra imagen"), TxtCaptcha.ClientID), True)

@@ -116,6 +116,7 @@ Public Class WFDiseno
         Titulo.Text = Palabra("¬Diseñador de formularios")
         Cabecera.Controls.Add(Titulo)
         Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
+        Cabecera.Controls.Add(cScriptCliente.Cabecera(Me))
         Dim Estilo As New HtmlGenericControl("style")
         Estilo.InnerHtml = Css()
         Cabecera.Controls.Add(Estilo)
@@ -163,7 +164,6 @@ Public Class WFDiseno
             Barra.Controls.Add(Boton(B(0), B(1)))
         Next
         pDisenador.Controls.Add(Barra)
-        pDisenador.Controls.Add(Capa("PWDAviso", " PWDAviso "))
 
         Dim Cuerpo As HtmlGenericControl = Capa("PWDCuerpo")
         Dim PanelArbol As HtmlGenericControl = Capa("PWDPanelArbol")
@@ -265,22 +265,16 @@ Public Class WFDiseno
     End Function
 
     Private Shared Function Css() As String
-        Dim S As New Text.StringBuilder
-        S.Append("body{font-family:sans-serif;font-size:13px;margin:0}" &
+        Return "body{font-family:sans-serif;font-size:13px;margin:0}" &
                  "#PWDBarra{padding:4px;background:#eee;border-bottom:1px solid #ccc}#PWDTitulo{display:inline-block;font-weight:bold;margin-right:12px}" &
-                 ".PWDBoton{margin:2px}.PWDAviso{display:none;padding:4px 8px}.PWDAviso.error{background:#fdd}.PWDAviso.warning{background:#ffd}.PWDAviso.info{background:#dfd}" &
+                 ".PWDBoton{margin:2px}" &
                  "#PWDCuerpo{display:flex;align-items:flex-start}#PWDPanelArbol{width:20%;overflow:auto;padding:4px}#PWDDiseno{width:50%;padding:4px;overflow:auto}" &
                  "#PWDPanelDerecho{width:30%;padding:4px}#PWDArbol ul{list-style:none;padding-left:12px;margin:0}#PWDArbol span,#PWDDiseno span[class^='PWD']{cursor:pointer}" &
                  ".PWformularioProp_menu ul{list-style:none;padding-left:8px;margin:2px 0}.PWformularioProp_menu ul.group{font-weight:bold}" &
                  ".PWTable{border-collapse:collapse;width:100%}.PWTableCell{border-bottom:1px solid #eee;padding:2px;vertical-align:top}.PWTableHeader{background:#ddd;cursor:pointer}" &
-                 ".collapse{display:none}.PWDprop{width:100%;box-sizing:border-box}textarea.PWDprop{height:60px}.PWDSelectorEditable ul{display:none;position:absolute;background:#fff;border:1px solid #ccc;list-style:none;padding:2px}" &
+                 ".PWDprop{width:100%;box-sizing:border-box}textarea.PWDprop{height:60px}.PWDSelectorEditable ul{display:none;position:absolute;background:#fff;border:1px solid #ccc;list-style:none;padding:2px}" &
                  ".PWDSelectorEditable.abierto ul{display:block}.PWDDialogo{position:fixed;top:60px;left:30%;background:#fff;border:1px solid #888;padding:8px;z-index:10}" &
-                 ".PWDDialogo label{display:inline-block;min-width:160px}.PWDISENO{border:1px dashed #bbb;min-height:24px;box-sizing:border-box}.PWDSel{outline:2px solid #1e90ff}" &
-                 ".PWDDrop{background:#e8f0ff}.row:after{content:'';display:table;clear:both}.nav-tabs{list-style:none;padding:0}.nav-tabs li{display:inline-block;margin-right:6px}.nav-tabs li.active{font-weight:bold}")
-        For i As Integer = 1 To 12
-            S.Append(".col-lg-" & i & "{float:left;width:" & (i * 100 / 12).ToString("0.####", Globalization.CultureInfo.InvariantCulture) & "%}")
-        Next
-        Return S.ToString
+                 ".PWDDialogo label{display:inline-block;min-width:160px}"
     End Function
 
     ''' <summary>
@@ -290,25 +284,10 @@ Public Class WFDiseno
     ''' </summary>
     Private Const Script As String = "
 var PWD = { ses: 'WFDisenoForm', form: '', sel: null, resp: null, arrastre: null };
-function Resd(r) { return (r !== null && typeof r === 'object' && 'd' in r) ? r.d : r; }
-function ws(svc, metodo, params, cb) {
-  var x = new XMLHttpRequest();
-  x.open('POST', svc + '.asmx/' + metodo, true);
-  x.setRequestHeader('Content-Type', 'application/json; charset=utf-8');
-  x.onreadystatechange = function () {
-    if (x.readyState !== 4) return;
-    if (x.status !== 200) { showError('Error Ajax: ' + x.status + ' ' + x.responseText, ''); return; }
-    var r; try { r = Resd(JSON.parse(x.responseText)); } catch (e) { r = x.responseText; }
-    if (cb) cb(r);
-  };
-  x.send(JSON.stringify(params || {}));
-}
-function dis(m, p, cb) { ws('ajxtoolDesigner', m, p, cb); }
-function resp(m, p, cb) { ws('ajxtoolResponsive', m, p, cb); }
-function aviso(m, c) { var d = document.getElementById('PWDAviso'); d.className = 'PWDAviso ' + (c || ''); d.textContent = m || ''; d.style.display = m ? 'block' : 'none'; }
-function showInfo(m) { aviso(m, 'info'); }
-function showWarning(m) { aviso(m, 'warning'); }
-function showError(m) { aviso(m, 'error'); }
+function dis(m, p, cb) { LlamarAjax('ajxtoolDesigner.asmx/' + m, p, cb); }
+function resp(m, p, cb) { LlamarAjax('ajxtoolResponsive.asmx/' + m, p, cb); }
+/* The alert shown before (cScriptCliente's showError...), cleared. */
+function aviso() { $('#PWAviso').hide(); }
 function valor(id) { return document.getElementById(id).value; }
 function marcada(id) { return document.getElementById(id).checked; }
 function pintar(id, html) {
@@ -316,16 +295,6 @@ function pintar(id, html) {
   Array.prototype.slice.call(d.querySelectorAll('script')).forEach(function (s) { var n = document.createElement('script'); n.text = s.text; s.parentNode.replaceChild(n, s); });
 }
 function esError(r) { return r === null || r === undefined || r === '' || String(r).indexOf('ERROR:') === 0; }
-/* What the HTML of the methods calls with jQuery: only these. */
-function $(x) { return envolver(typeof x === 'string' ? Array.prototype.slice.call(document.querySelectorAll(x)) : [x]); }
-function envolver(els) {
-  return {
-    nextUntil: function (sel) { var r = []; els.forEach(function (e) { var n = e.nextElementSibling; while (n && !n.matches(sel)) { r.push(n); n = n.nextElementSibling; } }); return envolver(r); },
-    toggleClass: function (c) { els.forEach(function (e) { e.classList.toggle(c); }); return this; },
-    find: function (sel) { var r = []; els.forEach(function (e) { r = r.concat(Array.prototype.slice.call(e.querySelectorAll(sel))); }); return envolver(r); },
-    click: function () { els.forEach(function (e) { e.click(); }); return this; }
-  };
-}
 /* The tree of tables and forms. */
 function cargarArbol() { dis('CargarTablasForm', { filtro: valor('PWDFiltro') }, function (r) { pintar('PWDArbol', r); }); }
 document.getElementById('PWDArbol').addEventListener('click', function (e) {
@@ -484,8 +453,6 @@ function ShowPropTAB(a) {
   propiedades('TAB', 'TAB' + id);
 }
 function tabOrden(d) { if (!PWD.resp || PWD.resp.type !== 4) return; var p = respParams(); p.value = d; resp('ChangeOrder', p, function (r) { if (r === true) refrescar(); else showError('?'); }); }
-function FORM_AJAXChanGeTaB() { }
-function PostChangeTab() { }
 function DeletePropMenuTABS() { document.getElementById('PWDRespTab').style.display = 'none'; }
 function Resizable() { }
 function bloqueDe(el) {

@@ -90,8 +90,9 @@ Public Class WFFormulario
 
     ''' <summary>
     ''' The frame of a page that shows a form (here and in WFProceso): the document with its title,
-    ''' the page's form (the answer), in it the message (aMensaje) and the controls that the form
-    ''' controls look for in the page.
+    ''' the libraries and the program's script and style (cScriptCliente), the page's form (the
+    ''' answer), in it the message (aMensaje) and the controls that the form controls look for in
+    ''' the page.
     ''' </summary>
     Friend Shared Function ConstruirMarco(ByVal aPagina As Page, ByVal aTitulo As String, ByVal aIdFormulario As String, ByVal aIdMensaje As String, ByRef aMensaje As HtmlGenericControl) As HtmlForm
         aPagina.Controls.Add(New LiteralControl("<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
@@ -100,6 +101,7 @@ Public Class WFFormulario
         Titulo.Text = aTitulo
         Cabecera.Controls.Add(Titulo)
         Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
+        Cabecera.Controls.Add(cScriptCliente.Cabecera(aPagina))
         aPagina.Controls.Add(Cabecera)
         aPagina.Controls.Add(New LiteralControl(vbCrLf & "<body id='MyBody'>" & vbCrLf))
         Dim FormularioWeb As New HtmlForm

@@ -73,7 +73,9 @@ Public Class WFListaActividades
         Dim Titulo As New HtmlTitle
         Titulo.Text = pCom.GetWord("¬Lista de actividades", Nothing)
         Cabecera.Controls.Add(Titulo)
-        Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf & "<style>" & ESTILO & "</style>" & vbCrLf))
+        Cabecera.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
+        Cabecera.Controls.Add(cScriptCliente.Cabecera(Me))
+        Cabecera.Controls.Add(New LiteralControl("<style>" & ESTILO & "</style>" & vbCrLf))
         Controls.Add(Cabecera)
 
         Controls.Add(New LiteralControl(vbCrLf & "<body>" & vbCrLf))
@@ -232,29 +234,16 @@ Public Class WFListaActividades
 
     ''' <summary>
     ''' What the rows, marks, previews and headers of the lists of activities call (here and in
-    ''' WFPrimerVistazoForm): each asks ajxtool.asmx.
+    ''' WFPrimerVistazoForm): each asks ajxtool.asmx (cScriptCliente's LlamarAjax).
     ''' </summary>
     Friend Const SCRIPT As String = "
-function pwLlamar(metodo, datos, hecho) {
-  var x = new XMLHttpRequest();
-  x.open('POST', './ajxtool.asmx/' + metodo, true);
-  x.setRequestHeader('Content-Type', 'application/json; charset=utf-8');
-  x.onreadystatechange = function () {
-    if (x.readyState != 4) return;
-    if (x.status != 200) { alert(x.status + ' ' + x.statusText); return; }
-    var r = JSON.parse(x.responseText);
-    hecho(r && r.d !== undefined ? r.d : r);
-  };
-  x.send(JSON.stringify(datos));
-}
 function primerVistazoSelecionar(ag) {
-  pwLlamar('primerVistazoSelecionar', { ag: String(ag), modo: 0, busqueda: 0, URLOrigen: location.href }, function (r) {
+  LlamarAjax('ajxtool.asmx/primerVistazoSelecionar', { ag: String(ag), modo: 0, busqueda: 0, URLOrigen: location.href }, function (r) {
     if (r && r[0]) { if (r[0] == 'end session') location.href = './default.aspx'; else alert(r[0]); return; }
     if (r && r[1]) eval(r[1]);
   });
 }
 function CerrarSiAbierta(nombre) { }
-function ShowPantallaEnEspera() { document.body.style.cursor = 'wait'; }
 function Seleccion2HiddenValue() { }
 function OrdenarListaActividades(clave) {
   document.getElementById('HdOrdenListaActividades').value = clave;
@@ -262,7 +251,7 @@ function OrdenarListaActividades(clave) {
   document.getElementById('BtnOrdenListaActividades').click();
 }
 function MarcaDeSeguimiento(img, valor, id, otro) {
-  pwLlamar('agendaMarcaCampoForm', { idagenda: String(id), marca: valor == 1 }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaMarcaCampoForm', { idagenda: String(id), marca: valor == 1 }, function (r) {
     if (r !== true) return;
     img.style.display = 'none';
     document.getElementById(otro).style.display = 'inline';
@@ -276,7 +265,7 @@ function PreviewAgendaIfr(id) {
   if (tr.style.display != 'none') { tr.style.display = 'none'; td.innerHTML = ''; return; }
   td.innerHTML = ""<iframe style='width:100%;height:300px;border:0' src='./WFProcesoPrint.aspx?id="" + encodeURIComponent(id) + ""&preview=1'></iframe>"";
   tr.style.display = '';
-  pwLlamar('agendaVistoCampoForm', { idagenda: String(id) }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaVistoCampoForm', { idagenda: String(id) }, function (r) {
     var fila = document.getElementById('TRListaActiv' + id);
     if (r === true && fila) fila.className = fila.className.replace(/ rowdestacado /g, ' ');
   });

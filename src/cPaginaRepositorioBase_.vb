@@ -7,8 +7,8 @@ Imports _Apunte
 ''' What the repository pages (WFPrimerVistazoForm, WFRepositorioForm) share: the document, the
 ''' header with the menu of repositories (cCabBarraRepositorio; each entry opens its repository's
 ''' page, the current one marked), the bar of tab buttons (cDynTabbuttonNet), the two columns (tree
-''' and content) and the client script the trees need: cUtilUrlPathName, Resd, TrataErrAjax and
-''' $.ajax, by which the trees ask ajxtool.asmx (under /ws/) to expand a node.
+''' and content), with the program's script (cScriptCliente), by which the trees ask ajxtool.asmx
+''' (under /ws/) to expand a node.
 ''' The pages are built in code: register them in web.config system.web/httpHandlers.
 ''' </summary>
 Public MustInherit Class cPaginaRepositorioBase_
@@ -51,15 +51,16 @@ Public MustInherit Class cPaginaRepositorioBase_
         Dim Titulo As New HtmlTitle
         Titulo.Text = aTitulo
         Cabeza.Controls.Add(Titulo)
-        Cabeza.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf & "<style>" & ESTILO & "</style>" & vbCrLf))
+        Cabeza.Controls.Add(New LiteralControl("<meta charset='utf-8'/>" & vbCrLf))
+        Cabeza.Controls.Add(cScriptCliente.Cabecera(Me))
+        Cabeza.Controls.Add(New LiteralControl("<style>" & ESTILO & "</style>" & vbCrLf))
         Controls.Add(Cabeza)
         Controls.Add(New LiteralControl(vbCrLf & "<body>" & vbCrLf))
 
         pFormulario = New HtmlForm
         pFormulario.ID = "FormRepositorio"
         Controls.Add(pFormulario)
-        pFormulario.Controls.Add(New LiteralControl("<script type='text/javascript'>var cUtilUrlPathName = " &
-                                                    _Comunes.cUtilCadena.Str2JavascriptParametro(Request.ApplicationPath.TrimEnd("/"c), "'") & ";" & SCRIPT & "</script>"))
+        pFormulario.Controls.Add(New LiteralControl("<script type='text/javascript'>" & SCRIPT & "</script>"))
 
         Dim Cuerpo As New HtmlGenericControl("div")
         Cuerpo.ID = "MyBody"
@@ -174,31 +175,10 @@ Public MustInherit Class cPaginaRepositorioBase_
         & ".pagination{list-style:none;padding:0}.pagination li{display:inline;margin-right:6px}.PWTextError{color:#c00}"
 
     ''' <summary>
-    ''' What the trees' script and the lists call: the address of the application
-    ''' (cUtilUrlPathName, set before), the answer of a script method (Resd), the report of an
-    ''' error (TrataErrAjax) and $.ajax when the page has no jQuery.
+    ''' What the trees' script calls that is the repository pages' own.
     ''' </summary>
     Private Const SCRIPT As String = "
-function Resd(r) { return (r && r.d !== undefined) ? r.d : r; }
-function TrataErrAjax(codigo, xhr) { alert(codigo + ': ' + xhr.status + ' ' + xhr.statusText); }
 function MostrarArbolSiempre() { }
-function ShowPantallaEnEspera() { document.body.style.cursor = 'wait'; }
-function HidePantallaEnEspera() { document.body.style.cursor = ''; }
-if (typeof window.$ === 'undefined') { window.$ = {}; }
-if (!window.$.ajax) {
-  window.$.ajax = function (o) {
-    var x = new XMLHttpRequest(), asincrona = o.async !== false;
-    x.open(o.type || 'GET', o.url, asincrona);
-    if (o.contentType) x.setRequestHeader('Content-Type', o.contentType);
-    var fin = function () {
-      if (x.status >= 200 && x.status < 300) { if (o.success) o.success(o.dataType === 'json' ? JSON.parse(x.responseText) : x.responseText); }
-      else if (o.error) o.error(x);
-    };
-    if (asincrona) x.onreadystatechange = function () { if (x.readyState == 4) fin(); };
-    x.send(o.data);
-    if (!asincrona) fin();
-  };
-}
 "
 
 End Class
