@@ -47,7 +47,7 @@ Partial Public Class WFProceso
         Estados.InnerHtml = cAuxProceso.CargarLista_EstadosActividad(Agenda)
         Cont.Controls.Add(Estados)
         Cont.Controls.Add(Boton("WFProceso_Marca", pCom.GetWord(If(Agenda.Marca, "¬Quitar marca de seguimiento", "¬Añadir marca de seguimiento")), "WFProceso_Marcar(this);"))
-        Cont.Controls.Add(Boton("WFProceso_Cerrar", pCom.GetWord("¬Cerrar"), "WFProceso_Cerrar();"))
+        Cont.Controls.Add(Boton("WFProceso_BtnCerrar", pCom.GetWord("¬Cerrar"), "WFProceso_Cerrar();"))
 
         ' The client (those of the projects the user may choose), its projects, and the search of projects.
         Dim Clientes As New HtmlSelect, Proyectos As New HtmlSelect
@@ -110,7 +110,7 @@ Partial Public Class WFProceso
             aGrupo.Controls.Add(Marca)
             aGrupo.Controls.Add(New LiteralControl("<label for='" & Opcion(0) & "'>" & cUtilCadena.Str2InnerHtmlEncode(pCom.GetWord(Opcion(1))) & "</label> "))
         Next
-        aGrupo.Controls.Add(Boton("WFProceso_Responder", pCom.GetWord("¬Responder"), "WFProceso_Responder();"))
+        aGrupo.Controls.Add(Boton("WFProceso_BtnResponder", pCom.GetWord("¬Responder"), "WFProceso_Responder();"))
     End Sub
 
 End Class

@@ -7,11 +7,6 @@
 Partial Public Class cScriptCliente
 
     Private Const SCRIPT_PROCESO As String = "
-function WFProceso_Llamar(metodo, datos, hecho) {
-  $.ajax({ type: 'POST', url: './ajxtool.asmx/' + metodo, contentType: 'application/json; charset=utf-8', dataType: 'json',
-    data: JSON.stringify(datos), success: function (r) { hecho(r && r.d !== undefined ? r.d : r); },
-    error: function (x) { showError(x.status + ' ' + x.statusText); } });
-}
 function WFProceso_Identif() { return $('#identif').val(); }
 function WFProceso_Seccion(nombre, r) {
   if (r[0]) { showError(r[0]); return; }
@@ -20,16 +15,16 @@ function WFProceso_Seccion(nombre, r) {
   if (r[4]) eval(r[4]);
 }
 function WFProceso_RecargarParticipantes() {
-  WFProceso_Llamar('ReloadParticipante', { identif: WFProceso_Identif() }, function (r) {
+  LlamarAjax('ajxtool.asmx/ReloadParticipante', { identif: WFProceso_Identif() }, function (r) {
     WFProceso_Seccion('Participantes', r);
     if (document.getElementById('WFProceso_Horario')) CargarHorarioParticipantes(r[1]);
   });
 }
 function WFProceso_RecargarArchivos() {
-  WFProceso_Llamar('ReloadListaArchivos', { identif: WFProceso_Identif() }, function (r) { WFProceso_Seccion('Documentos', r); });
+  LlamarAjax('ajxtool.asmx/ReloadListaArchivos', { identif: WFProceso_Identif() }, function (r) { WFProceso_Seccion('Documentos', r); });
 }
 function CambiarModoParticipante(el, identif, c) {
-  WFProceso_Llamar('agendaCambiarModoParticipante', { identif: identif, c: c }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaCambiarModoParticipante', { identif: identif, c: c }, function (r) {
     if (r[0]) { showError(r[0]); return; }
     el.style.backgroundImage = ""url('"" + r[1] + ""')"";
     el.title = r[2];
@@ -38,7 +33,7 @@ function CambiarModoParticipante(el, identif, c) {
 }
 function solicitarRespuesta(identif, el) {
   var c = el.id.replace('ImageButtonSolicitarRespuesta_', '');
-  WFProceso_Llamar('agendaSoliciturRespuesta', { identif: identif, c: c }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaSoliciturRespuesta', { identif: identif, c: c }, function (r) {
     if (r[0]) { showError(r[0]); return; }
     el.style.backgroundImage = ""url('"" + r[1] + ""')"";
     el.title = r[2];
@@ -46,14 +41,14 @@ function solicitarRespuesta(identif, el) {
   });
 }
 function QuitarParticipante(el, identif, c, self) {
-  WFProceso_Llamar('agendaQuitarParticipante', { identif: identif, c: c }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaQuitarParticipante', { identif: identif, c: c }, function (r) {
     if (r) { showError(r); return; }
     if (self) WFProceso_Cerrar(); else WFProceso_RecargarParticipantes();
   });
 }
 function CargarHorarioParticipantes(id) {
   var f = document.getElementById('WFProceso_Horario_Fecha');
-  WFProceso_Llamar('CargarHorarioParticipantes', { IdAgenda: String(id), strFechaHorario: f ? f.value : '', strFechaAgenda: '', strHoraMinuto: '', StrDurHoraMinuto: '' },
+  LlamarAjax('ajxtool.asmx/CargarHorarioParticipantes', { IdAgenda: String(id), strFechaHorario: f ? f.value : '', strFechaAgenda: '', strHoraMinuto: '', StrDurHoraMinuto: '' },
     function (r) { $('#WFProceso_Horario').html(r); });
 }
 function ActualizarHorario(id) {
@@ -62,7 +57,7 @@ function ActualizarHorario(id) {
   CargarHorarioParticipantes(id);
 }
 function WFProceso_CambiarEstado(id, est) {
-  WFProceso_Llamar('CambiarEstadoXActividad', { IdAgenda: String(id), DurEstValue: '', est: est }, function (r) {
+  LlamarAjax('ajxtool.asmx/CambiarEstadoXActividad', { IdAgenda: String(id), DurEstValue: '', est: est }, function (r) {
     if (r[0]) { showError(r[0]); return; }
     if (r[1]) $('#WFProceso_Estado').text(r[1]);
     if (r[3]) $('#WFProceso_Estados').html(r[3]);
@@ -73,13 +68,13 @@ function Actividad_MarcarParaPendiente(id, el) { WFProceso_CambiarEstado(id, 0);
 function Actividad_MarcarParaFinalizar(id, el) { WFProceso_CambiarEstado(id, 1); }
 function Actividad_MarcarParaMensaje(id, el) { WFProceso_CambiarEstado(id, 2); }
 function WFProceso_Marcar(el) {
-  WFProceso_Llamar('agendaMarca', { identif: WFProceso_Identif() }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaMarca', { identif: WFProceso_Identif() }, function (r) {
     if (r[0]) { showError(r[0]); return; }
     el.value = r[3];
   });
 }
 function WFProceso_Cerrar() {
-  WFProceso_Llamar('agendaClose', { identif: WFProceso_Identif(), nw: false, tk: false }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaClose', { identif: WFProceso_Identif(), nw: false, tk: false }, function (r) {
     if (r[0]) { showError(r[0]); return; }
     eval(r[1]);
   });
@@ -87,17 +82,17 @@ function WFProceso_Cerrar() {
 function WFProceso_Responder() {
   var t = document.getElementById('WFProceso_TxtRespuesta'), idf = WFProceso_Identif();
   if (!t.value) return;
-  WFProceso_Llamar('agendaRespuestaResponder', { identif: idf, t: $('#WFProceso_RespATodos').prop('checked'), c: $('#WFProceso_RespConcluir').prop('checked'), r: t.value }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaRespuestaResponder', { identif: idf, t: $('#WFProceso_RespATodos').prop('checked'), c: $('#WFProceso_RespConcluir').prop('checked'), r: t.value }, function (r) {
     if (r[0]) { showError(r[0]); return; }
     t.value = '';
-    WFProceso_Llamar('CargarRespuestasAsinc', { IdVsesion: idf, RNS: '' }, function (h) { $('#WFProceso_Respuestas_Contenido').html(h); });
+    LlamarAjax('ajxtool.asmx/CargarRespuestasAsinc', { IdVsesion: idf, RNS: '' }, function (h) { $('#WFProceso_Respuestas_Contenido').html(h); });
   });
 }
 function ListaArchivos_changeDesc(el, fid) {
-  WFProceso_Llamar('ListaArchivos_changeDesc', { identif: WFProceso_Identif(), fid: fid, desc: el.value }, function (r) { if (r) showError(r); });
+  LlamarAjax('ajxtool.asmx/ListaArchivos_changeDesc', { identif: WFProceso_Identif(), fid: fid, desc: el.value }, function (r) { if (r) showError(r); });
 }
 function ListaArchivos_Remove(identif, fid) {
-  WFProceso_Llamar('ListaArchivos_Remove', { identif: identif, fid: fid }, function (r) {
+  LlamarAjax('ajxtool.asmx/ListaArchivos_Remove', { identif: identif, fid: fid }, function (r) {
     if (r[0]) showError(r[0]); else if (r.length > 3) WFProceso_Seccion('Documentos', r);
   });
 }
@@ -106,19 +101,19 @@ function WFProceso_SubirArchivos() {
   if (!f.files.length) return;
   datos.append(uno ? 'myidvsesion' : 'idvsesion', WFProceso_Identif());
   for (var i = 0; i < f.files.length; i++) datos.append(uno ? 'MyFile' : 'MyFile' + i, f.files[i]);
-  $.ajax({ type: 'POST', url: './ajxtool.asmx/' + (uno ? 'LoadFileByFUp' : 'Agenda_LoadMasiveFiles'), data: datos, processData: false, contentType: false, dataType: 'text',
+  $.ajax({ type: 'POST', url: cUtilUrlPathName + '/ajxtool.asmx/' + (uno ? 'LoadFileByFUp' : 'Agenda_LoadMasiveFiles'), data: datos, processData: false, contentType: false, dataType: 'text',
     success: function (x) {
       var r = $($.parseXML(x)).find('string').text();
       if (r.indexOf('ERROR:') == 0) showError(r.substring(6));
       f.value = '';
       WFProceso_RecargarArchivos();
-    }, error: function (x) { showError(x.status + ' ' + x.statusText); } });
+    }, error: function (x) { TrataErrAjax('WFProceso_SubirArchivos', x); } });
 }
 function WFProceso_CambiarCliente(sel, id) {
-  WFProceso_Llamar('DropDownListCliente_Changed', { IdCliente: sel.value, IdAgenda: String(id) }, function (r) { $('#WFProceso_ProyectoLista').html(r); });
+  LlamarAjax('ajxtool.asmx/DropDownListCliente_Changed', { IdCliente: sel.value, IdAgenda: String(id) }, function (r) { $('#WFProceso_ProyectoLista').html(r); });
 }
 function WFProceso_CambiarProyecto(sel, id) {
-  WFProceso_Llamar('DropDownListProyecto_Changed', { IdProyecto: sel.value, IdAgenda: String(id) }, function () { });
+  LlamarAjax('ajxtool.asmx/DropDownListProyecto_Changed', { IdProyecto: sel.value, IdAgenda: String(id) }, function () { });
 }
 function AbrirVentanaTruncada(url, nombre, props) {
   window.open(url, nombre, props !== undefined ? props : 'toolbar=0,menubar=0,resizable=1,scrollbars=1,fullscreen=0,location=0,directories=0,status=1,width=1000,height=800');
@@ -127,7 +122,7 @@ function WFProceso_Buscador(id, metodo, datos, elegir) {
   if (!$.fn.autocomplete || !document.getElementById(id)) return;
   $('#' + id).autocomplete({ minLength: 2,
     source: function (q, resp) {
-      WFProceso_Llamar(metodo, datos(q.term), function (r) {
+      LlamarAjax('ajxtool.asmx/' + metodo, datos(q.term), function (r) {
         var l = JSON.parse((typeof r == 'string' ? r : r[1]) || '[]');
         resp($.map(l, function (i) { return { label: $('<i>').html(i.label).text(), value: i.value }; }));
       });
@@ -138,22 +133,22 @@ $(function () {
   var buscar = function (t) { return { query: t, Mode: '', nbForm: '', IdValue: '', IdVsesion: WFProceso_Identif(), nbcampo: '' }; };
   var elegido = function (it, modo) { return { value: it.value, Mode: modo, Name: it.label, nbForm: '', IdValue: '', IdVsesion: WFProceso_Identif(), nbcampo: '' }; };
   WFProceso_Buscador('WFProceso_BuscarParticipante', 'autocompletePartUiSearchList', buscar, function (it) {
-    WFProceso_Llamar('autocompletePartUiSelected', elegido(it, ''), function (r) { if (r) showError(r); else WFProceso_RecargarParticipantes(); });
+    LlamarAjax('ajxtool.asmx/autocompletePartUiSelected', elegido(it, ''), function (r) { if (r) showError(r); else WFProceso_RecargarParticipantes(); });
   });
   WFProceso_Buscador('WFProceso_BuscarDelegado', 'autocompleteDelegUiSearchList', buscar, function (it) {
-    WFProceso_Llamar('autocompleteDelegUiSelected', elegido(it, $('#WFProceso_ModoDelegado').val()), function (r) {
+    LlamarAjax('ajxtool.asmx/autocompleteDelegUiSelected', elegido(it, $('#WFProceso_ModoDelegado').val()), function (r) {
       if (r[1] == 'ok') location.reload(); else showError(r[0] || it.label);
     });
   });
   WFProceso_Buscador('WFProceso_BuscarProyecto', 'autocompleteUiProyectList',
     function (t) { return { buscar: t, nbForm: '', IdValue: '', IdVsesion: WFProceso_Identif(), nbcampo: '' }; }, function (it) {
-    WFProceso_Llamar('autocompleteProyecto_Select', { proy: it.value, IdValue: '', IdVsesion: WFProceso_Identif() }, function (r) {
+    LlamarAjax('ajxtool.asmx/autocompleteProyecto_Select', { proy: it.value, IdValue: '', IdVsesion: WFProceso_Identif() }, function (r) {
       if (r[0]) showError(r[0]); else $('#WFProceso_Proyecto').text(r[2]);
     });
   });
 });
 function MarcaDeSeguimientoCampoForm(nombre, id, marca) {
-  WFProceso_Llamar('agendaMarcaCampoForm', { idagenda: String(id), marca: marca }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaMarcaCampoForm', { idagenda: String(id), marca: marca }, function (r) {
     if (r !== true) return;
     $('#CAMPOFORM_BTMARCA' + nombre + '_' + id).css('display', marca ? 'none' : 'inline');
     $('#CAMPOFORM_BTDESMARCA' + nombre + '_' + id).css('display', marca ? 'inline' : 'none');
@@ -165,7 +160,7 @@ function PreviewAgendaIfrCampoform(nombre, id) {
   if (tr.style.display != 'none') { tr.style.display = 'none'; td.innerHTML = ''; return; }
   td.innerHTML = ""<iframe style='width:100%;height:300px;border:0' src='./WFProcesoPrint.aspx?id="" + encodeURIComponent(id) + ""&preview=1'></iframe>"";
   tr.style.display = '';
-  WFProceso_Llamar('agendaVistoCampoForm', { idagenda: String(id) }, function (r) {
+  LlamarAjax('ajxtool.asmx/agendaVistoCampoForm', { idagenda: String(id) }, function (r) {
     var fila = document.getElementById('CAMPOFORM_TR_' + nombre + id);
     if (r === true && fila) fila.style.fontWeight = 'normal';
   });

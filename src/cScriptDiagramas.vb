@@ -46,7 +46,7 @@ function jointWF_newGraph(divId, nombre, ancho, alto, et, soloLectura, datos) {
   if (!datos) return wf;
   var llamar = function (metodo, d, hecho) {
     d.fCont = datos.formulario; d.cpCont = ''; d.idVsesion = $('#HiddenCurrentValueFormXPage').val(); d.cCont = datos.campo;
-    WFProceso_Llamar(metodo, d, function (r) { if (r && String(r).charAt(0) != '{') showError(r); else hecho(r ? JSON.parse(r) : null); });
+    LlamarAjax('ajxtool.asmx/' + metodo, d, function (r) { if (r && String(r).charAt(0) != '{') showError(r); else hecho(r ? JSON.parse(r) : null); });
   };
   var fase = function (n) {
     graph.addCell(new joint.shapes.basic.Rect({ id: n.id, position: { x: n.x, y: n.y }, size: { width: 160, height: 50 }, nodo: n,
