@@ -56,8 +56,12 @@ function jointWF_newGraph(divId, nombre, ancho, alto, et, soloLectura, datos) {
     var o = graph.getCell(e.source), l = new joint.dia.Link({ id: e.id, nodo: e, source: { id: e.source },
       target: e.target ? { id: e.target } : { x: o.get('position').x + 200, y: o.get('position').y + 110 },
       labels: [{ position: 0.5, attrs: { text: { text: e.label || '' } } }], attrs: { '.marker-target': { d: 'M 10 0 L 0 5 L 10 10 z' } } });
-    if (e.target == e.source) l.set('vertices', [{ x: o.get('position').x + 60, y: o.get('position').y - 50 }, { x: o.get('position').x + 110, y: o.get('position').y - 50 }]);
+    var d = e.target ? graph.getCell(e.target) : null, p = o.get('position');
+    if (e.target == e.source) l.set('vertices', [{ x: p.x + 60, y: p.y - 50 }, { x: p.x + 110, y: p.y - 50 }]);
+    else if (d && $.grep(graph.getLinks(), function (k) { return k.get('source').id == e.target && k.get('target').id == e.source; }).length)
+      l.set('vertices', [{ x: (p.x + d.get('position').x) / 2 + 80, y: (p.y + d.get('position').y) / 2 + 70 }]);
     graph.addCell(l);
+    paper.fitToContent({ minWidth: paper.options.width, minHeight: paper.options.height, padding: 20 });
   };
   $.each(datos.nodos, function (i, n) { fase(n); });
   $.each(datos.enlaces, function (i, e) { if (graph.getCell(e.source)) camino(e); });
@@ -94,6 +98,7 @@ function jointWF_newGraph(divId, nombre, ancho, alto, et, soloLectura, datos) {
     llamar('WFDiagram_createNode', { tipo: tipo, origen: o ? String(o.idbd) : '', destino: destino(o) }, function (n) {
       if (tipo == 'bf') { camino(n); return; }
       fase(n);
+      paper.fitToContent({ minWidth: paper.options.width, minHeight: paper.options.height, padding: 20 });
       if (o) camino({ id: 'n' + n.id, source: o.id, target: n.id, tipo: 'bf' });
     });
   };
@@ -171,7 +176,7 @@ function joint_newGraph(divId, hiddenId, ancho, alto, et, soloLectura) {
   paper.on('cell:pointerup', guardar);
   var nuevo = function (padre, texto) {
     if (!padre) return;
-    var p = graph.getCell(padre).get('position'), n = { id: 'n' + new Date().getTime(), texto: texto, padre: padre, x: p.x + 180, y: p.y + 20 * graph.getConnectedLinks(graph.getCell(padre), { outbound: true }).length };
+    var p = graph.getCell(padre).get('position'), n = { id: 'n' + new Date().getTime(), texto: texto, padre: padre, x: p.x + 180, y: p.y + 60 * graph.getConnectedLinks(graph.getCell(padre), { outbound: true }).length };
     tema(n);
     guardar();
   };
