@@ -64,16 +64,85 @@ function PWAviso(clase, mensaje, titulo) {
 function showError(mensaje, titulo) { PWAviso('PWAvisoError', mensaje, titulo); }
 function showWarning(mensaje, titulo) { PWAviso('PWAvisoWarning', mensaje, titulo); }
 function showInfo(mensaje, titulo) { PWAviso('PWAvisoInfo', mensaje, titulo); }
+/* The answer of a calculation or change made by ajax (ajxtool's cResultadoCalculoAsincrono, as
+   JSON): its scripts, run in turn; an error comes as a script that shows it. */
+function EjecutarResultadoAsincrono(r) {
+  HidePantallaEnEspera();
+  if (!r) return;
+  var o = typeof r === 'string' ? JSON.parse(r) : r;
+  $.each(o.resultado || [], function (i, s) { if (s) $.globalEval(s); });
+}
 /* The wait while the server works. */
 function ShowPantallaEnEspera() { $('body').addClass('PWEnEspera'); }
 function HidePantallaEnEspera() { $('body').removeClass('PWEnEspera'); }
+/* A button that posts the page: first the question, when there is one (false stops the post). */
+function PantallaEnEspera(pregunta) {
+  if (pregunta && !confirm(pregunta)) return false;
+  ShowPantallaEnEspera();
+  return true;
+}
+/* The tabs of a form: the page shows the tab chosen, the server keeps it for the record
+   (ajxtool ChanGeTaB; ChanGeTaBMul for the accordion that opens several). */
+function FORM_AJAXChanGeTaB(num, control, id) { LlamarAjax('ws/ajxtool.asmx/ChanGeTaB', { NbF: control, RidF: id, Value: num }, EjecutarResultadoAsincrono); }
+function FORM_AJAXChanGeVisibleTabAcUni(num, control, id) { FORM_AJAXChanGeTaB(num, control, id); }
+function FORM_AJAXChanGeVisibleTabAcMul(num, control, id) { LlamarAjax('ws/ajxtool.asmx/ChanGeTaBMul', { NbF: control, RidF: id, Value: num }, EjecutarResultadoAsincrono); }
+/* What a tab hid now shows: the controls that size themselves to the window do it again. */
+function PostChangeTab() { $(window).trigger('resize'); }
+/* A design element's button: its calculation, with the form's values (GetForm<control>), on the
+   server; labelOnClickAsincrono_AUX runs it again once the person confirmed (type 'ed' a design
+   element, 'bp' a button of the form). */
+function labelOnClickAsincrono(id, getForm) {
+  ShowPantallaEnEspera();
+  LlamarAjax('ws/ajxtool.asmx/EjecutarCalculoAsincronoElemDiseno', { JSONDatos: JSON.stringify(getForm(String(id))), Confirm: false }, EjecutarResultadoAsincrono);
+}
+function labelOnClickAsincrono_AUX(json, confirmado, tipo) {
+  ShowPantallaEnEspera();
+  LlamarAjax('ws/ajxtool.asmx/EjecutarCalculoAsincronoGenericButton', { JSONDatos: json, Confirm: confirmado, type: tipo }, EjecutarResultadoAsincrono);
+}
+/* Confirmations (cUtilMisc): the question, then the code, or the code for a cancel. */
+function confirmAndGoXEval(mensaje, titulo, ok, cancelar, tipo, codigo, codigoSiCancela) {
+  if (confirm((titulo ? titulo + ': ' : '') + mensaje)) { if (codigo) $.globalEval(codigo); }
+  else if (codigoSiCancela) $.globalEval(codigoSiCancela);
+}
+/* Whether the page's mark of changes (the hidden field idTocado) is set. */
+function Tocado(idTocado) { var h = document.getElementById(idTocado); return !!h && h.value === '1'; }
+/* The same questions, asked only when there are changes that leaving would lose. */
+function ConfirmarCambiosAntesDeEjecutarXEval(idTocado, mensaje, titulo, ok, cancelar, tipo, codigo, codigoSiCancela, conEspera) {
+  var seguir = (conEspera ? 'ShowPantallaEnEspera();' : '') + (codigo || '');
+  if (Tocado(idTocado)) confirmAndGoXEval(mensaje, titulo, ok, cancelar, tipo, seguir, codigoSiCancela); else $.globalEval(seguir);
+}
+function ConfirmarCambiosAntesDeEjecutarXId(idTocado, mensaje, titulo, ok, cancelar, tipo, idBoton) {
+  ConfirmarCambiosAntesDeEjecutarXEval(idTocado, mensaje, titulo, ok, cancelar, tipo, '$(\'#' + idBoton + '\').click();', null, false);
+}
+function SalirSinGrabar(idTocado, mensaje) { return !Tocado(idTocado) || confirm(mensaje); }
+function ComprobarAntesDeCambiarDePagina(idTocado, url, mensaje) { if (SalirSinGrabar(idTocado, mensaje)) location.href = url; }
+/* Frames: an event on an element, a frame as tall as its page, the frame of a report. */
+function addEvent(el, evento, fn, captura) { if (el) el.addEventListener(evento, fn, !!captura); }
+function resizeIframe(id) {
+  var f = document.getElementById(id);
+  try { if (f) f.style.height = f.contentWindow.document.body.scrollHeight + 'px'; } catch (e) { }
+}
+function getIfrmHijo() { return document.getElementById('PruebaIFR'); }
+/* A script by its address, then hecho. */
+function loadScript(url, hecho) { var s = document.createElement('script'); s.src = url; s.onload = hecho; document.head.appendChild(s); }
+/* The form the designer opens next (ajxtool SetFormToLoad), before the designer's window opens. */
+function SetFormToLoad(nombre) { LlamarAjax('ws/ajxtool.asmx/SetFormToLoad', { idvsesion: $('#HiddenCurrentValueFormXPage').val(), value: nombre }, null, true); }
 "
 
     Private Const ESTILO_BASE As String = "
 .PWAviso{position:fixed;top:0;left:0;right:0;z-index:2000;padding:8px 12px;cursor:pointer}
 .PWAvisoError{background:#f2dede;color:#a94442}.PWAvisoWarning{background:#fcf8e3;color:#8a6d3b}.PWAvisoInfo{background:#d9edf7;color:#31708f}
 .PWEnEspera,.PWEnEspera *{cursor:wait!important}
-.PWTextError{color:#a94442}
+.PWTextError,.PWMensajeError{color:#a94442}
+.PWTextBoxError,.PWTextBoxConErrorNum{border-color:#a94442;background:#fdf7f7}
+.PWLabelObligatorio:after,.PWTabObligatorio:after{content:' *';color:#a94442}
+.PWTextBoxObligatorio,.PWCheckBoxObligatorio{border-left:3px solid #a94442}
+.PWTextBoxCambiado{background:#fcf8e3}
+.PWTextBoxDisabled,.PWCheckBoxDisabled,.PWButtonDisabled{background:#eee;cursor:not-allowed}
+.PWTableRowDisabled{color:#999}.PWTableHeaderOculta{display:none}
+.PWcabecera_toolbar{list-style:none;margin:0;padding:0}.PWcabecera_toolbar>li{display:inline-block;vertical-align:top;margin-right:6px}
+.PWformulario_menu{display:block!important;position:relative}.PWformulario_menu>.PWcabecera_toolbar{position:absolute;right:0;top:0}
+.PWLink,.PWformulario_menu_btn>a{cursor:pointer}.PWLink{color:#337ab7}.PWformulario_menu_btn_pushed>a{font-weight:bold}
 "
 
 End Class
