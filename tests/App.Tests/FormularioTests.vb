@@ -81,6 +81,25 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
+    Public Sub J14_in_a_browser_the_page_has_its_libraries_and_a_tab_click_reaches_the_server()
+        Dim id As String = NuevaFicha("Ficha J14 navegador")
+        Try
+            Using N As New Navegador()
+                N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                Assert.True(CBool(N.Script("return !!($.ui && $.fn.modal && $.fn.tooltip && window.FORM_AJAXChanGeTaB);")))
+                ' The tabs are a bar, not a list.
+                Assert.Equal("left", N.Script("return $('#TablaTabsFormulario_0_ej_ficha_ficha .nav-tabs > li').css('float');"))
+                N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Listas")).Click()
+                Assert.Equal("block", N.Script("return document.getElementById('INNDERDIVTAB_ej_ficha_ficha_TB_2').style.display;"))
+                ' The server keeps it: the next visit opens that tab.
+                Assert.True(N.Esperar(Function() TabVisible([Get]("/WFFormulario.aspx?form=" & FICHA & "&id=" & id, N.Cookies)) = 2))
+            End Using
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J14_ChanGeTaB_keeps_the_tab_the_user_opened_for_the_next_visit()
         Dim id As String = NuevaFicha("Ficha J14 pestañas")
         Try

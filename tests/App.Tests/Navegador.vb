@@ -11,6 +11,8 @@ Public Class Navegador
     Implements IDisposable
 
     Public ReadOnly Property Driver As ChromeDriver
+    ''' <summary>The session the browser holds, for the tests' own requests.</summary>
+    Public ReadOnly Property Cookies As CookieContainer
 
     Public Sub New(Optional ByVal aUsuario As String = "admin", Optional ByVal aPassword As String = "admin")
         Dim Servicio As ChromeDriverService = ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver")
@@ -22,7 +24,8 @@ Public Class Navegador
         Driver = New ChromeDriver(Servicio, Opciones)
         ' The cookie is set on the host's own address (a small file of it), then the pages see it.
         Driver.Navigate().GoToUrl(Host & "/js/jquery.min.js")
-        For Each c As Net.Cookie In Sesion(aUsuario, aPassword).GetCookies(New Uri(Host))
+        Cookies = Sesion(aUsuario, aPassword)
+        For Each c As Net.Cookie In Cookies.GetCookies(New Uri(Host))
             Driver.Manage().Cookies.AddCookie(New OpenQA.Selenium.Cookie(c.Name, c.Value, "/"))
         Next
     End Sub
