@@ -98,7 +98,7 @@ Public Class [Default]
             DivCaptcha.Visible = True
             Captcha = New cCaptcha()
             For Each Script As String In {"js/jquery.plugin.min.js", "js/jquery.realperson.min.js"}
-                ClientScript.RegisterClientScriptInclude(Script, ResolveUrl(Script))
+                ClientScript.RegisterClientScriptInclude(Script, Script)
             Next
             ClientScript.RegisterStartupScript(Me.GetType(), "PWCaptcha", Captcha(Com.GetWord("¬Otra imagen"), TxtCaptcha.ClientID), True)
         End If
