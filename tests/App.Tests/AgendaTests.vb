@@ -145,6 +145,48 @@ Public Class AgendaTests
         Assert.Equal(0, Participacion(id, 1, "marca"))
     End Sub
 
+    ' In headless Chromium, as a person uses the page: its controls reach their ajax methods and
+    ' the page shows each change.
+    <Fact>
+    Public Sub J24_on_the_process_page_a_person_adds_changes_and_removes_a_participant_marks_answers_and_handles_documents()
+        Using N As New Navegador()
+            Dim id As Integer = NuevaActividad(N.Cookies, "J24 en el navegador", 1, 30)
+            N.Abrir("/WFProceso.aspx?Id=" & id)
+            Dim Texto = Function(aId As String) CStr(N.Script("return $('#" & aId & "').text();"))
+            Dim Clic = Sub(aCss As String) N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(aCss)).Click()
+
+            N.Driver.FindElement(OpenQA.Selenium.By.Id("WFProceso_BuscarParticipante")).SendKeys("Martín")
+            Assert.True(N.Esperar(Function() CBool(N.Script("return $('.ui-menu-item:visible').length > 0;"))))
+            Clic(".ui-menu-item")
+            Assert.True(N.Esperar(Function() Texto("WFProceso_Participantes_Contenido").Contains("Luis Martín Pérez")))
+            Dim Modo As Integer = Participacion(id, 3, "modo")
+            Clic("#ImageButtonModificarParticipante_3")
+            Assert.True(N.Esperar(Function() Participacion(id, 3, "modo") <> Modo))
+            Clic("#TRParticipante_3 span[title='Eliminar participante']")
+            N.Driver.SwitchTo().Alert().Accept()
+            Assert.True(N.Esperar(Function() Not Texto("WFProceso_Participantes_Contenido").Contains("Luis")))
+
+            Clic("#WFProceso_Marca")
+            Assert.True(N.Esperar(Function() Participacion(id, 1, "marca") = 1))
+            N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Finalizada")).Click()
+            Assert.True(N.Esperar(Function() Texto("WFProceso_Estado") = "Finalizada"))
+            N.Driver.FindElement(OpenQA.Selenium.By.Id("WFProceso_TxtRespuesta")).SendKeys("Respuesta J24 del navegador")
+            Clic("#WFProceso_BtnResponder")
+            Assert.True(N.Esperar(Function() Texto("WFProceso_Respuestas_Contenido").Contains("Respuesta J24 del navegador")))
+
+            Dim Ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), "j24-navegador.txt")
+            IO.File.WriteAllText(Ruta, "J24")
+            N.Driver.FindElement(OpenQA.Selenium.By.Id("WFProceso_Archivos")).SendKeys(Ruta)
+            Clic("#WFProceso_Subir")
+            Assert.True(N.Esperar(Function() Texto("WFProceso_Documentos_Contenido").Contains("j24-navegador.txt")))
+            Clic("#WFProceso_Documentos_Contenido span[id^='BTNEliminarArchivo_']")
+            N.Driver.SwitchTo().Alert().Accept()
+            Assert.True(N.Esperar(Function() Not Texto("WFProceso_Documentos_Contenido").Contains("j24-navegador.txt")))
+            Assert.Equal(0, CInt(Bd("SELECT COUNT(*) FROM agenda_archivo WHERE idorigen = @p0", id.ToString)))
+            Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
+        End Using
+    End Sub
+
 #End Region
 
 #Region "J24 Rules"
@@ -328,6 +370,26 @@ Public Class AgendaTests
         PostBack(ruta, html, s, {"CAMPOFORM_KANBAN_HIDDENIDSEL_" & kb, tarea.ToString}, {"CAMPOFORM_KANBAN_HIDDENIDGROUPSEL_" & kb, "Hecha"}, {"CAMPOFORM_BTMOVER_" & kb, ""})
         Assert.Equal("Hecha", Bd("SELECT estado FROM ej_tarea WHERE id = @p0", tarea))
         Assert.Contains("id: '" & kb & "_LN_Hecha_CRD_" & tarea & "'", [Get](ruta, s))
+    End Sub
+
+    ' In headless Chromium: the board draws its lanes and cards, and a card dragged to another lane
+    ' is still there when the page is opened again.
+    <Fact>
+    Public Sub J25_in_the_browser_the_Kanban_board_draws_its_lanes_and_a_dragged_card_stays_in_its_new_lane()
+        Dim tablero As Integer = CInt(Bd("INSERT INTO ej_tablero (nombre, idproyecto) VALUES ('J25 navegador', 1) RETURNING id"))
+        Dim tarea As Integer = CInt(Bd("INSERT INTO ej_tarea (idtablero, titulo, estado) VALUES (@p0, 'J25 arrastrada', 'Pendiente') RETURNING id", tablero))
+        Using N As New Navegador()
+            N.Abrir("/WFFormulario.aspx?form=ej_tablero.tablero&id=" & tablero)
+            Dim Carril = Function() CStr(N.Script("return $('.kanban-card:contains(""J25 arrastrada"")').closest('.kanban-lane').find('.kanban-lane-title').text();"))
+            Assert.Equal("No Asignado|Pendiente|En curso|Hecha", CStr(N.Script("return $('.kanban-lane-title').map(function () { return $(this).text(); }).get().join('|');")))
+            Assert.Equal("Pendiente", Carril())
+            Dim Tarjeta = N.Driver.FindElement(OpenQA.Selenium.By.XPath("//div[contains(@class,'kanban-card')][contains(.,'J25 arrastrada')]"))
+            Dim Hecha = N.Driver.FindElement(OpenQA.Selenium.By.XPath("//div[@class='kanban-lane'][contains(.,'Hecha')]"))
+            Call New OpenQA.Selenium.Interactions.Actions(N.Driver).ClickAndHold(Tarjeta).MoveToElement(Hecha).Release().Perform()
+            Assert.True(N.Esperar(Function() CStr(Bd("SELECT estado FROM ej_tarea WHERE id = @p0", tarea)) = "Hecha"))
+            N.Abrir("/WFFormulario.aspx?form=ej_tablero.tablero&id=" & tablero)
+            Assert.Equal("Hecha", Carril())
+        End Using
     End Sub
 
     <Fact>

@@ -299,6 +299,28 @@ Public Class ProcesoTests
         Assert.Equal("0", pEscalar("SELECT COUNT(*) FROM WF_CATALOGRESPUESTA WHERE IDFASEORIGEN = @p0", CInt(f1("idbd"))))
     End Sub
 
+    ' In headless Chromium: a phase made on the diagram is stored, and the diagram draws the
+    ' process's phases and branches when it is opened again.
+    <Fact>
+    Public Sub J19_in_the_browser_a_phase_made_on_the_diagram_is_stored_and_the_diagram_draws_the_phases()
+        Using N As New Navegador()
+            Dim p As String = pNuevoCatalogoProceso(N.Cookies)
+            Dim Ruta As String = "/WFFormulario.aspx?form=wf_catalogproceso.diagrama&id=" & p
+            Dim Fases = Function() pEscalar("SELECT COUNT(*) FROM WF_CATALOGFASE WHERE IDCATALOGPROCESO = @p0", CInt(p))
+            N.Abrir(Ruta)
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
+            Assert.True(N.Esperar(Function() Fases() = "1"))
+            N.Abrir(Ruta)
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
+            Assert.True(N.Esperar(Function() Fases() = "2"))
+            N.Abrir(Ruta)
+            Assert.True(N.Esperar(Function() CLng(N.Script("return $('.joint-type-basic-rect').length;")) = 2))
+            Assert.Equal(1L, CLng(N.Script("return $('.joint-link').length;")))
+            Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
+        End Using
+    End Sub
+
     ' The initial phase, a phase some process went through and the nodes of another process are
     ' not removed.
     <Fact>
