@@ -312,7 +312,7 @@ Public Class KanbanCard
         ' Title, css and tooltip are plain text and are HTML-encoded. Text, img and icon are
         ' already markup. Each card overwrites the shared content variable, which addCard uses
         ' right away.
-        GetHtmlAddContent = " content = { idvalue: " & Str2JavascriptParametro(Me.idvalue, "'") & ", title: " & Str2JavascriptParametro(System.Web.HttpUtility.HtmlEncode(Me.Title), "'") & ", text: " & Str2JavascriptParametro(cUtilMisc.Html2Str(Me.content), "'") & ", css: " & Str2JavascriptParametro(System.Web.HttpUtility.HtmlEncode(Me.css), "'") & ", tooltip:" & Str2JavascriptParametro(System.Web.HttpUtility.HtmlEncode(Me.Tooltip), "'") & ", img: " & Str2JavascriptParametro(cUtilMisc.Html2Str(Me.img), "'") & ", icon: " & Str2JavascriptParametro(cUtilMisc.Html2Str(Me.icon), "'") & ", id: " & Str2JavascriptParametro(Me.idcard, "'") & "};"
+        GetHtmlAddContent = " content = { idvalue: " & Str2JavascriptParametro(Me.idvalue, "'") & ", title: " & Str2JavascriptParametro(System.Web.HttpUtility.HtmlEncode(Me.Title), "'") & ", text: " & Str2JavascriptParametro(cUtilMisc.Html2Str(Me.content), "'") & ", css: " & Str2JavascriptParametro(System.Web.HttpUtility.HtmlEncode(Me.css), "'") & ", tooltip:" & Str2JavascriptParametro(System.Web.HttpUtility.HtmlEncode(Me.Tooltip), "'") & ", image: " & Str2JavascriptParametro(cUtilMisc.Html2Str(Me.img), "'") & ", icon: " & Str2JavascriptParametro(cUtilMisc.Html2Str(Me.icon), "'") & ", id: " & Str2JavascriptParametro(Me.idcard, "'") & "};"
         GetHtmlAddContent &= Me.KbLane.Kanban.idKanban & ".addCard(new KanbanCard(content.id,content,cardTemplate)," & Str2JavascriptParametro(Me.KbLane.idlane, "'") & ");"
 
     End Function
