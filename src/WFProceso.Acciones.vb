@@ -88,6 +88,23 @@ Partial Public Class WFProceso
         aGrupo.Controls.Add(Campo(New HtmlInputText, "WFProceso_BuscarDelegado", pCom.GetWord("¬Buscar delegado")))
     End Sub
 
+    ''' <summary>
+    ''' The participants' timetable (as ReloadParticipante renders it), with the activity's time and
+    ''' length that CargarHorarioParticipantes takes with each day asked for.
+    ''' </summary>
+    Private Sub ConstruirHorario(ByVal aContenido As Control)
+        cAuxProceso.CargarHorarioParticipantes_(pCom, Agenda, aContenido, Me, pAux.Fecha_Horario)
+        Dim Duracion As TimeSpan = TimeSpan.FromMinutes(Agenda.DuracionEstimada)
+        For Each Valor As String() In {New String() {"WFProceso_Hora", If(Agenda.Hora.IsNothing, String.Empty, Agenda.Hora.Fecha.ToString("HH:mm"))},
+                                       New String() {"WFProceso_Duracion", CInt(Math.Floor(Duracion.TotalHours)).ToString("00") & ":" & Duracion.Minutes.ToString("00")}}
+            Dim H As New HtmlInputHidden
+            H.ID = Valor(0)
+            H.ClientIDMode = ClientIDMode.Static
+            H.Value = Valor(1)
+            aContenido.Parent.Controls.Add(H)
+        Next
+    End Sub
+
     ''' <summary>Under the documents: the files to add and the button that uploads them.</summary>
     Private Sub ConstruirSubidaDeArchivos(ByVal aGrupo As Control)
         Dim Archivos As New HtmlInputFile

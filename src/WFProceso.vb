@@ -163,7 +163,7 @@ Public Class WFProceso
 
         Dim Cont As Control = Seccion("WFProceso_Participantes", pCom.GetWord("¬Participantes"))
         cAuxProceso.CargarListaParticipantes(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False, pAux.vSesionName)
-        If pCom.EsVisible("AGENDA_PARTICIPANTES_HORARIO") And Agenda.Tipo <> eCatalogAgenda.Incidencias Then cAuxProceso.CargarHorarioParticipantes_(pCom, Agenda, Cont, Me, pAux.Fecha_Horario)
+        If pCom.EsVisible("AGENDA_PARTICIPANTES_HORARIO") And Agenda.Tipo <> eCatalogAgenda.Incidencias Then ConstruirHorario(Cont)
         ConstruirBuscadoresDeParticipantes(Cont.Parent)
         Cont = Seccion("WFProceso_Documentos", pCom.GetWord("¬Documentos"))
         cAuxProceso.CargarListaArchivos(pCom, Agenda, Cont, cAuxProceso.eModoPresentacionProceso.OperativaPlan, False)

@@ -48,7 +48,7 @@ function QuitarParticipante(el, identif, c, self) {
 }
 function CargarHorarioParticipantes(id) {
   var f = document.getElementById('WFProceso_Horario_Fecha');
-  LlamarAjax('ajxtool.asmx/CargarHorarioParticipantes', { IdAgenda: String(id), strFechaHorario: f ? f.value : '', strFechaAgenda: '', strHoraMinuto: '', StrDurHoraMinuto: '' },
+  LlamarAjax('ajxtool.asmx/CargarHorarioParticipantes', { IdAgenda: String(id), strFechaHorario: f ? f.value : '', strFechaAgenda: '', strHoraMinuto: $('#WFProceso_Hora').val() || '', StrDurHoraMinuto: $('#WFProceso_Duracion').val() || '' },
     function (r) { $('#WFProceso_Horario').html(r); });
 }
 function ActualizarHorario(id) {
