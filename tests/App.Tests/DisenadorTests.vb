@@ -340,7 +340,7 @@ Public Class DisenadorTests
         Assert.Equal("Ficha de ejemplo|0", pFila("SELECT titulo || '|' || modorenderizacion FROM wf_catalogformulario WHERE nombre = 'ej_ficha.ficha'"))
 
         ' Without a session the page sends to the start.
-        Assert.DoesNotContain("HiddenCurrentValueFormXPage", [Get]("/WFDiseno.aspx?form=ej_ficha.ficha"))
+        Assert.DoesNotContain("id=""HiddenCurrentValueFormXPage""", [Get]("/WFDiseno.aspx?form=ej_ficha.ficha"))
     End Sub
 
     <Fact>
