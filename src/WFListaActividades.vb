@@ -225,12 +225,7 @@ Public Class WFListaActividades
         MyBase.OnUnload(e)
     End Sub
 
-    Private Const ESTILO As String = "body{font-family:Verdana,Arial,sans-serif;font-size:12px;margin:10px}" _
-        & ".PWTable{border-collapse:collapse}.PWTableCellHeader{background:#9999cc;color:#fff;padding:3px;text-align:left}" _
-        & ".PWTableCell{border-bottom:1px solid #ddd;padding:3px;vertical-align:top}.PWTableRow2{background:#f5f5f5}" _
-        & ".PWTableRowSelected{background:#dde}.rowmarcado{background:#fff8dc}.rowdestacado{font-weight:bold}" _
-        & ".PWOrdenAsc:after{content:' \25B2'}.PWOrdenDesc:after{content:' \25BC'}" _
-        & ".pagination{list-style:none;padding:0}.pagination li{display:inline;margin-right:6px}.PWTextError{color:#c00}"
+    Private Const ESTILO As String = "body{font-family:Verdana,Arial,sans-serif;font-size:12px;margin:10px}"
 
     ''' <summary>
     ''' What the rows, marks, previews and headers of the lists of activities call (here and in

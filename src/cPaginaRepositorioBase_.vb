@@ -168,11 +168,7 @@ Public MustInherit Class cPaginaRepositorioBase_
         & ".PWColumnaArbol ul{list-style:none;padding-left:14px;margin:0}.PWArbolOculto>div,.PWArbolOculto>ul{display:none}" _
         & ".PWArbolIconoExpandir{display:inline-block;width:12px;cursor:pointer}.PWArbolIconoExpandir:before{content:'\25BE'}" _
         & ".PWArbolOculto>.PWArbolIconoExpandir:before{content:'\25B8'}.PWArbolFinal>.PWArbolIconoExpandir:before{content:''}" _
-        & ".PWArbolTitulo{cursor:pointer}.PWTxtConIcono{padding-left:20px}.PWArbolSeleccionado>.PWArbolTitulo{font-weight:bold;background-color:#dde}" _
-        & ".PWTable{border-collapse:collapse}.PWTableCellHeader{background:#9999cc;color:#fff;padding:3px;text-align:left}" _
-        & ".PWTableCell{border-bottom:1px solid #ddd;padding:3px;vertical-align:top}.PWTableRow2{background:#f5f5f5}" _
-        & ".rowmarcado{background:#fff8dc}.rowdestacado{font-weight:bold}.PWOrdenAsc:after{content:' \25B2'}.PWOrdenDesc:after{content:' \25BC'}" _
-        & ".pagination{list-style:none;padding:0}.pagination li{display:inline;margin-right:6px}.PWTextError{color:#c00}"
+        & ".PWArbolTitulo{cursor:pointer}.PWTxtConIcono{padding-left:20px}.PWArbolSeleccionado>.PWArbolTitulo{font-weight:bold;background-color:#dde}"
 
     ''' <summary>
     ''' What the trees' script calls that is the repository pages' own.
