@@ -24,7 +24,7 @@ Partial Public Class cScriptCliente
     ''' </summary>
     Friend Shared Function Cabecera(ByVal aPagina As Page) As LiteralControl
         Dim Raiz As String = aPagina.Request.ApplicationPath.TrimEnd("/"c)
-        ' No icon of its own: the browser asks for none (a favicon.ico not found is an error in the console).
+        ' No icon: the browser asks for none (a favicon.ico not found is an error in the console).
         Dim H As New Text.StringBuilder("<link rel='icon' href='data:,'/>" & vbCrLf)
         For Each Hoja As String In {"/JsLibs/bootstrap/css/bootstrap.min.css", "/JsLibs/jquery-ui/jquery-ui.min.css"}
             H.Append("<link rel='stylesheet' href='" & Raiz & Hoja & "'/>" & vbCrLf)
