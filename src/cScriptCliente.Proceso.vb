@@ -169,7 +169,6 @@ function PreviewAgendaIfrCampoform(nombre, id) {
 
     Private Const ESTILO_PROCESO As String = "
 .PWicono { display: inline-block; min-width: 24px; min-height: 22px; background-repeat: no-repeat; background-position: center; cursor: pointer; }
-.rowdestacado { font-weight: bold; }
 .PWRespuestaSolicitada { font-size: smaller; }
 #WFProceso_Estados ul { list-style: none; padding: 0; display: inline; }
 #WFProceso_Estados li { display: inline; margin-right: 8px; }
