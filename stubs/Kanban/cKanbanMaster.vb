@@ -5,7 +5,9 @@
 ' KanbanLane, KanbanCard, and the card and lane buttons newCard, EditCard and deleteCard. It draws
 ' the lanes side by side and the cards in them; a card dragged to another lane is moved there and
 ' the control's hidden fields (CAMPOFORM_KANBAN_HIDDENIDSEL_, HIDDENIDGROUPSEL_) take the card's
-' record and the lane's value before its hidden move button is clicked.
+' record and the lane's value before its hidden move button is clicked. newCard and EditCard click
+' the control's hidden add and edit buttons; deleteCard removes the card's record as a row of the
+' field's table is removed (CampoFormDeleteAsync), and the card once that is done.
 Imports System.Web
 
 Namespace Stubs.Kanban
@@ -104,8 +106,14 @@ function deleteCard(board, cardId) {
   while (cont && !cont.getAttribute('data-ctrl')) cont = cont.parentNode;
   if (!card || !cont) return;
   var getForm = window['GetForm' + cont.getAttribute('data-nbform').replace(/\./g, '_')];
-  if (confirm(card.innerText.replace(/^\s+|\s+$/g, '') + ' ?'))
-    CampoFormDeleteAsync('#' + card.id, cont.getAttribute('data-ctrl'), card.getAttribute('data-value'), getForm);
+  if (!confirm(card.innerText.replace(/^\s+|\s+$/g, '') + ' ?')) return;
+  $(document).on('ajaxSuccess.kanban', function (e, x, s) {
+    if (s.url.indexOf('DeleteRegistroCampoForm') < 0) return;
+    $(document).off('ajaxSuccess.kanban');
+    var d = x.responseJSON ? x.responseJSON.d : null, o = typeof d == 'string' ? JSON.parse(d) : d;
+    if (o && !o.mensajeError) card.parentNode.removeChild(card);
+  });
+  CampoFormDeleteAsync(card, cont.getAttribute('data-ctrl'), card.getAttribute('data-value'), getForm);
 }
 "
 
