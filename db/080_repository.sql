@@ -140,3 +140,8 @@ INSERT INTO WF_CATALOGPROPIEDAD (TIPOCOMPONENTE, IDCOMPONENTE, IDFORMULARIO, NOM
 INSERT INTO WF_CATALOGELEMENTODISENO (IDFORMULARIO, IDBLOQUE, TIPO, NOMBRE, TITULO, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, CALCULO_ONLOAD) VALUES
     (80, 80, 7, 'INFORME', 'Informe', 2, 70, 20, 700, 300,
      'SELECT ''/Fichas/Resumen'' AS RUTAINFORME, ''Resumen de la ficha'' AS TITULO, ''ficha='' || [@PGSCte!IDREGISTRO] || '';nombre='' || [@PGS!nombre] AS PARAMETROS, ''showtoolbar=1'' AS ATRIBUTOS');
+-- A button that opens the same report in a page of its own (the action OpenReport: title, path,
+-- parameters, attributes): xls/WFReport.aspx, or WFJRView2.aspx with Jasper.
+INSERT INTO WF_CATALOGELEMENTODISENO (IDFORMULARIO, IDBLOQUE, TIPO, NOMBRE, TITULO, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, ASINCRONO, CALCULO_ONCLICK) VALUES
+    (80, 80, 1, 'ED_INFORME', 'Abrir el informe', 3, 20, 360, 160, 20, true,
+     'SELECT ''[@PGSFunc!OpenReport(Resumen de la ficha, /Fichas/Resumen, ficha='' || [@PGSCte!IDREGISTRO] || '';nombre='' || [@PGS!nombre] || '', showtoolbar=1)]''');

@@ -367,6 +367,22 @@ Public Class RepositorioTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub J28_the_open_report_action_shows_the_report_in_a_page_of_its_own()
+        Dim id As String = NuevaFicha()
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim url As String = AbrirInforme(id, cookies)
+            Assert.StartsWith("./xls/WFReport.aspx?identif=", url)
+            Dim html As String = HttpUtility.HtmlDecode([Get](url.Substring(1), cookies))
+            Assert.Matches("<title>\s*Resumen de la ficha\s*</title>", html)
+            Assert.Contains("<p>Solicitado por: informes</p>", html)
+            Assert.Matches("<td>ficha</td>\s*<td>" & id & "</td>\s*</tr>\s*<tr>\s*<td>nombre</td>\s*<td>Librería J28</td>", html)
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
     Private Shared Sub ComprobarJasperConUsuarioYConToken(ByVal id As String)
         Dim cookies As CookieContainer = SesionConOpciones({"CONFIG_REPORTING_TIPO", "jasper reports"})
         Dim html As String = HttpUtility.HtmlDecode([Get](FICHA_INFORME & id, cookies))
@@ -659,6 +675,22 @@ Public Class RepositorioTests
 
     Private Shared Function Seleccionar(ByVal aAg As String, ByVal aModo As Integer, ByVal aBusqueda As Integer, ByVal aCookies As CookieContainer) As Object()
         Return CType(Respuesta(Post("/ajxtool.asmx/primerVistazoSelecionar", "{""ag"":""" & aAg & """,""modo"":" & aModo & ",""busqueda"":" & aBusqueda & ",""URLOrigen"":""" & Host & PRIMER_VISTAZO & """}", True, aCookies)), Object())
+    End Function
+
+    ''' <summary>
+    ''' The address the button ED_INFORME of ej_ficha.informe opens for record aId, clicked as the
+    ''' page's script does once the form is shown.
+    ''' </summary>
+    Private Shared Function AbrirInforme(ByVal aId As String, ByVal aCookies As CookieContainer) As String
+        [Get](FICHA_INFORME & aId, aCookies)
+        Dim s As New Script.Serialization.JavaScriptSerializer()
+        Dim elemento As String = CStr(Escalar("SELECT CAST(ID AS text) FROM WF_CATALOGELEMENTODISENO WHERE IDFORMULARIO = 80 AND NOMBRE = 'ED_INFORME'"))
+        Dim datos As New Dictionary(Of String, Object) From {{"Formulario", New Dictionary(Of String, Object) From {
+            {"@url", Host & FICHA_INFORME & aId}, {"@nbform", "ej_ficha.informe"}, {"@idvalue", aId}, {"@idvsesion", "WFFormulario_ej_ficha_informe_" & aId},
+            {"@disparador", elemento}, {"campo", New List(Of Object)}, {"subform", New List(Of Object)}}}}
+        Dim r As String = CStr(Respuesta(Post("/ajxtool.asmx/EjecutarCalculoAsincronoElemDiseno", s.Serialize(New Dictionary(Of String, Object) From {{"JSONDatos", s.Serialize(datos)}, {"Confirm", False}}), True, aCookies)))
+        Dim script As String = CStr(CType(CType(s.DeserializeObject(r), Dictionary(Of String, Object))("resultado"), Object())(0))
+        Return Regex.Match(script, "window\.open\('([^']*)'").Groups(1).Value
     End Function
 
     Private Shared Function LeerPlan(ByVal aIdRep As String) As String
