@@ -378,6 +378,16 @@ Public Class RepositorioTests
             Assert.Matches("<title>\s*Resumen de la ficha\s*</title>", html)
             Assert.Contains("<p>Solicitado por: informes</p>", html)
             Assert.Matches("<td>ficha</td>\s*<td>" & id & "</td>\s*</tr>\s*<tr>\s*<td>nombre</td>\s*<td>Librería J28</td>", html)
+
+            cookies = SesionConOpciones({"CONFIG_REPORTING_TIPO", "jasper reports"})
+            url = AbrirInforme(id, cookies)
+            Assert.StartsWith("./WFJRView2.aspx?identif=", url)
+            html = HttpUtility.HtmlDecode([Get](url.Substring(1), cookies))
+            Assert.Contains("<script id=""JasperLib"" type=""text/javascript"" src=""" & Host & "/stubs/ReportServer.ashx?v=20181128"">", html)
+            Assert.Contains("<div id=""WFJRView2_Informe"">", html)
+            Assert.Contains("v('#WFJRView2_Informe').report({", html)
+            Assert.Contains("resource: '/Fichas/Resumen'", html)
+            Assert.Contains("'nombre':['Librería J28']", html)
         Finally
             BorrarFicha(id)
         End Try
