@@ -286,6 +286,22 @@ Public Class AgendaTests
     End Sub
 
     <Fact>
+    Public Sub J25_the_preview_of_an_activity_shows_its_participants_documents_and_phases_without_edit_controls()
+        Dim s As CookieContainer = Sesion()
+        Dim id As Integer = NuevoProceso(s)
+        Anadir(s, Abrir(s, id), 2)
+        Bd("INSERT INTO agenda_archivo (tipoorigen, idorigen, nombre, tamano, idcontrato, contenido) VALUES (0, @p0, 'orden_del_dia.txt', 5, 1, convert_to('orden', 'UTF8'))", id.ToString)
+        Dim html As String = HttpUtility.HtmlDecode([Get]("/WFProcesoPrint.aspx?id=" & id & "&preview=1", s))
+        Assert.Contains("[" & id & "] J24 proceso", html)
+        Assert.Matches("(?s)<div id=""WFProcesoPrint_Participantes"">.*Administrador del Sistema.*Ana García López", html)
+        Assert.Matches("(?s)<div id=""WFProcesoPrint_Documentos"">.*orden_del_dia.txt", html)
+        Assert.Matches("(?s)<div id=""WFProcesoPrint_Fases"">.*Solicitud", html)
+        Assert.DoesNotContain("onclick", html)
+        Assert.DoesNotContain("window.print();", html)
+        Assert.Contains("window.print();", [Get]("/WFProcesoPrint.aspx?id=" & id & "&print=1", s))
+    End Sub
+
+    <Fact>
     Public Sub J25_the_list_goes_by_pages()
         Dim s As CookieContainer = Sesion("lmartin", "lmartin")
         Dim n As Integer = CInt(Bd("SELECT COUNT(*) FROM vw_tarea_trabajo_corta WHERE idcontrato = 3"))
