@@ -258,6 +258,15 @@ Public Class AgendaTests
         Assert.Equal("No existe", Ajax(s, "autocompletePartUiSelected", New With {.value = "999999", .Mode = "0", .Name = "", .nbForm = "", .IdValue = "", .IdVsesion = identif, .nbcampo = ""}))
     End Sub
 
+    <Fact>
+    Public Sub J24_closing_an_activity_opened_by_a_token_ends_the_session_in_WFAbandon()
+        Dim s As CookieContainer = Sesion()
+        Dim identif As String = Abrir(s, NuevaActividad(s, "J24 abandono", 1, 30))
+        Assert.Equal(" window.close(); location.href='./WFAbandon.aspx';", Lista(Ajax(s, "agendaClose", New With {identif, .nw = True, .tk = True}))(1))
+        Assert.Contains("<div id=""WFAbandon_Mensaje"" class="" PWTextError "">La sesión ha finalizado</div>", HttpUtility.HtmlDecode([Get]("/WFAbandon.aspx", s)))
+        Assert.Equal("end session", Lista(Ajax(s, "primerVistazoSelecionar", New With {.ag = "1", .modo = 0, .busqueda = 0, .URLOrigen = ""}))(0))
+    End Sub
+
 #End Region
 
 #Region "J25 Lists and boards"
