@@ -249,7 +249,8 @@ INSERT INTO CATALOGAGENDA (TIPO, NOMBRE, ICONO, MINUTOSPREDEFINIDOS) VALUES
 INSERT INTO SYS_OPCION (CLAVE, HABILITADO, VALOR, DESCRIPCION) VALUES
     ('LISTAACTIVIDADES_REGISTROS_POR_PAGINA', true, '20', 'Rows per page of the lists of activities'),
     ('CONFIG_AGENDA_GUARDAR_PARTICIPANTES_AL_INCORPORAR', true, NULL, 'Participants added to a stored activity are stored at once'),
-    ('CONFIG_AGENDA_GUARDAR_ARCHIVOS_AL_INCORPORAR', true, NULL, 'Documents added to a stored activity are stored at once');
+    ('CONFIG_AGENDA_GUARDAR_ARCHIVOS_AL_INCORPORAR', true, NULL, 'Documents added to a stored activity are stored at once'),
+    ('CONFIG_PAGINA_DE_INICIO', true, './WFListaActividades.aspx?IdRep=1', 'The home page: after signing in, and on leaving an activity');
 
 INSERT INTO AREA (IDAREA, NOMBRE) VALUES (1, 'Dirección'), (2, 'Comercial'), (3, 'Técnica');
 ALTER SEQUENCE area_idarea_seq RESTART WITH 4;

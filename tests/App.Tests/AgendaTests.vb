@@ -259,9 +259,12 @@ Public Class AgendaTests
     End Sub
 
     <Fact>
-    Public Sub J24_closing_an_activity_opened_by_a_token_ends_the_session_in_WFAbandon()
+    Public Sub J24_closing_an_activity_goes_to_the_home_page_or_for_a_token_to_WFAbandon_which_ends_the_session()
         Dim s As CookieContainer = Sesion()
-        Dim identif As String = Abrir(s, NuevaActividad(s, "J24 abandono", 1, 30))
+        Dim id As Integer = NuevaActividad(s, "J24 abandono", 1, 30)
+        Dim identif As String = Abrir(s, id)
+        Assert.Equal(" location.href='./WFListaActividades.aspx?IdRep=1'", Lista(Ajax(s, "agendaClose", New With {identif, .nw = False, .tk = False}))(1))
+        Abrir(s, id)
         Assert.Equal(" window.close(); location.href='./WFAbandon.aspx';", Lista(Ajax(s, "agendaClose", New With {identif, .nw = True, .tk = True}))(1))
         Assert.Contains("<div id=""WFAbandon_Mensaje"" class="" PWTextError "">La sesión ha finalizado</div>", HttpUtility.HtmlDecode([Get]("/WFAbandon.aspx", s)))
         Assert.Equal("end session", Lista(Ajax(s, "primerVistazoSelecionar", New With {.ag = "1", .modo = 0, .busqueda = 0, .URLOrigen = ""}))(0))
