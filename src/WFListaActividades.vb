@@ -60,7 +60,8 @@ Public Class WFListaActividades
         Dim L As New cTablaListaActividades(pCom, Me)
         L.Id = "LISTAACTIVIDADES"
         L.SqlSelect = XXXXPrimerVistazoArbolNodeTag.SQL_CON_CAMPOS
-        L.SqlWhere = "WHERE IDCONTRATO = " & CLng(pCom.MiContratoId).ToString(CultureInfo.InvariantCulture)
+        L.SqlWhere = "WHERE IDCONTRATO = @p0"
+        L.SqlValores = {CInt(pCom.MiContratoId)}
         L.SqlOrder = XXXXPrimerVistazoArbolNodeTag.SQL_ORDER
         L.pPaginaActual = 1
         Return L

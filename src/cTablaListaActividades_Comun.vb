@@ -25,7 +25,7 @@ Imports _Comunes
             If MiCom.Habilitado("PRIMERVISTAZO_CONSULTA_TIMEOUT") Then mTimeOutConsulta = CInt(MiCom.Get_ConfigValue2("PRIMERVISTAZO_CONSULTA_TIMEOUT"))
 
             pSelSQL = Me.SqlCompleta
-            pSel = New cSelectPaginacionManual_(BaseDatos, pSelSQL, True, "ID", mTimeOutConsulta, CDebugItem.eTipoCodigo.ActualizacionListaTareas, "")
+            pSel = New cSelectPaginacionManual_(BaseDatos, pSelSQL, True, "ID", mTimeOutConsulta, CDebugItem.eTipoCodigo.ActualizacionListaTareas, "", SqlValores)
             ' The page size is set only when it is positive; otherwise the object's own default is
             ' kept.
             If TamanioPagina > 0 Then pSel.PageSize = TamanioPagina

@@ -18,6 +18,7 @@ Namespace _Apunte
         Private ReadOnly pColumnas As New Collection
         <NonSerialized()> Private pPagina As Page
         <NonSerialized()> Private pForm As cCatalogFormulario
+        Private pSqlValores As Object()
         Private pNombreForm As String = String.Empty
         Private pMenuContextual As Object
         Private pEventoAbrirNuevaVentana As System.Web.UI.ImageClickEventHandler
@@ -28,6 +29,19 @@ Namespace _Apunte
         Public Property SqlSelect As String = String.Empty
         ''' <summary>The text that follows the FROM of SqlSelect (normally WHERE ...).</summary>
         Public Property SqlWhere As String = String.Empty
+        ''' <summary>
+        ''' The values of the parameters that SqlWhere names (@p0, @p1, ...): those of the tree node
+        ''' the list comes from, or else the ones set.
+        ''' </summary>
+        Public Property SqlValores As Object()
+            Get
+                If pNodeElement IsNot Nothing Then Return pNodeElement.SqlValores
+                Return pSqlValores
+            End Get
+            Set(ByVal value As Object())
+                pSqlValores = value
+            End Set
+        End Property
         ''' <summary>A further condition added to SqlWhere (without WHERE).</summary>
         Public Property SqlAdicionalcond As String = String.Empty
         Public Property SqlOrder As String = String.Empty

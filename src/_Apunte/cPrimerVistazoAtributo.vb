@@ -13,8 +13,9 @@ Namespace _Apunte
     ''' With SqlGroup (columns separated by ";", "NBCLIENTE;NBPROYECTO") the attribute splits its
     ''' activities by the values of the first column: CargarAgrupacionesSegunNodo makes one
     ''' attribute per value (Inferiores), whose condition adds that value and whose own SqlGroup is
-    ''' the rest of the columns, loaded at once down to the last column. SqlFromGroup is the FROM of
-    ''' that grouping query (by default the FROM of SqL4Select).
+    ''' the rest of the columns, loaded at once down to the last column; the values go as parameters
+    ''' of the query (SqlValores). SqlFromGroup is the FROM of that grouping query (by default the
+    ''' FROM of SqL4Select).
     ''' </summary>
     Public Class cPrimerVistazoAtributo
         Inherits cPrimerVistazoItem
@@ -23,6 +24,7 @@ Namespace _Apunte
 
         Private pSqlSelect As String = String.Empty
         Private pSqlCond As String = String.Empty
+        Private pSqlValores As Object() = {}
         Private pSqlOrden As String = String.Empty
         Private pSqlGroup As String = String.Empty
         Private pSqlFromGroup As String = String.Empty
@@ -64,7 +66,13 @@ Namespace _Apunte
                 pNombre = Convert.ToString(aValor, CultureInfo.InvariantCulture)
             End If
             pSqlSelect = aPadre.SqL4Select
-            pSqlCond = AniadirCondicion(aPadre.SqlCond, aColumna & LiteralDeComparacion(aValor))
+            pSqlValores = aPadre.SqlValores
+            If aValor Is Nothing Then
+                pSqlCond = AniadirCondicion(aPadre.SqlCond, aColumna & " IS NULL")
+            Else
+                pSqlCond = AniadirCondicion(aPadre.SqlCond, aColumna & " = @p" & pSqlValores.Length.ToString(CultureInfo.InvariantCulture))
+                pSqlValores = pSqlValores.Concat({aValor}).ToArray()
+            End If
             pSqlOrden = aPadre.SqlOrden
             pSqlGroup = aResto
             pSqlFromGroup = aPadre.SqlFromGroup
@@ -84,6 +92,16 @@ Namespace _Apunte
         Public ReadOnly Property SqlCond As String
             Get
                 Return pSqlCond
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The values of the parameters that SqlCond names (@p0, @p1, ...): the values of its
+        ''' groupings, from the first column down.
+        ''' </summary>
+        Public ReadOnly Property SqlValores As Object()
+            Get
+                Return pSqlValores
             End Get
         End Property
 
@@ -146,7 +164,7 @@ Namespace _Apunte
         Public ReadOnly Property NumeroElementosNodo As Integer
             Get
                 Dim SQL As String = "SELECT COUNT(*) FROM (" & Sustituir(pSqlSelect) & " " & Sustituir(pSqlCond) & ") PV"
-                Dim N As Integer = CInt(MiCom.BaseDatos.Escalar(SQL))
+                Dim N As Integer = CInt(MiCom.BaseDatos.Escalar(SQL, pSqlValores))
                 pNumero = N.ToString(CultureInfo.InvariantCulture)
                 Return N
             End Get
@@ -168,7 +186,7 @@ Namespace _Apunte
 
             Dim SQL As String = "SELECT " & Columna & " AS VALOR, COUNT(*) AS NUMERO " & Sustituir(SqlFromGroup) & " " & Sustituir(pSqlCond) _
                                 & " GROUP BY " & Columna & " ORDER BY 1"
-            Dim Dt As DataTable = MiCom.BaseDatos.Tabla(SQL)
+            Dim Dt As DataTable = MiCom.BaseDatos.Tabla(SQL, pSqlValores)
             Dim n As Integer = 0
             For Each R As DataRow In Dt.Rows
                 n += 1
@@ -205,21 +223,6 @@ Namespace _Apunte
                 Return "WHERE (" & Cond.Substring(5).Trim() & ") AND (" & aAdicional & ")"
             End If
             Return Cond & " AND (" & aAdicional & ")"
-        End Function
-
-        ''' <summary>
-        ''' " IS NULL", or " = " and the value as an SQL literal (its quotes doubled; a date as
-        ''' yyyy-MM-dd HH:mm:ss).
-        ''' </summary>
-        Private Shared Function LiteralDeComparacion(ByVal aValor As Object) As String
-            If aValor Is Nothing Then Return " IS NULL"
-            Dim Texto As String
-            If TypeOf aValor Is Date Then
-                Texto = CDate(aValor).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
-            Else
-                Texto = Convert.ToString(aValor, CultureInfo.InvariantCulture)
-            End If
-            Return " = '" & Texto.Replace("'", "''") & "'"
         End Function
 
     End Class

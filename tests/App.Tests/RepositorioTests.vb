@@ -153,6 +153,25 @@ Public Class RepositorioTests
         End Try
     End Sub
 
+    ' The value of a grouping goes to the list's query as a parameter, as it is: a time with a
+    ' fraction of a second finds its activities.
+    <Fact>
+    Public Sub J26_a_grouping_by_a_time_with_a_fraction_of_a_second_lists_its_activities()
+        Dim IdRep As String = NuevoRepositorio("PRIMERVISTAZO")
+        Dim Id As Integer = 900000000 + New Random().Next(0, 99000000)
+        Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLSELECT, SQLORDEN, SQLGROUP) VALUES (@p0, @p1, NULL, 'A', 'Por momento', 1, @p2, 'ORDER BY ID', 'MOMENTO')", Id, IdRep,
+                 "SELECT * FROM (SELECT g AS ID, 'Asunto ' || g AS ASUNTO, TIMESTAMP '2027-03-01 10:00:00.25' + (g % 2) * INTERVAL '1 second' AS MOMENTO, 0 AS MARCA, 1 AS VISTO FROM generate_series(1, 5) g) T")
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim ruta As String = "/WFPrimerVistazoForm.aspx?Id=" & IdRep
+            Dim html As String = [Get](ruta, cookies)
+            DesplegarPrimerVistazo(IdRep, "A" & Id, True, cookies)
+            Assert.Equal({"2", "4"}, Filas(PostBack(ruta, html, cookies, "HiddenSelected=A" & Id & "_1", "HiddenSelector=")))
+        Finally
+            BorrarRepositorio(IdRep)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub J26_an_attribute_lists_its_rows_by_pages_and_a_failing_one_shows_its_error()
         Dim IdRep As String = NuevoPrimerVistazo()
