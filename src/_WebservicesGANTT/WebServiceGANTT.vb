@@ -3,7 +3,8 @@ Namespace _WebservicesGANTT
     ''' <summary>
     ''' The plan (Gantt diagram) of each repository, kept in the database (GANTT_PROYECTO) as the
     ''' JSON text the diagram hands over, and given back as it was kept. Each call opens the
-    ''' database of the connection string it is given and closes it again.
+    ''' database of the connection string it is given (on the kind of server of the application's
+    ''' TipoConexion, unless the string names its own) and closes it again.
     ''' </summary>
     Public Class WebServiceGANTT
 
@@ -15,7 +16,11 @@ Namespace _WebservicesGANTT
 
         Private Shared Function AbrirBaseDatos(ByVal aCadenaConexion As String) As _Comunes.cbasedatos
             If String.IsNullOrEmpty(aCadenaConexion) Then Throw New ArgumentException("¬No se ha encontrado la cadena de conexión a la base de datos")
-            Dim BD As _Comunes.cbasedatos = _Comunes.cbasedatos.GetApropiateBDObject(New _Comunes.cConexionString(aCadenaConexion, _UtilPactiv.cUtilPactiv.ESTILO_POR_DEFECTO, _Comunes.enumtipoconexion.PostgreSQL.ToString(), String.Empty))
+            Dim TipoConex As String = System.Configuration.ConfigurationManager.AppSettings(_UtilPactiv.cUtilPactiv.CLAVE_TIPOCONEXION)
+            Dim TipoBD As String = TipoConex
+            Dim Estilo As String = _UtilPactiv.cUtilPactiv.ESTILO_POR_DEFECTO
+            Dim Cadena As String = _UtilPactiv.cUtilPactiv.Extraer_TipoConexYTipoBd(aCadenaConexion, TipoConex, TipoBD, Estilo)
+            Dim BD As _Comunes.cbasedatos = _Comunes.cbasedatos.GetApropiateBDObject(New _Comunes.cConexionString(Cadena, Estilo, TipoConex, TipoBD))
             If Not BD.Abrir() Then Throw New ApplicationException(BD.ultimoerror)
             Return BD
         End Function
