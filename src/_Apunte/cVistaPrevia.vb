@@ -72,7 +72,7 @@ Namespace _Apunte
                         & "WHERE s.IDAGENDA = @p0 ORDER BY s.FECHAHORA DESC", Id).Rows
                     Dim Texto As String = MiCom.CadenaNombre_(R("NBA"), R("APA")) & " " & MiCom.GetWord("¬solicita respuesta a") & " " & MiCom.CadenaNombre_(R("NBB"), R("APB"))
                     If Not IsDBNull(R("OBSERVACIONES")) AndAlso R("OBSERVACIONES").ToString.Trim <> String.Empty Then Texto &= ": " & R("OBSERVACIONES").ToString
-                    AddMensaje(MiCom.GetWord("¬Solicitud de respuesta"), New cCIBFechaHora(R("FECHAHORA")).ToString(MiCom.FormatoFechaHora), Texto, "PWRespuesta PWSolicitudRespuesta", False)
+                    AddMensaje(MiCom.GetWord("¬Solicitud de respuesta"), cUtilMisc.TimezoneSistema_A_TimeZoneUsuario(New cCIBFechaHora(R("FECHAHORA")), MiCom).ToString(MiCom.FormatoFechaHora), Texto, "PWRespuesta PWSolicitudRespuesta", False)
                 Next
                 For Each R As DataRow In BD.Tabla("SELECT r.IDCONTRATO, r.FECHAHORA, r.TEXTO, e.NOMBRE, e.APELLIDOS FROM AGENDA_RESPUESTA r LEFT JOIN VW_EMPLEADO e ON e.IDCONTRATO = r.IDCONTRATO " _
                         & "WHERE r.IDAGENDA = @p0 ORDER BY r.FECHAHORA DESC, r.IDRESPUESTA DESC", Id).Rows

@@ -96,6 +96,18 @@ Public Class AgendaTests
     End Sub
 
     <Fact>
+    Public Sub J24_the_answers_and_the_requests_for_one_show_their_times_in_the_user_s_zone()
+        Dim s As CookieContainer = Sesion()
+        Dim id As Integer = NuevaActividad(s, "J24 horas de las respuestas", 1, 30)
+        Dim identif As String = Abrir(s, id)
+        Bd("INSERT INTO agenda_solicitudrespuesta (idagenda, idsolicitante, idperseguido, fechahora, observaciones) VALUES (@p0, 1, 3, TIMESTAMP '2027-03-01 12:00', '')", id)
+        Bd("INSERT INTO agenda_respuesta (idagenda, idcontrato, fechahora, texto) VALUES (@p0, 1, TIMESTAMP '2027-03-01 12:00', 'A la vez')", id)
+        Dim horas As String() = Regex.Matches(CStr(Ajax(s, "CargarRespuestasAsinc", New With {.IdVsesion = identif, .RNS = ""})), "\d\d/\d\d/\d{4} \d\d:\d\d").Cast(Of Match).Select(Function(m) m.Value).ToArray
+        Assert.Equal(2, horas.Length)
+        Assert.Equal(horas(0), horas(1))
+    End Sub
+
+    <Fact>
     Public Sub J24_client_and_project_chosen_change_the_open_activity()
         Dim s As CookieContainer = Sesion()
         Dim id As Integer = NuevaActividad(s, "J24 cliente y proyecto", 1, 30)
