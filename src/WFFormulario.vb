@@ -59,6 +59,7 @@ Public Class WFFormulario
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
         If pCom Is Nothing Then Exit Sub
+        ComprobarCredencial(Me, pCom)
         If IsPostBack Then pAux = TryCast(Session(pIdentif), cAuxPage_)
         If pAux Is Nothing OrElse pAux.Formulario Is Nothing Then
             Dim F As New cCatalogFormulario(pCom)
@@ -121,6 +122,22 @@ Public Class WFFormulario
         FormularioWeb.Controls.Add(Capa)
         Return FormularioWeb
     End Function
+
+    ''' <summary>
+    ''' The credential of a page that the program opens by an address it issues (this one,
+    ''' WFProceso, the report and print pages): on the page's first request, not on its own
+    ''' postbacks, the address as the issuer wrote it ("./Page.aspx?…") is checked (cCredencial);
+    ''' without a credential the page is refused with the check's message, as a missing session is.
+    ''' </summary>
+    Friend Shared Sub ComprobarCredencial(ByVal aPagina As Page, ByVal aCom As cComunArea)
+        If aPagina.IsPostBack Then Exit Sub
+        Dim Consulta As String = aPagina.Request.RawUrl
+        Consulta = If(Consulta.Contains("?"), Consulta.Substring(Consulta.IndexOf("?"c)), String.Empty)
+        Dim Mensaje As String = String.Empty
+        If cCredencial.ComprobarCredencial(aCom, "." & aPagina.Request.AppRelativeCurrentExecutionFilePath.Substring(1) & Consulta, Mensaje) Then Exit Sub
+        aPagina.Response.Write(Web.HttpUtility.HtmlEncode(aCom.GetWord(Mensaje)))
+        aPagina.Response.End()
+    End Sub
 
     Private Sub ConstruirEsqueleto()
         pFormularioWeb = ConstruirMarco(Me, pCom.GetWord("¬Formulario", Nothing), "FormWFFormulario", "WFFormulario_Mensaje", pMensaje)

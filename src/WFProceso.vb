@@ -57,6 +57,7 @@ Public Class WFProceso
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
         If pCom Is Nothing Then Exit Sub
+        WFFormulario.ComprobarCredencial(Me, pCom)
         Dim Clave As String = cWFProcesoAux_.ClaveSesion(pIdAgenda)
         If IsPostBack Then pAux = TryCast(Session(Clave), cWFProcesoAux_)
         If pAux Is Nothing OrElse pAux.pAgenda Is Nothing Then
@@ -269,6 +270,7 @@ Public Class WFProceso
 
     Private Sub Recargar()
         Session.Remove(cWFProcesoAux_.ClaveSesion(pIdAgenda))
+        pCom.CrearCredencial("./WFProceso.aspx?Id=" & pIdAgenda, String.Empty)
         Response.Redirect("./WFProceso.aspx?Id=" & pIdAgenda, False)
         Context.ApplicationInstance.CompleteRequest()
     End Sub

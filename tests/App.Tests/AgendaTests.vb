@@ -413,10 +413,12 @@ Public Class AgendaTests
     End Function
 
     ''' <summary>
-    ''' Opens the activity's page; the key of its state in the session (hidden field identif).
+    ''' Opens the activity's page as the lists do (primerVistazoSelecionar issues its address); the
+    ''' key of its state in the session (hidden field identif).
     ''' </summary>
     Private Shared Function Abrir(ByVal aSesion As CookieContainer, ByVal aId As Integer) As String
-        Dim html As String = [Get]("/WFProceso.aspx?Id=" & aId, aSesion)
+        Dim ir As String = Lista(Ajax(aSesion, "primerVistazoSelecionar", New With {.ag = aId.ToString, .modo = 0, .busqueda = 0, .URLOrigen = ""}))(1)
+        Dim html As String = [Get]("/" & Regex.Match(ir, "location\.href='\./([^']*)'").Groups(1).Value, aSesion)
         Dim identif As String = Regex.Match(html, "name=""identif"" id=""identif"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         Assert.Equal("WFProceso" & aId, identif)
         Return identif

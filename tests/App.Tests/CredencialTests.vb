@@ -75,6 +75,30 @@ Public Class CredencialTests
         Assert.True(cCredencial.ComprobarCredencial(com, url, mensaje), mensaje)
     End Sub
 
+    ' The process page checks the credential of its address on its first request: as the first
+    ' glance issued it for agarcia it opens; another activity's, typed, is refused; a
+    ' superadministrator, or anyone with the option off, opens it.
+    <Fact>
+    Public Sub J8_the_process_page_opens_by_the_address_issued_to_the_user_and_refuses_another()
+        Dim ana As CookieContainer = Sesion("agarcia", "agarcia")
+        Dim mia As String = pNuevaActividad(ana), otra As String = pNuevaActividad(ana)
+        Assert.Contains("./WFProceso.aspx?id=" & mia & "&navigate=1", pRespuesta(Post("/ajxtool.asmx/primerVistazoSelecionar", "{""ag"":""" & mia & """,""modo"":0,""busqueda"":0,""URLOrigen"":""""}", True, ana)))
+        Assert.Contains("<h3 class="" PWTitulo "">[" & mia & "] J8 credencial</h3>", [Get]("/WFProceso.aspx?id=" & mia & "&navigate=1", ana))
+
+        Dim tecleada As String = "/WFProceso.aspx?id=" & otra & "&navigate=1"
+        Assert.Equal(NO_ENCONTRADO.Substring(1), WebUtility.HtmlDecode([Get](tecleada, ana)))
+        Assert.Contains("[" & otra & "] J8 credencial</h3>", [Get](tecleada, Sesion()))
+        Dim sinOpcion As CookieContainer
+        Dim com As _Apunte.cComunArea = pCom(1)
+        com.BaseDatos.Ejecutar("UPDATE SYS_OPCION SET HABILITADO = false WHERE CLAVE = 'SEGURIDAD_CREDENCIALES'")
+        Try
+            sinOpcion = Sesion("agarcia", "agarcia")
+        Finally
+            com.BaseDatos.Ejecutar("UPDATE SYS_OPCION SET HABILITADO = true WHERE CLAVE = 'SEGURIDAD_CREDENCIALES'")
+        End Try
+        Assert.Contains("[" & otra & "] J8 credencial</h3>", [Get](tecleada, sinOpcion))
+    End Sub
+
 #End Region
 
 #Region " J30 Database updates "
@@ -194,6 +218,14 @@ Public Class CredencialTests
         Dim d As Object = New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(aJson)("d")
         If TypeOf d Is ArrayList Then Return String.Join(vbLf, CType(d, ArrayList).ToArray())
         Return CStr(d)
+    End Function
+
+    ''' <summary>
+    ''' A new activity of the session's user (through the mobile API's crearAgenda14); its id.
+    ''' </summary>
+    Private Shared Function pNuevaActividad(ByVal aSesion As CookieContainer) As String
+        Dim r As String = Post("/Service.asmx/crearAgenda14", "{""token"":"""",""fecha"":20270301,""hora"":900,""duracionEstimada"":""30"",""proyecto"":0,""asunto"":""J8 credencial"",""lugar"":"""",""descripcion"":"""",""tipo"":1,""origen"":0}", True, aSesion)
+        Return Text.RegularExpressions.Regex.Match(r, """resultado"":""(\d+)""").Groups(1).Value
     End Function
 
     Private Shared Function pVersion(ByVal aCom As _Apunte.cComunArea) As Long

@@ -164,7 +164,7 @@ Public Class ProcesoTests
     Public Sub J17_AsumirActividad_gives_the_control_to_a_participant_once()
         Dim ag As String = pNuevaActividad(Sesion(), 1, True)
         Dim ana As CookieContainer = Sesion("agarcia", "agarcia")
-        Assert.Contains("Asumir el control", [Get]("/WFProceso.aspx?Id=" & ag, ana))
+        Assert.Contains("Asumir el control", pAbrirDesdeLista(ag, ana))
 
         Assert.Equal("ok", CStr(pD(Post("/ajxtool.asmx/AsumirActividad", "{""aIdentif"":""WFProceso" & ag & """}", True, ana))))
         Assert.Equal("2", pEscalar("SELECT IDCONTRATO FROM WF_PROCESO_CONTROL WHERE IDAGENDA = @p0", CInt(ag)))
@@ -176,7 +176,7 @@ Public Class ProcesoTests
     <Fact>
     Public Sub J17_DesplegarMenuBifurcaciones_pins_the_menu_and_keeps_the_preference()
         Dim cookies As CookieContainer = Sesion("lmartin", "lmartin")
-        [Get]("/WFProceso.aspx?Id=7", cookies)
+        pAbrirDesdeLista("7", cookies)
         Dim r As Object() = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":true,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta fijo ", CStr(r(0)))
         Assert.Equal("1", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
@@ -346,6 +346,15 @@ Public Class ProcesoTests
     End Function
 
     ''' <summary>The value ("d") of the JSON answer of an ajax method (a list as an array).</summary>
+    ''' <summary>
+    ''' The process page of activity aAg, opened as the lists open it (primerVistazoSelecionar
+    ''' issues its address).
+    ''' </summary>
+    Private Shared Function pAbrirDesdeLista(ByVal aAg As String, ByVal aCookies As CookieContainer) As String
+        Dim r As Object() = pD(Post("/ajxtool.asmx/primerVistazoSelecionar", "{""ag"":""" & aAg & """,""modo"":0,""busqueda"":0,""URLOrigen"":""""}", True, aCookies))
+        Return [Get]("/" & Regex.Match(CStr(r(1)), "location\.href='\./([^']*)'").Groups(1).Value, aCookies)
+    End Function
+
     Private Shared Function pD(ByVal aJson As String) As Object
         Dim d As Object = pSerializador.Deserialize(Of Dictionary(Of String, Object))(aJson)("d")
         If TypeOf d Is ArrayList Then Return CType(d, ArrayList).ToArray()
