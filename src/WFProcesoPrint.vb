@@ -25,6 +25,7 @@ Public Class WFProcesoPrint
             Exit Sub
         End If
         pCom.Reabrir()
+        WFFormulario.ComprobarCredencial(Me, pCom)
         Dim IdAgenda As String = If(Request.QueryString("id"), String.Empty).Trim
         Dim Mail As Boolean = Request.QueryString("mail") = "1"
         Dim Mensaje As HtmlGenericControl = Nothing

@@ -20,6 +20,7 @@ Public Class WFReport
             Exit Sub
         End If
         Com.Reabrir()
+        WFFormulario.ComprobarCredencial(Me, Com)
         Dim Ri As cReportInfo = TryCast(Session(cAppVSession.WFReportInfo & Request.QueryString("identif")), cReportInfo)
         Dim Mensaje As HtmlGenericControl = Nothing
         Dim FormularioWeb As HtmlForm = WFFormulario.ConstruirMarco(Me, If(Ri Is Nothing, Com.GetWord("¬Informe", Nothing), Ri.Titulo), "FormWFReport", "WFReport_Mensaje", Mensaje)

@@ -56,6 +56,7 @@ Public Class cControlElementoReport_conIframe
             ' Written during this request, before the browser requests the frame. For example,
             ' Identif 42 is stored under the key "WFReportInfo42".
             pPag.Session("WFReportInfo" & miReportInfo.Identif) = miReportInfo
+            MiCom.CrearCredencial(URL, String.Empty)
 
 
             MiIframe.Attributes.Item("src") = URL
