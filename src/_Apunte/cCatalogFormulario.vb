@@ -342,12 +342,11 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' The form's XML schema (its version, and whether the program is in development).
+        ''' The form's XML schema (its version, and whether the form is in design: DisenoDesdeWeb).
         ''' </summary>
         Public ReadOnly Property MiEsquemaXML As cSys_EsquemaXMLBase
             Get
-                Return New cSys_EsquemaXMLBase(CType(cCatalogComponentePlan.Entero(pFila, "versionesquema", cSys_EsquemaXMLBase.eVersionEsquemaXML.V1), cSys_EsquemaXMLBase.eVersionEsquemaXML),
-                                               MiCom IsNot Nothing AndAlso MiCom.DesarrolloVisible)
+                Return New cSys_EsquemaXMLBase(CType(cCatalogComponentePlan.Entero(pFila, "versionesquema", cSys_EsquemaXMLBase.eVersionEsquemaXML.V1), cSys_EsquemaXMLBase.eVersionEsquemaXML), pDisenoDesdeWeb)
             End Get
         End Property
 
@@ -1271,12 +1270,14 @@ Namespace _Apunte
         End Function
 
         ''' <summary>
-        ''' A field's value as text, as it is compared to see whether it changed.
+        ''' A field's value as text, as it is compared to see whether it changed (a date day first,
+        ''' as Texto2Fecha reads it).
         ''' </summary>
         Private Shared Function Dato2Texto(ByVal aDato As cDatoProceso) As String
             If aDato Is Nothing Then Return String.Empty
             Dim V As Object = aDato.ObjValor
             If V Is Nothing OrElse IsDBNull(V) Then Return String.Empty
+            If TypeOf V Is Date Then Return CDate(V).ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             Return V.ToString
         End Function
 

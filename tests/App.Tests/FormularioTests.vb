@@ -122,6 +122,26 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
+    Public Sub J14_a_tree_combo_keeps_the_node_the_user_opened_on_the_postback()
+        Dim id As String = NuevaFicha("Ficha J14 árbol")
+        Try
+            Bd.Ejecutar("UPDATE wf_catalogtipodatos SET vistaenarbol = true WHERE id = 102")
+            Bd.Ejecutar("UPDATE wf_catalogtipodatositem SET clavepadre = 'R' WHERE idtipodatos = 102 AND clave = 'V'")
+            Dim c As CookieContainer = Sesion()
+            Dim ruta As String = "/WFFormulario.aspx?form=" & FICHA & "&id=" & id
+            Dim html As String = [Get](ruta, c)
+            Assert.Matches("id=""LI_ej_ficha_ficha__color_R""[^>]*PWArbolCerrado", html)
+            Ajax("DesplegarDropDownItem", New With {.nbform = FICHA, .nbcampo = "color", .IdValue = id, .idvsesion = "WFFormulario_ej_ficha_ficha_" & id, .Nodeid = "R", .Value = True}, c)
+            html = PostBack(ruta, html, New Dictionary(Of String, String), "FORM_ButtonGuardarFormej_ficha_ficha0", c)
+            Assert.Matches("id=""LI_ej_ficha_ficha__color_R""[^>]*PWArbolAbierto", html)
+        Finally
+            Bd.Ejecutar("UPDATE wf_catalogtipodatositem SET clavepadre = NULL WHERE idtipodatos = 102 AND clave = 'V'")
+            Bd.Ejecutar("UPDATE wf_catalogtipodatos SET vistaenarbol = false WHERE id = 102")
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J14_autocompletes_suggest_the_values_a_field_takes()
         Dim id As String = NuevaFicha("Ficha J14 sugerencias")
         Try
@@ -196,7 +216,10 @@ Public Class FormularioTests
     <Fact>
     Public Sub J14_the_form_put_in_the_session_is_the_one_the_designer_opens()
         Dim c As CookieContainer = Sesion()
-        [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=1", c)
+        ' The form page offers admin its "design this form" buttons; it is not drawn as in design.
+        Dim html As String = [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=1", c)
+        Assert.Matches("<span id=""DisthisForm_\w+"" data-nbform=""ej_ficha.ficha"" class="" PWDiseniar form ", html)
+        Assert.DoesNotContain("PWDISENO", html)
         Dim s As String = "WFFormulario_ej_ficha_ficha_1"
         Assert.True(CBool(Ajax("CargarFormularioSession", New With {.idvsesion = s}, c)))
         Assert.Equal(FICHA, FormularioDelDisenador(c))
@@ -288,6 +311,7 @@ Public Class FormularioTests
     <Fact>
     Public Sub J15_a_row_of_a_subform_is_opened_and_deleted_without_a_postback()
         Dim id As String = NuevaFicha("Ficha J15 líneas")
+        Dim otraFicha As String = NuevaFicha("Otra ficha J15")
         Try
             Dim linea As String = NuevaLinea(id, "Sobres")
             Dim c As CookieContainer = Sesion()
@@ -300,11 +324,17 @@ Public Class FormularioTests
             r = Json(CStr(Ajax("DeleteRegistroCampoForm", New With {.JSONDatos = FormJson(FICHA, id, "lineas", Nothing), .idsel = linea}, c)))
             Assert.Equal("", r("mensajeError"))
             Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM ej_fichalinea WHERE id = @p0", CInt(linea))))
+            ' A line of another record is not the form's to delete.
+            Dim otra As String = NuevaLinea(otraFicha, "Grapas")
+            r = Json(CStr(Ajax("DeleteRegistroCampoForm", New With {.JSONDatos = FormJson(FICHA, id, "lineas", Nothing), .idsel = otra}, c)))
+            Assert.Contains("El registro no pertenece al formulario [" & otra & "]", CStr(r("mensajeError")))
+            Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM ej_fichalinea WHERE id = @p0", CInt(otra))))
             ' A field that is not a subform can't delete rows.
             r = Json(CStr(Ajax("DeleteRegistroCampoForm", New With {.JSONDatos = FormJson(FICHA, id, "noexiste", Nothing), .idsel = linea}, c)))
             Assert.Contains("No se encuentra el campo disparador del cálculo", CStr(r("mensajeError")))
         Finally
             BorrarFicha(id)
+            BorrarFicha(otraFicha)
         End Try
     End Sub
 
@@ -341,6 +371,7 @@ Public Class FormularioTests
     Public Sub J16_WSFormulario_gives_the_record_as_XML_and_the_updates_save_it()
         Dim id As String = NuevaFicha("Ficha J16", 5, 1.25D)
         Try
+            Bd.Ejecutar("UPDATE ej_ficha SET fecha = '2024-07-05' WHERE id = @p0", CInt(id))
             Dim token As String = Nothing
             Dim c As CookieContainer = SesionConToken(token)
             Dim xml As New Xml.XmlDocument()
@@ -348,8 +379,11 @@ Public Class FormularioTests
             Assert.Equal("Ficha J16", xml.SelectSingleNode("/formulario/campo[@nombre='nombre']/@valor").Value)
             Assert.Equal("1.25", xml.SelectSingleNode("/formulario/campo[@nombre='precio']/@valor").Value)
 
+            ' The date goes back as it was read.
+            Dim fecha As String = xml.SelectSingleNode("/formulario/campo[@nombre='fecha']/@valor").Value
             Assert.True(CBool(Servicio("WSFormulario_ActualizaXML", New With {.aControlInfo = token, .NBFormulario = FICHA, .IdRegistroDatos = id, .IdRegistroDatosPadre = "",
-                                       .aXMLDatos = "<formulario><campo nombre=""telefono"" valor=""911111111""/><campo nombre=""precio"" valor=""4.25""/></formulario>"}, c)("BoolValue")))
+                                       .aXMLDatos = "<formulario><campo nombre=""telefono"" valor=""911111111""/><campo nombre=""precio"" valor=""4.25""/><campo nombre=""fecha"" valor=""" & fecha & """/></formulario>"}, c)("BoolValue")))
+            Assert.Equal(New Date(2024, 7, 5), CDate(Bd.Escalar("SELECT fecha FROM ej_ficha WHERE id = @p0", CInt(id))))
             Assert.True(CBool(Servicio("WSFormulario_ActualizaXMLForm", New With {.aControlInfo = token,
                                        .aXMLForm = "<formulario nombre=""ej_ficha.ficha"" id=""" & id & """><campo nombre=""email"" valor=""j16@example.com""/></formulario>"}, c)("BoolValue")))
             Assert.True(CBool(Servicio("WSFormulario_ActualizaJSON", New With {.aControlInfo = token,

@@ -180,6 +180,8 @@ Public Class ProcesoTests
         Dim r As Object() = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":true,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta fijo ", CStr(r(0)))
         Assert.Equal("1", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
+        ' The page draws the menu pinned from then on.
+        Assert.Matches("id=""WFProceso_Bifurcaciones_Chincheta"" class="" PWBifurcaciones_Chincheta fijo ""[^>]*cabecera_chincheta_fijo.png", [Get]("/WFProceso.aspx?Id=" & pNuevaActividad(cookies, 1), cookies))
         r = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":false,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta ", CStr(r(0)))
         Assert.Equal("0", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
@@ -308,6 +310,8 @@ Public Class ProcesoTests
         Dim f1 = pNodo(pDiagrama(cookies, p, "WFDiagram_createNode", """tipo"":""fs"",""origen"":"""",""destino"":"""""))
         Assert.Equal("No se puede borrar la fase inicial del proceso", pDiagrama(cookies, p, "WFDiagram_deleteNode", """tipo"":""fs"",""id"":""" & CStr(f1("id")) & """"))
         Assert.Equal("La fase no pertenece al proceso [f2]", pDiagrama(cookies, p, "WFDiagram_deleteNode", """tipo"":""fs"",""id"":""f2"""))
+        Dim r As String = Post("/ajxtool.asmx/WFDiagram_createNode", "{""fCont"":""wf_catalogproceso.diagrama"",""cpCont"":""" & p & """,""idVsesion"":""WFFormulario_wf_catalogproceso_diagrama_" & p & """,""cCont"":""diagrama"",""tipo"":""fs"",""origen"":""f999"",""destino"":""""}", True, cookies)
+        Assert.Equal("La fase no pertenece al proceso [f999]", pSerializador.Deserialize(Of Dictionary(Of String, Object))(r)("Message"))
         Assert.Equal("La bifurcación no pertenece al proceso [b1]", pDiagrama(cookies, p, "WFDiagram_changeDest", """rsid"":""b1"",""fsid"":""" & CStr(f1("id")) & """"))
 
         ' Phase 5 (Revisión) of the expense note, once a note has gone through it.
