@@ -17,7 +17,7 @@ Public Class WFJRView2
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        Dim Com As cComunArea = CType(Session(cAppVSession.VariablesGlobales), cComunArea)
+        Dim Com As cComunArea = cAppVSession.ComunAreaDeLaSesion(Me)
         If Com Is Nothing Then
             Response.Redirect("./default.aspx", True)
             Exit Sub

@@ -19,7 +19,7 @@ Public Class WFProcesoPrint
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = CType(Session(cAppVSession.VariablesGlobales), cComunArea)
+        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
         If pCom Is Nothing Then
             Response.Redirect("./default.aspx", True)
             Exit Sub
