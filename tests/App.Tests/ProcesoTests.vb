@@ -181,7 +181,7 @@ Public Class ProcesoTests
         Assert.Equal(" PWBifurcaciones_Chincheta fijo ", CStr(r(0)))
         Assert.Equal("1", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
         ' The page draws the menu pinned from then on.
-        Assert.Matches("id=""WFProceso_Bifurcaciones_Chincheta"" class="" PWBifurcaciones_Chincheta fijo ""[^>]*cabecera_chincheta_fijo.png", [Get]("/WFProceso.aspx?Id=" & pNuevaActividad(cookies, 1), cookies))
+        Assert.Matches("id=""WFProceso_Bifurcaciones_Chincheta"" class="" PWBifurcaciones_Chincheta fijo ""[^>]*cabecera_chincheta_fijo.png", pAbrirDesdeLista(pNuevaActividad(cookies, 1), cookies))
         r = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":false,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta ", CStr(r(0)))
         Assert.Equal("0", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
@@ -390,7 +390,7 @@ Public Class ProcesoTests
     ''' takes part.
     ''' </summary>
     Private Shared Function pNuevaActividad(ByVal aCookies As CookieContainer, ByVal aProceso As Integer, Optional ByVal aCopiarParticipantes As Boolean = False) As String
-        [Get]("/WFProceso.aspx?Id=7", aCookies)
+        pAbrirDesdeLista("7", aCookies)
         Dim r As String = Post("/ajxtool.asmx/NuevaActividadSiguiente", pJsonSiguiente(Date.Today.ToString("dd/MM/yyyy"), "5", aProceso.ToString, aCopiarParticipantes), True, aCookies)
         Dim m As Match = Regex.Match(r, "WFProceso\.aspx\?Id=(\d+)")
         Assert.True(m.Success, r)
