@@ -96,6 +96,18 @@ Public Class AgendaTests
     End Sub
 
     <Fact>
+    Public Sub J24_the_answers_and_the_requests_for_one_show_their_times_in_the_user_s_zone()
+        Dim s As CookieContainer = Sesion()
+        Dim id As Integer = NuevaActividad(s, "J24 horas de las respuestas", 1, 30)
+        Dim identif As String = Abrir(s, id)
+        Bd("INSERT INTO agenda_solicitudrespuesta (idagenda, idsolicitante, idperseguido, fechahora, observaciones) VALUES (@p0, 1, 3, TIMESTAMP '2027-03-01 12:00', '')", id)
+        Bd("INSERT INTO agenda_respuesta (idagenda, idcontrato, fechahora, texto) VALUES (@p0, 1, TIMESTAMP '2027-03-01 12:00', 'A la vez')", id)
+        Dim horas As String() = Regex.Matches(CStr(Ajax(s, "CargarRespuestasAsinc", New With {.IdVsesion = identif, .RNS = ""})), "\d\d/\d\d/\d{4} \d\d:\d\d").Cast(Of Match).Select(Function(m) m.Value).ToArray
+        Assert.Equal(2, horas.Length)
+        Assert.Equal(horas(0), horas(1))
+    End Sub
+
+    <Fact>
     Public Sub J24_client_and_project_chosen_change_the_open_activity()
         Dim s As CookieContainer = Sesion()
         Dim id As Integer = NuevaActividad(s, "J24 cliente y proyecto", 1, 30)
@@ -300,6 +312,18 @@ Public Class AgendaTests
         Assert.Equal("No existe", Ajax(s, "autocompletePartUiSelected", New With {.value = "999999", .Mode = "0", .Name = "", .nbForm = "", .IdValue = "", .IdVsesion = identif, .nbcampo = ""}))
     End Sub
 
+    <Fact>
+    Public Sub J24_closing_an_activity_goes_to_the_home_page_or_for_a_token_to_WFAbandon_which_ends_the_session()
+        Dim s As CookieContainer = Sesion()
+        Dim id As Integer = NuevaActividad(s, "J24 abandono", 1, 30)
+        Dim identif As String = Abrir(s, id)
+        Assert.Equal(" location.href='./WFListaActividades.aspx?IdRep=1'", Lista(Ajax(s, "agendaClose", New With {identif, .nw = False, .tk = False}))(1))
+        Abrir(s, id)
+        Assert.Equal(" window.close(); location.href='./WFAbandon.aspx';", Lista(Ajax(s, "agendaClose", New With {identif, .nw = True, .tk = True}))(1))
+        Assert.Contains("<div id=""WFAbandon_Mensaje"" class="" PWTextError "">La sesión ha finalizado</div>", HttpUtility.HtmlDecode([Get]("/WFAbandon.aspx", s)))
+        Assert.Equal("end session", Lista(Ajax(s, "primerVistazoSelecionar", New With {.ag = "1", .modo = 0, .busqueda = 0, .URLOrigen = ""}))(0))
+    End Sub
+
 #End Region
 
 #Region "J25 Lists and boards"
@@ -325,6 +349,22 @@ Public Class AgendaTests
         Assert.Equal(ids, FilasDeLaLista(excel).Take(ids.Count))
         Assert.Contains("J25 lista", excel)
         Assert.DoesNotContain("<img", excel)
+    End Sub
+
+    <Fact>
+    Public Sub J25_the_preview_of_an_activity_shows_its_participants_documents_and_phases_without_edit_controls()
+        Dim s As CookieContainer = Sesion()
+        Dim id As Integer = NuevoProceso(s)
+        Anadir(s, Abrir(s, id), 2)
+        Bd("INSERT INTO agenda_archivo (tipoorigen, idorigen, nombre, tamano, idcontrato, contenido) VALUES (0, @p0, 'orden_del_dia.txt', 5, 1, convert_to('orden', 'UTF8'))", id.ToString)
+        Dim html As String = HttpUtility.HtmlDecode([Get]("/WFProcesoPrint.aspx?id=" & id & "&preview=1", s))
+        Assert.Contains("[" & id & "] J24 proceso", html)
+        Assert.Matches("(?s)<div id=""WFProcesoPrint_Participantes"">.*Administrador del Sistema.*Ana García López", html)
+        Assert.Matches("(?s)<div id=""WFProcesoPrint_Documentos"">.*orden_del_dia.txt", html)
+        Assert.Matches("(?s)<div id=""WFProcesoPrint_Fases"">.*Solicitud", html)
+        Assert.DoesNotContain("onclick", html)
+        Assert.DoesNotContain("window.print();", html)
+        Assert.Contains("window.print();", [Get]("/WFProcesoPrint.aspx?id=" & id & "&print=1", s))
     End Sub
 
     <Fact>
@@ -435,10 +475,12 @@ Public Class AgendaTests
     End Function
 
     ''' <summary>
-    ''' Opens the activity's page; the key of its state in the session (hidden field identif).
+    ''' Opens the activity's page as the lists do (primerVistazoSelecionar issues its address); the
+    ''' key of its state in the session (hidden field identif).
     ''' </summary>
     Private Shared Function Abrir(ByVal aSesion As CookieContainer, ByVal aId As Integer) As String
-        Dim html As String = [Get]("/WFProceso.aspx?Id=" & aId, aSesion)
+        Dim ir As String = Lista(Ajax(aSesion, "primerVistazoSelecionar", New With {.ag = aId.ToString, .modo = 0, .busqueda = 0, .URLOrigen = ""}))(1)
+        Dim html As String = [Get]("/" & Regex.Match(ir, "location\.href='\./([^']*)'").Groups(1).Value, aSesion)
         Dim identif As String = Regex.Match(html, "name=""identif"" id=""identif"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         Assert.Equal("WFProceso" & aId, identif)
         Return identif

@@ -153,6 +153,25 @@ Public Class RepositorioTests
         End Try
     End Sub
 
+    ' The value of a grouping goes to the list's query as a parameter, as it is: a time with a
+    ' fraction of a second finds its activities.
+    <Fact>
+    Public Sub J26_a_grouping_by_a_time_with_a_fraction_of_a_second_lists_its_activities()
+        Dim IdRep As String = NuevoRepositorio("PRIMERVISTAZO")
+        Dim Id As Integer = 900000000 + New Random().Next(0, 99000000)
+        Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLSELECT, SQLORDEN, SQLGROUP) VALUES (@p0, @p1, NULL, 'A', 'Por momento', 1, @p2, 'ORDER BY ID', 'MOMENTO')", Id, IdRep,
+                 "SELECT * FROM (SELECT g AS ID, 'Asunto ' || g AS ASUNTO, TIMESTAMP '2027-03-01 10:00:00.25' + (g % 2) * INTERVAL '1 second' AS MOMENTO, 0 AS MARCA, 1 AS VISTO FROM generate_series(1, 5) g) T")
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim ruta As String = "/WFPrimerVistazoForm.aspx?Id=" & IdRep
+            Dim html As String = [Get](ruta, cookies)
+            DesplegarPrimerVistazo(IdRep, "A" & Id, True, cookies)
+            Assert.Equal({"2", "4"}, Filas(PostBack(ruta, html, cookies, "HiddenSelected=A" & Id & "_1", "HiddenSelector=")))
+        Finally
+            BorrarRepositorio(IdRep)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub J26_an_attribute_lists_its_rows_by_pages_and_a_failing_one_shows_its_error()
         Dim IdRep As String = NuevoPrimerVistazo()
@@ -362,6 +381,32 @@ Public Class RepositorioTests
         Dim id As String = NuevaFicha()
         Try
             ComprobarJasperConUsuarioYConToken(id)
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub J28_the_open_report_action_shows_the_report_in_a_page_of_its_own()
+        Dim id As String = NuevaFicha()
+        Try
+            Dim cookies As CookieContainer = Sesion()
+            Dim url As String = AbrirInforme(id, cookies)
+            Assert.StartsWith("./xls/WFReport.aspx?identif=", url)
+            Dim html As String = HttpUtility.HtmlDecode([Get](url.Substring(1), cookies))
+            Assert.Matches("<title>\s*Resumen de la ficha\s*</title>", html)
+            Assert.Contains("<p>Solicitado por: informes</p>", html)
+            Assert.Matches("<td>ficha</td>\s*<td>" & id & "</td>\s*</tr>\s*<tr>\s*<td>nombre</td>\s*<td>Librería J28</td>", html)
+
+            cookies = SesionConOpciones({"CONFIG_REPORTING_TIPO", "jasper reports"})
+            url = AbrirInforme(id, cookies)
+            Assert.StartsWith("./WFJRView2.aspx?identif=", url)
+            html = HttpUtility.HtmlDecode([Get](url.Substring(1), cookies))
+            Assert.Contains("<script id=""JasperLib"" type=""text/javascript"" src=""" & Host & "/stubs/ReportServer.ashx?v=20181128"">", html)
+            Assert.Contains("<div id=""WFJRView2_Informe"">", html)
+            Assert.Contains("v('#WFJRView2_Informe').report({", html)
+            Assert.Contains("resource: '/Fichas/Resumen'", html)
+            Assert.Contains("'nombre':['Librería J28']", html)
         Finally
             BorrarFicha(id)
         End Try
@@ -659,6 +704,22 @@ Public Class RepositorioTests
 
     Private Shared Function Seleccionar(ByVal aAg As String, ByVal aModo As Integer, ByVal aBusqueda As Integer, ByVal aCookies As CookieContainer) As Object()
         Return CType(Respuesta(Post("/ajxtool.asmx/primerVistazoSelecionar", "{""ag"":""" & aAg & """,""modo"":" & aModo & ",""busqueda"":" & aBusqueda & ",""URLOrigen"":""" & Host & PRIMER_VISTAZO & """}", True, aCookies)), Object())
+    End Function
+
+    ''' <summary>
+    ''' The address the button ED_INFORME of ej_ficha.informe opens for record aId, clicked as the
+    ''' page's script does once the form is shown.
+    ''' </summary>
+    Private Shared Function AbrirInforme(ByVal aId As String, ByVal aCookies As CookieContainer) As String
+        [Get](FICHA_INFORME & aId, aCookies)
+        Dim s As New Script.Serialization.JavaScriptSerializer()
+        Dim elemento As String = CStr(Escalar("SELECT CAST(ID AS text) FROM WF_CATALOGELEMENTODISENO WHERE IDFORMULARIO = 80 AND NOMBRE = 'ED_INFORME'"))
+        Dim datos As New Dictionary(Of String, Object) From {{"Formulario", New Dictionary(Of String, Object) From {
+            {"@url", Host & FICHA_INFORME & aId}, {"@nbform", "ej_ficha.informe"}, {"@idvalue", aId}, {"@idvsesion", "WFFormulario_ej_ficha_informe_" & aId},
+            {"@disparador", elemento}, {"campo", New List(Of Object)}, {"subform", New List(Of Object)}}}}
+        Dim r As String = CStr(Respuesta(Post("/ajxtool.asmx/EjecutarCalculoAsincronoElemDiseno", s.Serialize(New Dictionary(Of String, Object) From {{"JSONDatos", s.Serialize(datos)}, {"Confirm", False}}), True, aCookies)))
+        Dim script As String = CStr(CType(CType(s.DeserializeObject(r), Dictionary(Of String, Object))("resultado"), Object())(0))
+        Return Regex.Match(script, "window\.open\('([^']*)'").Groups(1).Value
     End Function
 
     Private Shared Function LeerPlan(ByVal aIdRep As String) As String
