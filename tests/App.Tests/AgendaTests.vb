@@ -362,7 +362,8 @@ Public Class AgendaTests
         Assert.Matches("(?s)<div id=""WFProcesoPrint_Participantes"">.*Administrador del Sistema.*Ana García López", html)
         Assert.Matches("(?s)<div id=""WFProcesoPrint_Documentos"">.*orden_del_dia.txt", html)
         Assert.Matches("(?s)<div id=""WFProcesoPrint_Fases"">.*Solicitud", html)
-        Assert.DoesNotContain("onclick", html)
+        ' The program's script, written into every page, is not the page's controls.
+        Assert.DoesNotContain("onclick", Regex.Replace(html, "(?s)<script.*?</script>", ""))
         Assert.DoesNotContain("window.print();", html)
         Assert.Contains("window.print();", [Get]("/WFProcesoPrint.aspx?id=" & id & "&print=1", s))
     End Sub
