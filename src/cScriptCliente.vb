@@ -147,6 +147,8 @@ function SetFormToLoad(nombre) { LlamarAjax('ws/ajxtool.asmx/SetFormToLoad', { i
 .PWTableCell{border-bottom:1px solid #ddd;padding:3px;vertical-align:top}.PWTableRow2{background:#f5f5f5}
 .PWTableRowSelected{background:#dde}.rowmarcado{background:#fff8dc}.rowdestacado{font-weight:bold}
 .PWOrdenAsc:after{content:' \25B2'}.PWOrdenDesc:after{content:' \25BC'}
+.PWDiseniar{display:inline-block;min-width:18px;min-height:18px;margin-right:4px;cursor:pointer;text-align:center;color:#337ab7;position:relative;z-index:1}
+.PWDiseniar.form:before,.PWDiseniar.cform:before{content:'\270E'}.PWDiseniar.xml:before{content:'\21BB'}
 .PWLink,.PWformulario_menu_btn>a{cursor:pointer}.PWLink{color:#337ab7}.PWformulario_menu_btn_pushed>a{font-weight:bold}
 "
 
