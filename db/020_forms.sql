@@ -422,5 +422,9 @@ INSERT INTO WF_CATALOGCAMPO (IDFORMULARIO, IDBLOQUE, NOMBRE, TITULO, COLUMNNAME,
     (2, 6, 'cantidad',     'Cantidad',               'cantidad',     3,   2,  90,  20, 100, 0,   true,  NULL, NULL, NULL, NULL),
     (2, 6, 'precio',       'Precio',                 'precio',       4,   3,  90, 160, 120, 0,   false, NULL, NULL, NULL, NULL);
 
+-- The documents field takes a file dropped on it (property upload_filedrop).
+INSERT INTO WF_CATALOGPROPIEDAD (TIPOCOMPONENTE, IDCOMPONENTE, IDFORMULARIO, NOMBRE, VALOR)
+SELECT 'C', ID, IDFORMULARIO, 'upload_filedrop', '1' FROM WF_CATALOGCAMPO WHERE IDFORMULARIO = 1 AND NOMBRE = 'documento';
+
 INSERT INTO WF_CATALOGELEMENTODISENO (IDFORMULARIO, IDBLOQUE, TIPO, NOMBRE, TITULO, ORDEN, PTOP, PLEFT, WIDTH, HEIGHT, FONTBOLD) VALUES
     (1, 1, 1, 'ED1', 'Los campos marcados son obligatorios.', 20, 380, 20, 400, 20, false);

@@ -177,7 +177,9 @@ Namespace _Apunte
             End Using
             Res(0) = Html.ToString
             Res(1) = Valor
-            Res(2) = If(Valor = String.Empty, String.Empty, "LI_" & Unico & "_" & cCatalogFormularioTipoDatos.LimpiarId(Valor))
+            ' The page's script looks the item up as $('#' + Res(2) + ' a'), so with no value it gets
+            ' an id no item has rather than an empty one.
+            Res(2) = "LI_" & Unico & "_" & cCatalogFormularioTipoDatos.LimpiarId(Valor)
             Return Res
         End Function
 
