@@ -25,6 +25,8 @@ Public MustInherit Class cControlCampoFechaBase
     Public Const MINWIDTHHoraSeg As Integer = 65
     Public Const ANCHOBOTONFECHA As Integer = 24
     Public Const ANCHOBOTONHORA As Integer = 24
+    Public Const TIMEENTRY_ID As String = "JqueryTimeEntry"
+    Public Const TIMEENTRY_LIB As String = "./JsLibs/timeentry/jquery.timeentry.js"
     '====Controles propios de la clase
     Protected InputText As System.Web.UI.HtmlControls.HtmlInputText
     Protected NetInputText As System.Web.UI.WebControls.TextBox
@@ -94,6 +96,11 @@ Public MustInherit Class cControlCampoFechaBase
 
         pJS_CreateControls(SoloLectura, Posicionar, IncluirLabel, TopBase, leftBase, EsVisible)
         EsJavascript = True
+
+        ' The time inputs' timeEntry (jQuery Time Entry, stubs/JsLibs), once per page.
+        If pPag.Header IsNot Nothing AndAlso pPag.Header.FindControl(TIMEENTRY_ID) Is Nothing Then
+            pPag.Header.Controls.Add(cUtilMisc.fAux_HeaderScript(TIMEENTRY_LIB, pPag.Session.SessionID, TIMEENTRY_ID))
+        End If
 
         ' Must run after pJS_CreateControls, since it edits InputText's onchange and adds to
         ' Contenedor.

@@ -36,32 +36,32 @@ function auxFGetsubForm(getForm, arrC) { var b = getForm(''); if (b) arrC.push(b
 
 /* Calculations and actions answered by the server with the scripts to run. */
 function calculoAsincrono(n, getForm, campo) {
-  pwAjax('EjecutarCalculoAsincrono', { JSONDatos: JSON.stringify(getForm(campo)) }, function (r) { pwResultado(r); });
+  LlamarAjax('ajxtool.asmx/EjecutarCalculoAsincrono', { JSONDatos: JSON.stringify(getForm(campo)) }, function (r) { pwResultado(r); });
 }
 function CampoFormOnClickAsincrono(campo, idsel, getForm, n) {
-  pwAjax('EjecutarAccionAlEditarAsincrono', { JSONDatos: JSON.stringify(getForm(campo)), idsel: String(idsel) }, function (r) { pwResultado(r, n); });
+  LlamarAjax('ajxtool.asmx/EjecutarAccionAlEditarAsincrono', { JSONDatos: JSON.stringify(getForm(campo)), idsel: String(idsel) }, function (r) { pwResultado(r, n); });
 }
 function EjecutarAccionPorDefectoCampoForm(n, idsel) {
   $('#CAMPOFORM_HIDDENIDSEL' + n).val(idsel);
   $('#BTNAccionForm_' + n).click();
 }
 function CampoFormDeleteAsync(img, campo, idsel, getForm) {
-  pwAjax('DeleteRegistroCampoForm', { JSONDatos: JSON.stringify(getForm(campo)), idsel: String(idsel) }, function (r) {
+  LlamarAjax('ajxtool.asmx/DeleteRegistroCampoForm', { JSONDatos: JSON.stringify(getForm(campo)), idsel: String(idsel) }, function (r) {
     var o = pwResultado(r);
     if (o && !o.mensajeError) $(img).closest('tr').remove();
   });
 }
 function Ajax_ContenidoHTMLAsincrono(id, proc) {
   var r = { value: '' };
-  pwAjax('ContenidoHTMLAsincrono', { Id: String(id), ProcedimientoFormularioAsincrono: proc }, function (d) { r.value = d; }, true);
+  LlamarAjax('ajxtool.asmx/ContenidoHTMLAsincrono', { Id: String(id), ProcedimientoFormularioAsincrono: proc }, function (d) { r.value = d; }, true);
   return r;
 }
 function CAMPOFORM_AJAXSELECT(clave, idchk) {
-  pwAjax('SeleccionaEnBD', { ClaveInsercion: clave, Value: document.getElementById(idchk).checked }, function (r) { pwResultado(r); });
+  LlamarAjax('ajxtool.asmx/SeleccionaEnBD', { ClaveInsercion: clave, Value: document.getElementById(idchk).checked }, function (r) { pwResultado(r); });
 }
 function show_timezoneList() {
   var e = this, c = $(e).closest('[id^=CONT_]'), f = c.find('input[id^=DATTXT_]').not('[id$=_Hora]').val(), h = c.find('input[id$=_Hora]').val() || '';
-  pwAjax('show_timezoneList', { dt: f || '', hr: h, s: h.split(':').length > 2 }, function (t) { e.title = t || ''; });
+  LlamarAjax('ajxtool.asmx/show_timezoneList', { dt: f || '', hr: h, s: h.split(':').length > 2 }, function (t) { e.title = t || ''; });
 }
 function hide_timezoneList() { this.title = ''; }
 
@@ -247,9 +247,9 @@ function pwSubirArchivo(el, archivo, hecho) {
   f.append('nombreform', el.getAttribute('data-nbform'));
   f.append('idregistro', el.getAttribute('data-idreg'));
   f.append('file', archivo);
-  $.ajax({ type: 'POST', url: './ws/ajxtool.asmx/LoadFileByDrop', data: f, processData: false, contentType: false, dataType: 'text',
-    success: function (x) { var r = $($.parseXML(x)).text(); if (r.indexOf('|') < 0) alert(r); else hecho(r.split('|')[0]); },
-    error: function (x) { alert(x.status + ' ' + x.statusText); } });
+  $.ajax({ type: 'POST', url: cUtilUrlPathName + '/ajxtool.asmx/LoadFileByDrop', data: f, processData: false, contentType: false, dataType: 'text',
+    success: function (x) { var r = $($.parseXML(x)).text(); if (r.indexOf('|') < 0) showError(r); else hecho(r.split('|')[0]); },
+    error: function (x) { TrataErrAjax('LoadFileByDrop', x); } });
 }
 function DropFile(el, e) {
   e.preventDefault(); leaveDropFile(el, e);
@@ -281,7 +281,7 @@ function ShowAceEditor(nbform, idreg, n, valor, modo, campo, titulo, ayuda, solo
   ed.session.setMode('ace/mode/' + modo);
   ed.setOptions({ enableBasicAutocompletion: true, enableLiveAutocompletion: true, enableSnippets: true, readOnly: soloLectura });
   ed.setValue(valor || '', -1); ed.focus();
-  pwAjax('GetSnippetCampo', { nbform: nbform, idform: String(idreg), idvsesion: $('#HiddenCurrentValueFormXPage').val(), campo: campo, Tipocodigo: modo == 'javascript' ? 1 : 0 }, function (t) {
+  LlamarAjax('ajxtool.asmx/GetSnippetCampo', { nbform: nbform, idform: String(idreg), idvsesion: $('#HiddenCurrentValueFormXPage').val(), campo: campo, Tipocodigo: modo == 'javascript' ? 1 : 0 }, function (t) {
     var m = ace.require('ace/snippets').snippetManager;
     if (t) m.register(m.parseSnippetFile(t), modo);
   });
