@@ -48,6 +48,7 @@ function EjecutarAccionPorDefectoCampoForm(n, idsel) {
 function CampoFormDeleteAsync(img, campo, idsel, getForm) {
   LlamarAjax('ajxtool.asmx/DeleteRegistroCampoForm', { JSONDatos: JSON.stringify(getForm(campo)), idsel: String(idsel) }, function (r) {
     var o = pwResultado(r);
+    HidePantallaEnEspera();
     if (o && !o.mensajeError) $(img).closest('tr').remove();
   });
 }
@@ -303,6 +304,11 @@ function ShowAceEditor(nbform, idreg, n, valor, modo, campo, titulo, ayuda, solo
 .PWAceCodigo{flex:1;min-height:200px}
 .PWAceTitulo{font-weight:bold;margin-bottom:4px}
 .PWAceBotones{text-align:right;margin-top:4px}
+div:has(> .input-group-addon){display:flex;align-items:flex-start}
+.input-group-addon{width:auto}
+.grupofecha{display:inline-block}
+.ui-datepicker-trigger{cursor:pointer;vertical-align:middle}
+.grupofecha,.hasTimeEntry,.PWControlCCCini,.PWControlCCCmid,.PWControlCCCfin,.PWControlAdOnNIF,select[id^=DDLISTTIPODOC_]{padding:2px 4px}
 "
 
 End Class
