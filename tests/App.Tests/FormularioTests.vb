@@ -117,6 +117,29 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
+    Public Sub J14_in_a_browser_a_province_reloads_its_towns_and_a_date_opens_its_picker()
+        Dim id As String = NuevaFicha("Ficha J14 campos")
+        Try
+            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079' WHERE id = @p0", CInt(id))
+            Using N As New Navegador()
+                N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Listas")).Click()
+                N.Script("$('#DROPDTXTDDTGL_ej_ficha_ficha__municipio_PadreDe_municipio').click(); $('#LI_ej_ficha_ficha__municipio_PadreDe_municipio_08 a').click();")
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('#DROPD_ej_ficha_ficha__municipio li').map(function () { return $(this).attr('value'); }).get().join();")) = "08019,08101,08279"))
+                Assert.Equal("", N.Script("return $('#DROPDHID_ej_ficha_ficha__municipio').val();"))
+
+                N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Números y fechas")).Click()
+                N.Script("$('#DATTXT_ej_ficha_ficha__fecha').next('.ui-datepicker-trigger').click();")
+                Assert.True(N.Esperar(Function() CBool(N.Script("return $('#ui-datepicker-div').is(':visible');"))))
+                ' No function or plug-in that the field controls call is missing.
+                Assert.Empty(N.Errores().Where(Function(e) Regex.IsMatch(e, "\b(" & FUNCIONES_CAMPOS & ") is not (defined|a function)")))
+            End Using
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J14_a_dependent_combo_lists_the_options_of_its_parent_only()
         Dim id As String = NuevaFicha("Ficha J14 combos")
         Try
@@ -258,6 +281,34 @@ Public Class FormularioTests
             ' importe (SQL) = 3 x 2,50, and iva (JScript) from importe in turn.
             Assert.Matches("ej_ficha_calculos__importe.*\.val\('7\.50?'\)", scripts)
             Assert.Matches("ej_ficha_calculos__iva.*\.val\('1\.58'\)", scripts)
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub J15_in_a_browser_a_change_shows_its_calculation_and_a_subform_row_is_picked_and_deleted()
+        Dim id As String = NuevaFicha("Ficha J15 navegador", 2, 1.5D)
+        Try
+            Dim linea As String = NuevaLinea(id, "Grapas")
+            Dim otra As String = NuevaLinea(id, "Clips")
+            Using N As New Navegador()
+                N.Abrir("/WFFormulario.aspx?form=" & CALCULOS & "&id=" & id)
+                Dim unidades As OpenQA.Selenium.IWebElement = N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_calculos__unidades"))
+                unidades.Clear()
+                unidades.SendKeys("4" & OpenQA.Selenium.Keys.Tab)
+                Assert.True(N.Esperar(Function() Regex.IsMatch(CStr(N.Script("return $('#TXT_ej_ficha_calculos__importe').val();")), "^6\.00?$")))
+
+                N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                ' Deleted, once confirmed, without a postback.
+                N.Script("$('img[id^=CAMPOFORM_BTELIMINARDESDETAB_][id$=_" & otra & "]').click();")
+                N.Driver.SwitchTo().Alert().Accept()
+                Assert.True(N.Esperar(Function() CLng(N.Script("return $('img[id^=CAMPOFORM_BTELIMINARDESDETAB_][id$=_" & otra & "]').length;")) = 0))
+                Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM ej_fichalinea WHERE id = @p0", CInt(otra))))
+                ' Picked: the row's form opens with its values.
+                N.Script("$('tr[id^=CAMPOFORM_TR_]').filter(function () { return this.getAttribute('onclick').indexOf(""'" & linea & "'"") > 0; }).click();")
+                Assert.True(N.Esperar(Function() CStr(N.Script("var e = document.querySelector('input[id$=__ej_fichalinea_linea__concepto]'); return e ? e.value : '';")) = "Grapas"))
+            End Using
         Finally
             BorrarFicha(id)
         End Try
@@ -466,6 +517,12 @@ Public Class FormularioTests
 #End Region
 
 #Region "Helpers"
+
+    ''' <summary>
+    ''' The client functions that the field controls call and the plug-ins they use
+    ''' (../shared/client-functions.tsv, group field), as a regular expression's alternatives.
+    ''' </summary>
+    Private Const FUNCIONES_CAMPOS As String = "Ajax_ContenidoHTMLAsincrono|AjustarTamanioCampoFormulario|auxFGetsubForm|calculoAsincrono|CambiaComboPadre|CAMPOFORM_AJAXSELECT|campoform_expandCollapse\w*|CampoForm\w+|EjecutarAccionPorDefectoCampoForm|combo_dropdown_Select|CoMboVsTextBox|completarCampoLetraNif|controlWeb_MailTo|DesplazamientoCursorCCC_|dimensionarTablaResponsive|DropFile|DropFilesForm|overDropFile|leaveDropFile|EditarSelectorAbiertoOConaltas|EjecutaCalculo|ElControlHaSidoTocado|fijarAllCabecerasPlan|get_cControlCampo\w+|HideLoadField|ShowLoadField|hora_dropdown_Select|\w+_timezoneList|MaintainScrollPosition|MostrarEditorDeTextoDelSelectorDeEmpleados|\w+FileUploadImagen|OrderColumnCampoForm|QuitarCaracteresNoNumericos|SelectRow\w+|ShowAceEditor|teclaEvento|ShowPantallaMensaje|solo\w+|StopEvent|tabular|TextArea\w+|ValidarCampo\w+|ConfirmarBorradoDeNombre|oldAlert|timeEntry|parseNumber|formatNumber|datepicker|autocomplete|mask"
 
     Private Shared pBd As _Comunes.cbasedatos
 
