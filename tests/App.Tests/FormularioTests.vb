@@ -489,6 +489,25 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
+    Public Sub J22_in_a_browser_the_code_editor_field_opens_Ace_with_the_fields_of_the_form()
+        Dim id As String = NuevaFicha("Ficha J22")
+        Try
+            Bd.Ejecutar("UPDATE ej_ficha SET consulta = 'SELECT 1' WHERE id = @p0", CInt(id))
+            Using N As New Navegador()
+                N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Documentos")).Click()
+                N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_ficha__consulta")).Click()
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('.PWAceEditor .ace_content').text();")).Contains("SELECT 1")))
+                Assert.True(N.Esperar(Function() CBool(N.Script("var m = ace.require('ace/snippets').snippetManager.snippetNameMap.sql; return !!(m && m['PLAN.CAMPO.precio']);"))))
+                N.Script("ace.edit($('.PWAceEditor .PWAceCodigo')[0]).setValue('SELECT 2', 1); $('.PWAceEditor .btn-primary').click();")
+                Assert.Equal("SELECT 2", N.Script("return $('#TXT_ej_ficha_ficha__consulta').val();"))
+            End Using
+        Finally
+            BorrarFicha(id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J23_the_debug_buffer_gives_the_steps_of_a_calculation_unless_paused()
         Dim id As String = NuevaFicha("Ficha J23")
         Try

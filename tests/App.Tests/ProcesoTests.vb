@@ -235,6 +235,21 @@ Public Class ProcesoTests
     End Sub
 
     <Fact>
+    Public Sub J18_in_a_browser_a_file_dropped_on_the_documents_field_is_kept_on_save()
+        Dim cookies As CookieContainer = Sesion()
+        Dim id As String = pNuevaFicha(cookies, "1", "1")
+        Using N As New Navegador()
+            N.Abrir("/WFFormulario.aspx?form=ej_ficha.ficha&id=" & id)
+            N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Documentos")).Click()
+            N.Script("var d = new DataTransfer(); d.items.add(new File(['hola'], 'soltado.txt', { type: 'text/plain' }));" &
+                     "document.getElementById('CONTROLSELECTORARCHIVOS_ej_ficha_ficha__documento').dispatchEvent(new DragEvent('drop', { dataTransfer: d, bubbles: true, cancelable: true }));")
+            Assert.True(N.Esperar(Function() CStr(N.Script("return $('#TXT_ej_ficha_ficha__documento').val();")) = "soltado.txt"))
+            N.Script("$('#FORM_ButtonGuardarFormej_ficha_ficha3').click();")
+            Assert.True(N.Esperar(Function() pEscalar("SELECT DOCUMENTO FROM EJ_FICHA WHERE ID = @p0", CInt(id)) = "soltado.txt"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub J18_the_documents_of_an_activity_are_uploaded_described_listed_downloaded_and_removed()
         Dim cookies As CookieContainer = Sesion()
         Dim ag As String = pNuevaActividad(cookies, 1)
