@@ -180,6 +180,8 @@ Public Class ProcesoTests
         Dim r As Object() = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":true,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta fijo ", CStr(r(0)))
         Assert.Equal("1", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
+        ' The page draws the menu pinned from then on.
+        Assert.Matches("id=""WFProceso_Bifurcaciones_Chincheta"" class="" PWBifurcaciones_Chincheta fijo ""[^>]*cabecera_chincheta_fijo.png", [Get]("/WFProceso.aspx?Id=" & pNuevaActividad(cookies, 1), cookies))
         r = pD(Post("/ajxtool.asmx/DesplegarMenuBifurcaciones", "{""Value"":false,""idAgenda"":7}", True, cookies))
         Assert.Equal(" PWBifurcaciones_Chincheta ", CStr(r(0)))
         Assert.Equal("0", pEscalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = '10000003' AND CLAVE = 'DESPLEGARBIFURCACIONES'"))
@@ -314,6 +316,28 @@ Public Class ProcesoTests
         Assert.Equal("0", pEscalar("SELECT COUNT(*) FROM WF_CATALOGRESPUESTA WHERE IDFASEORIGEN = @p0", CInt(f1("idbd"))))
     End Sub
 
+    ' In headless Chromium: a phase made on the diagram is stored, and the diagram draws the
+    ' process's phases and branches when it is opened again.
+    <Fact>
+    Public Sub J19_in_the_browser_a_phase_made_on_the_diagram_is_stored_and_the_diagram_draws_the_phases()
+        Using N As New Navegador()
+            Dim p As String = pNuevoCatalogoProceso(N.Cookies)
+            Dim Ruta As String = "/WFFormulario.aspx?form=wf_catalogproceso.diagrama&id=" & p
+            Dim Fases = Function() pEscalar("SELECT COUNT(*) FROM WF_CATALOGFASE WHERE IDCATALOGPROCESO = @p0", CInt(p))
+            N.Abrir(Ruta)
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
+            Assert.True(N.Esperar(Function() Fases() = "1"))
+            N.Abrir(Ruta)
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
+            Assert.True(N.Esperar(Function() Fases() = "2"))
+            N.Abrir(Ruta)
+            Assert.True(N.Esperar(Function() CLng(N.Script("return $('.joint-type-basic-rect').length;")) = 2))
+            Assert.Equal(1L, CLng(N.Script("return $('.joint-link').length;")))
+            Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
+        End Using
+    End Sub
+
     ' The initial phase, a phase some process went through and the nodes of another process are
     ' not removed.
     <Fact>
@@ -323,6 +347,8 @@ Public Class ProcesoTests
         Dim f1 = pNodo(pDiagrama(cookies, p, "WFDiagram_createNode", """tipo"":""fs"",""origen"":"""",""destino"":"""""))
         Assert.Equal("No se puede borrar la fase inicial del proceso", pDiagrama(cookies, p, "WFDiagram_deleteNode", """tipo"":""fs"",""id"":""" & CStr(f1("id")) & """"))
         Assert.Equal("La fase no pertenece al proceso [f2]", pDiagrama(cookies, p, "WFDiagram_deleteNode", """tipo"":""fs"",""id"":""f2"""))
+        Dim r As String = Post("/ajxtool.asmx/WFDiagram_createNode", "{""fCont"":""wf_catalogproceso.diagrama"",""cpCont"":""" & p & """,""idVsesion"":""WFFormulario_wf_catalogproceso_diagrama_" & p & """,""cCont"":""diagrama"",""tipo"":""fs"",""origen"":""f999"",""destino"":""""}", True, cookies)
+        Assert.Equal("La fase no pertenece al proceso [f999]", pSerializador.Deserialize(Of Dictionary(Of String, Object))(r)("Message"))
         Assert.Equal("La bifurcación no pertenece al proceso [b1]", pDiagrama(cookies, p, "WFDiagram_changeDest", """rsid"":""b1"",""fsid"":""" & CStr(f1("id")) & """"))
 
         ' Phase 5 (Revisión) of the expense note, once a note has gone through it.
