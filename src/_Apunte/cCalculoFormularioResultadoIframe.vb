@@ -28,7 +28,7 @@ Namespace _Apunte
             pVisible = Entero(fila, "visible", -1)
             pCssClass = Texto(fila, "cssclass")
             For Each c As DataColumn In aDatos.Columns
-                If Array.IndexOf(ColumnasIframe, c.ColumnName.ToLower) < 0 Then pParameters(c.ColumnName) = _Comunes.cUtilCadena.aPantalla(ValorDe(fila(c)))
+                If Array.IndexOf(ColumnasIframe, c.ColumnName.ToLower) < 0 Then pParameters(c.ColumnName) = Convert.ToString(ValorDe(fila(c)), Globalization.CultureInfo.InvariantCulture)
             Next
         End Sub
 

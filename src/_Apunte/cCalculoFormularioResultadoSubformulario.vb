@@ -21,8 +21,8 @@ Namespace _Apunte
             Dim fila As DataRow = aDatos.Rows(0)
             Dim columnas As DataColumnCollection = aDatos.Columns
             pNbFormulario = _Comunes.cUtilCadena.aPantalla(If(columnas.Contains("nbformulario"), fila("nbformulario"), fila(0))).Trim
-            If columnas.Contains("idvalue") Then pIdValue = _Comunes.cUtilCadena.aPantalla(ValorDe(fila("idvalue")))
-            If columnas.Contains("padreidvalue") Then pPadreIDValue = _Comunes.cUtilCadena.aPantalla(ValorDe(fila("padreidvalue")))
+            If columnas.Contains("idvalue") Then pIdValue = Convert.ToString(ValorDe(fila("idvalue")), Globalization.CultureInfo.InvariantCulture)
+            If columnas.Contains("padreidvalue") Then pPadreIDValue = Convert.ToString(ValorDe(fila("padreidvalue")), Globalization.CultureInfo.InvariantCulture)
             pSLValue = If(Entero(fila, "slvalue", 0) <> 0, "1", "0")
             pVisible = Entero(fila, "visible", -1)
         End Sub

@@ -71,7 +71,8 @@ Namespace _Apunte
         End Sub
 
         ''' <summary>
-        ''' A cell as the value of a field: NULL is "", anything else its text.
+        ''' A cell as the value of a field: NULL is "", a number the number itself (its control
+        ''' shows it in the user's culture), anything else its text.
         ''' </summary>
         Protected Shared Function ValorDe(ByVal aValor As Object) As Object
             If aValor Is Nothing OrElse IsDBNull(aValor) Then Return String.Empty
@@ -79,9 +80,7 @@ Namespace _Apunte
                 Dim f As Date = CDate(aValor)
                 Return If(f.TimeOfDay = TimeSpan.Zero, f.ToString("dd/MM/yyyy"), f.ToString("dd/MM/yyyy HH:mm:ss"))
             End If
-            If TypeOf aValor Is Decimal OrElse TypeOf aValor Is Double OrElse TypeOf aValor Is Single Then
-                Return Convert.ToString(aValor, Globalization.CultureInfo.InvariantCulture)
-            End If
+            If TypeOf aValor Is Decimal OrElse TypeOf aValor Is Double OrElse TypeOf aValor Is Single Then Return aValor
             Return aValor.ToString
         End Function
 

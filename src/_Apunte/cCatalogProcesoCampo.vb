@@ -781,7 +781,7 @@ Namespace _Apunte
         ''' </summary>
         Friend Sub AplicarResultado(ByVal R As cCalculoResultado)
             If R Is Nothing Then Exit Sub
-            If R.ModificarCampo AndAlso pDatoProceso IsNot Nothing Then pDatoProceso.ObjValor = If(R.Resultado Is Nothing, Nothing, R.Resultado.ToString)
+            If R.ModificarCampo AndAlso pDatoProceso IsNot Nothing Then pDatoProceso.ObjValor = If(R.Resultado Is Nothing, Nothing, Convert.ToString(R.Resultado, MiCom.Cultura))
             If R.Escritura >= 0 Then pSoloLectura = (R.Escritura = 0)
             If R.Obligatorio >= 0 Then pObligatorioCalculo = (R.Obligatorio <> 0)
             If Not cUtilCadena.IsNull(R.CssClass) Then pCssXCalculo = R.CssClass
@@ -822,7 +822,7 @@ Namespace _Apunte
             Dim Sel As String = cUtilCadena.Str2JavascriptParametro("[id$='" & If(cUtilCadena.IsNull(pAjaxJSInfoNombreControl), pNombre, pAjaxJSInfoNombreControl) & "']", "'")
             Dim S As New Text.StringBuilder
             If CR.ModificarCampo Then
-                Dim V As String = If(CR.Resultado Is Nothing, String.Empty, CR.Resultado.ToString)
+                Dim V As String = If(CR.Resultado Is Nothing, String.Empty, Convert.ToString(CR.Resultado, MiCom.Cultura))
                 S.Append("$(" & Sel & ").filter('input:not([type=hidden]),textarea,select').val(" & cUtilCadena.Str2JavascriptParametro(V, "'") & ");")
                 S.Append("$(" & Sel & ").filter('input[type=hidden]').val(" & cUtilCadena.Str2JavascriptParametro(V, "'") & ");")
             End If

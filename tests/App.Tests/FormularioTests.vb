@@ -290,20 +290,21 @@ Public Class FormularioTests
 
     <Fact>
     Public Sub J15_a_change_calculates_the_fields_that_read_it_from_the_values_as_the_page_shows_them()
-        Dim id As String = NuevaFicha("Ficha J15 cálculo")
+        Dim id As String = NuevaFicha("Ficha J15 cálculo", 12, 3.5D)
         Try
             Dim c As CookieContainer = Sesion()
             ' Without the page's form in the session there is nothing to calculate on.
             Assert.Contains("end session", CStr(Json(CStr(Ajax("EjecutarCalculoAsincrono", New With {.JSONDatos = FormJson(CALCULOS, id, "unidades", Nothing)}, c)))("mensajeError")))
 
-            [Get]("/WFFormulario.aspx?form=" & CALCULOS & "&id=" & id, c)
+            ' Shown, as the user's other numbers are, in the user's culture (decimal comma).
+            Assert.Equal("42,00", Campo([Get]("/WFFormulario.aspx?form=" & CALCULOS & "&id=" & id, c), "TXT_ej_ficha_calculos__importe"))
             Dim campos As New Dictionary(Of String, String) From {{"nombre", "Ficha J15 cálculo"}, {"unidades", "3"}, {"precio", "2,50"}, {"importe", ""}}
             Dim r = Json(CStr(Ajax("EjecutarCalculoAsincrono", New With {.JSONDatos = FormJson(CALCULOS, id, "unidades", campos)}, c)))
             Assert.Equal("", r("mensajeError"))
             Dim scripts As String = String.Join(vbLf, CType(r("resultado"), Object()))
             ' importe (SQL) = 3 x 2,50, and iva (JScript) from importe in turn.
-            Assert.Matches("ej_ficha_calculos__importe.*\.val\('7\.50?'\)", scripts)
-            Assert.Matches("ej_ficha_calculos__iva.*\.val\('1\.58'\)", scripts)
+            Assert.Matches("ej_ficha_calculos__importe.*\.val\('7,50?'\)", scripts)
+            Assert.Matches("ej_ficha_calculos__iva.*\.val\('1,58'\)", scripts)
         Finally
             BorrarFicha(id)
         End Try
@@ -320,7 +321,7 @@ Public Class FormularioTests
                 Dim unidades As OpenQA.Selenium.IWebElement = N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_calculos__unidades"))
                 unidades.Clear()
                 unidades.SendKeys("4" & OpenQA.Selenium.Keys.Tab)
-                Assert.True(N.Esperar(Function() Regex.IsMatch(CStr(N.Script("return $('#TXT_ej_ficha_calculos__importe').val();")), "^6\.00?$")))
+                Assert.True(N.Esperar(Function() Regex.IsMatch(CStr(N.Script("return $('#TXT_ej_ficha_calculos__importe').val();")), "^6,00?$")))
 
                 N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
                 ' Deleted, once confirmed, without a postback.
