@@ -153,8 +153,10 @@ Partial Public Class cControlFormulario
         End If
 
         If MultiViewformulario.Views.Count > 0 Then
-            ' For these styles the MultiView always stays on view 0, whatever tab is recorded.
-            If Formulario.Estilo <> eEstiloTabs.DivPuroLScroll And _
+            ' For these styles, and for a form built in a single view (its tabs are divs that the
+            ' page's script shows), the MultiView stays on view 0, whatever tab is recorded.
+            If MultiViewformulario.Views.Count > 1 And _
+                Formulario.Estilo <> eEstiloTabs.DivPuroLScroll And _
                 pFormulario.Estilo <> eEstiloTabs.ModoReordenacionDeTabs And _
                 pFormulario.Estilo <> eEstiloTabs.DivDesplegablesRWD And _
                 pFormulario.Estilo <> eEstiloTabs.TemplateMelvivik And _

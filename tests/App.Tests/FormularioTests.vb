@@ -107,7 +107,10 @@ Public Class FormularioTests
             Dim ruta As String = "/WFFormulario.aspx?form=" & FICHA & "&id=" & id
             Assert.Equal(0, TabVisible([Get](ruta, c)))
             Ajax("ChanGeTaB", New With {.NbF = "ej_ficha_ficha", .RidF = id, .Value = 2}, c)
-            Assert.Equal(2, TabVisible([Get](ruta, c)))
+            Dim html As String = [Get](ruta, c)
+            Assert.Equal(2, TabVisible(html))
+            ' A postback from it (Save) carries it in the hidden field, as the tab's click writes it.
+            Assert.Equal(2, TabVisible(PostBack(ruta, html, New Dictionary(Of String, String) From {{"FORM_HiddenINFO_TabVisibleej_ficha_ficha", "2"}}, "FORM_ButtonGuardarFormej_ficha_ficha2", c)))
             ' Opened for another record, the tab is not this record's.
             Ajax("ChanGeTaB", New With {.NbF = "ej_ficha_ficha", .RidF = "1", .Value = 3}, c)
             Assert.Equal(0, TabVisible([Get](ruta, c)))
