@@ -80,10 +80,6 @@ Public Class WFDiseno
         cLimpiarVariablesDeSesionEnDesuso.Registrar(cWFDisenoAux_.CLAVE_SESION, Me, pCom)
     End Sub
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
 
     Private Function Palabra(ByVal aTexto As String) As String
         Return pCom.GetWord(aTexto)

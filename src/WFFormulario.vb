@@ -85,10 +85,6 @@ Public Class WFFormulario
         Return New HtmlTextWriter(aEscritor, String.Empty)
     End Function
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
 
     ''' <summary>
     ''' The frame of a page that shows a form (here and in WFProceso): the document with its title,

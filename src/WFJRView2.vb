@@ -40,10 +40,4 @@ Public Class WFJRView2
         FormularioWeb.Controls.Add(cUtilMisc.fAux_Script(cUtilReport_Jasper.RI2ScripVisualizeReport(Com, Ri, ID_CONTENEDOR, Url)))
     End Sub
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        Dim Com As cComunArea = TryCast(Session(cAppVSession.VariablesGlobales), cComunArea)
-        If Com IsNot Nothing AndAlso Com.BaseDatos IsNot Nothing Then Com.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
-
 End Class

@@ -221,10 +221,6 @@ Public Class WFListaActividades
         Next
     End Sub
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        If pCom IsNot Nothing Then pCom.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
 
     Private Const ESTILO As String = "body{font-family:Verdana,Arial,sans-serif;font-size:12px;margin:10px}"
 

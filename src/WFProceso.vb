@@ -89,10 +89,6 @@ Public Class WFProceso
         Return New HtmlTextWriter(aEscritor, String.Empty)
     End Function
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
 
     ''' <summary>
     ''' Lists the activity among those open in the session ("id|subject" by id).

@@ -49,10 +49,6 @@ Public Class WFProcesoPrint
         If Request.QueryString("print") = "1" Then cUtilMisc.AniadirScriptEnOnload(Me, "window.print();")
     End Sub
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        If pCom IsNot Nothing AndAlso pCom.BaseDatos IsNot Nothing Then pCom.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
 
     ''' <summary>
     ''' A part of the page under its title (aTitulo, a word); answers where its content goes.

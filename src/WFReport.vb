@@ -34,10 +34,4 @@ Public Class WFReport
         cUtilReport.ContruirReportViewer(Visor, Me, Ri, cUtilReport.ModoPresentacionReporte.PaginaNueva)
     End Sub
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        Dim Com As cComunArea = TryCast(Session(cAppVSession.VariablesGlobales), cComunArea)
-        If Com IsNot Nothing AndAlso Com.BaseDatos IsNot Nothing Then Com.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
-
 End Class

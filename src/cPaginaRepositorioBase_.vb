@@ -151,11 +151,6 @@ Public MustInherit Class cPaginaRepositorioBase_
     ''' </summary>
     Protected MustOverride Sub NodoSeleccionado_Click(ByVal sender As Object, ByVal e As EventArgs)
 
-    Protected Overrides Sub OnUnload(ByVal e As EventArgs)
-        If pCom IsNot Nothing Then pCom.BaseDatos.Cerrar()
-        MyBase.OnUnload(e)
-    End Sub
-
     Private Const ESTILO As String = "body{font-family:Verdana,Arial,sans-serif;font-size:12px;margin:0}" _
         & ".PWcabecera_menu_principal ul{list-style:none;margin:0;padding:6px;background:#336}" _
         & ".PWcabecera_menu_principal li{display:inline-block;position:relative;margin-right:8px}" _
