@@ -30,12 +30,8 @@ Public Class WFDiseno
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
-        If pCom Is Nothing Then
-            Response.Redirect("./default.aspx", True)
-            Exit Sub
-        End If
-        pCom.Reabrir()
+        pCom = WFFormulario.ComunAreaDeLaPagina(Me)
+        If pCom Is Nothing Then Exit Sub
         Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
         Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
         ConstruirEsqueleto()

@@ -33,12 +33,8 @@ Public Class WFFormulario
     ''' </summary>
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
-        If pCom Is Nothing Then
-            Response.Redirect("./default.aspx", True)
-            Exit Sub
-        End If
-        pCom.Reabrir()
+        pCom = ComunAreaDeLaPagina(Me)
+        If pCom Is Nothing Then Exit Sub
         ' The field controls read and write numbers and dates in the thread's culture: the user's.
         Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
         Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
@@ -120,6 +116,21 @@ Public Class WFFormulario
         Capa.ID = "DivCapaModal"
         FormularioWeb.Controls.Add(Capa)
         Return FormularioWeb
+    End Function
+
+    ''' <summary>
+    ''' The signed-in session's common area (cAppVSession.ComunAreaDeLaSesion) of a page that shows
+    ''' the user's data, its connection reopened; without one the browser goes to the start page
+    ''' and the request ends.
+    ''' </summary>
+    Friend Shared Function ComunAreaDeLaPagina(ByVal aPagina As Page) As cComunArea
+        Dim Com As cComunArea = cAppVSession.ComunAreaDeLaSesion(aPagina)
+        If Com Is Nothing Then
+            aPagina.Response.Redirect(aPagina.Request.ApplicationPath.TrimEnd("/"c) & "/default.aspx", True)
+            Return Nothing
+        End If
+        Com.Reabrir()
+        Return Com
     End Function
 
     ''' <summary>

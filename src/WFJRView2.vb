@@ -17,12 +17,8 @@ Public Class WFJRView2
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        Dim Com As cComunArea = cAppVSession.ComunAreaDeLaSesion(Me)
-        If Com Is Nothing Then
-            Response.Redirect("./default.aspx", True)
-            Exit Sub
-        End If
-        Com.Reabrir()
+        Dim Com As cComunArea = WFFormulario.ComunAreaDeLaPagina(Me)
+        If Com Is Nothing Then Exit Sub
         WFFormulario.ComprobarCredencial(Me, Com)
         Dim Ri As cReportInfo = TryCast(Session(cAppVSession.WFReportInfo & Request.QueryString("identif")), cReportInfo)
         Dim Mensaje As HtmlGenericControl = Nothing

@@ -37,12 +37,8 @@ Public Class WFListaActividades
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
-        If pCom Is Nothing Then
-            Response.Redirect("./default.aspx", True)
-            Exit Sub
-        End If
-        pCom.Reabrir()
+        pCom = WFFormulario.ComunAreaDeLaPagina(Me)
+        If pCom Is Nothing Then Exit Sub
         pIdRep = If(Request.QueryString("IdRep"), String.Empty).Trim
 
         ConstruirPagina()

@@ -35,12 +35,8 @@ Public Class WFProceso
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
-        If pCom Is Nothing Then
-            Response.Redirect("./default.aspx", True)
-            Exit Sub
-        End If
-        pCom.Reabrir()
+        pCom = WFFormulario.ComunAreaDeLaPagina(Me)
+        If pCom Is Nothing Then Exit Sub
         ' The phase's form reads and writes numbers and dates in the thread's culture: the user's.
         Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
         Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura

@@ -19,12 +19,8 @@ Public Class WFProcesoPrint
 
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
-        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
-        If pCom Is Nothing Then
-            Response.Redirect("./default.aspx", True)
-            Exit Sub
-        End If
-        pCom.Reabrir()
+        pCom = WFFormulario.ComunAreaDeLaPagina(Me)
+        If pCom Is Nothing Then Exit Sub
         WFFormulario.ComprobarCredencial(Me, pCom)
         Dim IdAgenda As String = If(Request.QueryString("id"), String.Empty).Trim
         Dim Mail As Boolean = Request.QueryString("mail") = "1"
