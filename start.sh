@@ -40,7 +40,7 @@ cat > "$run/nginx.conf" <<CONF
 worker_processes 1;
 pid $run/nginx.pid;
 error_log $run/nginx-error.log;
-events { worker_connections 64; }
+events { worker_connections 512; }
 http {
   access_log off;
   client_body_temp_path $run;
