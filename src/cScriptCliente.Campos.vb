@@ -298,7 +298,7 @@ function ShowAceEditor(nbform, idreg, n, valor, modo, campo, titulo, ayuda, solo
 .PWTableRowSelected{background:#dde}
 .PWDropFileOver{outline:2px dashed #39f}
 .PWCargando{opacity:.6;cursor:progress}
-.PWArbolOculto{display:none}
+ul.PWArbolOculto{display:none}
 .PWPantallaMensaje{position:fixed;top:10px;left:50%;transform:translateX(-50%);z-index:3000;cursor:pointer}
 .PWAceEditor{position:fixed;top:5%;left:10%;width:80%;height:80%;z-index:3000;background:#fff;border:1px solid #888;padding:8px;display:flex;flex-direction:column}
 .PWAceCodigo{flex:1;min-height:200px}

@@ -30,6 +30,21 @@ Public Class RepositorioTests
         Assert.Equal(Math.Min(pendientes, 20), Filas(html).Length)
     End Sub
 
+    ' In headless Chromium: a collapsed item of either tree is seen, and a folder closed by its
+    ' arrow stays, its children hidden.
+    <Fact>
+    Public Sub J26_in_the_browser_the_collapsed_items_of_both_trees_are_seen_and_a_closed_folder_stays()
+        Using N As New Navegador()
+            Dim Vistos = Function() CStr(N.Script("return $('.PWColumnaArbol li').map(function () { return $(this).is(':visible') ? this.id : '-'; }).get().join(' ');"))
+            N.Abrir(PRIMER_VISTAZO)
+            Assert.Equal("C1 A2 A3 A4 C5 A6 A7", Vistos())
+            N.Abrir(REPOSITORIO)
+            Assert.Equal("1::1 2:1:2 2:1:1 1::2 2:2:5 2:2:3 1::3 2:3:4", Vistos())
+            N.Script("$('#1\\:\\:1>.PWArbolIconoExpandir').click();")
+            Assert.Equal("1::1 - - 1::2 2:2:5 2:2:3 1::3 2:3:4", Vistos())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub J26_the_first_glance_counts_the_activities_of_the_signed_in_user()
         Dim html As String = [Get](PRIMER_VISTAZO, Sesion("agarcia", "agarcia"))
