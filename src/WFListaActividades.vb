@@ -100,6 +100,7 @@ Public Class WFListaActividades
 
         pContenedor = New HtmlGenericControl("div")
         pContenedor.ID = "DivListaActividades"
+        pContenedor.EnableViewState = False
         Formulario.Controls.Add(pContenedor)
 
         pPaginador = New CMenuDePaginacionPrimervistazo(pCom, "LISTAACTIVIDADES")

@@ -80,6 +80,7 @@ Public Class WFPrimerVistazoForm
         pColumnaContenido.Controls.Add(pTitulo)
         pContenedorLista = New HtmlGenericControl("div")
         pContenedorLista.ID = "DivListaPrimerVistazo"
+        pContenedorLista.EnableViewState = False
         pColumnaContenido.Controls.Add(pContenedorLista)
         pPaginador = New CMenuDePaginacionPrimervistazo(pCom, "PRIMERVISTAZO")
         pPaginador.MetodoParaIrAUnaPagina = AddressOf IrAPagina

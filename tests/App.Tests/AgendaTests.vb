@@ -524,8 +524,11 @@ Public Class AgendaTests
         Return Post(aRuta, String.Join("&", campos.Select(Function(c) HttpUtility.UrlEncode(c.Key) & "=" & HttpUtility.UrlEncode(c.Value))), False, aSesion)
     End Function
 
+    ''' <summary>
+    ''' The ids of the rows of the list, in order: a row whose click opens another activity is left out.
+    ''' </summary>
     Private Shared Function FilasDeLaLista(ByVal aHtml As String) As List(Of Integer)
-        Return Regex.Matches(aHtml, "<tr[^>]*id=""TRListaActiv(\d+)""").Cast(Of Match).Select(Function(m) CInt(m.Groups(1).Value)).ToList
+        Return Regex.Matches(aHtml, "<tr[^>]*id=""TRListaActiv(\d+)""(?:(?!</tr>|primerVistazoSelecionar).)*(?:primerVistazoSelecionar\(&#39;\1&#39;|</tr>)", RegexOptions.Singleline).Cast(Of Match).Select(Function(m) CInt(m.Groups(1).Value)).ToList
     End Function
 
     ''' <summary>

@@ -849,17 +849,18 @@ Public Class RepositorioTests
     End Function
 
     ''' <summary>
-    ''' The ids of the rows of the list of activities, in order.
-    ''' </summary>
-    ''' <summary>
     ''' An activity of the sample data (db/070_agenda.sql): other tests add their own to the lists.
     ''' </summary>
     Private Shared Function DeMuestra(ByVal aId As String) As Boolean
         Return CInt(aId) <= 7
     End Function
 
+    ''' <summary>
+    ''' The ids of the rows of the list of activities, in order: a row whose click opens another
+    ''' activity is left out.
+    ''' </summary>
     Private Shared Function Filas(ByVal aHtml As String) As String()
-        Return Regex.Matches(aHtml, "<tr id=""TRListaActiv([^""]*)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+        Return Regex.Matches(aHtml, "<tr id=""TRListaActiv([^""]*)""(?:(?!</tr>).)*?primerVistazoSelecionar\(&#39;\1&#39;\)", RegexOptions.Singleline).Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
     End Function
 
     ''' <summary>
