@@ -113,7 +113,7 @@ Public Class WFPrimerVistazoForm
 
     ''' <summary>
     ''' Chooses the node aClave of the tree (its parents expanded); an attribute's list starts
-    ''' again from page 1.
+    ''' again from page 1, a folder has none.
     ''' </summary>
     Private Sub Seleccionar(ByVal aClave As String)
         If String.IsNullOrEmpty(aClave) Then Exit Sub
@@ -123,8 +123,7 @@ Public Class WFPrimerVistazoForm
         Nodo.ExpandirTodosLosPadres()
         pHdSeleccionado.Value = aClave
         Dim Atributo As cPrimerVistazoAtributo = pAux.AtributoXClave(aClave)
-        If Atributo Is Nothing Then Exit Sub
-        pLista = NuevaLista(Atributo)
+        pLista = If(Atributo Is Nothing, Nothing, NuevaLista(Atributo))
     End Sub
 
     Private Function NuevaLista(ByVal aAtributo As cPrimerVistazoAtributo) As cTablaListaActividades
@@ -216,6 +215,7 @@ Public Class WFPrimerVistazoForm
             Dim Nodo As cMemoriaNodo = pAux.FalsoArbol.BuscarNodo(pHdSeleccionado.Value)
             pTitulo.InnerText = If(Nodo Is Nothing, pCom.GetWord("¬Primer vistazo", Nothing), Nodo.TituloCompleto())
             pContenedorLista.Controls.Clear()
+            pPaginador.Controls.Clear()
             If pLista IsNot Nothing AndAlso ActualizarLista() Then
                 pLista.InsertarTabla(pContenedorLista, False, False)
                 WFListaActividades.PrepararOrdenacion(pContenedorLista, pLista)

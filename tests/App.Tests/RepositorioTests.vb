@@ -163,6 +163,10 @@ Public Class RepositorioTests
             Assert.Equal({"7", "3", "4", "2", "6", "1"}, Filas(html))
             html = PostBack(ruta, html, cookies, "HdOrdenListaActividades=Asunto", "BtnOrdenListaActividades=")
             Assert.Equal({"1", "6", "2", "4", "3", "7"}, Filas(html))
+            ' A folder has no list of its own.
+            html = PostBack(ruta, html, cookies, "HiddenSelected=C" & pIdItem, "HiddenSelector=")
+            Assert.Equal("Mis actividades", Titulo(html))
+            Assert.Empty(Filas(html))
         Finally
             BorrarRepositorio(IdRep)
         End Try
