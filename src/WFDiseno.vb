@@ -32,8 +32,6 @@ Public Class WFDiseno
         MyBase.OnInit(e)
         pCom = WFFormulario.ComunAreaDeLaPagina(Me)
         If pCom Is Nothing Then Exit Sub
-        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
-        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
         ConstruirEsqueleto()
     End Sub
 

@@ -35,9 +35,6 @@ Public Class WFFormulario
         MyBase.OnInit(e)
         pCom = ComunAreaDeLaPagina(Me)
         If pCom Is Nothing Then Exit Sub
-        ' The field controls read and write numbers and dates in the thread's culture: the user's.
-        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
-        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
         pNombreFormulario = If(Request.QueryString("form"), String.Empty).Trim
         pIdRegistro = If(Request.QueryString("id"), String.Empty).Trim
         pIdentif = If(Request.QueryString("identif"), String.Empty).Trim
@@ -120,8 +117,9 @@ Public Class WFFormulario
 
     ''' <summary>
     ''' The signed-in session's common area (cAppVSession.ComunAreaDeLaSesion) of a page that shows
-    ''' the user's data, its connection reopened; without one the browser goes to the start page
-    ''' and the request ends.
+    ''' the user's data, its connection reopened and the request's thread in the user's culture (the
+    ''' controls read and write numbers and dates in it); without one the browser goes to the start
+    ''' page and the request ends.
     ''' </summary>
     Friend Shared Function ComunAreaDeLaPagina(ByVal aPagina As Page) As cComunArea
         Dim Com As cComunArea = cAppVSession.ComunAreaDeLaSesion(aPagina)
@@ -130,6 +128,8 @@ Public Class WFFormulario
             Return Nothing
         End If
         Com.Reabrir()
+        Threading.Thread.CurrentThread.CurrentCulture = Com.Cultura
+        Threading.Thread.CurrentThread.CurrentUICulture = Com.Cultura
         Return Com
     End Function
 

@@ -37,9 +37,6 @@ Public Class WFProceso
         MyBase.OnInit(e)
         pCom = WFFormulario.ComunAreaDeLaPagina(Me)
         If pCom Is Nothing Then Exit Sub
-        ' The phase's form reads and writes numbers and dates in the thread's culture: the user's.
-        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
-        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
         pIdAgenda = If(Request.QueryString("Id"), String.Empty).Trim
 
         ConstruirEsqueleto()

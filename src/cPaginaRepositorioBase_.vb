@@ -26,7 +26,8 @@ Public MustInherit Class cPaginaRepositorioBase_
     Protected pBtnSeleccionar As Button
 
     ''' <summary>
-    ''' The common area of the session; Nothing sends the user to sign in.
+    ''' The common area of the session, the request's thread in the user's culture (as
+    ''' WFFormulario.ComunAreaDeLaPagina); Nothing sends the user to sign in.
     ''' </summary>
     Protected Function AbrirComunArea() As Boolean
         pCom = cAppVSession.ComunAreaDeLaSesion(Me)
@@ -36,6 +37,8 @@ Public MustInherit Class cPaginaRepositorioBase_
             Return False
         End If
         pCom.Reabrir()
+        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
+        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
         Return True
     End Function
 

@@ -63,7 +63,7 @@ Namespace _Apunte
             If aValor Is Nothing Then
                 pNombre = "¬(Sin valor)"
             Else
-                pNombre = Convert.ToString(aValor, CultureInfo.InvariantCulture)
+                pNombre = Convert.ToString(aValor, MiCom.Cultura)
             End If
             pSqlSelect = aPadre.SqL4Select
             pSqlValores = aPadre.SqlValores

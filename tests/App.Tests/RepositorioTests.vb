@@ -274,7 +274,9 @@ Public Class RepositorioTests
         Dim html As String = [Get](REPOSITORIO, cookies)
         DesplegarRepositorio("2:2:3", True, cookies)
         html = PostBack(REPOSITORIO, html, cookies, "HiddenSelected=3:3:4", "HiddenSelector=")
-        Assert.StartsWith("Actividad: Presentación del catálogo Distribuciones Levante S.A. / Catálogo online / Presentación del catálogo id 4 descripcion Presentación del catálogo", Contenido(html))
+        Dim Fecha As Date = CDate(Escalar("SELECT FECHA FROM AGENDA WHERE IDAGENDA = 4"))
+        Assert.StartsWith("Actividad: Presentación del catálogo Distribuciones Levante S.A. / Catálogo online / Presentación del catálogo id 4 descripcion Presentación del catálogo" &
+                     " fecha " & Fecha.ToString("dd/MM/yyyy") & " 0:00:00 hora " & Fecha.ToString("dd/MM/yyyy") & " 9:30:00", Contenido(html))
         Assert.Contains("PWArbolSeleccionado", ClaseDelNodo(html, "3:3:4"))
 
         html = PostBack(REPOSITORIO, html, cookies, "BtnRefrescar_pImageButton=")
