@@ -71,7 +71,8 @@ Namespace _Apunte
                 pSqlCond = AniadirCondicion(aPadre.SqlCond, aColumna & " IS NULL")
             Else
                 pSqlCond = AniadirCondicion(aPadre.SqlCond, aColumna & " = @p" & pSqlValores.Length.ToString(CultureInfo.InvariantCulture))
-                pSqlValores = pSqlValores.Concat({aValor}).ToArray()
+                ' A text goes untyped, as a literal did: the column's type compares it ('ab   ' equals a char(5) 'ab').
+                pSqlValores = pSqlValores.Concat({If(TypeOf aValor Is String, New Npgsql.NpgsqlParameter With {.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown, .Value = aValor}, aValor)}).ToArray()
             End If
             pSqlOrden = aPadre.SqlOrden
             pSqlGroup = aResto
@@ -97,7 +98,7 @@ Namespace _Apunte
 
         ''' <summary>
         ''' The values of the parameters that SqlCond names (@p0, @p1, ...): the values of its
-        ''' groupings, from the first column down.
+        ''' groupings, from the first column down (a text as an untyped parameter).
         ''' </summary>
         Public ReadOnly Property SqlValores As Object()
             Get

@@ -139,7 +139,8 @@ Namespace _Comunes
 
         ''' <summary>
         ''' A command on the open connection. SQL written for SQL Server passes through the T-SQL
-        ''' translation first; values go in as parameters @p0, @p1, …
+        ''' translation first; values go in as parameters @p0, @p1, … (a value that is a DbParameter
+        ''' goes as it is, its type with it).
         ''' </summary>
         Public Function NuevoComando(ByVal aSQL As String, ByVal aValores As Object(), Optional ByVal aTimeOut As Integer = -1) As DbCommand
             If Estado <> ConnectionState.Open Then Abrir()
@@ -149,9 +150,10 @@ Namespace _Comunes
             If aTimeOut > 0 Then cmd.CommandTimeout = aTimeOut
             If aValores IsNot Nothing Then
                 For i As Integer = 0 To aValores.Length - 1
-                    Dim p As DbParameter = cmd.CreateParameter()
+                    Dim Dado As DbParameter = TryCast(aValores(i), DbParameter)
+                    Dim p As DbParameter = If(Dado Is Nothing, cmd.CreateParameter(), CType(CType(Dado, ICloneable).Clone(), DbParameter))
                     p.ParameterName = "p" & i
-                    p.Value = If(aValores(i), DBNull.Value)
+                    If Dado Is Nothing Then p.Value = If(aValores(i), DBNull.Value)
                     cmd.Parameters.Add(p)
                 Next
             End If

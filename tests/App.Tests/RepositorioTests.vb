@@ -172,20 +172,22 @@ Public Class RepositorioTests
         End Try
     End Sub
 
-    ' The value of a grouping goes to the list's query as a parameter, as it is: a time with a
-    ' fraction of a second finds its activities.
+    ' The value of a grouping goes to the list's query as a parameter that compares as the column's
+    ' own type: a time with a fraction of a second and a char(n) text find their activities. The
+    ' groupings are named in the user's culture.
     <Fact>
     Public Sub J26_a_grouping_by_a_time_with_a_fraction_of_a_second_lists_its_activities()
         Dim IdRep As String = NuevoRepositorio("PRIMERVISTAZO")
         Dim Id As Integer = 900000000 + New Random().Next(0, 99000000)
-        Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLSELECT, SQLORDEN, SQLGROUP) VALUES (@p0, @p1, NULL, 'A', 'Por momento', 1, @p2, 'ORDER BY ID', 'MOMENTO')", Id, IdRep,
-                 "SELECT * FROM (SELECT g AS ID, 'Asunto ' || g AS ASUNTO, TIMESTAMP '2027-03-01 10:00:00.25' + (g % 2) * INTERVAL '1 second' AS MOMENTO, 0 AS MARCA, 1 AS VISTO FROM generate_series(1, 5) g) T")
+        Ejecutar("INSERT INTO PRIMERVISTAZO_ITEM (ID, IDREPOSITORIO, IDPADRE, TIPO, NOMBRE, ORDEN, SQLSELECT, SQLORDEN, SQLGROUP) VALUES (@p0, @p1, NULL, 'A', 'Por momento', 1, @p2, 'ORDER BY ID', 'MOMENTO;CLAVE')", Id, IdRep,
+                 "SELECT * FROM (SELECT g AS ID, 'Asunto ' || g AS ASUNTO, TIMESTAMP '2027-03-01 10:00:00.25' + (g % 2) * INTERVAL '1 second' AS MOMENTO, CAST('ab' AS char(5)) AS CLAVE, 0 AS MARCA, 1 AS VISTO FROM generate_series(1, 5) g) T")
         Try
             Dim cookies As CookieContainer = Sesion()
             Dim ruta As String = "/WFPrimerVistazoForm.aspx?Id=" & IdRep
             Dim html As String = [Get](ruta, cookies)
-            DesplegarPrimerVistazo(IdRep, "A" & Id, True, cookies)
-            Assert.Equal({"2", "4"}, Filas(PostBack(ruta, html, cookies, "HiddenSelected=A" & Id & "_1", "HiddenSelector=")))
+            Dim arbol As String = CStr(DesplegarPrimerVistazo(IdRep, "A" & Id, True, cookies))
+            Assert.Equal({"Por momento[5]", "01/03/2027 10:00:00 [2]", "ab   [2]", "01/03/2027 10:00:01 [3]", "ab   [3]"}, TextosDelArbol(arbol))
+            Assert.Equal({"2", "4"}, Filas(PostBack(ruta, html, cookies, "HiddenSelected=A" & Id & "_1_1", "HiddenSelector=")))
         Finally
             BorrarRepositorio(IdRep)
         End Try
