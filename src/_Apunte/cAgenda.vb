@@ -701,8 +701,8 @@ Namespace _Apunte
 #End Region
 
         ''' <summary>
-        ''' Creates and stores the activity that follows this one: kind aTipo on aFecha at aHora,
-        ''' aMinutos long, about aAsunto, with this one's client and project, created by the current
+        ''' Creates and stores the activity that follows this one: kind aTipo on aFecha at its time
+        ''' (as the caller gives it, in the system's zone; aHora is the time as entered), aMinutos long, about aAsunto, with this one's client and project, created by the current
         ''' user, who takes part in it, as do this one's other participants with aCopiarParticipantes.
         ''' A process gets its kind of process aTipoProceso. Nothing (with UltimoError) when it
         ''' could not be stored.
@@ -712,7 +712,7 @@ Namespace _Apunte
             Try
                 pUltimoError = String.Empty
                 Dim Dia As Date = aFecha.Fecha.Date
-                Dim Hora As Date = Dia.AddHours(CInt(aHora.Hora)).AddMinutes(CInt(aHora.Minuto))
+                Dim Hora As Date = aFecha.Fecha
                 Dim TipoProceso As Object = Nothing
                 Dim IdTipoProceso As Integer
                 If aTipo = eCatalogAgenda.Proceso AndAlso Integer.TryParse(Convert.ToString(aTipoProceso).Trim, IdTipoProceso) Then TipoProceso = IdTipoProceso

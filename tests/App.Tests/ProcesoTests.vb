@@ -139,6 +139,8 @@ Public Class ProcesoTests
     Public Sub J17_NuevaActividadSiguiente_creates_a_process_in_its_first_phase_with_the_participants()
         Dim ag As String = pNuevaActividad(Sesion(), 1, True)
         Assert.Equal("5 1 7", pEscalar("SELECT TIPO || ' ' || IDCATALOGPROCESO || ' ' || IDAGENDAANTERIOR FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
+        ' Asked for 10:00 in the user's zone (Europe/Madrid), stored in the system's.
+        Assert.Equal(TimeZoneInfo.ConvertTime(Date.Today.AddHours(10), TimeZoneInfo.FindSystemTimeZoneById("Europe/Madrid"), TimeZoneInfo.Local).ToString("HH:mm"), pEscalar("SELECT to_char(HORA, 'HH24:MI') FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
         Assert.Equal("1,2", pEscalar("SELECT string_agg(CAST(IDCONTRATO AS varchar), ',' ORDER BY IDCONTRATO) FROM AGENDA_TRABAJO WHERE IDAGENDA = @p0", CInt(ag)))
         ' The process starts in its first phase, under its creator's control, when it is first read.
         Assert.Equal("Enviar a aprobación", CStr(CType(pBifurcaciones(pToken("admin"), ag)("valuearr"), Object()).Single()("texto")))
