@@ -55,7 +55,7 @@ function LlamarAjax(ruta, datos, hecho, sincrona) {
   });
 }
 /* A failed call: where (codigo) and what the server answered. */
-function TrataErrAjax(codigo, xhr) { HidePantallaEnEspera(); showError(codigo + ': ' + xhr.status + ' ' + xhr.statusText); }
+function TrataErrAjax(codigo, xhr) { HidePantallaEnEspera(); var m; try { m = JSON.parse(xhr.responseText).Message; } catch (e) { } showError(codigo + ': ' + xhr.status + ' ' + xhr.statusText + (m ? ': ' + m : '')); }
 /* The alerts (cUtilMisc.getJavascript_MensajeInfo): a line at the top of the page, closed by a click. */
 function PWAviso(clase, mensaje, titulo) {
   var d = $('#PWAviso');

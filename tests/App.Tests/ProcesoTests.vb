@@ -336,6 +336,11 @@ Public Class ProcesoTests
             N.Abrir(Ruta)
             Assert.True(N.Esperar(Function() CLng(N.Script("return $('.joint-type-basic-rect').length;")) = 2))
             Assert.Equal(1L, CLng(N.Script("return $('.joint-link').length;")))
+            ' A node refused (after a phase of another process) shows the reason the server gives.
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
+            N.Script("var d = jQuery.data(document.body); d[Object.keys(d).filter(function (k) { return k.indexOf('myGraph_') == 0; })[0]].seleccion.get('nodo').idbd = 4;")
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
+            Assert.True(N.Esperar(Function() CStr(N.Script("return $('#PWAviso').text();")).EndsWith("La fase no pertenece al proceso [4]")))
             Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
         End Using
     End Sub
