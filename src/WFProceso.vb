@@ -72,6 +72,9 @@ Public Class WFProceso
         RegistrarProcesoAbierto()
         ConstruirPagina()
         If Not IsPostBack Then
+            ' What the last action left for the page to run after its reload (Recargar, AsumirActividad).
+            cUtilMisc.AniadirScriptEnOnload(Me, CStr(Session(cAppVSession.UltimoMensaje & pIdAgenda)))
+            Session.Remove(cAppVSession.UltimoMensaje & pIdAgenda)
             cUtilcomportamientoAlCerrarAgenda.COMPORTAMIENTO_ALCERRAR_ORIGEN_GuardarMemoriaDeOrigenAlAbrirUnaAgenda(pCom, Me, pIdAgenda)
             cAgenda.CambiarVisto(pIdAgenda, pCom)
         End If
@@ -282,8 +285,13 @@ Public Class WFProceso
         If Barra.Controls.Count > 0 Then pFormularioWeb.Controls.Add(Barra)
     End Sub
 
+    ''' <summary>
+    ''' The page again, by its address; the scripts the action gave the page (a window it opens)
+    ''' go with it in the session, as the action's own do.
+    ''' </summary>
     Private Sub Recargar()
         Session.Remove(cWFProcesoAux_.ClaveSesion(pIdAgenda))
+        Session(cAppVSession.UltimoMensaje & pIdAgenda) = CStr(Session(cAppVSession.UltimoMensaje & pIdAgenda)) & cUtilMisc.ScriptsEnOnload(Me)
         pCom.CrearCredencial("./WFProceso.aspx?Id=" & pIdAgenda, String.Empty)
         Response.Redirect("./WFProceso.aspx?Id=" & pIdAgenda, False)
         Context.ApplicationInstance.CompleteRequest()

@@ -39,6 +39,7 @@ Namespace _Comunes
         Private Const SESION_VARIABLESGLOBALES As String = "VariablesGlobales"
 
         Private Const CONTADOR_SCRIPTS_ONLOAD As String = "cUtilMisc.ScriptsOnload"
+        Private Const CODIGO_SCRIPTS_ONLOAD As String = "cUtilMisc.CodigoOnload"
         Private Const DATO_EXCEPCION_DONDE As String = "Donde"
         Private Const ID_IFRAME_DESCARGA As String = "IframeOpenURLfile"
         Private Const ID_LIBRERIA_MASK As String = "JQueryMaskLib"
@@ -269,15 +270,24 @@ Namespace _Comunes
 
         ''' <summary>
         ''' Runs Codigo when the page has loaded (window load event), as a startup script of the
-        ''' page. Each call adds its own script.
+        ''' page. Each call adds its own script; ScriptsEnOnload gives them all.
         ''' </summary>
         Public Sub AniadirScriptEnOnload(ByVal aPagina As Page, ByVal Codigo As String)
             If aPagina Is Nothing OrElse cUtilCadena.IsNull(Codigo) Then Return
             Dim Numero As Integer = 1
             If aPagina.Items(CONTADOR_SCRIPTS_ONLOAD) IsNot Nothing Then Numero = CInt(aPagina.Items(CONTADOR_SCRIPTS_ONLOAD)) + 1
             aPagina.Items(CONTADOR_SCRIPTS_ONLOAD) = Numero
+            aPagina.Items(CODIGO_SCRIPTS_ONLOAD) = CStr(aPagina.Items(CODIGO_SCRIPTS_ONLOAD)) & " " & Codigo
             aPagina.ClientScript.RegisterStartupScript(GetType(cUtilMisc), CONTADOR_SCRIPTS_ONLOAD & Numero.ToString(), pEnOnload(Codigo), True)
         End Sub
+
+        ''' <summary>
+        ''' The code AniadirScriptEnOnload gave the page in this request, for a page that goes to
+        ''' another address instead of being written (WFProceso keeps it for its reload).
+        ''' </summary>
+        Public Function ScriptsEnOnload(ByVal aPagina As Page) As String
+            Return CStr(aPagina.Items(CODIGO_SCRIPTS_ONLOAD))
+        End Function
 
 #End Region
 

@@ -100,6 +100,15 @@ Public Class ProcesoTests
         Dim url As String = "/WFProceso.aspx?Id=" & ag
         Dim html As String = [Get](url, cookies)
         Assert.Contains("Solicitud de compra: Solicitud", html)
+        ' A button whose action opens the print view: the page, reloaded after it, opens it once.
+        Dim boton As String = pEscalar("INSERT INTO WF_CATALOGBOTON (IDCATALOGPROCESO, IDFASE, IDTIPO, NOMBRE, CALCULO_ACCION) VALUES (1, 1, 7, 'Vista previa', @p0) RETURNING ID", "SELECT '[@PGSFunc!UploadOpenPreview(' || [@PGSCte!IDAGENDA] || ', 0)]'")
+        Try
+            Assert.Contains("window.open('./WFProcesoPrint.aspx?id=" & ag & "&print=0'", pPostBack(url, [Get](url, cookies), cookies, {"WFProceso_Boton_" & boton, "Vista previa"}))
+            html = [Get](url, cookies)
+            Assert.DoesNotContain("window.open('./WFProcesoPrint.aspx", html)
+        Finally
+            pEscalar("DELETE FROM WF_CATALOGBOTON WHERE ID = @p0", CInt(boton))
+        End Try
 
         html = pPostBack(url, html, cookies, {"WFProceso_Bif_1", "", "WFProceso_Respuesta", "Urgente"})
         Assert.Contains("Solicitud de compra: Aprobaci&#243;n", html)
@@ -140,7 +149,7 @@ Public Class ProcesoTests
         Dim ag As String = pNuevaActividad(Sesion(), 1, True)
         Assert.Equal("5 1 7", pEscalar("SELECT TIPO || ' ' || IDCATALOGPROCESO || ' ' || IDAGENDAANTERIOR FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
         ' Asked for 10:00 in the user's zone (Europe/Madrid), stored in the system's.
-        Assert.Equal(TimeZoneInfo.ConvertTime(Date.Today.AddHours(10), TimeZoneInfo.FindSystemTimeZoneById("Europe/Madrid"), TimeZoneInfo.Local).ToString("HH:mm"), pEscalar("SELECT to_char(HORA, 'HH24:MI') FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
+        Assert.Equal(TimeZoneInfo.ConvertTime(Date.SpecifyKind(Date.Today.AddHours(10), DateTimeKind.Unspecified), TimeZoneInfo.FindSystemTimeZoneById("Europe/Madrid"), TimeZoneInfo.Local).ToString("HH:mm"), pEscalar("SELECT to_char(HORA, 'HH24:MI') FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
         Assert.Equal("1,2", pEscalar("SELECT string_agg(CAST(IDCONTRATO AS varchar), ',' ORDER BY IDCONTRATO) FROM AGENDA_TRABAJO WHERE IDAGENDA = @p0", CInt(ag)))
         ' The process starts in its first phase, under its creator's control, when it is first read.
         Assert.Equal("Enviar a aprobación", CStr(CType(pBifurcaciones(pToken("admin"), ag)("valuearr"), Object()).Single()("texto")))
