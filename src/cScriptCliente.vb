@@ -142,6 +142,7 @@ function SetFormToLoad(nombre) { LlamarAjax('ws/ajxtool.asmx/SetFormToLoad', { i
 .PWTextBoxDisabled,.PWCheckBoxDisabled,.PWButtonDisabled{background:#eee;cursor:not-allowed}
 .PWTableRowDisabled{color:#999}.PWTableHeaderOculta{display:none}
 .PWcabecera_toolbar{list-style:none;margin:0;padding:0}.PWcabecera_toolbar>li{display:inline-block;vertical-align:top;margin-right:6px}
+.PWFondoFormularioIntR{position:relative}
 .PWformulario_menu{display:block!important;position:relative}.PWformulario_menu>.PWcabecera_toolbar{position:absolute;right:0;top:0}
 .PWTable{border-collapse:collapse}.PWTableCellHeader{background:#9999cc;color:#fff;padding:3px;text-align:left}
 .PWTableCell{border-bottom:1px solid #ddd;padding:3px;vertical-align:top}.PWTableRow2{background:#f5f5f5}

@@ -345,7 +345,12 @@ Public Class ProcesoTests
             N.Abrir(Ruta)
             Assert.True(N.Esperar(Function() CLng(N.Script("return $('.joint-type-basic-rect').length;")) = 2))
             Assert.Equal(1L, CLng(N.Script("return $('.joint-link').length;")))
+            ' "Editar texto" opens the phase's form below the process's name, not over it.
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Editar texto']")).Click()
+            Assert.True(N.Esperar(Function() CBool(N.Script("var e = $('input[id$=wf_catalogfase_edicion__nombre]'); return e.length > 0 && e.offset().top > $('#TXT_wf_catalogproceso_diagrama__nombre').offset().top + 100;"))))
             ' A node refused (after a phase of another process) shows the reason the server gives.
+            N.Abrir(Ruta)
             N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
             N.Script("var d = jQuery.data(document.body); d[Object.keys(d).filter(function (k) { return k.indexOf('myGraph_') == 0; })[0]].seleccion.get('nodo').idbd = 4;")
             N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
