@@ -110,7 +110,7 @@ function WFProceso_SubirArchivos() {
     }, error: function (x) { TrataErrAjax('WFProceso_SubirArchivos', x); } });
 }
 function WFProceso_CambiarCliente(sel, id) {
-  LlamarAjax('ajxtool.asmx/DropDownListCliente_Changed', { IdCliente: sel.value, IdAgenda: String(id) }, function (r) { $('#WFProceso_ProyectoLista').html(r); });
+  LlamarAjax('ajxtool.asmx/DropDownListCliente_Changed', { IdCliente: sel.value, IdAgenda: String(id) }, function (r) { WFProceso_CambiarProyecto($('#WFProceso_ProyectoLista').html(r)[0], id); });
 }
 function WFProceso_CambiarProyecto(sel, id) {
   LlamarAjax('ajxtool.asmx/DropDownListProyecto_Changed', { IdProyecto: sel.value, IdAgenda: String(id) }, function () { });

@@ -195,6 +195,12 @@ Public Class AgendaTests
             N.Driver.SwitchTo().Alert().Accept()
             Assert.True(N.Esperar(Function() Not Texto("WFProceso_Documentos_Contenido").Contains("j24-navegador.txt")))
             Assert.Equal(0, CInt(Bd("SELECT COUNT(*) FROM agenda_archivo WHERE idorigen = @p0", id.ToString)))
+
+            ' A client chosen: the project the list shows selected (its only one) is the activity's, as the next activity shows.
+            N.Script("$('#WFProceso_Cliente').val('3').change();")
+            Assert.True(N.Esperar(Function() CBool(N.Script("return $.active == 0 && $('#WFProceso_ProyectoLista').val() == '4';"))))
+            Ajax(N.Cookies, "NuevaActividadSiguiente", New With {.aIdentif = "WFProceso" & id, .nw = False, .aFecha = "01/03/2027", .aHora = "10:00", .aDur = "00:30", .aTpAg = "1", .aTpPr = "", .aAsunto = "J24 siguiente", .CopyP = False})
+            Assert.Equal("3 4", CStr(Bd("SELECT idcliente || ' ' || idproyecto FROM agenda WHERE idagendaanterior = @p0", id)))
             Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
         End Using
     End Sub
