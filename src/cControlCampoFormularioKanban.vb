@@ -601,6 +601,8 @@ Public Class cControlCampoFormularioKanban
                     Exit Sub
                 End If
                 pAccionAlMover(False, sender, e)
+                ' The board again, the card in the lane it was moved to.
+                If CampoForm IsNot Nothing Then RefrescarTabla()
             End If
         Catch ex As Exception
             cUtilMisc.LogExcepcionYAlert(Me, ex, MiCom, "cControlCampoFormulario.BTMover_Click[" & NombreControl & "]", pPag) '#exception#

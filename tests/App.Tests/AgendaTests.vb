@@ -414,13 +414,14 @@ Public Class AgendaTests
         Assert.Contains("title: 'J25 tarea'", html)
         Assert.Contains("id: '" & kb & "_LN_Pendiente_CRD_" & tarea & "'", html)
 
-        PostBack(ruta, html, s, {"CAMPOFORM_KANBAN_HIDDENIDSEL_" & kb, tarea.ToString}, {"CAMPOFORM_KANBAN_HIDDENIDGROUPSEL_" & kb, "Hecha"}, {"CAMPOFORM_BTMOVER_" & kb, ""})
+        ' The board the move answers shows the card in its new lane.
+        Assert.Contains("id: '" & kb & "_LN_Hecha_CRD_" & tarea & "'", PostBack(ruta, html, s, {"CAMPOFORM_KANBAN_HIDDENIDSEL_" & kb, tarea.ToString}, {"CAMPOFORM_KANBAN_HIDDENIDGROUPSEL_" & kb, "Hecha"}, {"CAMPOFORM_BTMOVER_" & kb, ""}))
         Assert.Equal("Hecha", Bd("SELECT estado FROM ej_tarea WHERE id = @p0", tarea))
         Assert.Contains("id: '" & kb & "_LN_Hecha_CRD_" & tarea & "'", [Get](ruta, s))
     End Sub
 
     ' In headless Chromium: the board draws its lanes and cards, and a card dragged to another lane
-    ' is still there when the page is opened again.
+    ' stays there after the move's postback and when the page is opened again.
     <Fact>
     Public Sub J25_in_the_browser_the_Kanban_board_draws_its_lanes_and_a_dragged_card_stays_in_its_new_lane()
         Dim tablero As Integer = CInt(Bd("INSERT INTO ej_tablero (nombre, idproyecto) VALUES ('J25 navegador', 1) RETURNING id"))
@@ -434,6 +435,7 @@ Public Class AgendaTests
             Dim Hecha = N.Driver.FindElement(OpenQA.Selenium.By.XPath("//div[@class='kanban-lane'][contains(.,'Hecha')]"))
             Call New OpenQA.Selenium.Interactions.Actions(N.Driver).ClickAndHold(Tarjeta).MoveToElement(Hecha).Release().Perform()
             Assert.True(N.Esperar(Function() CStr(Bd("SELECT estado FROM ej_tarea WHERE id = @p0", tarea)) = "Hecha"))
+            Assert.True(N.Esperar(Function() Carril() = "Hecha"))
             N.Abrir("/WFFormulario.aspx?form=ej_tablero.tablero&id=" & tablero)
             Assert.Equal("Hecha", Carril())
         End Using
