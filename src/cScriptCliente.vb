@@ -55,7 +55,7 @@ function LlamarAjax(ruta, datos, hecho, sincrona) {
   });
 }
 /* A failed call: where (codigo) and what the server answered. */
-function TrataErrAjax(codigo, xhr) { HidePantallaEnEspera(); showError(codigo + ': ' + xhr.status + ' ' + xhr.statusText); }
+function TrataErrAjax(codigo, xhr) { HidePantallaEnEspera(); var m; try { m = JSON.parse(xhr.responseText).Message; } catch (e) { } showError(codigo + ': ' + xhr.status + ' ' + xhr.statusText + (m ? ': ' + m : '')); }
 /* The alerts (cUtilMisc.getJavascript_MensajeInfo): a line at the top of the page, closed by a click. */
 function PWAviso(clase, mensaje, titulo) {
   var d = $('#PWAviso');
@@ -142,6 +142,7 @@ function SetFormToLoad(nombre) { LlamarAjax('ws/ajxtool.asmx/SetFormToLoad', { i
 .PWTextBoxDisabled,.PWCheckBoxDisabled,.PWButtonDisabled{background:#eee;cursor:not-allowed}
 .PWTableRowDisabled{color:#999}.PWTableHeaderOculta{display:none}
 .PWcabecera_toolbar{list-style:none;margin:0;padding:0}.PWcabecera_toolbar>li{display:inline-block;vertical-align:top;margin-right:6px}
+.PWFondoFormularioIntR{position:relative}
 .PWformulario_menu{display:block!important;position:relative}.PWformulario_menu>.PWcabecera_toolbar{position:absolute;right:0;top:0}
 .PWTable{border-collapse:collapse}.PWTableCellHeader{background:#9999cc;color:#fff;padding:3px;text-align:left}
 .PWTableCell{border-bottom:1px solid #ddd;padding:3px;vertical-align:top}.PWTableRow2{background:#f5f5f5}

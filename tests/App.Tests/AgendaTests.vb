@@ -195,6 +195,12 @@ Public Class AgendaTests
             N.Driver.SwitchTo().Alert().Accept()
             Assert.True(N.Esperar(Function() Not Texto("WFProceso_Documentos_Contenido").Contains("j24-navegador.txt")))
             Assert.Equal(0, CInt(Bd("SELECT COUNT(*) FROM agenda_archivo WHERE idorigen = @p0", id.ToString)))
+
+            ' A client chosen: the project the list shows selected (its only one) is the activity's, as the next activity shows.
+            N.Script("$('#WFProceso_Cliente').val('3').change();")
+            Assert.True(N.Esperar(Function() CBool(N.Script("return $.active == 0 && $('#WFProceso_ProyectoLista').val() == '4';"))))
+            Ajax(N.Cookies, "NuevaActividadSiguiente", New With {.aIdentif = "WFProceso" & id, .nw = False, .aFecha = "01/03/2027", .aHora = "10:00", .aDur = "00:30", .aTpAg = "1", .aTpPr = "", .aAsunto = "J24 siguiente", .CopyP = False})
+            Assert.Equal("3 4", CStr(Bd("SELECT idcliente || ' ' || idproyecto FROM agenda WHERE idagendaanterior = @p0", id)))
             Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
         End Using
     End Sub
@@ -408,13 +414,14 @@ Public Class AgendaTests
         Assert.Contains("title: 'J25 tarea'", html)
         Assert.Contains("id: '" & kb & "_LN_Pendiente_CRD_" & tarea & "'", html)
 
-        PostBack(ruta, html, s, {"CAMPOFORM_KANBAN_HIDDENIDSEL_" & kb, tarea.ToString}, {"CAMPOFORM_KANBAN_HIDDENIDGROUPSEL_" & kb, "Hecha"}, {"CAMPOFORM_BTMOVER_" & kb, ""})
+        ' The board the move answers shows the card in its new lane.
+        Assert.Contains("id: '" & kb & "_LN_Hecha_CRD_" & tarea & "'", PostBack(ruta, html, s, {"CAMPOFORM_KANBAN_HIDDENIDSEL_" & kb, tarea.ToString}, {"CAMPOFORM_KANBAN_HIDDENIDGROUPSEL_" & kb, "Hecha"}, {"CAMPOFORM_BTMOVER_" & kb, ""}))
         Assert.Equal("Hecha", Bd("SELECT estado FROM ej_tarea WHERE id = @p0", tarea))
         Assert.Contains("id: '" & kb & "_LN_Hecha_CRD_" & tarea & "'", [Get](ruta, s))
     End Sub
 
     ' In headless Chromium: the board draws its lanes and cards, and a card dragged to another lane
-    ' is still there when the page is opened again.
+    ' stays there after the move's postback and when the page is opened again.
     <Fact>
     Public Sub J25_in_the_browser_the_Kanban_board_draws_its_lanes_and_a_dragged_card_stays_in_its_new_lane()
         Dim tablero As Integer = CInt(Bd("INSERT INTO ej_tablero (nombre, idproyecto) VALUES ('J25 navegador', 1) RETURNING id"))
@@ -428,6 +435,7 @@ Public Class AgendaTests
             Dim Hecha = N.Driver.FindElement(OpenQA.Selenium.By.XPath("//div[@class='kanban-lane'][contains(.,'Hecha')]"))
             Call New OpenQA.Selenium.Interactions.Actions(N.Driver).ClickAndHold(Tarjeta).MoveToElement(Hecha).Release().Perform()
             Assert.True(N.Esperar(Function() CStr(Bd("SELECT estado FROM ej_tarea WHERE id = @p0", tarea)) = "Hecha"))
+            Assert.True(N.Esperar(Function() Carril() = "Hecha"))
             N.Abrir("/WFFormulario.aspx?form=ej_tablero.tablero&id=" & tablero)
             Assert.Equal("Hecha", Carril())
         End Using

@@ -100,6 +100,15 @@ Public Class ProcesoTests
         Dim url As String = "/WFProceso.aspx?Id=" & ag
         Dim html As String = [Get](url, cookies)
         Assert.Contains("Solicitud de compra: Solicitud", html)
+        ' A button whose action opens the print view: the page, reloaded after it, opens it once.
+        Dim boton As String = pEscalar("INSERT INTO WF_CATALOGBOTON (IDCATALOGPROCESO, IDFASE, IDTIPO, NOMBRE, CALCULO_ACCION) VALUES (1, 1, 7, 'Vista previa', @p0) RETURNING ID", "SELECT '[@PGSFunc!UploadOpenPreview(' || [@PGSCte!IDAGENDA] || ', 0)]'")
+        Try
+            Assert.Contains("window.open('./WFProcesoPrint.aspx?id=" & ag & "&print=0'", pPostBack(url, [Get](url, cookies), cookies, {"WFProceso_Boton_" & boton, "Vista previa"}))
+            html = [Get](url, cookies)
+            Assert.DoesNotContain("window.open('./WFProcesoPrint.aspx", html)
+        Finally
+            pEscalar("DELETE FROM WF_CATALOGBOTON WHERE ID = @p0", CInt(boton))
+        End Try
 
         html = pPostBack(url, html, cookies, {"WFProceso_Bif_1", "", "WFProceso_Respuesta", "Urgente"})
         Assert.Contains("Solicitud de compra: Aprobaci&#243;n", html)
@@ -139,6 +148,8 @@ Public Class ProcesoTests
     Public Sub J17_NuevaActividadSiguiente_creates_a_process_in_its_first_phase_with_the_participants()
         Dim ag As String = pNuevaActividad(Sesion(), 1, True)
         Assert.Equal("5 1 7", pEscalar("SELECT TIPO || ' ' || IDCATALOGPROCESO || ' ' || IDAGENDAANTERIOR FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
+        ' Asked for 10:00 in the user's zone (Europe/Madrid), stored in the system's.
+        Assert.Equal(TimeZoneInfo.ConvertTime(Date.SpecifyKind(Date.Today.AddHours(10), DateTimeKind.Unspecified), TimeZoneInfo.FindSystemTimeZoneById("Europe/Madrid"), TimeZoneInfo.Local).ToString("HH:mm"), pEscalar("SELECT to_char(HORA, 'HH24:MI') FROM AGENDA WHERE IDAGENDA = @p0", CInt(ag)))
         Assert.Equal("1,2", pEscalar("SELECT string_agg(CAST(IDCONTRATO AS varchar), ',' ORDER BY IDCONTRATO) FROM AGENDA_TRABAJO WHERE IDAGENDA = @p0", CInt(ag)))
         ' The process starts in its first phase, under its creator's control, when it is first read.
         Assert.Equal("Enviar a aprobación", CStr(CType(pBifurcaciones(pToken("admin"), ag)("valuearr"), Object()).Single()("texto")))
@@ -334,6 +345,16 @@ Public Class ProcesoTests
             N.Abrir(Ruta)
             Assert.True(N.Esperar(Function() CLng(N.Script("return $('.joint-type-basic-rect').length;")) = 2))
             Assert.Equal(1L, CLng(N.Script("return $('.joint-link').length;")))
+            ' "Editar texto" opens the phase's form below the process's name, not over it.
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Editar texto']")).Click()
+            Assert.True(N.Esperar(Function() CBool(N.Script("var e = $('input[id$=wf_catalogfase_edicion__nombre]'); return e.length > 0 && e.offset().top > $('#TXT_wf_catalogproceso_diagrama__nombre').offset().top + 100;"))))
+            ' A node refused (after a phase of another process) shows the reason the server gives.
+            N.Abrir(Ruta)
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector(".joint-type-basic-rect")).Click()
+            N.Script("var d = jQuery.data(document.body); d[Object.keys(d).filter(function (k) { return k.indexOf('myGraph_') == 0; })[0]].seleccion.get('nodo').idbd = 4;")
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[value='Añadir siguiente']")).Click()
+            Assert.True(N.Esperar(Function() CStr(N.Script("return $('#PWAviso').text();")).EndsWith("La fase no pertenece al proceso [4]")))
             Assert.Empty(N.Errores().Where(Function(e) e.Contains("is not defined") OrElse e.Contains("is not a function")))
         End Using
     End Sub
