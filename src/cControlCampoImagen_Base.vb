@@ -67,8 +67,8 @@ Public Class cControlCampoImagen_Base
         End Get
     End Property
     Protected Friend Overrides Function GetPhysycalPath() As String
-        ' A backslash is added only when missing, e.g. C:\app becomes C:\app\TmpFiles\.
-        Dim ServerPath As String = pPag.Request.PhysicalApplicationPath + IIf(pPag.Request.PhysicalApplicationPath.EndsWith("\"), "", "\") & "TmpFiles" & "\"
+        ' The host's separator is added only when missing, e.g. /app becomes /app/TmpFiles/.
+        Dim ServerPath As String = pPag.Request.PhysicalApplicationPath + IIf(pPag.Request.PhysicalApplicationPath.EndsWith(IO.Path.DirectorySeparatorChar), "", IO.Path.DirectorySeparatorChar) & "TmpFiles" & IO.Path.DirectorySeparatorChar
         Return ServerPath
     End Function
 

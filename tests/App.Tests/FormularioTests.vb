@@ -53,8 +53,11 @@ Public Class FormularioTests
             Bd.Ejecutar("UPDATE ej_ficha SET foto = 'punto.png' WHERE id = @p0", CInt(id))
             Bd.Ejecutar("INSERT INTO wf_archivocampo (tabla, columna, idregistro, nombre, tamano, contenido) VALUES ('ej_ficha', 'foto', @p0, 'punto.png', @p1, @p2)", id, png.Length, png)
             Dim html As String = [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=" & id, Sesion())
-            Dim src As String = Regex.Match(html, "<img id=""CTRLIMAGEN_ej_ficha_ficha__foto""[^>]* src=""\./([^""?]+)").Groups(1).Value
+            Dim img As String = Regex.Match(html, "<img id=""CTRLIMAGEN_ej_ficha_ficha__foto""[^>]*>").Value
+            Dim src As String = Regex.Match(img, " src=""\./([^""?]+)").Groups(1).Value
             Assert.StartsWith("TmpFiles/", src)
+            ' The picture is sized to its box: the file was opened where it was written.
+            Assert.Contains("width:", img)
             Using cliente As New WebClient()
                 Assert.Equal(png, cliente.DownloadData(Host & "/" & src))
             End Using
