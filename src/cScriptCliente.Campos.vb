@@ -217,7 +217,7 @@ function ValidarCampoCCC_Control(el, b, s, d, c) { return ValidarCampoCCC(b, s, 
 function DesplazamientoCursorCCC_(el, sig, ant, largo) {
   var e = window.event, k = e ? pwTecla(e) : 0;
   if (k == 8 && el.value == '' && ant) { $('#' + ant).focus(); return; }
-  setTimeout(function () { if (sig && k >= 48 && el.value.length >= largo) $('#' + sig).focus().select(); }, 0);
+  setTimeout(function () { if (sig && e && !pwEsControl(e) && el.value.length >= largo) $('#' + sig).focus().select(); }, 0);
 }
 var pwLetrasNIF = 'TRWAGMYFPDXBNJZSQVHLCKE';
 function pwNumeroConLetra(v) { return /^\d{1,8}[A-Z]$/.test(v) && pwLetrasNIF.charAt(parseInt(v, 10) % 23) == v.slice(-1); }

@@ -126,9 +126,13 @@ Public Class FormularioTests
     Public Sub J14_in_a_browser_a_province_reloads_its_towns_and_a_date_opens_its_picker()
         Dim id As String = NuevaFicha("Ficha J14 campos")
         Try
-            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079' WHERE id = @p0", CInt(id))
+            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079', ccc = '20800001181100000000' WHERE id = @p0", CInt(id))
             Using N As New Navegador()
                 N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                ' A key that types nothing (Ctrl+A) leaves the cursor in a full account box.
+                N.Driver.FindElement(OpenQA.Selenium.By.Id("TXTBANCO_ej_ficha_ficha__ccc")).SendKeys(OpenQA.Selenium.Keys.Control & "a")
+                Threading.Thread.Sleep(300)
+                Assert.Equal("TXTBANCO_ej_ficha_ficha__ccc", N.Script("return document.activeElement.id;"))
                 N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Listas")).Click()
                 N.Script("$('#DROPDTXTDDTGL_ej_ficha_ficha__municipio_PadreDe_municipio').click(); $('#LI_ej_ficha_ficha__municipio_PadreDe_municipio_08 a').click();")
                 Assert.True(N.Esperar(Function() CStr(N.Script("return $('#DROPD_ej_ficha_ficha__municipio li').map(function () { return $(this).attr('value'); }).get().join();")) = "08019,08101,08279"))
