@@ -277,7 +277,7 @@ function TextAreaContraer(t, idFalso, largo) {
 function ShowAceEditor(nbform, idreg, n, valor, modo, campo, titulo, ayuda, soloLectura) {
   var caja = $('<div class=""PWAceEditor""><div class=""PWAceTitulo""></div><div class=""PWAceCodigo""></div><div class=""PWAceAyuda""></div><div class=""PWAceBotones""><button type=""button"" class=""btn btn-primary"">OK</button> <button type=""button"" class=""btn btn-default"">X</button></div></div>').appendTo('body');
   caja.find('.PWAceTitulo').text(titulo); caja.find('.PWAceAyuda').text(ayuda || '');
-  ace.require('ace/ext/language_tools');
+  ace.require('ace/ext/language_tools').snippetCompleter.identifierRegexps = [/[a-zA-Z_0-9\$\-\.\u00A2-\u2000\u2070-\uFFFF]/];
   var ed = ace.edit(caja.find('.PWAceCodigo')[0]);
   ed.session.setMode('ace/mode/' + modo);
   ed.setOptions({ enableBasicAutocompletion: true, enableLiveAutocompletion: true, enableSnippets: true, readOnly: soloLectura });

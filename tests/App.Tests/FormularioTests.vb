@@ -544,6 +544,11 @@ Public Class FormularioTests
                 N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_ficha__consulta")).Click()
                 Assert.True(N.Esperar(Function() CStr(N.Script("return $('.PWAceEditor .ace_content').text();")).Contains("SELECT 1")))
                 Assert.True(N.Esperar(Function() CBool(N.Script("var m = ace.require('ace/snippets').snippetManager.snippetNameMap.sql; return !!(m && m['PLAN.CAMPO.precio']);"))))
+                ' Chosen from the popup, a snippet replaces the whole name typed, dots and all, as Tab does.
+                N.Script("var ed = ace.edit($('.PWAceEditor .PWAceCodigo')[0]); ed.setValue('PLAN.CAMPO.prec', 1); ed.execCommand('startAutocomplete');")
+                Assert.True(N.Esperar(Function() CBool(N.Script("return $('.ace_autocomplete').is(':visible');"))))
+                N.Script("ace.edit($('.PWAceEditor .PWAceCodigo')[0]).completer.insertMatch();")
+                Assert.Equal("[@PGS!precio]", N.Script("return ace.edit($('.PWAceEditor .PWAceCodigo')[0]).getValue();"))
                 N.Script("ace.edit($('.PWAceEditor .PWAceCodigo')[0]).setValue('SELECT 2', 1); $('.PWAceEditor .btn-primary').click();")
                 Assert.Equal("SELECT 2", N.Script("return $('#TXT_ej_ficha_ficha__consulta').val();"))
             End Using
