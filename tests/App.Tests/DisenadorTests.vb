@@ -355,6 +355,12 @@ Public Class DisenadorTests
         Dim formulario As String = pVer(nombre, cookies)
         Assert.Equal(" col-xs-12 col-sm-6 col-md-6 col-lg-6  PWResponsiveCell ", pCelda(formulario, "nombre"))
         Assert.Contains("Librería del Puerto", formulario)
+        ' In the designer the form's tab bar stays over the design, not over the toolbar.
+        Using N As New Navegador()
+            N.Abrir("/WFDiseno.aspx?form=" & nombre)
+            Assert.True(N.Esperar(Function() CBool(N.Script("return $('#PWDDiseno .nav-tabs').length > 0;"))))
+            Assert.Equal("No responsive", N.Script("var r = $('#PWDBarra button:contains(""No responsive"")')[0].getBoundingClientRect(); return document.elementFromPoint(r.left + r.width / 2, r.top + r.height / 2).textContent;"))
+        End Using
 
         Assert.Equal(True, pResponsive("ConvertToResponsive", cookies, nombre, Nothing, 0, "mode", "0"))
         formulario = pVer(nombre, cookies)
