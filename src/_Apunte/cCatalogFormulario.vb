@@ -948,7 +948,7 @@ Namespace _Apunte
                     Err = aCom.GetWord("¬Ya existe un formulario con ese nombre")
                     Return Nothing
                 End If
-                Dim IdF As Object = BD.Escalar("INSERT INTO wf_catalogformulario (nombre, titulo, tabladatos, nbcampoid) VALUES (@p0, @p1, @p2, @p3) RETURNING id",
+                Dim IdF As Object = BD.Escalar("INSERT INTO wf_catalogformulario (nombre, titulo, tabladatos, nbcampoid, ancho, alto) VALUES (@p0, @p1, @p2, @p3, 760, 420) RETURNING id",
                                                NombreCompleto, If(cUtilCadena.IsNull(aTitulo), NombreCompleto, aTitulo), aTabla.ToLowerInvariant, If(cUtilCadena.IsNull(aColumnaId), "id", aColumnaId.ToLowerInvariant))
                 BD.Ejecutar("INSERT INTO wf_catalogformulariobloque (idformulario, tipo, orden, titulo) VALUES (@p0, @p1, 1, @p2)", CInt(IdF), CInt(eTipoBloque.Tabs), If(cUtilCadena.IsNull(aTitulo), NombreCompleto, aTitulo))
                 Dim F As New cCatalogFormulario(aCom)

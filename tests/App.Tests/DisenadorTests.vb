@@ -102,6 +102,8 @@ Public Class DisenadorTests
         Dim texto As String = CStr(pDisenar("AddNewElem", cookies, "nbelem", "", "idvsesion", CLAVE, "idbloque", bloque, "type", 2))
         Assert.Equal("telefono|Teléfono de contacto|28|true|Llame de 9 a 14|" & tab, pFila("SELECT columnname || '|' || titulo || '|' || idtipodatos || '|' || obligatorio || '|' || ayuda || '|' || idbloque FROM wf_catalogcampo WHERE id = @p0", CInt(campo)))
         Assert.Equal("telefono|28|true", pFila("SELECT columnname || '|' || idtipodatos || '|' || sololectura FROM wf_catalogcampo WHERE id = @p0", CInt(copia)))
+        ' Not piled up: each new field under the last one, with a width, on a form with a size.
+        Assert.Equal("40|20|200|90|760|420", pFila("SELECT c.ptop || '|' || c.pleft || '|' || c.width || '|' || d.ptop || '|' || f.ancho || '|' || f.alto FROM wf_catalogcampo c, wf_catalogcampo d, wf_catalogformulario f WHERE c.id = @p0 AND d.id = @p1 AND f.nombre = @p2", CInt(campo), CInt(copia), nombre))
         Assert.Equal(tab2, pFila("SELECT idbloquepadre FROM wf_catalogformulariobloque WHERE id = @p0", CInt(bloque)))
         Assert.Equal("ED" & texto & "|Nuevo texto|" & bloque, pFila("SELECT nombre || '|' || titulo || '|' || idbloque FROM wf_catalogelementodiseno WHERE id = @p0", CInt(texto)))
 
