@@ -217,7 +217,7 @@ function ValidarCampoCCC_Control(el, b, s, d, c) { return ValidarCampoCCC(b, s, 
 function DesplazamientoCursorCCC_(el, sig, ant, largo) {
   var e = window.event, k = e ? pwTecla(e) : 0;
   if (k == 8 && el.value == '' && ant) { $('#' + ant).focus(); return; }
-  setTimeout(function () { if (sig && k >= 48 && el.value.length >= largo) $('#' + sig).focus().select(); }, 0);
+  setTimeout(function () { if (sig && e && !pwEsControl(e) && el.value.length >= largo) $('#' + sig).focus().select(); }, 0);
 }
 var pwLetrasNIF = 'TRWAGMYFPDXBNJZSQVHLCKE';
 function pwNumeroConLetra(v) { return /^\d{1,8}[A-Z]$/.test(v) && pwLetrasNIF.charAt(parseInt(v, 10) % 23) == v.slice(-1); }
@@ -277,7 +277,7 @@ function TextAreaContraer(t, idFalso, largo) {
 function ShowAceEditor(nbform, idreg, n, valor, modo, campo, titulo, ayuda, soloLectura) {
   var caja = $('<div class=""PWAceEditor""><div class=""PWAceTitulo""></div><div class=""PWAceCodigo""></div><div class=""PWAceAyuda""></div><div class=""PWAceBotones""><button type=""button"" class=""btn btn-primary"">OK</button> <button type=""button"" class=""btn btn-default"">X</button></div></div>').appendTo('body');
   caja.find('.PWAceTitulo').text(titulo); caja.find('.PWAceAyuda').text(ayuda || '');
-  ace.require('ace/ext/language_tools');
+  ace.require('ace/ext/language_tools').snippetCompleter.identifierRegexps = [/[a-zA-Z_0-9\$\-\.\u00A2-\u2000\u2070-\uFFFF]/];
   var ed = ace.edit(caja.find('.PWAceCodigo')[0]);
   ed.session.setMode('ace/mode/' + modo);
   ed.setOptions({ enableBasicAutocompletion: true, enableLiveAutocompletion: true, enableSnippets: true, readOnly: soloLectura });

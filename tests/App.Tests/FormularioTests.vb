@@ -53,8 +53,11 @@ Public Class FormularioTests
             Bd.Ejecutar("UPDATE ej_ficha SET foto = 'punto.png' WHERE id = @p0", CInt(id))
             Bd.Ejecutar("INSERT INTO wf_archivocampo (tabla, columna, idregistro, nombre, tamano, contenido) VALUES ('ej_ficha', 'foto', @p0, 'punto.png', @p1, @p2)", id, png.Length, png)
             Dim html As String = [Get]("/WFFormulario.aspx?form=" & FICHA & "&id=" & id, Sesion())
-            Dim src As String = Regex.Match(html, "<img id=""CTRLIMAGEN_ej_ficha_ficha__foto""[^>]* src=""\./([^""?]+)").Groups(1).Value
+            Dim img As String = Regex.Match(html, "<img id=""CTRLIMAGEN_ej_ficha_ficha__foto""[^>]*>").Value
+            Dim src As String = Regex.Match(img, " src=""\./([^""?]+)").Groups(1).Value
             Assert.StartsWith("TmpFiles/", src)
+            ' The picture is sized to its box: the file was opened where it was written.
+            Assert.Contains("width:", img)
             Using cliente As New WebClient()
                 Assert.Equal(png, cliente.DownloadData(Host & "/" & src))
             End Using
@@ -123,9 +126,13 @@ Public Class FormularioTests
     Public Sub J14_in_a_browser_a_province_reloads_its_towns_and_a_date_opens_its_picker()
         Dim id As String = NuevaFicha("Ficha J14 campos")
         Try
-            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079' WHERE id = @p0", CInt(id))
+            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079', ccc = '20800001181100000000' WHERE id = @p0", CInt(id))
             Using N As New Navegador()
                 N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                ' A key that types nothing (Ctrl+A) leaves the cursor in a full account box.
+                N.Driver.FindElement(OpenQA.Selenium.By.Id("TXTBANCO_ej_ficha_ficha__ccc")).SendKeys(OpenQA.Selenium.Keys.Control & "a")
+                Threading.Thread.Sleep(300)
+                Assert.Equal("TXTBANCO_ej_ficha_ficha__ccc", N.Script("return document.activeElement.id;"))
                 N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Listas")).Click()
                 N.Script("$('#DROPDTXTDDTGL_ej_ficha_ficha__municipio_PadreDe_municipio').click(); $('#LI_ej_ficha_ficha__municipio_PadreDe_municipio_08 a').click();")
                 Assert.True(N.Esperar(Function() CStr(N.Script("return $('#DROPD_ej_ficha_ficha__municipio li').map(function () { return $(this).attr('value'); }).get().join();")) = "08019,08101,08279"))
@@ -537,6 +544,11 @@ Public Class FormularioTests
                 N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_ficha__consulta")).Click()
                 Assert.True(N.Esperar(Function() CStr(N.Script("return $('.PWAceEditor .ace_content').text();")).Contains("SELECT 1")))
                 Assert.True(N.Esperar(Function() CBool(N.Script("var m = ace.require('ace/snippets').snippetManager.snippetNameMap.sql; return !!(m && m['PLAN.CAMPO.precio']);"))))
+                ' Chosen from the popup, a snippet replaces the whole name typed, dots and all, as Tab does.
+                N.Script("var ed = ace.edit($('.PWAceEditor .PWAceCodigo')[0]); ed.setValue('PLAN.CAMPO.prec', 1); ed.execCommand('startAutocomplete');")
+                Assert.True(N.Esperar(Function() CBool(N.Script("return $('.ace_autocomplete').is(':visible');"))))
+                N.Script("ace.edit($('.PWAceEditor .PWAceCodigo')[0]).completer.insertMatch();")
+                Assert.Equal("[@PGS!precio]", N.Script("return ace.edit($('.PWAceEditor .PWAceCodigo')[0]).getValue();"))
                 N.Script("ace.edit($('.PWAceEditor .PWAceCodigo')[0]).setValue('SELECT 2', 1); $('.PWAceEditor .btn-primary').click();")
                 Assert.Equal("SELECT 2", N.Script("return $('#TXT_ej_ficha_ficha__consulta').val();"))
             End Using
