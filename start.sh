@@ -34,6 +34,8 @@ lay tinymce JsLibs/tinymce
 # The package is built for Node: the browser has no module to export it to.
 grep -v '^module.exports' "$here/node_modules/jshashtable/jshashtable.js" > "$here/src/JsLibs/jshashtable-3.0.js"
 "$here/db.sh"
+# The folder of the uploads and the files the pages hand out (TmpFiles under the web root, not tracked).
+mkdir -p "$here/src/TmpFiles"
 run=${APP_RUN:-/var/tmp/app-run}
 mkdir -p "$run"
 cat > "$run/nginx.conf" <<CONF
