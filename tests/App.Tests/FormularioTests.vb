@@ -120,13 +120,22 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
-    Public Sub J14_in_a_browser_a_province_reloads_its_towns_and_a_date_opens_its_picker()
+    Public Sub J14_in_a_browser_a_province_reloads_its_towns_a_date_opens_its_picker_and_autocompletes_suggest()
         Dim id As String = NuevaFicha("Ficha J14 campos")
         Try
-            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079' WHERE id = @p0", CInt(id))
+            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079', localidad = 'Villanueva de la J14' WHERE id = @p0", CInt(id))
             Using N As New Navegador()
                 N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
+                Dim localidad = N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_ficha__localidad"))
+                localidad.Clear()
+                localidad.SendKeys("Villanueva de la J")
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('ul.ui-autocomplete:visible li').text();")) = "Villanueva de la J14"))
                 N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Listas")).Click()
+                N.Script("$('#IMGBTOEDIT_ej_ficha_ficha__responsable').click();")
+                N.Driver.FindElement(OpenQA.Selenium.By.Id("TXTEDIT_ej_ficha_ficha__responsable")).SendKeys("ana")
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('ul.ui-autocomplete:visible li').text();")) = "Ana García López"))
+                CType(N.Script("return $('ul.ui-autocomplete:visible li')[0];"), OpenQA.Selenium.IWebElement).Click()
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('#TXT_ej_ficha_ficha__responsable').val();")) = "Ana García López"))
                 N.Script("$('#DROPDTXTDDTGL_ej_ficha_ficha__municipio_PadreDe_municipio').click(); $('#LI_ej_ficha_ficha__municipio_PadreDe_municipio_08 a').click();")
                 Assert.True(N.Esperar(Function() CStr(N.Script("return $('#DROPD_ej_ficha_ficha__municipio li').map(function () { return $(this).attr('value'); }).get().join();")) = "08019,08101,08279"))
                 Assert.Equal("", N.Script("return $('#DROPDHID_ej_ficha_ficha__municipio').val();"))
@@ -579,7 +588,7 @@ Public Class FormularioTests
     ''' The client functions that the field controls call and the plug-ins they use
     ''' (../shared/client-functions.tsv, group field), as a regular expression's alternatives.
     ''' </summary>
-    Private Const FUNCIONES_CAMPOS As String = "Ajax_ContenidoHTMLAsincrono|AjustarTamanioCampoFormulario|auxFGetsubForm|calculoAsincrono|CambiaComboPadre|CAMPOFORM_AJAXSELECT|campoform_expandCollapse\w*|CampoForm\w+|EjecutarAccionPorDefectoCampoForm|combo_dropdown_Select|CoMboVsTextBox|completarCampoLetraNif|controlWeb_MailTo|DesplazamientoCursorCCC_|dimensionarTablaResponsive|DropFile|DropFilesForm|overDropFile|leaveDropFile|EditarSelectorAbiertoOConaltas|EjecutaCalculo|ElControlHaSidoTocado|fijarAllCabecerasPlan|get_cControlCampo\w+|HideLoadField|ShowLoadField|hora_dropdown_Select|\w+_timezoneList|MaintainScrollPosition|MostrarEditorDeTextoDelSelectorDeEmpleados|\w+FileUploadImagen|OrderColumnCampoForm|QuitarCaracteresNoNumericos|SelectRow\w+|ShowAceEditor|teclaEvento|ShowPantallaMensaje|solo\w+|StopEvent|tabular|TextArea\w+|ValidarCampo\w+|ConfirmarBorradoDeNombre|oldAlert|timeEntry|parseNumber|formatNumber|datepicker|autocomplete|mask"
+    Private Const FUNCIONES_CAMPOS As String = "Ajax_ContenidoHTMLAsincrono|AjustarTamanioCampoFormulario|auxFGetsubForm|calculoAsincrono|CambiaComboPadre|CAMPOFORM_AJAXSELECT|campoform_expandCollapse\w*|CampoForm\w+|EjecutarAccionPorDefectoCampoForm|combo_dropdown_Select|CoMboVsTextBox|completarCampoLetraNif|controlWeb_MailTo|DesplazamientoCursorCCC_|dimensionarTablaResponsive|DropFile|DropFilesForm|overDropFile|leaveDropFile|EditarSelectorAbiertoOConaltas|EjecutaCalculo|ElControlHaSidoTocado|fijarAllCabecerasPlan|get_cControlCampo\w+|HideLoadField|ShowLoadField|hora_dropdown_Select|\w+_timezoneList|MaintainScrollPosition|MostrarEditorDeTextoDelSelectorDeEmpleados|\w+FileUploadImagen|OrderColumnCampoForm|QuitarCaracteresNoNumericos|SelectRow\w+|ShowAceEditor|teclaEvento|ShowPantallaMensaje|solo\w+|StopEvent|tabular|TextArea\w+|ValidarCampo\w+|ConfirmarBorradoDeNombre|oldAlert|timeEntry|parseNumber|formatNumber|datepicker|autocomplete\w*|mask"
 
     Private Shared pBd As _Comunes.cbasedatos
 
