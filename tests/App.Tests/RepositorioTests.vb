@@ -437,7 +437,7 @@ Public Class RepositorioTests
 #Region " J29 Excel "
 
     <Fact>
-    Public Sub J29_the_subform_button_sends_its_rows_as_an_Excel_workbook()
+    Public Sub J29_the_subform_button_and_its_page_send_its_rows_as_an_Excel_workbook()
         Dim id As String = NuevaFicha()
         Try
             Dim cookies As CookieContainer = Sesion()
@@ -451,6 +451,9 @@ Public Class RepositorioTests
             Assert.Equal({"Lápices", "2", "6.5"}, Celdas(hoja.GetRow(2)))
             Assert.Equal(CellType.Numeric, hoja.GetRow(2).GetCell(2).CellType)
             Assert.Equal(2, hoja.LastRowNum)
+            ' "Líneas a Excel" of ej_ficha.calculos opens the page that sends the same workbook.
+            Dim pagina As Fichero = PostBackFichero(AbrirInforme(id, cookies, "ej_ficha.calculos", "ED_EXCEL").Substring(1), "", cookies)
+            Assert.Equal({"Lápices", "2", "6.5"}, Celdas(Libro(pagina).GetSheetAt(0).GetRow(2)))
         Finally
             BorrarFicha(id)
         End Try
@@ -707,15 +710,15 @@ Public Class RepositorioTests
     End Function
 
     ''' <summary>
-    ''' The address the button ED_INFORME of ej_ficha.informe opens for record aId, clicked as the
-    ''' page's script does once the form is shown.
+    ''' The address the button aElemento (ED_INFORME) of form aForm (ej_ficha.informe) opens for
+    ''' record aId, clicked as the page's script does once the form is shown.
     ''' </summary>
-    Private Shared Function AbrirInforme(ByVal aId As String, ByVal aCookies As CookieContainer) As String
-        [Get](FICHA_INFORME & aId, aCookies)
+    Private Shared Function AbrirInforme(ByVal aId As String, ByVal aCookies As CookieContainer, Optional ByVal aForm As String = "ej_ficha.informe", Optional ByVal aElemento As String = "ED_INFORME") As String
+        [Get]("/WFFormulario.aspx?form=" & aForm & "&id=" & aId, aCookies)
         Dim s As New Script.Serialization.JavaScriptSerializer()
-        Dim elemento As String = CStr(Escalar("SELECT CAST(ID AS text) FROM WF_CATALOGELEMENTODISENO WHERE IDFORMULARIO = 80 AND NOMBRE = 'ED_INFORME'"))
+        Dim elemento As String = CStr(Escalar("SELECT CAST(E.ID AS text) FROM WF_CATALOGELEMENTODISENO E JOIN WF_CATALOGFORMULARIO F ON F.ID = E.IDFORMULARIO WHERE F.NOMBRE = @p0 AND E.NOMBRE = @p1", aForm, aElemento))
         Dim datos As New Dictionary(Of String, Object) From {{"Formulario", New Dictionary(Of String, Object) From {
-            {"@url", Host & FICHA_INFORME & aId}, {"@nbform", "ej_ficha.informe"}, {"@idvalue", aId}, {"@idvsesion", "WFFormulario_ej_ficha_informe_" & aId},
+            {"@url", Host & "/WFFormulario.aspx?form=" & aForm & "&id=" & aId}, {"@nbform", aForm}, {"@idvalue", aId}, {"@idvsesion", "WFFormulario_" & aForm.Replace(".", "_") & "_" & aId},
             {"@disparador", elemento}, {"campo", New List(Of Object)}, {"subform", New List(Of Object)}}}}
         Dim r As String = CStr(Respuesta(Post("/ajxtool.asmx/EjecutarCalculoAsincronoElemDiseno", s.Serialize(New Dictionary(Of String, Object) From {{"JSONDatos", s.Serialize(datos)}, {"Confirm", False}}), True, aCookies)))
         Dim script As String = CStr(CType(CType(s.DeserializeObject(r), Dictionary(Of String, Object))("resultado"), Object())(0))
