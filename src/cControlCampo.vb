@@ -698,7 +698,7 @@ Public Class cControlCampo
     Public Overridable Function fAux_CrearLabel(ByVal Posicionar As Boolean, Optional ByVal TopBase As Integer = 0, Optional ByVal LeftBase As Integer = 0, Optional ByVal EsVisible As Boolean = True, Optional ByVal TextoAdicional As String = "") As Label
         pL = New Label
         pL.ID = "LBL_" & NombreControlUnico
-        pL.Text = HttpUtility.HtmlEncode(Titulo) & TextoAdicional
+        pL.Text = Titulo & TextoAdicional
         pL.CssClass = " PWLabel control-label "
         If pCampoFormulario IsNot Nothing AndAlso pCampoFormulario.Obligatorio_ Then pL.CssClass &= " PWLabelObligatorio "
         If pCampoFormulario IsNot Nothing AndAlso pCampoFormulario.ConError.EsError Then pL.CssClass &= " PWTextError "
@@ -893,13 +893,12 @@ Public Class cControlCampo
     End Property
 
     ''' <summary>
-    ''' Position of the label: above the control unless the catalog places it (ylabel).
+    ''' Position of the label: where the catalog places it (ylabel; by default above the control).
     ''' </summary>
     Public Overridable ReadOnly Property LabelTop() As Integer
         Get
             If pCampoFormulario Is Nothing Then Return 0
-            If pCampoFormulario.YLabel <> pCampoFormulario.Top Then Return ConvertDim.Alto2Px(pCampoFormulario.YLabel, MiCom)
-            Return Math.Max(0, ControlTop - 18)
+            Return Math.Max(0, ConvertDim.Alto2Px(pCampoFormulario.YLabel, MiCom))
         End Get
     End Property
 

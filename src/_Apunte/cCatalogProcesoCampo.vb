@@ -368,11 +368,12 @@ Namespace _Apunte
         End Property
 
         ''' <summary>
-        ''' Position of the field's label from the top of the form, in design units.
+        ''' Position of the field's label from the top of the form, in design units; when not
+        ''' given, a label's height (18) above the field.
         ''' </summary>
         Public ReadOnly Property YLabel As Integer
             Get
-                Return Entero(pFila, "ylabel", Entero(pFila, "ptop", 0))
+                Return Entero(pFila, "ylabel", Entero(pFila, "ptop", 0) - 18)
             End Get
         End Property
 

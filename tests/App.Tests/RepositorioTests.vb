@@ -440,6 +440,12 @@ Public Class RepositorioTests
     Public Sub J29_the_subform_button_and_its_page_send_its_rows_as_an_Excel_workbook()
         Dim id As String = NuevaFicha()
         Try
+            Using N As New Navegador()
+                N.Abrir(FICHA_INFORME & id)
+                ' The subform's title reads as written, and its button stands above the grid: a click reaches it.
+                Assert.Equal("Líneas", N.Script("return $('input[id^=CAMPOFORM_BTEXPXLS]').prev('span').text();"))
+                N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("input[id^=CAMPOFORM_BTEXPXLS]")).Click()
+            End Using
             Dim cookies As CookieContainer = Sesion()
             Dim html As String = [Get](FICHA_INFORME & id, cookies)
             Dim boton As String = Regex.Match(html, "name=""(CAMPOFORM_BTEXPXLS[^""]*)""").Groups(1).Value
