@@ -824,6 +824,15 @@ Namespace _Apunte
             Dim S As New Text.StringBuilder
             If CR.ModificarCampo Then
                 Dim V As String = If(CR.Resultado Is Nothing, String.Empty, Convert.ToString(CR.Resultado, MiCom.Cultura))
+                ' A number as the field's control shows it (cControlCampoNumeroEntero, cControlCampoNumeroDecimal).
+                Dim T As cCatalogFormularioTipoDatos = Tipo(False)
+                Dim N As Double
+                If T IsNot Nothing AndAlso Double.TryParse(V, Globalization.NumberStyles.Number, MiCom.Cultura, N) Then
+                    Select Case T.TipoCampo
+                        Case eTipoCampoformulario.Num_Entero : V = CLng(N).ToString("N0", MiCom.Cultura)
+                        Case eTipoCampoformulario.Num_Decimal, eTipoCampoformulario.Moneda : V = N.ToString("N" & Decimales, MiCom.Cultura)
+                    End Select
+                End If
                 S.Append("$(" & Sel & ").filter('input:not([type=hidden]),textarea,select').val(" & cUtilCadena.Str2JavascriptParametro(V, "'") & ");")
                 S.Append("$(" & Sel & ").filter('input[type=hidden]').val(" & cUtilCadena.Str2JavascriptParametro(V, "'") & ");")
             End If

@@ -310,13 +310,13 @@ Public Class FormularioTests
 
             ' Shown, as the user's other numbers are, in the user's culture (decimal comma).
             Assert.Equal("42,00", Campo([Get]("/WFFormulario.aspx?form=" & CALCULOS & "&id=" & id, c), "TXT_ej_ficha_calculos__importe"))
-            Dim campos As New Dictionary(Of String, String) From {{"nombre", "Ficha J15 cálculo"}, {"unidades", "3"}, {"precio", "2,50"}, {"importe", ""}}
+            Dim campos As New Dictionary(Of String, String) From {{"nombre", "Ficha J15 cálculo"}, {"unidades", "300"}, {"precio", "12,50"}, {"importe", ""}}
             Dim r = Json(CStr(Ajax("EjecutarCalculoAsincrono", New With {.JSONDatos = FormJson(CALCULOS, id, "unidades", campos)}, c)))
             Assert.Equal("", r("mensajeError"))
             Dim scripts As String = String.Join(vbLf, CType(r("resultado"), Object()))
-            ' importe (SQL) = 3 x 2,50, and iva (JScript) from importe in turn.
-            Assert.Matches("ej_ficha_calculos__importe.*\.val\('7,50?'\)", scripts)
-            Assert.Matches("ej_ficha_calculos__iva.*\.val\('1,58'\)", scripts)
+            ' importe (SQL) = 300 x 12,50, and iva (JScript) from importe in turn: as the fields show them on load.
+            Assert.Matches("ej_ficha_calculos__importe.*\.val\('3\.750,00'\)", scripts)
+            Assert.Matches("ej_ficha_calculos__iva.*\.val\('787,50'\)", scripts)
         Finally
             BorrarFicha(id)
         End Try
