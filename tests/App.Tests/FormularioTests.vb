@@ -120,7 +120,7 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
-    Public Sub J14_in_a_browser_a_province_reloads_its_towns_a_date_opens_its_picker_and_autocompletes_suggest()
+    Public Sub J14_in_a_browser_towns_follow_the_province_and_dates_autocompletes_and_the_HTML_editor_work()
         Dim id As String = NuevaFicha("Ficha J14 campos")
         Try
             Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079', localidad = 'Villanueva de la J14' WHERE id = @p0", CInt(id))
@@ -143,6 +143,9 @@ Public Class FormularioTests
                 N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Números y fechas")).Click()
                 N.Script("$('#DATTXT_ej_ficha_ficha__fecha').next('.ui-datepicker-trigger').click();")
                 Assert.True(N.Esperar(Function() CBool(N.Script("return $('#ui-datepicker-div').is(':visible');"))))
+                ' The HTML editor keeps to its field's height, over none of the fields under it.
+                N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Documentos")).Click()
+                Assert.True(N.Esperar(Function() CBool(N.Script("var e = $('.tox-tinymce:visible'); return e.length == 1 && e.outerHeight() == $('#CONT_ej_ficha_ficha__notas').height();"))))
                 ' No function or plug-in that the field controls call is missing.
                 Assert.Empty(N.Errores().Where(Function(e) Regex.IsMatch(e, "\b(" & FUNCIONES_CAMPOS & ") is not (defined|a function)")))
             End Using
