@@ -123,17 +123,26 @@ Public Class FormularioTests
     End Sub
 
     <Fact>
-    Public Sub J14_in_a_browser_a_province_reloads_its_towns_and_a_date_opens_its_picker()
+    Public Sub J14_in_a_browser_towns_follow_the_province_and_dates_autocompletes_and_the_HTML_editor_work()
         Dim id As String = NuevaFicha("Ficha J14 campos")
         Try
-            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079', ccc = '20800001181100000000' WHERE id = @p0", CInt(id))
+            Bd.Ejecutar("UPDATE ej_ficha SET provincia = '28', municipio = '28079', ccc = '20800001181100000000', localidad = 'Villanueva de la J14' WHERE id = @p0", CInt(id))
             Using N As New Navegador()
                 N.Abrir("/WFFormulario.aspx?form=" & FICHA & "&id=" & id)
                 ' A key that types nothing (Ctrl+A) leaves the cursor in a full account box.
                 N.Driver.FindElement(OpenQA.Selenium.By.Id("TXTBANCO_ej_ficha_ficha__ccc")).SendKeys(OpenQA.Selenium.Keys.Control & "a")
                 Threading.Thread.Sleep(300)
                 Assert.Equal("TXTBANCO_ej_ficha_ficha__ccc", N.Script("return document.activeElement.id;"))
+                Dim localidad = N.Driver.FindElement(OpenQA.Selenium.By.Id("TXT_ej_ficha_ficha__localidad"))
+                localidad.Clear()
+                localidad.SendKeys("Villanueva de la J")
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('ul.ui-autocomplete:visible li').text();")) = "Villanueva de la J14"))
                 N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Listas")).Click()
+                N.Script("$('#IMGBTOEDIT_ej_ficha_ficha__responsable').click();")
+                N.Driver.FindElement(OpenQA.Selenium.By.Id("TXTEDIT_ej_ficha_ficha__responsable")).SendKeys("ana")
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('ul.ui-autocomplete:visible li').text();")) = "Ana García López"))
+                CType(N.Script("return $('ul.ui-autocomplete:visible li')[0];"), OpenQA.Selenium.IWebElement).Click()
+                Assert.True(N.Esperar(Function() CStr(N.Script("return $('#TXT_ej_ficha_ficha__responsable').val();")) = "Ana García López"))
                 N.Script("$('#DROPDTXTDDTGL_ej_ficha_ficha__municipio_PadreDe_municipio').click(); $('#LI_ej_ficha_ficha__municipio_PadreDe_municipio_08 a').click();")
                 Assert.True(N.Esperar(Function() CStr(N.Script("return $('#DROPD_ej_ficha_ficha__municipio li').map(function () { return $(this).attr('value'); }).get().join();")) = "08019,08101,08279"))
                 Assert.Equal("", N.Script("return $('#DROPDHID_ej_ficha_ficha__municipio').val();"))
@@ -141,6 +150,9 @@ Public Class FormularioTests
                 N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Números y fechas")).Click()
                 N.Script("$('#DATTXT_ej_ficha_ficha__fecha').next('.ui-datepicker-trigger').click();")
                 Assert.True(N.Esperar(Function() CBool(N.Script("return $('#ui-datepicker-div').is(':visible');"))))
+                ' The HTML editor keeps to its field's height, over none of the fields under it.
+                N.Driver.FindElement(OpenQA.Selenium.By.LinkText("Documentos")).Click()
+                Assert.True(N.Esperar(Function() CBool(N.Script("var e = $('.tox-tinymce:visible'); return e.length == 1 && e.outerHeight() == $('#CONT_ej_ficha_ficha__notas').height();"))))
                 ' No function or plug-in that the field controls call is missing.
                 Assert.Empty(N.Errores().Where(Function(e) Regex.IsMatch(e, "\b(" & FUNCIONES_CAMPOS & ") is not (defined|a function)")))
             End Using
@@ -308,13 +320,13 @@ Public Class FormularioTests
 
             ' Shown, as the user's other numbers are, in the user's culture (decimal comma).
             Assert.Equal("42,00", Campo([Get]("/WFFormulario.aspx?form=" & CALCULOS & "&id=" & id, c), "TXT_ej_ficha_calculos__importe"))
-            Dim campos As New Dictionary(Of String, String) From {{"nombre", "Ficha J15 cálculo"}, {"unidades", "3"}, {"precio", "2,50"}, {"importe", ""}}
+            Dim campos As New Dictionary(Of String, String) From {{"nombre", "Ficha J15 cálculo"}, {"unidades", "300"}, {"precio", "12,50"}, {"importe", ""}}
             Dim r = Json(CStr(Ajax("EjecutarCalculoAsincrono", New With {.JSONDatos = FormJson(CALCULOS, id, "unidades", campos)}, c)))
             Assert.Equal("", r("mensajeError"))
             Dim scripts As String = String.Join(vbLf, CType(r("resultado"), Object()))
-            ' importe (SQL) = 3 x 2,50, and iva (JScript) from importe in turn.
-            Assert.Matches("ej_ficha_calculos__importe.*\.val\('7,50?'\)", scripts)
-            Assert.Matches("ej_ficha_calculos__iva.*\.val\('1,58'\)", scripts)
+            ' importe (SQL) = 300 x 12,50, and iva (JScript) from importe in turn: as the fields show them on load.
+            Assert.Matches("ej_ficha_calculos__importe.*\.val\('3\.750,00'\)", scripts)
+            Assert.Matches("ej_ficha_calculos__iva.*\.val\('787,50'\)", scripts)
         Finally
             BorrarFicha(id)
         End Try
@@ -591,7 +603,7 @@ Public Class FormularioTests
     ''' The client functions that the field controls call and the plug-ins they use
     ''' (../shared/client-functions.tsv, group field), as a regular expression's alternatives.
     ''' </summary>
-    Private Const FUNCIONES_CAMPOS As String = "Ajax_ContenidoHTMLAsincrono|AjustarTamanioCampoFormulario|auxFGetsubForm|calculoAsincrono|CambiaComboPadre|CAMPOFORM_AJAXSELECT|campoform_expandCollapse\w*|CampoForm\w+|EjecutarAccionPorDefectoCampoForm|combo_dropdown_Select|CoMboVsTextBox|completarCampoLetraNif|controlWeb_MailTo|DesplazamientoCursorCCC_|dimensionarTablaResponsive|DropFile|DropFilesForm|overDropFile|leaveDropFile|EditarSelectorAbiertoOConaltas|EjecutaCalculo|ElControlHaSidoTocado|fijarAllCabecerasPlan|get_cControlCampo\w+|HideLoadField|ShowLoadField|hora_dropdown_Select|\w+_timezoneList|MaintainScrollPosition|MostrarEditorDeTextoDelSelectorDeEmpleados|\w+FileUploadImagen|OrderColumnCampoForm|QuitarCaracteresNoNumericos|SelectRow\w+|ShowAceEditor|teclaEvento|ShowPantallaMensaje|solo\w+|StopEvent|tabular|TextArea\w+|ValidarCampo\w+|ConfirmarBorradoDeNombre|oldAlert|timeEntry|parseNumber|formatNumber|datepicker|autocomplete|mask"
+    Private Const FUNCIONES_CAMPOS As String = "Ajax_ContenidoHTMLAsincrono|AjustarTamanioCampoFormulario|auxFGetsubForm|calculoAsincrono|CambiaComboPadre|CAMPOFORM_AJAXSELECT|campoform_expandCollapse\w*|CampoForm\w+|EjecutarAccionPorDefectoCampoForm|combo_dropdown_Select|CoMboVsTextBox|completarCampoLetraNif|controlWeb_MailTo|DesplazamientoCursorCCC_|dimensionarTablaResponsive|DropFile|DropFilesForm|overDropFile|leaveDropFile|EditarSelectorAbiertoOConaltas|EjecutaCalculo|ElControlHaSidoTocado|fijarAllCabecerasPlan|get_cControlCampo\w+|HideLoadField|ShowLoadField|hora_dropdown_Select|\w+_timezoneList|MaintainScrollPosition|MostrarEditorDeTextoDelSelectorDeEmpleados|\w+FileUploadImagen|OrderColumnCampoForm|QuitarCaracteresNoNumericos|SelectRow\w+|ShowAceEditor|teclaEvento|ShowPantallaMensaje|solo\w+|StopEvent|tabular|TextArea\w+|ValidarCampo\w+|ConfirmarBorradoDeNombre|oldAlert|timeEntry|parseNumber|formatNumber|datepicker|autocomplete\w*|mask"
 
     Private Shared pBd As _Comunes.cbasedatos
 
