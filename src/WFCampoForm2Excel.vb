@@ -7,8 +7,8 @@ Imports _Comunes
 ''' xls/WFCampoForm2Excel.aspx?form=&amp;cform=&amp;id=&amp;pid= (b=1&amp;code= from a subform's
 ''' Excel button): the rows of subform cform of record id (parent pid) of form form as an Excel
 ''' workbook, read by cControlCampoformulario2Excel (with the SQL the session keeps under code, if
-''' any) and written by _Utlxls.c2ExcelNPOI, named as the subform's own Excel button names it. The
-''' page is built in code: register it in web.config system.web/httpHandlers.
+''' any) and sent as the subform's own Excel button sends it. The page is built in code: register
+''' it in web.config system.web/httpHandlers.
 ''' </summary>
 Public Class WFCampoForm2Excel
     Inherits System.Web.UI.Page
@@ -28,15 +28,9 @@ Public Class WFCampoForm2Excel
             C.CampoFormulario = F.CamposFormulario(NbCampo)
             C.DatoProceso = F.DatosFormulario(NbCampo)
             C.AddControls_Generico(New WebControls.PlaceHolder, True)
-            Dim b As New _Utlxls.c2ExcelNPOI(C.CampoForm, C.Sel)
-            Dim FN As String = Com.CrearRutaTmpFile
-            If b.CrearWorkBook(True) AndAlso b.WriteToFile(FN) Then
-                Dim VaName As String = C.CampoForm.PropiedadesAvanzadas.ItemValueSTR("filename_xlsx", String.Empty)
-                If cUtilCadena.IsNull(VaName) Then VaName = C.CampoForm.FomularioParaColumnas.Titulo
-                If cUtilCadena.IsNull(VaName) Then VaName = "Datos"
-                cUtilMisc.OpenFile(Me, FN, cUtilCadena.NormalizarCadenaParaNombreDeFichero(VaName) & ".xlsx")
-                Exit Sub
-            End If
+            ' The workbook, sent as the subform's own Excel button sends it; the page then writes nothing.
+            C.Exportar()
+            If Response.SuppressContent Then Exit Sub
         End If
         Dim Mensaje As HtmlGenericControl = Nothing
         WFFormulario.ConstruirMarco(Me, Com.GetWord("¬Formulario", Nothing), "FormWFCampoForm2Excel", "WFCampoForm2Excel_Mensaje", Mensaje)

@@ -47,6 +47,12 @@ Public Class cControlCampoformulario2Excel
         Contenedor.Controls.Add(CrearTabla(True, MiControl))
     End Sub
     ''' <summary>
+    ''' The rows as a workbook, sent as the subform's Excel button sends it (xls/WFCampoForm2Excel).
+    ''' </summary>
+    Friend Sub Exportar()
+        Export2Excel_Click(Me, Nothing)
+    End Sub
+    ''' <summary>
     ''' These are the rows loaded by the last CrearTabla call; the property returns Nothing before
     ''' that.
     ''' </summary>
