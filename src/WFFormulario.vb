@@ -124,7 +124,7 @@ Public Class WFFormulario
     Friend Shared Function ComunAreaDeLaPagina(ByVal aPagina As Page) As cComunArea
         Dim Com As cComunArea = cAppVSession.ComunAreaDeLaSesion(aPagina)
         If Com Is Nothing Then
-            aPagina.Response.Redirect(aPagina.Request.ApplicationPath.TrimEnd("/"c) & "/default.aspx", True)
+            aPagina.Response.Redirect(aPagina.Request.ApplicationPath.TrimEnd("/"c) & "/Default.aspx", True)
             Return Nothing
         End If
         Com.Reabrir()

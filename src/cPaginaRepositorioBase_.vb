@@ -26,20 +26,12 @@ Public MustInherit Class cPaginaRepositorioBase_
     Protected pBtnSeleccionar As Button
 
     ''' <summary>
-    ''' The common area of the session, the request's thread in the user's culture (as
-    ''' WFFormulario.ComunAreaDeLaPagina); Nothing sends the user to sign in.
+    ''' The common area of the session, as the other pages take it (WFFormulario.ComunAreaDeLaPagina:
+    ''' reopened, the request's thread in the user's culture); Nothing sends the user to sign in.
     ''' </summary>
     Protected Function AbrirComunArea() As Boolean
-        pCom = cAppVSession.ComunAreaDeLaSesion(Me)
-        If pCom Is Nothing Then
-            Response.Redirect("./Default.aspx", False)
-            Context.ApplicationInstance.CompleteRequest()
-            Return False
-        End If
-        pCom.Reabrir()
-        Threading.Thread.CurrentThread.CurrentCulture = pCom.Cultura
-        Threading.Thread.CurrentThread.CurrentUICulture = pCom.Cultura
-        Return True
+        pCom = WFFormulario.ComunAreaDeLaPagina(Me)
+        Return pCom IsNot Nothing
     End Function
 
     ''' <summary>

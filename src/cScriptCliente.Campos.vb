@@ -52,15 +52,13 @@ function CampoFormDeleteAsync(img, campo, idsel, getForm) {
     if (o && !o.mensajeError) $(img).closest('tr').remove();
   });
 }
-function Ajax_ContenidoHTMLAsincrono(id, proc) {
-  var r = { value: '' };
-  LlamarAjax('ajxtool.asmx/ContenidoHTMLAsincrono', { Id: String(id), ProcedimientoFormularioAsincrono: proc }, function (d) { r.value = d; }, true);
-  return r;
-}
-/* The autocompletes of the text and employee fields (named by their controls' properties): answered at once, in value. */
-function autocomplete_ajax_UiText(q, f, id, s, c) { var r = { value: '' }; LlamarAjax('ajxtool.asmx/autocompleteUiText', { query: q, nbForm: f, IdValue: String(id), IdVsesion: s, nbcampo: c }, function (d) { r.value = d; }, true); return r; }
-function autocomplete_Ajax_UiList(q, f, id, s, c) { var r = { value: '' }; LlamarAjax('ajxtool.asmx/autocompleteUiList', { query: q, nbForm: f, IdValue: String(id), IdVsesion: s, nbcampo: c }, function (d) { r.value = d; }, true); return r; }
-function autocomplete_Ajax_Selected(v, l, f, id, s, c) { var r = { value: '' }; LlamarAjax('ajxtool.asmx/autocompleteUiSelected', { value: String(v), Name: l, nbForm: f, IdValue: String(id), IdVsesion: s, nbcampo: c }, function (d) { r.value = d; }, true); return r; }
+/* A call answered at once, its answer in value, as the controls' scripts read it. */
+function pwAjaxValor(ruta, datos) { var r = { value: '' }; LlamarAjax(ruta, datos, function (d) { r.value = d; }, true); return r; }
+function Ajax_ContenidoHTMLAsincrono(id, proc) { return pwAjaxValor('ajxtool.asmx/ContenidoHTMLAsincrono', { Id: String(id), ProcedimientoFormularioAsincrono: proc }); }
+/* The autocompletes of the text and employee fields (named by their controls' properties). */
+function autocomplete_ajax_UiText(q, f, id, s, c) { return pwAjaxValor('ajxtool.asmx/autocompleteUiText', { query: q, nbForm: f, IdValue: String(id), IdVsesion: s, nbcampo: c }); }
+function autocomplete_Ajax_UiList(q, f, id, s, c) { return pwAjaxValor('ajxtool.asmx/autocompleteUiList', { query: q, nbForm: f, IdValue: String(id), IdVsesion: s, nbcampo: c }); }
+function autocomplete_Ajax_Selected(v, l, f, id, s, c) { return pwAjaxValor('ajxtool.asmx/autocompleteUiSelected', { value: String(v), Name: l, nbForm: f, IdValue: String(id), IdVsesion: s, nbcampo: c }); }
 function CAMPOFORM_AJAXSELECT(clave, idchk) {
   LlamarAjax('ajxtool.asmx/SeleccionaEnBD', { ClaveInsercion: clave, Value: document.getElementById(idchk).checked }, function (r) { pwResultado(r); });
 }
