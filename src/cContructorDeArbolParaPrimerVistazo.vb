@@ -57,7 +57,7 @@ Public Class cContructorDeArbolParaPrimerVistazo
        "     if(PN){if(PN.id.substr(0,1)=='C'){ MostrarArbolSiempre();}}" & _
        "     currentSelecteD=document.getElementById('HiddenSelected'); " & _
        "     if (PN.id != currentSelecteD.value) { currentSelecteD.value=PN.id; document.getElementById('HiddenSelector').click();}  " & _
-       "      else { DesplegarItem(rep); }  " & _
+       "      else { DesplegarItem(PN.firstChild); }  " & _
        " } " & vbCrLf & _
        " function SeleccionarItem(rep){ if(rep.parentNode) { SeleccionarItemXPN(rep.parentNode); } } " & vbCrLf & _
        " function SeleccionarItemXMgP(IdElem){ var aPN=document.getElementById(IdElem); if(aPN) {SeleccionarItemXPN(aPN);} }" & vbCrLf & _

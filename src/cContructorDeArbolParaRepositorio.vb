@@ -51,7 +51,7 @@ Public Class cContructorDeArbolParaRepositorio
     ''' as the accepted action. The message and button placeholders sit without quotes, so each
     ''' replacement must be a complete JavaScript literal.
     ''' </summary>
-    Const FuncionSeleccionar As String = "<script>  function SeleccionarItemXPN(PN) {      currentSelecteD=document.getElementById('HiddenSelected');      if (PN.id != currentSelecteD.value) { HiddenSelectorCheckNdClick(PN.id); }      else { DesplegarItem(rep); }   } " & vbCrLf & _
+    Const FuncionSeleccionar As String = "<script>  function SeleccionarItemXPN(PN) {      currentSelecteD=document.getElementById('HiddenSelected');      if (PN.id != currentSelecteD.value) { HiddenSelectorCheckNdClick(PN.id); }      else { DesplegarItem(PN.firstChild); }   } " & vbCrLf & _
                                          " function SeleccionarItem(rep){ if(rep.parentNode) { SeleccionarItemXPN(rep.parentNode); } } " & vbCrLf & _
                                          " function SeleccionarItemXMgP(IdElem){ var aPN=document.getElementById(IdElem); if(aPN) {SeleccionarItemXPN(aPN);} }" & vbCrLf & _
                                          " function HiddenSelectorClick(PNid){ document.getElementById('HiddenSelected').value=PNid; document.getElementById('HiddenSelector').click(); }" & vbCrLf & _

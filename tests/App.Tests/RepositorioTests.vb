@@ -31,17 +31,34 @@ Public Class RepositorioTests
     End Sub
 
     ' In headless Chromium: a collapsed item of either tree is seen, and a folder closed by its
-    ' arrow stays, its children hidden.
+    ' arrow stays, its children hidden. A second click on the chosen item folds it as its arrow
+    ' does, a third unfolds it.
     <Fact>
-    Public Sub J26_in_the_browser_the_collapsed_items_of_both_trees_are_seen_and_a_closed_folder_stays()
+    Public Sub J26_in_the_browser_the_collapsed_items_of_both_trees_are_seen_a_closed_folder_stays_and_the_chosen_item_folds()
         Using N As New Navegador()
             Dim Vistos = Function() CStr(N.Script("return $('.PWColumnaArbol li').map(function () { return $(this).is(':visible') ? this.id : '-'; }).get().join(' ');"))
+            Dim Pulsar = Sub(aId As String) N.Script("$(document.getElementById('" & aId & "')).children('.PWArbolTitulo')[0].click();")
+            Dim Elegir = Sub(aId As String)
+                             Pulsar(aId)
+                             Assert.True(N.Esperar(Function() CBool(N.Script("return $(document.getElementById('" & aId & "')).hasClass('PWArbolSeleccionado');"))))
+                         End Sub
             N.Abrir(PRIMER_VISTAZO)
+            Assert.Equal("C1 A2 A3 A4 C5 A6 A7", Vistos())
+            Elegir("C5")
+            Pulsar("C5")
+            Assert.Equal("C1 A2 A3 A4 C5 - A7", Vistos())
+            Pulsar("C5")
             Assert.Equal("C1 A2 A3 A4 C5 A6 A7", Vistos())
             N.Abrir(REPOSITORIO)
             Assert.Equal("1::1 2:1:2 2:1:1 1::2 2:2:5 2:2:3 1::3 2:3:4", Vistos())
             N.Script("$('#1\\:\\:1>.PWArbolIconoExpandir').click();")
             Assert.Equal("1::1 - - 1::2 2:2:5 2:2:3 1::3 2:3:4", Vistos())
+            Elegir("1::2")
+            Assert.Equal("1::1 1::2 2:2:5 2:2:3 1::3 2:3:4", Vistos())
+            Pulsar("1::2")
+            Assert.Equal("1::1 1::2 - - 1::3 2:3:4", Vistos())
+            Pulsar("1::2")
+            Assert.Equal("1::1 1::2 2:2:5 2:2:3 1::3 2:3:4", Vistos())
         End Using
     End Sub
 
