@@ -29,8 +29,7 @@ Namespace _Apunte
         Public Class cActividadHorario
             Private ReadOnly pAgenda As String
             Private ReadOnly pTipo As eCatalogAgenda
-            Private ReadOnly pPercentIni As Double
-            Private ReadOnly pPercentDay As Double
+            Private ReadOnly pDia As Date
 
             Public Property FechaHoraInicio As _Comunes.cCIBFecha
             Public Property FechaHoraFin As _Comunes.cCIBFecha
@@ -40,10 +39,7 @@ Namespace _Apunte
                 pTipo = aTipo
                 FechaHoraInicio = pFechaCIB(aInicio)
                 FechaHoraFin = pFechaCIB(aFin)
-                Dim Desde As Date = If(aInicio > aDia, aInicio, aDia)
-                Dim Hasta As Date = If(aFin < aDia.AddDays(1), aFin, aDia.AddDays(1))
-                pPercentIni = (Desde - aDia).TotalMinutes / 1440 * 100
-                pPercentDay = Math.Max(0, (Hasta - Desde).TotalMinutes) / 1440 * 100
+                pDia = aDia
             End Sub
 
             ''' <summary>The subject of the activity that fills the slot.</summary>
@@ -65,17 +61,23 @@ Namespace _Apunte
                 End Get
             End Property
 
+            ''' <summary>Where the slot starts on the day, from the start it holds now.</summary>
             Public ReadOnly Property PercentIni As Double
                 Get
-                    Return pPercentIni
+                    Return (pDesde() - pDia).TotalMinutes / 1440 * 100
                 End Get
             End Property
 
             Public ReadOnly Property PercentDay As Double
                 Get
-                    Return pPercentDay
+                    Dim Hasta As Date = If(FechaHoraFin.Fecha < pDia.AddDays(1), FechaHoraFin.Fecha, pDia.AddDays(1))
+                    Return Math.Max(0, (Hasta - pDesde()).TotalMinutes) / 1440 * 100
                 End Get
             End Property
+
+            Private Function pDesde() As Date
+                Return If(FechaHoraInicio.Fecha > pDia, FechaHoraInicio.Fecha, pDia)
+            End Function
         End Class
 
         <NonSerialized()> Private ReadOnly pCom As cComunArea

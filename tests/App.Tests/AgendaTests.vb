@@ -71,17 +71,22 @@ Public Class AgendaTests
         Assert.Equal(0L, Bd("SELECT COUNT(*) FROM agenda_solicitudrespuesta WHERE idagenda = @p0", id))
     End Sub
 
+    ' The page hands the timetable the activity's hour as the user sees it, and the other
+    ' activities' bars stand at their hours in the user's zone (Europe/Madrid).
     <Fact>
-    Public Sub J24_the_timetable_shows_what_else_keeps_the_participants_busy_that_day()
+    Public Sub J24_the_timetable_shows_what_else_keeps_the_participants_busy_that_day_in_the_user_s_zone()
         Dim s As CookieContainer = Sesion()
         Dim otra As String = "J24 ocupado " & Guid.NewGuid.ToString("N").Substring(0, 6)
         NuevaActividad(s, otra, 1, 60, 1000)
         Dim id As Integer = NuevaActividad(s, "J24 horario", 2, 30, 1200)
-        Abrir(s, id)
+        Dim html As String = Nothing
+        Abrir(s, id, html)
+        Dim Usuario = Function(aHora As Integer) TimeZoneInfo.ConvertTime(New Date(2027, 3, 1, aHora, 0, 0), TimeZoneInfo.Local, TimeZoneInfo.FindSystemTimeZoneById("Europe/Madrid"))
+        Assert.Contains("id=""WFProceso_Hora"" type=""hidden"" value=""" & Usuario(12).ToString("HH:mm") & """", html)
 
         Dim tabla As String = CStr(Ajax(s, "CargarHorarioParticipantes", New With {.IdAgenda = id.ToString, .strFechaHorario = "01/03/2027", .strFechaAgenda = "01/03/2027", .strHoraMinuto = "12:00", .StrDurHoraMinuto = "00:30"}))
         Assert.Contains("Administrador del Sistema", tabla)
-        Assert.Contains("title=""" & otra & """", tabla)
+        Assert.Contains("margin-left:" & (Usuario(10).TimeOfDay.TotalMinutes / 1440 * 100).ToString("G", System.Globalization.CultureInfo.InvariantCulture) & "%;width:" & (60 / 1440 * 100).ToString("G", System.Globalization.CultureInfo.InvariantCulture) & "%;", Regex.Match(tabla, "<span[^>]*title=""" & otra & """[^>]*>").Value)
     End Sub
 
     <Fact>
@@ -485,11 +490,11 @@ Public Class AgendaTests
 
     ''' <summary>
     ''' Opens the activity's page as the lists do (primerVistazoSelecionar issues its address); the
-    ''' key of its state in the session (hidden field identif).
+    ''' key of its state in the session (hidden field identif), and the page in html.
     ''' </summary>
-    Private Shared Function Abrir(ByVal aSesion As CookieContainer, ByVal aId As Integer) As String
+    Private Shared Function Abrir(ByVal aSesion As CookieContainer, ByVal aId As Integer, Optional ByRef html As String = Nothing) As String
         Dim ir As String = Lista(Ajax(aSesion, "primerVistazoSelecionar", New With {.ag = aId.ToString, .modo = 0, .busqueda = 0, .URLOrigen = ""}))(1)
-        Dim html As String = [Get]("/" & Regex.Match(ir, "location\.href='\./([^']*)'").Groups(1).Value, aSesion)
+        html = [Get]("/" & Regex.Match(ir, "location\.href='\./([^']*)'").Groups(1).Value, aSesion)
         Dim identif As String = Regex.Match(html, "name=""identif"" id=""identif"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         Assert.Equal("WFProceso" & aId, identif)
         Return identif
