@@ -259,7 +259,7 @@ Public Class WFDiseno
         Return "body{font-family:sans-serif;font-size:13px;margin:0}" &
                  "#PWDBarra{padding:4px;background:#eee;border-bottom:1px solid #ccc}#PWDTitulo{display:inline-block;font-weight:bold;margin-right:12px}" &
                  ".PWDBoton{margin:2px}" &
-                 "#PWDCuerpo{display:flex;align-items:flex-start}#PWDPanelArbol{width:20%;overflow:auto;padding:4px}#PWDDiseno{width:50%;padding:4px;overflow:auto;position:relative}" &
+                 "#PWDCuerpo{display:flex;align-items:flex-start}#PWDPanelArbol{width:20%;overflow:auto;padding:4px}#PWDDiseno{width:50%;padding:4px;overflow:auto;position:relative}#PWDDiseno .PWFondoFormularioIntR{position:static}" &
                  "#PWDPanelDerecho{width:30%;padding:4px}#PWDArbol ul{list-style:none;padding-left:12px;margin:0}#PWDArbol span,#PWDDiseno span[class^='PWD']{cursor:pointer}" &
                  ".PWformularioProp_menu ul{list-style:none;padding-left:8px;margin:2px 0}.PWformularioProp_menu ul.group{font-weight:bold}" &
                  ".PWTable{border-collapse:collapse;width:100%}.PWTableCell{border-bottom:1px solid #eee;padding:2px;vertical-align:top}.PWTableHeader{background:#ddd;cursor:pointer}" &

@@ -1586,7 +1586,7 @@ Public Class ajxtoolDesigner
 
             If primera Then
                 Dim hiddenchild As String = IIf(cUtilCadena.IsNull(collapse), String.Empty, " hiddenchilds ")
-                str.Append("<tr class=' PWTableHeader " & hiddenchild & "' onclick="" $(this).nextUntil('.PWTableHeader').toggleClass('collapse');$(this).toggleClass('hiddenchilds');""><td = ' PWTableCellHeader ' colspan='2'><span class='caret'/>" & vbTab & aCom.GetWord(p.Grupo, Nothing) & "</td></tr>")
+                str.Append("<tr class=' PWTableHeader " & hiddenchild & "' onclick="" $(this).nextUntil('.PWTableHeader').toggleClass('collapse');$(this).toggleClass('hiddenchilds');""><td = ' PWTableCellHeader ' colspan='2'><span class='caret'></span>" & vbTab & aCom.GetWord(p.Grupo, Nothing) & "</td></tr>")
                 primera = False
             End If
             Dim title As String = " title=" & cUtilCadena.Str2JavascriptParametro(aCom.GetWord(p.Descripcion, Nothing), "'") & " "

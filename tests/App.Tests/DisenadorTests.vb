@@ -17,6 +17,8 @@ Public Class DisenadorTests
     Implements IDisposable
 
     Private Const CLAVE As String = "WFDisenoForm"
+    ' The titles of a form's tabs in their order.
+    Private Const ORDEN As String = "SELECT string_agg(b.titulo, '|' ORDER BY b.orden, b.id) FROM wf_catalogformulariobloque b JOIN wf_catalogformulario f ON f.id = b.idformulario WHERE f.nombre = @p0 AND b.tipo = 0"
 
     <Fact>
     Public Sub J20_the_designer_lists_the_forms_loads_one_and_what_is_changed_in_it_shows_in_the_form()
@@ -36,7 +38,10 @@ Public Class DisenadorTests
         Assert.Contains("<span id='TAB" & pBloque(nombre, "Datos generales") & "' class='PWDTabLink'>", diseno)
         Assert.Matches("<span id='ED\d+' class='PWDedLink'>\[\d+\] Label: Los campos marcados son obligatorios.</span>", diseno)
         Assert.Contains("value=""Diseño " & nombre.Substring(9) & """", CStr(pDisenar("CargarPropForm", cookies, "IdE", nombre)))
-        Assert.Matches("id='titulo' [^>]*value=""Nombre""", CStr(pDisenar("CargarPropCampo", cookies, "IdCampo", "Cnombre")))
+        Dim propiedades As String = CStr(pDisenar("CargarPropCampo", cookies, "IdCampo", "Cnombre"))
+        Assert.Matches("id='titulo' [^>]*value=""Nombre""", propiedades)
+        ' Each group's title stands beside its caret, not inside it.
+        Assert.Contains("<span class='caret'></span>" & vbTab & "General</td>", propiedades)
 
         Assert.Equal("Refresh();", pDisenar("changeProp", cookies, "TpElem", "F", "IdElem", nombre, "IdProp", "titulo", "val", "Ficha rediseñada"))
         Assert.Equal("Refresh();", pDisenar("changeProp", cookies, "TpElem", "C", "IdElem", "nombre", "IdProp", "titulo", "val", "Razón social"))
@@ -357,11 +362,17 @@ Public Class DisenadorTests
         Dim formulario As String = pVer(nombre, cookies)
         Assert.Equal(" col-xs-12 col-sm-6 col-md-6 col-lg-6  PWResponsiveCell ", pCelda(formulario, "nombre"))
         Assert.Contains("Librería del Puerto", formulario)
-        ' In the designer the form's tab bar stays over the design, not over the toolbar.
+        ' In the designer the form's tab bar stays over the design, not over the toolbar, and its
+        ' tabs take real clicks: a tab is shown, then chosen, and moved with its arrow.
         Using N As New Navegador()
             N.Abrir("/WFDiseno.aspx?form=" & nombre)
             Assert.True(N.Esperar(Function() CBool(N.Script("return $('#PWDDiseno .nav-tabs').length > 0;"))))
             Assert.Equal("No responsive", N.Script("var r = $('#PWDBarra button:contains(""No responsive"")')[0].getBoundingClientRect(); return document.elementFromPoint(r.left + r.width / 2, r.top + r.height / 2).textContent;"))
+            Dim Listas = Function() N.Driver.FindElements(OpenQA.Selenium.By.XPath("//div[@id='PWDDiseno']//ul[contains(@class,'nav-tabs')]//a[.//span[text()='Listas']]")).First(Function(e) e.Displayed)
+            Listas().Click()
+            Listas().Click()
+            N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("#PWDRespTab button")).Click()
+            Assert.True(N.Esperar(Function() pFila(ORDEN, nombre) = "Datos generales|Listas|Números y fechas|Documentos|Líneas"))
         End Using
 
         Assert.Equal(True, pResponsive("ConvertToResponsive", cookies, nombre, Nothing, 0, "mode", "0"))
@@ -435,7 +446,6 @@ Public Class DisenadorTests
 
         ' A tab changes places with the one before it (-2) or after it (0).
         Dim listas As String = pBloque(nombre, "Listas")
-        Const ORDEN As String = "SELECT string_agg(b.titulo, '|' ORDER BY b.orden, b.id) FROM wf_catalogformulariobloque b JOIN wf_catalogformulario f ON f.id = b.idformulario WHERE f.nombre = @p0 AND b.tipo = 0"
         Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, listas, 4, "value", -2))
         Assert.Equal("Datos generales|Listas|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
         Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, tab, 4, "value", 0))
