@@ -89,13 +89,13 @@ Partial Public Class WFProceso
     End Sub
 
     ''' <summary>
-    ''' The participants' timetable (as ReloadParticipante renders it), with the activity's time (as the user sees it) and
-    ''' length that CargarHorarioParticipantes takes with each day asked for.
+    ''' The participants' timetable (as ReloadParticipante renders it), with the activity's time (as
+    ''' the user sees it) and length that CargarHorarioParticipantes takes with each day asked for.
     ''' </summary>
     Private Sub ConstruirHorario(ByVal aContenido As Control)
         cAuxProceso.CargarHorarioParticipantes_(pCom, Agenda, aContenido, Me, pAux.Fecha_Horario)
         Dim Duracion As TimeSpan = TimeSpan.FromMinutes(Agenda.DuracionEstimada)
-        For Each Valor As String() In {New String() {"WFProceso_Hora", If(Agenda.Hora.IsNothing, String.Empty, TimezoneSistema_A_TimeZoneUsuario(Agenda.Fecha.Fecha.Add(Agenda.Hora.Fecha.TimeOfDay), pCom).Fecha.ToString("HH:mm"))},
+        For Each Valor As String() In {New String() {"WFProceso_Hora", If(Agenda.Hora.IsNothing, String.Empty, TimezoneSistema_A_TimeZoneUsuario(Agenda.Fecha.Fecha.Add(Agenda.Hora.Fecha.TimeOfDay), pCom).ToString("HH:mm"))},
                                        New String() {"WFProceso_Duracion", CInt(Math.Floor(Duracion.TotalHours)).ToString("00") & ":" & Duracion.Minutes.ToString("00")}}
             Dim H As New HtmlInputHidden
             H.ID = Valor(0)
