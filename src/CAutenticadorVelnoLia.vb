@@ -74,28 +74,28 @@ Public Class CAutenticadorVelnoLia
                 ErrorParaTraza = "¬ERROR DE CONFIGURACION[" & lValCnfg & "]"
                 Return EsError(BDOraCle)
             End If
-            ' Only this part is not trimmed, so surrounding spaces stay in the form field name.
-            Me.ParametroToken = configBC(0)
+            ' Every part is trimmed, so surrounding spaces do not reach the form field name.
+            Me.ParametroToken = configBC(0).Trim()
             Me.FuncionDesencriptar = configBC(1).Trim()
             Me.CadenConexBD = configBC(2).Trim()
 
             'POR AHORA LEEMOS DE POST.
             Queestoy = "LEER TOKEN"
             Dim KeysForm As System.Collections.Specialized.NameValueCollection = pReq.Form
-            ' Only the POST body is read; query string values are used just for the trace below.
+            ' Only the POST body is read; query string keys are used just for the trace below.
             Me.UserToken = pReq.Form(ParametroToken)
             If IsNotNull(Me.UserToken) Then
                 MiCom.Log("[POST] Token recibido", "TRAZA")
             Else
-                ' With no token, every form and query key with its value goes into the trace to
+                ' With no token, every form and query key (without its value) goes into the trace to
                 ' show what did arrive.
                 Dim CadLog1 As String = "POST:"
                 For Each clave As String In pReq.Form.AllKeys
-                    CadLog1 = CadLog1 + "(" + clave + ":" + pReq.Form(clave) + ")"
+                    CadLog1 = CadLog1 + "(" + clave + ")"
                 Next
                 Dim CadLog2 As String = "GET:"
                 For Each clave As String In pReq.QueryString.AllKeys
-                    CadLog2 = CadLog2 + "(" + clave + ":" + pReq.QueryString(clave) + ")"
+                    CadLog2 = CadLog2 + "(" + clave + ")"
                 Next
                 ErrorParaMostrarAlUsuario = acom.GetWord(CAutenticadorVelnoLia.USUARIO_NO_AUTENTICADO, Nothing)
                 ErrorParaTraza = "¬USUARIO NO AUTENTICADO.NoToken[" & pReq.ContentType & "][" & CadLog1 & "]" + vbCrLf + "[" + CadLog2 + "]"
@@ -111,9 +111,11 @@ Public Class CAutenticadorVelnoLia
 
             Dim infoConex As New _Comunes.cConexionString(datosConex.cadenaconex, datosConex.estilo, datosConex.tipoConex, datosConex.tipoBD_)
 
-            ' This path returns False directly without setting the error fields or logging.
+            ' This path sets the error fields and logs them through EsError.
             If IsNull(datosConex.cadenaconex) Then
-                Return False
+                ErrorParaMostrarAlUsuario = acom.GetWord(CAutenticadorVelnoLia.ERROR_DE_CONFIGURACION, Nothing) + vbCrLf + acom.GetWord(CAutenticadorVelnoLia.CONTACTE, Nothing)
+                ErrorParaTraza = "¬ERROR DE CONFIGURACION. Cadena de conexion no valida"
+                Return EsError(BDOraCle)
             End If
 
             BDOraCle = _Comunes.cbasedatos.GetApropiateBDObject(infoConex)
