@@ -190,13 +190,13 @@ Public Class cControlCampoAvanzado : Inherits cControlCampoConFormularioModal
             TxtResultado.Style("width") = w_input.ToString & "px"
             out.Style("width") = Me.ControlWidth & "px"
 
+            TxtResultado.TextMode = TextBoxMode.SingleLine
             If (Me.pCampoFormulario.Tipo(False).TipoCampo = _Apunte.eTipoCampoformulario.Texto) And (Me.ControlHeight > 30) Then
                 TxtResultado.TextMode = TextBoxMode.MultiLine
                 TxtResultado.Style("height") = Me.ControlHeight.ToString & "px"
             End If
 
             TxtResultado.Text = Me.DatoCAvanzado.ToString
-            TxtResultado.TextMode = TextBoxMode.SingleLine
 
 
             out.Controls.Add(TxtResultado)
