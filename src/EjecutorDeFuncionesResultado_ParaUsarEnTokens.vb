@@ -61,6 +61,7 @@ Public Class cEjecutorDeFuncionesResultado_ParaUsarEnTokens
                 If MiToken.AccesoCompleto Then
                     aResultado = pAccionOpenRepositorio(aFuncResultadoCalculo, aMensaje, False)
                 End If
+                Continuar = False
             ' These actions do nothing under a token. They report success and leave Continuar set
             ' to True.
             Case cAccionResultadoCalculo.eTipoFuncion.Guardar, cAccionResultadoCalculo.eTipoFuncion.Copiar, cAccionResultadoCalculo.eTipoFuncion.Borrar, cAccionResultadoCalculo.eTipoFuncion.Nuevo
