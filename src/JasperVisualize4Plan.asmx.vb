@@ -59,7 +59,7 @@ Public Class JasperVisualize4Plan
         ' An empty app is passed on as Nothing.
         MiCom = cUtilMisc.Inicializar_ComunAreaYBD_(HostingEnvironment.ApplicationPhysicalPath, ConfigurationManager.AppSettings, MensajeError, CStr(IIf(cUtilCadena.IsNull(app), Nothing, app)), Nothing, False, False)
         If MiCom Is Nothing Then 'Hubo un error en la inicialización o la clave no es real
-            Session.Clear()
+            If Session IsNot Nothing Then Session.Clear()
             Return False
         End If
         MiCom.Reabrir()
