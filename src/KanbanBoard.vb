@@ -252,7 +252,7 @@ Public Class KanbanLane
     End Sub
     Sub New(ByVal Kb As KanbanBoard, ByVal key As String, ByVal valor As String)
         Kanban = Kb
-        idlane = Kb.idKanban & "_LN_" & key
+        idlane = If(Kb Is Nothing, String.Empty, Kb.idKanban) & "_LN_" & key
         value = valor
     End Sub
     Sub add(ByRef KBCard As KanbanCard)
@@ -263,6 +263,7 @@ Public Class KanbanLane
             ' "KB_div1_LN_GEN_CRD_42".
             KBCard.idcard = idlane & KBCard.idcard
         Else
+            If KBCard.KbLane.KbCards.Contains(KBCard.idcard) Then KBCard.KbLane.KbCards.Remove(KBCard.idcard)
             KBCard.KbLane = Me
             ' Moving a card keeps the part from "_CRD_" onward and swaps the lane prefix; both
             ' constructors guarantee idcard contains "_CRD_".
