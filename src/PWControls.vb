@@ -271,6 +271,7 @@ Public Class cControlCampoConFormularioModal
 
         Catch ex As Exception
             Dim mEx As String = ex.Message
+            cUtilMisc.AddInfo2Exception(Me, ex, "cControlCampoConFormularioModal.DimensionarYAniadirForm_Responsive[" & NombreControl & "]")
 
         End Try
 
