@@ -135,9 +135,9 @@ Public Class cControlReglaEjecucion
                 tipoReglaNb &= "</br>" & MiCom.GetWord("¬Campo de dictamen", Nothing) & " : " & nbDictamen
             End If
 
-            sb.AppendLine("<td class=' PWReglasEjec_ReglaInfoTD ' title='" & _Comunes.cUtilCadena.Str2JavascriptParametro(MiCom.GetWord("¬Regla", Nothing), "'") & "'>" & nombreRegla & "</td> ")
-            sb.AppendLine("<td class=' PWReglasEjec_ReglaInfoTD ' title='" & _Comunes.cUtilCadena.Str2JavascriptParametro(MiCom.GetWord("¬Tipo de Regla", Nothing), "'") & ">" & tipoReglaNb & "</td>")
-            sb.AppendLine("<td class=' PWReglasEjec_ReglaInfoTD ' title='" & _Comunes.cUtilCadena.Str2JavascriptParametro(MiCom.GetWord("¬Respuesta", Nothing), "'") & ">" & HttpUtility.HtmlEncode(MiCom.GetWord(campoRespuesta, Nothing)) & "</td>")
+            sb.AppendLine("<td class=' PWReglasEjec_ReglaInfoTD ' title=" & _Comunes.cUtilCadena.Str2JavascriptParametro(MiCom.GetWord("¬Regla", Nothing), "'") & ">" & nombreRegla & "</td> ")
+            sb.AppendLine("<td class=' PWReglasEjec_ReglaInfoTD ' title=" & _Comunes.cUtilCadena.Str2JavascriptParametro(MiCom.GetWord("¬Tipo de Regla", Nothing), "'") & ">" & tipoReglaNb & "</td>")
+            sb.AppendLine("<td class=' PWReglasEjec_ReglaInfoTD ' title=" & _Comunes.cUtilCadena.Str2JavascriptParametro(MiCom.GetWord("¬Respuesta", Nothing), "'") & ">" & HttpUtility.HtmlEncode(MiCom.GetWord(campoRespuesta, Nothing)) & "</td>")
             sb.AppendLine("</tr>")
 
             ' Each child of the rule node is one group of conditions.
