@@ -166,6 +166,7 @@ Public Class Service
                 xComunArea.Log("Error al crear la sesión", "Error")
             End If
             Me.Session.Clear()
+            Return
         End Try
 
         Try
@@ -211,7 +212,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveResumenSesion(xComunArea.MiContratoId, idDinamico, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveResumen(xComunArea.MiContratoId, idDinamico, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveResumen(token, idDinamico, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -239,7 +240,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveListaSesion(xComunArea.MiContratoId, idLista, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveLista(token, idLista, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveLista(token, idLista, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -274,7 +275,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveDetalleSesion(xComunArea.MiContratoId, idElem, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveDetalle(token, idElem, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveDetalle(token, idElem, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -332,7 +333,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveInitSesion(xComunArea.MiContratoId, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveInit(token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveInit(token, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -414,7 +415,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GivecrearAgendaSesion(fecha, hora, duracionEstimada, proyecto, xComunArea.MiContratoId, asunto, lugar, descripcion, tipo, origen, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GivecrearAgenda(fecha, hora, duracionEstimada, proyecto, token, asunto, lugar, descripcion, tipo, origen, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GivecrearAgenda(fecha, hora, duracionEstimada, proyecto, token, asunto, lugar, descripcion, tipo, origen, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -442,7 +443,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.RespuestaSesion(xComunArea.MiContratoId, agenda, fecha, texto, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.Respuesta(token, agenda, fecha, texto, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.Respuesta(token, agenda, fecha, texto, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -498,7 +499,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.EliminarVacacionesForaneosSesion(telefono, xComunArea.MiContratoId, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.EliminarVacacionesForaneos(telefono, token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.EliminarVacacionesForaneos(telefono, token, Me.Get_CadCon()))
         End If
     End Sub
     '18/01/2011
@@ -556,7 +557,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveLogoutSesion(xComunArea.MiContratoId, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveLogout(token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveLogout(token, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -612,7 +613,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveRespuestasAgendaSesion(xComunArea, agenda, xComunArea.MiContratoId, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveRespuestasAgenda(agenda, token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveRespuestasAgenda(agenda, token, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -640,7 +641,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveFasesSesion(agenda, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveFases(agenda, token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveFases(agenda, token, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -722,7 +723,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveVisibilidadSesion(xComunArea.MiContratoId, idelemento, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveVisibilidad(token, idelemento, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveVisibilidad(token, idelemento, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -750,7 +751,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveParticipantesSesion(xComunArea, xComunArea.MiContratoId, idElemento, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveParticipantes(token, idElemento, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveParticipantes(token, idElemento, Me.Get_CadCon()))
         End If
 
     End Sub
@@ -778,7 +779,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GivePestanasSesion(xComunArea.MiContratoId, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GivePestanas(token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GivePestanas(token, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -806,7 +807,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveTokenDispositivoSesion(xComunArea.MiContratoId, tokenDispositivo, udid, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveTokenDispositivo(token, tokenDispositivo, udid, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveTokenDispositivo(token, tokenDispositivo, udid, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -834,7 +835,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveNumeroNotificacionesSesion(xComunArea.MiContratoId, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveNumeroNotificaciones(token, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveNumeroNotificaciones(token, Me.Get_CadCon()))
         End If
     End Sub
 
@@ -861,7 +862,7 @@ Public Class Service
         If token_sesion <> "-1" And token_sesion IsNot Nothing Then
             Context.Response.Write(_clase.GiveDatosSesion(xComunArea.MiContratoId, tipoPantalla, id, xComunArea.BaseDatos.ConnectionString.ToString))
         Else
-            Context.Response.Write(_clase.GiveDatos(token, tipoPantalla, id, xComunArea.BaseDatos.ConnectionString.ToString))
+            Context.Response.Write(_clase.GiveDatos(token, tipoPantalla, id, Me.Get_CadCon()))
         End If
     End Sub
 
