@@ -42,7 +42,7 @@ Public Class TreeViewTuning
 
                     End If
                 Catch ex As Exception
-                    Stop
+                    If System.Diagnostics.Debugger.IsAttached Then Stop
                 End Try
 
             End If
