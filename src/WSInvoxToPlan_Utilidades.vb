@@ -19,15 +19,15 @@ Public Class WSInvoxToPlan_Utilidades
 
         xml = "<?xml version=""1.0"" encoding=""utf-8""?>"
         xml = xml & "<response>"
-        xml = xml & "<resultado>" & resultado & "</resultado>"
+        xml = xml & "<resultado>" & System.Security.SecurityElement.Escape(resultado) & "</resultado>"
         If descError.Trim <> String.Empty Then
-            xml = xml & "<DescError>" & descError & "</DescError>"
+            xml = xml & "<DescError>" & System.Security.SecurityElement.Escape(descError) & "</DescError>"
         Else
             xml = xml & "<DescError/>"
         End If
 
         If URL.Trim <> String.Empty Then
-            xml = xml & "<URL>" & URL & "</URL>"
+            xml = xml & "<URL>" & System.Security.SecurityElement.Escape(URL) & "</URL>"
         Else
             xml = xml & "<URL/>"
         End If
