@@ -34,9 +34,8 @@ Partial Public Class ajxtool
         End If
 
         Try
-            pAuxAg.pAgenda.Marca = Not pAuxAg.pAgenda.Marca
-
-            If cAgenda.CambiarMarcaSeguimiento(pAuxAg.pAgenda.IdAgenda, CInt(pAuxAg.pAgenda.Marca), pAux.pb_Com) = True Then
+            If cAgenda.CambiarMarcaSeguimiento(pAuxAg.pAgenda.IdAgenda, CInt(Not pAuxAg.pAgenda.Marca), pAux.pb_Com) = True Then
+                pAuxAg.pAgenda.Marca = Not pAuxAg.pAgenda.Marca
                 respuesta(0) = String.Empty
                 ' Icons and texts describe the next action, so a marked activity offers removing
                 ' the mark.
@@ -172,6 +171,7 @@ sigue:
             Else
                 ' Toggles only between notificado and Participante; any other mode that passes the
                 ' check above becomes notificado.
+                Dim modoAnterior As eModoAgenda = oPart.Modo
                 If oPart.Modo = eModoAgenda.notificado Then
                     oPart.Modo = eModoAgenda.Participante
                     respuesta(1) = cAppIco.UrlIcoXNombre("proceso_participantes_participante_BT.gif", Me.cCom)
@@ -184,6 +184,7 @@ sigue:
                 oPart.Modificado = True
 
                 If Not CBool(oPart.Update()) Then
+                    oPart.Modo = modoAnterior
                     respuesta(0) = Me.cCom.GetWord("¬Se ha producido un error al guardar los datos", Nothing)
                     Return respuesta
                 Else
