@@ -29,18 +29,21 @@ Partial Public Class ajxtool
 
         Dim pError As String = String.Empty
         If Not getProcesoAux(IdVsesion, pError) Then
-            TrataErropAux(rs(0), pError)
+            rs(0) = pError
+            TrataErropAux(rs(0), "autocompleteDelegUiSelected")
             Return rs
         End If
 
         Try
             If Not Agenda.EsProceso Then
-                TrataErropAux(rs(0), cCom.GetWord("¬Error el recurso al que intenta acceder no se encuentra", Nothing))
+                rs(0) = cCom.GetWord("¬Error el recurso al que intenta acceder no se encuentra", Nothing)
+                TrataErropAux(rs(0), "autocompleteDelegUiSelected")
                 Return rs
             End If
             Dim Empleado As New _Apunte.cEmpleado(cCom)
             If Not Empleado.LoadXContrato(value) Then
-                TrataErropAux(rs(0), cCom.GetWord("¬Error el recurso al que intenta acceder no se encuentra", Nothing))
+                rs(0) = cCom.GetWord("¬Error el recurso al que intenta acceder no se encuentra", Nothing)
+                TrataErropAux(rs(0), "autocompleteDelegUiSelected")
                 Return rs
             End If
 
@@ -51,27 +54,32 @@ Partial Public Class ajxtool
                 Case "D"
                     'DELEGAR PROCESO
                     If Not Agenda.Proceso.ElUsuarioActualPuedeDelegar Then
-                        TrataErropAux(rs(0), cCom.GetWord("¬El recurso al que intenta acceder no se encuentra o está deshabilitado", Nothing))
+                        rs(0) = cCom.GetWord("¬El recurso al que intenta acceder no se encuentra o está deshabilitado", Nothing)
+                        TrataErropAux(rs(0), "autocompleteDelegUiSelected")
                         Return rs
                     End If
                     If Not Proceso.DelegarControlDelProceso(cCom.MiContratoId.ToString(), Empleado.IDContrato, Mensaje) Then
-                        TrataErropAux(rs(0), cCom.GetWord(Mensaje))
+                        rs(0) = cCom.GetWord(Mensaje)
+                        TrataErropAux(rs(0), "autocompleteDelegUiSelected")
                         Return rs
                     End If
                 Case Else
                     If Not Agenda.Proceso.ElUsuarioActualPuedeAniadirDelegado Then
-                        TrataErropAux(rs(0), cCom.GetWord("¬El recurso al que intenta acceder no se encuentra o está deshabilitado", Nothing))
+                        rs(0) = cCom.GetWord("¬El recurso al que intenta acceder no se encuentra o está deshabilitado", Nothing)
+                        TrataErropAux(rs(0), "autocompleteDelegUiSelected")
                         Return rs
                     End If
                     If Not Proceso.AniadirDelegadoControlDelProceso(cCom.MiContratoId.ToString(), Empleado.IDContrato, Mensaje) Then
-                        TrataErropAux(rs(0), cCom.GetWord(Mensaje))
+                        rs(0) = cCom.GetWord(Mensaje)
+                        TrataErropAux(rs(0), "autocompleteDelegUiSelected")
                         Return rs
                     End If
             End Select
             rs(1) = "ok"
 
         Catch ex As Exception
-            TrataErropAux(rs(0), ex.Message)
+            rs(0) = ex.Message
+            TrataErropAux(rs(0), "autocompleteDelegUiSelected")
             Return rs
         Finally
             ' This runs on every return inside the Try, including the refusals. The early return
@@ -121,7 +129,8 @@ Partial Public Class ajxtool
                 rs(2) = NewProyecto.NombreClienteYProyecto
 
             Catch ex As Exception
-                TrataErropAux(ex.Message, "autocompleteProyecto_Select")
+                rs(0) = ex.Message
+                TrataErropAux(rs(0), "autocompleteProyecto_Select")
             Finally
                 BD.Cerrar()
             End Try
@@ -185,7 +194,7 @@ Partial Public Class ajxtool
                 If Not IsNull(IdxCliente) AndAlso IdxCliente <= NormalizarCadenaParaComparaciones(newItem.label) And IdxCliente > UltCliente Then
                     Dim newCliente As New cAutocomplete_Item
                     newCliente.label = pAuxPage.pAgenda.NbCliente
-                    newCliente.value = pAuxPage.pAgenda.IdCliente
+                    newCliente.value = pAuxPage.pAgenda.IdProyecto
                     newCliente.active = True
                     lstAuto.Add(newCliente)
                     IdxCliente = String.Empty
@@ -399,7 +408,7 @@ Partial Public Class ajxtool
     Public Function AsumirActividad(ByVal aIdentif As String) As String
         Dim rsp As String = String.Empty
         If Not getProcesoAux(aIdentif, rsp) Then
-            TrataErropAux(rsp(0), "AsumirActividad")
+            TrataErropAux(rsp, "AsumirActividad")
             Return rsp
         End If
         Try
@@ -430,6 +439,8 @@ Partial Public Class ajxtool
             Return "ok"
 
         Catch ex As Exception
+            rsp = ex.Message
+            TrataErropAux(rsp, "AsumirActividad")
             Return rsp
         Finally
             Cerrar(BD)
