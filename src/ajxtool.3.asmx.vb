@@ -58,7 +58,9 @@ Partial Public Class ajxtool
             Dim pUpd As New cUpd(com.BaseDatos, IIf(existeFormsDesigner, enum_DatamodelVersion.DatamodelVersion2, enum_DatamodelVersion.DatamodelVersion1))
             Dim sError As String = String.Empty
             Dim listaDeScripts As List(Of cScript) = pUpd.CheckAll(sError, False)
-            If listaDeScripts.Count = 0 Then
+            If listaDeScripts.Count = 0 AndAlso cUtilCadena.IsNotNull(sError) Then
+                msg.Append("<div><span class=' PWTextError '>" & sError & "</span></div>")
+            ElseIf listaDeScripts.Count = 0 Then
                 msg.Append("<p> No hay actualizaciones pendientes </p>")
                 pUpd.CheckAll(sError, True)
             Else
@@ -110,7 +112,9 @@ Partial Public Class ajxtool
             Dim sError As String = String.Empty
             Dim listaDeScripts As List(Of cScript) = pUpd.CheckAll(sError, False)
             Dim hayError As Boolean = False
-            If listaDeScripts.Count = 0 Then
+            If listaDeScripts.Count = 0 AndAlso cUtilCadena.IsNotNull(sError) Then
+                msg.Append("<div><span class=' PWTextError '>" & sError & "</span></div>")
+            ElseIf listaDeScripts.Count = 0 Then
                 msg.Append("<p> No hay actualizaciones pendientes </p>")
                 pUpd.CheckAll(sError, True)
             Else
