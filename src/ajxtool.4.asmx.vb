@@ -389,9 +389,10 @@ Partial Public Class ajxtool
     <ScriptMethod(ResponseFormat:=ResponseFormat.Json)> _
    <WebMethod(EnableSession:=True)> _
     Function ContenidoHTMLAsincrono(ByVal Id As String, ProcedimientoFormularioAsincrono As String) As String
+        Dim oCom As cComunArea = Nothing
         Try
             Dim ocbd As cbasedatos
-            Dim oCom As cComunArea = HttpContext.Current.Session("VariablesGlobales")
+            oCom = HttpContext.Current.Session("VariablesGlobales")
             ocbd = oCom.BaseDatos
 
             If ocbd Is Nothing Then
@@ -425,6 +426,9 @@ Partial Public Class ajxtool
             End While
             Return sb.ToString
         Catch ex As Exception
+            If oCom IsNot Nothing Then
+                cClaseBase.TrataErrorSTATIC(ex, oCom, "ContenidoHTMLAsincrono(ID=" & Id & ")", False)
+            End If
             Return "Error"
         End Try
     End Function
@@ -499,7 +503,7 @@ Partial Public Class ajxtool
         Catch ex As Exception
             Return False
         Finally
-            If vOwner.pb_Com.BaseDatos IsNot Nothing Then vOwner.pb_Com.BaseDatos.Cerrar()
+            If vOwner IsNot Nothing AndAlso vOwner.pb_Com IsNot Nothing AndAlso vOwner.pb_Com.BaseDatos IsNot Nothing Then vOwner.pb_Com.BaseDatos.Cerrar()
         End Try
     End Function
 
