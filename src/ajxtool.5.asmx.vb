@@ -358,6 +358,7 @@ Partial Public Class ajxtool
 
 
         AxP = CType(Context.Session(idvsesionaux), cAuxPage_)
+        If AxP Is Nothing Then Return AuxCom.GetWord("¬Error: Variable de sesión no válida")
 
         F = AxP.Formulario
         If F Is Nothing Then Return AuxCom.GetWord("¬Error: No se encuentra el formulario base")
