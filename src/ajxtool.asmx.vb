@@ -103,7 +103,6 @@ Partial Public Class ajxtool
 			While Not (otItem Is Nothing)
 				If (otItem.Tipo = _Comunes.CDebugItem.eTipoCodigo.Command) Then
 					otItem = otDb.debug.Extract
-					N += 1
 				Else
 					ReDim Preserve Resultado(N)
 					Resultado(N) = New String(1) {}
@@ -489,7 +488,7 @@ Partial Public Class ajxtool
 		Dim otC As _Apunte.cComunArea = CType(System.Web.HttpContext.Current.Session("VariablesGlobales"), _Apunte.cComunArea)
 		Try
 			If otC Is Nothing Then
-				MyClass.TrataErropAux(otC.GetWord("¬No se ha podido realizar la operación", Nothing), "agendaMarcaCampoForm(" + idagenda + ")")
+				MyClass.TrataErropAux("¬No se ha podido realizar la operación", "agendaMarcaCampoForm(" + idagenda + ")")
 				Return False
 			End If
 			otC.Reabrir()
@@ -518,7 +517,7 @@ Partial Public Class ajxtool
 		Dim otC As _Apunte.cComunArea = CType(System.Web.HttpContext.Current.Session("VariablesGlobales"), _Apunte.cComunArea)
 		Try
 			If otC Is Nothing Then
-				MyClass.TrataErropAux(otC.GetWord("¬No se ha podido realizar la operación", Nothing), "agendaVistoCampoForm(" & idagenda & ")")
+				MyClass.TrataErropAux("¬No se ha podido realizar la operación", "agendaVistoCampoForm(" & idagenda & ")")
 				Return False
 			End If
 			otC.Reabrir()
