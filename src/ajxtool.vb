@@ -99,6 +99,9 @@ Partial Class ajxtool
             Return sbOut.ToString
 
         Catch ex As Exception
+            If aAgenda IsNot Nothing AndAlso aAgenda.MiCom IsNot Nothing Then
+                cClaseBase.TrataErrorSTATIC(ex, aAgenda.MiCom, "WFProceso.CargaComboProyectosAjax", False)
+            End If
         End Try
         Return String.Empty
     End Function
@@ -207,6 +210,8 @@ Partial Class ajxtool
             Guardar = False
             PuedoModificar = Agenda.PuedoModificarAlParticipante(Agenda.ParticipanteActual)
             NuevoEstado = CType(est, eEstadoActividad)
+            Dim modoAnterior As eModoAgenda = Agenda.ParticipanteActual.Modo
+            Dim minutosAnteriores As Integer = Agenda.ParticipanteActual.Minutos
             If Agenda.EstadoActividad = NuevoEstado Then Return strOut
             If NuevoEstado = eEstadoActividad.Anulada Or Agenda.EstadoActividad = eEstadoActividad.Anulada Then Return strOut
 
@@ -248,6 +253,8 @@ Partial Class ajxtool
             End If
 
             If Guardar AndAlso cUtilCadena.IsNotNull(Agenda.IdAgenda) AndAlso Not Agenda.ParticipanteActual.Update() Then
+                Agenda.ParticipanteActual.Modo = modoAnterior
+                Agenda.ParticipanteActual.Minutos = minutosAnteriores
                 strOut(0) = cCom.GetWord("¬Se ha producido un error al guardar los datos")
                 TrataErropAux(strOut(0), "CambiarEstadoXActividad")
                 Return strOut
@@ -281,8 +288,8 @@ Partial Class ajxtool
         If pWFAux Is Nothing Then Return "Error: al cargar los datos de sesión"
         Dim pCom As cComunArea = pWFAux.pb_Com
         pBD = pCom.BaseDatos
-        pBD.debug = pComGlobal.BaseDatos.debug
         If pBD Is Nothing Then Return False
+        pBD.debug = pComGlobal.BaseDatos.debug
         pCom.Reabrir()
         Dim strOut As String = cAuxProceso.CargarRespuestas(pWFAux, RNS)
         pCom.BaseDatos.Cerrar()
@@ -296,7 +303,8 @@ Partial Class ajxtool
         Dim strOut(1) As String
         strError = String.Empty
         If Not getProcesoAux(IdVsesion, strError) Then
-            TrataErropAux(strOut(0), strError)
+            strOut(0) = strError
+            TrataErropAux(strOut(0), "autocompletePartUiSearchList")
             Return strOut
         End If
         lista = New List(Of cAutocomplete_Item)
@@ -344,11 +352,13 @@ Partial Class ajxtool
         Dim strOut(1) As String
         strError = String.Empty
         If Not getProcesoAux(IdVsesion, strError) Then
-            TrataErropAux(strOut(0), strError)
+            strOut(0) = strError
+            TrataErropAux(strOut(0), "autocompleteDelegUiSearchList")
             Return strOut
         End If
         If Not Agenda.EsProceso Then
-            TrataErropAux(strOut(0), "¬El recurso al que intenta acceder no se encuentra o está deshabilitado")
+            strOut(0) = "¬El recurso al que intenta acceder no se encuentra o está deshabilitado"
+            TrataErropAux(strOut(0), "autocompleteDelegUiSearchList")
             Return strOut
         End If
         lista = New List(Of cAutocomplete_Item)
@@ -368,7 +378,8 @@ Partial Class ajxtool
             If cUtilCadena.IsNotNull(IdRol) And IsNumeric(IdRol) Then
                 rol = cCatalogRol.GetApropiateRolObject(cCom, IdRol, Nothing)
                 If Not rol.LoadXId(IdRol) Then
-                    TrataErropAux(strOut(0), cCom.GetWord("¬Error al Cargar los datos del rol"))
+                    strOut(0) = cCom.GetWord("¬Error al Cargar los datos del rol")
+                    TrataErropAux(strOut(0), "autocompleteDelegUiSearchList")
                     Return strOut
                 End If
                 sep = String.Empty
