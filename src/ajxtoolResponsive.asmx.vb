@@ -414,7 +414,7 @@ Public Class ajxtoolResponsive
             Next
         ElseIf neworder >= oldorder Then
             ColBlocksOrder.Remove(oldorder)
-            If ColBlocksOrder.Count > neworder Then
+            If ColBlocksOrder.Count >= neworder Then
                 ColBlocksOrder.Add(element, Nothing, neworder)
             Else
                 ColBlocksOrder.Add(element, Nothing)
@@ -471,10 +471,10 @@ Public Class ajxtoolResponsive
             neworderTab.Save(False)
             F.Tabs.Remove(idtab)
 
-            If newpos > 0 Then
-                ' The tab is put back after position oldorder when moving forward, and before the
+            If newpos >= 0 Then
+                ' The tab is put back after position neworder - 1 when moving forward, and before the
                 ' target position when moving back.
-                F.Tabs.Add(MovingTab, idtab, , oldorder)
+                F.Tabs.Add(MovingTab, idtab, , neworder - 1)
             ElseIf newpos < 0 Then
                 F.Tabs.Add(MovingTab, idtab, oldorder + newpos + 1)
             End If
