@@ -66,7 +66,7 @@ Public Class cAutenticadorCert
 
             ' The configuration key is pTipo, "ASPX_DEFCERT", and its value names the procedure.
             Dim ProcName As String = MiCom.Get_ConfigValue2(Me.pTipo).Trim
-            If Not ProcName Is Nothing Then
+            If Not String.IsNullOrEmpty(ProcName) Then
                 Autenticar = ValidUserXProcedimiento(ProcName, RCert, Mensaje)
                 Exit Function
             Else
