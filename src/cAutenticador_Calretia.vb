@@ -63,6 +63,7 @@ Public Class cAutenticador_Calretia
                 End Using
 
             Catch ex As WebException
+                If ex.Response Is Nothing Then Throw
                 Using strError As New StreamReader(ex.Response.GetResponseStream)
                     strResponseString = strError.ReadToEnd
                 End Using
