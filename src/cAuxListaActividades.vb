@@ -82,7 +82,7 @@ Public Class cAuxListaActividades
     Public Shared Function AuxAsunto(ByVal ObjSel As Object) As String
         Try
             Dim C As cSelect_ = ObjSel
-            Dim Col As String = C.Campo("Asunto")
+            Dim Col As String = C.Campo("Asunto").ToString
             ' The COL_ERR marker passes through unchanged so the failed evaluation stays visible
             ' in the column. A DBNull Asunto falls back to NbActividad through aPantalla.
             If Col <> COL_ERR Then
