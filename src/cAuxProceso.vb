@@ -28,7 +28,7 @@ Public Class cAuxProceso
                 GrCreador.Attributes("class") = IIf(Mailit, String.Empty, "PWFondo")
                 GrCreador.Style("width") = "100%"
                 GrCreador.Style("padding-left") = IIf(Mailit, "0", "30px")
-                GrCreador.InnerText = " Creador: " & aAgenda.Creador.NombreCompleto & " " & aAgenda.FNew.ToString(cCom.FormatoFechaHora)
+                GrCreador.InnerText = " Creador: " & aAgenda.Creador.NombreCompleto & " " & TimezoneSistema_A_TimeZoneUsuario(aAgenda.FNew, cCom).ToString(cCom.FormatoFechaHora)
                 Controlcontenedor.Controls.Add(GrCreador)
             End If
 
@@ -484,24 +484,26 @@ Public Class cAuxProceso
         Dim RTA As New Web.UI.HtmlControls.HtmlGenericControl("div")
         For Each oSR As cAgendaSolicitudRespuesta In SResp
             If oSR.IdPerseguido = cCom.MiContratoId Or oSR.IdSolicitante = cCom.MiContratoId Then
-                LeHeSolicitadoRespuesta = False
-                MeHaSolicitadoRespuesta = False
+                Dim LeHeSolicitadoEsta As Boolean = False
+                Dim MeHaSolicitadoEsta As Boolean = False
                 'pÏn el icono del bombillo encendido si la solicitud esta pendiente, 
                 'si es el persguido 
                 If oSR.IdSolicitante = cCom.MiContratoId And CStr(oSR.IdPerseguido) = CParticipante Then
+                    LeHeSolicitadoEsta = True
                     LeHeSolicitadoRespuesta = True
                 End If
 
                 If oSR.IdPerseguido = cCom.MiContratoId And cCom.MiContratoId = CParticipante Then
+                    MeHaSolicitadoEsta = True
                     MeHaSolicitadoRespuesta = True
                 End If
 
-                If MeHaSolicitadoRespuesta Then
+                If MeHaSolicitadoEsta Then
                     Dim GrX As New Web.UI.HtmlControls.HtmlGenericControl("div")
                     GrX.Attributes("class") = " PWRespuestaSolicitada "
                     GrX.InnerHtml = cCom.CadenaNombre_(oSR.SolicitanteNB, oSR.SolicitanteApell) & ". " & cCom.GetWord("¬Ha solicitado respuesta") & "</br>" & oSR.FechaHora.ToString(cCom.FormatoFechaHora)
                     RTA.Controls.Add(GrX)
-                ElseIf LeHeSolicitadoRespuesta Then
+                ElseIf LeHeSolicitadoEsta Then
                     Dim GrX As New Web.UI.HtmlControls.HtmlGenericControl("div")
                     GrX.Attributes("class") = " PWRespuestaSolicitada "
                     GrX.InnerHtml = cCom.GetWord("¬Respuesta solicitada") & "</br>" & oSR.FechaHora.ToString(cCom.FormatoFechaHora)
@@ -572,7 +574,7 @@ Public Class cAuxProceso
                 TR.CssClass = IIf(Color, " PWTableRow PWTableRow1 ", " PWTableRow PWTableRow2 ")
                 TR.ID = "TRArchivo_" & ApunteId
                 Color = Not Color
-                TR.Cells.Add(NewCell(oArchivo.Nombre, "", " PWTableCell "))
+                TR.Cells.Add(NewCell(System.Web.HttpUtility.HtmlEncode(oArchivo.Nombre), "", " PWTableCell "))
 
                 Dim TD As Web.UI.WebControls.TableCell = Nothing
                 If oArchivo.Fecha.IsNothing Then
@@ -622,7 +624,7 @@ Public Class cAuxProceso
                     TXT.Controls.Add(TK)
                     TR.Cells.Add(TXT)
                 Else
-                    TR.Cells.Add(NewCell(oArchivo.Descripcion, "", " PWTableCell "))
+                    TR.Cells.Add(NewCell(System.Web.HttpUtility.HtmlEncode(oArchivo.Descripcion), "", " PWTableCell "))
                 End If
 
                 If VisibleBtnVer Then
