@@ -128,7 +128,7 @@ Public Class cCabBarraRepositorio_2014
                 Dim txtFinalTooltip As String = _Apunte.cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, entradasMenu(n).Tooltip)
 
                 If IsNull(txtFinal) And Not IsNull(icoId) Then
-                    liHijoMenu.Attributes("class") &= IIf(Nivel = 0, "btn-menu btn-menu-ico", "")
+                    liHijoMenu.Attributes("class") &= IIf(Nivel = 0, " btn-menu btn-menu-ico", "")
                     anc.Controls.Add(img)
                     img.Src = _Apunte.cAppIco.urlIcoXId_html(icoId, MiCom)
                     If IsNull(txtFinalTooltip) Then
@@ -139,7 +139,7 @@ Public Class cCabBarraRepositorio_2014
 
 
                 ElseIf Not IsNull(txtFinal) And Not IsNull(icoId) Then
-                    liHijoMenu.Attributes("class") &= IIf(Nivel = 0, "btn-menu btn-menu-icotexto", "")
+                    liHijoMenu.Attributes("class") &= IIf(Nivel = 0, " btn-menu btn-menu-icotexto", "")
 
                     anc.Controls.Add(img)
                     anc.Controls.Add(lit)
@@ -151,7 +151,7 @@ Public Class cCabBarraRepositorio_2014
                 Else
                     anc.Controls.Add(lit)
                     If Nivel <= 0 Then
-                        liHijoMenu.Attributes("class") &= IIf(Nivel = 0, "btn-menu", "")
+                        liHijoMenu.Attributes("class") &= IIf(Nivel = 0, " btn-menu", "")
                     Else
                         ' Text-only entries below the top level are indented 30px.
                         anc.Style("padding-left") = "30px"
@@ -336,7 +336,7 @@ Public Class cCabBarraRepositorio_2014
                 divtitulo.Attributes("class") = " PWExpoGrupo "
                 controlPadre.Controls.Add(divtitulo)
                 Dim lit As New System.Web.UI.WebControls.Literal
-                lit.Text = entradaMenu.Texto
+                lit.Text = _Apunte.cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, entradaMenu.Texto)
                 divtitulo.Controls.Add(lit)
                 'tocado
                 If entradaMenu.Key = TabSeleccionado Then
