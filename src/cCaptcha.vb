@@ -18,7 +18,7 @@ Public Class cCaptcha
     ''' </summary>
     Private salt As String = 123456
     Private Length As Integer = 5
-    Private TipoCaptcha As String = eCaracteres.alphanumeric.ToString
+    Private TipoCaptcha As String = realPersonChars & eCaracteres.alphanumeric.ToString
     Private dot As Char = "*"
     Private Const realPersonChars As String = "$.realperson."
 
