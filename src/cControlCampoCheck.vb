@@ -110,7 +110,7 @@ Public Class cControlCampoCheck
         If pDatoProceso IsNot Nothing Then
             Chk.Checked = Object2Boolean(pDatoProceso.ObjValor)
 
-        ElseIf (pCampoFormulario.ValorXdefecto <> "") Or pCampoFormulario.ValorXdefecto IsNot Nothing Then
+        ElseIf pCampoFormulario.ValorXdefecto IsNot Nothing AndAlso (pCampoFormulario.ValorXdefecto <> "") Then
             Chk.Checked = Object2Boolean(pCampoFormulario.ValorXdefecto)
 
         Else
@@ -166,7 +166,7 @@ Public Class cControlCampoCheck
             Dim v As String = MiControlFormularioContenedor.Datos2Compare(DatoProceso.Nombre).ToString.Trim
             Return IIf(v = "", "No", IIf(v = "0", "No", "Sí"))
         Catch ex As Exception
-            Return False
+            Return ""
         End Try
     End Function
 
