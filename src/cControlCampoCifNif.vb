@@ -134,6 +134,7 @@ Public Class cControlCampoCifNif
         tb.Rows.Add(tr)
         tr.Cells.Add(TD1)
         Dim TD2 As New HtmlTableCell() : tr.Cells.Add(TD2)
+        TD1.Controls.Clear()
         TD1.Controls.Add(Me.T)
 
         Me.Contenedor.Controls.Add(tb)
