@@ -157,9 +157,12 @@ Public Class cControlCampoComboAbierto
             End If
 
         Catch ex As Exception
-            ' Any failure here is swallowed, which can leave the textbox and icons unset; the null
-            ' checks elsewhere allow for that.
-            Return
+            ' A failure here can leave the textbox and icons unset; the null checks elsewhere
+            ' allow for that.
+            If Not p_Es_Excepcion_X_ViewState(ex) Then
+                '--
+                Call cUtilMisc.AddInfo2Exception(Me, ex, "cControlCampoComboAbierto.CreateControls[" & NombreControl & "]")
+            End If
 
         End Try
     End Sub
@@ -248,11 +251,11 @@ Public Class cControlCampoComboAbierto
         '-Si no hay valor seleccionado y, sin embargo, está introducido el Campo de texto del combo abierto se presupone que lo ha 
         'establecido pero no pulsó en la flecha saliente para establecerlo
         If DropD.Value = "-*-" Then
-            Call EstableceValorComboAbierto_(Mensaje)
+            If TxtEstableceValor IsNot Nothing AndAlso Not EstableceValorComboAbierto_(Mensaje) Then Return False
         End If
         '--
         '--
-        MyBase.ModificarDatoProceso(Mensaje)
+        If Not MyBase.ModificarDatoProceso(Mensaje) Then Return False
         '-Añadido porque por defecto el valor del Item está en el Id. 
         '--15/10/2015 Revisión probándolo tras el paso de campos combo a HTML5 
         If DropD.Value = "-*-" Then
