@@ -299,6 +299,8 @@ Public Class cControlCampoComboHTML
                 CrearDivEstablecerValor()
             End If
         Catch ex As Exception
+            If Not p_Es_Excepcion_X_ViewState(ex) Then _
+                cUtilMisc.AddInfo2Exception(Me, ex, "cControlCampoComboHTML.CreateControls[" & Me.NombreControl & "]")
         End Try
     End Sub
 
@@ -542,7 +544,7 @@ Public Class cControlCampoComboHTML
             lItems = pCampoFormulario.Tipo(False).ObtenerComboItemsXValor(DatoProceso.ObjValor.ToString)
         End If
 
-        CargarCombo(lItems, [Cargainicial])
+        CargarCombo(lItems, False, [Cargainicial])
 
     End Sub
 
@@ -794,6 +796,7 @@ Public Class cControlCampoComboHTML
                         .Item("onchange") &= " EjecutaCalculo('" & NombreControlUnico & "');"
                     End With
                 End If
+                RemoveHandler ButtonCalc.Click, AddressOf EjecutaCalculo_Event
                 AddHandler ButtonCalc.Click, AddressOf EjecutaCalculo_Event
             End If
         End If
