@@ -60,7 +60,7 @@ Public Class cControlCampoComboPadreCombo
         "      option.setAttribute('value',myobj[i].value);" & vbCrLf & _
         "      option.innerHTML = myobj[i].titulo;" & vbCrLf & _
         "      cmbctrlH.appendChild(option);" & vbCrLf & _
-        "      if (Oldvalue==myobj[i].value) { Auxvalue=1; }" & vbCrLf & _
+        "      if (Oldvalue==myobj[i].value) { Auxvalue=1; cmbctrlH.value=Oldvalue; HidctrlH.value=Oldvalue; }" & vbCrLf & _
         "      HidListctrlH.value = HidListctrlH.value + '~'+myobj[i].value+'|'+ myobj[i].titulo;" & vbCrLf & _
         "      }" & vbCrLf & _
         "  if (Auxvalue==0) { " & vbCrLf & _
