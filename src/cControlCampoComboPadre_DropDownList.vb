@@ -309,7 +309,7 @@ Public Class cControlCampoComboPadre_DropDownList : Inherits cControlCampoCombo_
         Dim mListItem As System.Web.UI.HtmlControls.HtmlGenericControl = Me.FindListItemXValue(Me.MiValor)
         If mListItem IsNot Nothing Then
             With mListItem.Attributes
-                .Item("class") &= _PWResources.cAppCSS.AddClass(mListItem.Attributes("class"), " selected ")
+                .Item("class") = _PWResources.cAppCSS.AddClass(mListItem.Attributes("class"), " selected ")
             End With
 
 
