@@ -457,7 +457,10 @@ Public Class cControlCampoCombo_DropDownList
             ' hidden calculation button. Calculable keeps the button from also being created.
             If cUtilMisc.Habilitado_CalculosAsincronos(Me.MiCom, pPag) Then
                 If CampoFormulario.DisparaCalculo_Asincrono Then
-                    ValueControl.Attributes("onchange") &= " " & onchanche_jsCode_DispararCalculoAsincrono_()
+                    Dim CallAsincrono As String = onchanche_jsCode_DispararCalculoAsincrono_()
+                    If ValueControl.Attributes("onchange") Is Nothing OrElse Not ValueControl.Attributes("onchange").Contains(" " & CallAsincrono) Then
+                        ValueControl.Attributes("onchange") &= " " & CallAsincrono
+                    End If
                     Calculable = True
                 End If
             End If
@@ -547,9 +550,9 @@ Public Class cControlCampoCombo_DropDownList
 
 
         Dim myCtrl As Control = Me.DivScripts.FindControl("Autocomplete_" & Me.NombreControlUnico)
-        If myCtrl IsNot Nothing Then myCtrl.Controls.Remove(myCtrl)
+        If myCtrl IsNot Nothing Then Me.DivScripts.Controls.Remove(myCtrl)
 
-        Me.DivScripts.Controls.Add(cUtilMisc.fAux_Script(javascriptCode))
+        Me.DivScripts.Controls.Add(cUtilMisc.fAux_Script(javascriptCode, "Autocomplete_" & Me.NombreControlUnico))
 
         AsignarValor()
         If pPosicionar Then
@@ -667,7 +670,7 @@ Public Class cControlCampoCombo_DropDownList
         Else
             itemsXvalorCampo = pCampoFormulario.Tipo.ObtenerComboItemsXValor(DatoProceso.ObjValor.ToString)
         End If
-        Me.CargarCombo(itemsXvalorCampo, Cargainicial)
+        Me.CargarCombo(itemsXvalorCampo, False, Cargainicial)
     End Sub
 
     Public Overridable Sub CargarcomboXValorCampoPadre(ByVal ValorCampoPadre As String, Optional ByVal SeleccionarSiUnico As Boolean = False, Optional ByVal Cargainicial As Boolean = True)
@@ -758,7 +761,7 @@ Public Class cControlCampoCombo_DropDownList
 
         Dim Li As HtmlGenericControl = FindListItemXValue(Key)
         If Li IsNot Nothing Then
-            Li.Attributes("class") &= cAppCSS.AddClass(Li.Attributes("class"), " selected ")
+            Li.Attributes("class") = cAppCSS.AddClass(Li.Attributes("class"), " selected ")
             pDesplegarPadres(Li)
             AsignacionRealizada = True
         End If
@@ -768,10 +771,12 @@ Public Class cControlCampoCombo_DropDownList
         If Not AsignacionRealizada Then
             KeyField = Me.NombreCampoDatos
             Key = String.Empty
-            pDatoProceso.ObjValor = Nothing
+            If pDatoProceso IsNot Nothing Then pDatoProceso.ObjValor = Nothing
 
         End If
-        If pDatoProceso.ObjValor Is Nothing Then
+        If pDatoProceso Is Nothing Then
+            ValueControl.Value = Key
+        ElseIf pDatoProceso.ObjValor Is Nothing Then
             ValueControl.Value = ""
 
         Else
@@ -926,6 +931,7 @@ Public Class cControlCampoCombo_DropDownList
             Me.TextControlContainer.Attributes("class") = cAppCSS.RemoveClass(Me.TextControlContainer.Attributes("class"), " PWTextBoxDisabled ")
             If Me.CampoFormulario.ProvocaCalculo AndAlso ButtonCalc IsNot Nothing Then
 
+                RemoveHandler Me.ButtonCalc.Click, AddressOf EjecutaCalculo_Event
                 AddHandler Me.ButtonCalc.Click, AddressOf EjecutaCalculo_Event
             End If
             If Me.Autocomplete Then
