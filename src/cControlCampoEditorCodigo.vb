@@ -105,7 +105,7 @@ Public Class cControlCampoEditorCodigo
         ' ShowAceEditor arguments in order: form name, record id, unique name, box value read at
         ' click time, editor mode, control name, title, help, read-only as lowercase true/false.
         ' &= keeps any earlier onclick code.
-        T.Attributes("onclick") &= " " & "ShowAceEditor('" & MiFormulario.Nombre & "','" & MiFormulario.IdRegistroDatos & "','" & NombreControlUnico & "',$('#TXT_" & NombreControlUnico & "').val()," & Me.MyEditor.pModoEditor & ",'" & NombreControl & "','" & EdtTitulo & "'," & EdtHelp & "," & pSoloLectura.ToString.ToLower & ");"
+        T.Attributes("onclick") &= " " & "ShowAceEditor('" & MiFormulario.Nombre & "','" & MiFormulario.IdRegistroDatos & "','" & NombreControlUnico & "',$('#TXT_" & NombreControlUnico & "').val()," & Me.MyEditor.pModoEditor & ",'" & NombreControl & "'," & jsSerial.Serialize(EdtTitulo) & "," & EdtHelp & "," & pSoloLectura.ToString.ToLower & ");"
         ' Every key except Tab (9) is cancelled, so focus can move but nothing can be typed.
         T.Attributes("onkeydown") = " if (parseInt(teclaEvento(event)) != 9) return false;"
 
@@ -128,8 +128,8 @@ Public Class cControlCampoEditorCodigo
 
     Public Overrides Sub AddControls_Generico(ByRef Ctrl As System.Web.UI.Control, Optional ByVal SoloLectura As Boolean = False, Optional ByVal Posicionar As Boolean = True, Optional ByVal IncluirLabel As Boolean = True, Optional ByVal TopBase As Integer = 0, Optional ByVal LeftBase As Integer = 0, Optional ByVal EsVisible As Boolean = True)
         Try
-            ' The text box takes its visibility from Me.Visible. EsVisible reaches only the label.
-            Me.CreateControls(SoloLectura, Posicionar, IncluirLabel, TopBase, LeftBase, Me.Visible)
+            ' The text box takes its visibility from EsVisible, as the label does.
+            Me.CreateControls(SoloLectura, Posicionar, IncluirLabel, TopBase, LeftBase, EsVisible)
 
             If IncluirLabel Then pAuxAddControl(Ctrl, fAux_CrearLabel(Posicionar, TopBase, LeftBase, EsVisible))
 
@@ -195,6 +195,8 @@ Public Class cControlCampoEditorCodigo
         ' If OBlvalue is Nothing the comparison yields Nothing, which If treats as False, so
         ' nothing is rebuilt.
         If (MyEditor.Obligatorio_ <> OBlvalue) Then
+            MyEditor.SetObligatorio_ = OBlvalue
+            fAux_CambiarModoObligatorioLabel(OBlvalue.Value)
             Contenedor.Controls.Clear()
             CreateControls(pSoloLectura, pPosicionar, pIncluirLabel, pTopBase, pLeftBase, pVisible)
         End If
