@@ -115,7 +115,7 @@ Public Class cControlCampoFalsoDiseno
         Me.CampoFormulario = Campo
         Me.NombreCampoDatos = Campo.Nombre
         Me.NombreControl = Campo.Nombre
-        Me.CampoContenedor = Me.CampoContenedor
+        Me.CampoContenedor = Contenedor
         Me.Visible = Campo.Visible_
         Me.IdTab = idtab
         Me.aCom = CType(Campo, cClaseBaseConCCom).MiCom
@@ -241,19 +241,19 @@ Public Class cControlCampoFalsoDiseno
 
                         Dim cmpsCons As New StringBuilder
 
-                        ' The separator is written before every item except the first, in both the
-                        ' display list and the SELECT list.
+                        ' The separator is written before every item except the first in the
+                        ' display list, and before every column except the first in the SELECT list.
                         Dim ini As Boolean = True
 
                         For Each act As Object In fcf.FomularioParaColumnas.CamposYBotones()
                             If Not ini Then
                                 cmps.Append(" | ")
-                                cmpsCons.Append(", ")
                             End If
 
                             If TypeOf (act) Is cCatalogProcesoCampo Then
                                 Dim PrC As cCatalogProcesoCampo = CType(act, cCatalogProcesoCampo)
                                 cmps.Append(PrC.ColumnName & " [ AS " & PrC.Titulo & "]")
+                                If cmpsCons.Length > 0 Then cmpsCons.Append(", ")
                                 cmpsCons.Append(PrC.ColumnName)
                             ElseIf TypeOf (act) Is cCatalogFormularioElementoDiseno Then
                                 Dim ED As cCatalogFormularioElementoDiseno = CType(act, cCatalogFormularioElementoDiseno)
@@ -284,7 +284,7 @@ Public Class cControlCampoFalsoDiseno
                     If cUtilCadena.IsNotNull(fcf.TxtSQLAccionAlEditar) Then
                         sbCF.AppendLine("<p class='InfoCFTit'> --Acción al editar: </p>")
 
-                        TxtSQLAccion = (actJSON.Serialize(fcf.TxtSQLAccionAlEditar).Replace("\n", "<br/>"))
+                        TxtSQLAccion = (actJSON.Serialize(fcf.TxtSQLAccionAlEditar).Replace("\n", "<br/>").Replace("\u0027", "'"))
 
                         sbCF.AppendLine("<p>" & TxtSQLAccion.Substring(1, TxtSQLAccion.Length - 2) & "</p>")
                     End If
