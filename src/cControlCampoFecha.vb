@@ -229,8 +229,8 @@ Public Class cControlCampoFecha
         End If
 
 
-        ' A Nothing value takes the Else branch and removes the class.
-        If OBlvalue Then
+        ' A Nothing value follows the field's own required setting.
+        If OBlvalue.GetValueOrDefault(Me.pCampoFormulario IsNot Nothing AndAlso Me.pCampoFormulario.Obligatorio_) Then
             InputText.Attributes("class") = cAppCSS.AddClass(InputText.Attributes("class"), " PWTextBoxObligatorio ")
         Else
             InputText.Attributes("class") = cAppCSS.RemoveClass(InputText.Attributes("class"), " PWTextBoxObligatorio ")
