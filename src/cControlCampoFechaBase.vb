@@ -237,7 +237,7 @@ Public MustInherit Class cControlCampoFechaBase
             Dim yFrom As Integer = CampoFormulario.PropiedadesAvanzadas.ItemValueInt("year_range_from", -10)
             Dim yTo As Integer = CampoFormulario.PropiedadesAvanzadas.ItemValueInt("year_range_to", 10)
 
-            Dim strFrom As String = IIf(yFrom < 1900, "c" & yFrom.ToString, yFrom.ToString)
+            Dim strFrom As String = IIf(yFrom < 1900, "c" & IIf(yFrom >= 0, "+", String.Empty) & yFrom.ToString, yFrom.ToString)
             Dim strTo As String = IIf(yTo < 1900, "c" & IIf(yTo >= 0, "+", String.Empty) & yTo.ToString, yTo.ToString)
 
             Return String.Concat(strFrom, ":", strTo)
