@@ -265,7 +265,7 @@ Public Class cControlCampoFechaHoraDD
 
     Protected Overrides Function pJQuery_DesactivarcontrolHora(Idcontrol As String) As String
         Return "$('#DD_" & Idcontrol & "').removeAttr('data-toggle');" & vbCrLf &
-                " $('#DATTXT_" & Idcontrol & "_Hora').css('width','" & Me.AnchoHora_CssStyle_Width(True) & "'); " &
+                " $('#DATTXT_" & Idcontrol & "_Hora').css('width','" & Me.AnchoHora_CssStyle_Width(False) & "'); " &
                 " $('#DD_" & Idcontrol & " .caret').hide();"
     End Function
 
