@@ -318,9 +318,8 @@ Public Class cControlCampoFechaHoraSegundos
                 Me.fAux_CambiarModoObligatorioLabel(Me.pCampoFormulario.Obligatorio_)
             End If
         End If
-        ' A Nothing value counts as False here, so it takes the Else branch and removes the
-        ' required class.
-        If OBlvalue Then
+        ' A Nothing value falls back to the form definition's required flag, as the label does.
+        If OBlvalue.GetValueOrDefault(Not Me.pCampoFormulario Is Nothing AndAlso Me.pCampoFormulario.Obligatorio_) Then
             InputText.Attributes("class") = cAppCSS.AddClass(InputText.Attributes("class"), " PWTextBoxObligatorio ")
             InputTextHora.Attributes("class") = InputText.Attributes("class")
         Else
