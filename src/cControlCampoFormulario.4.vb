@@ -259,6 +259,9 @@ Partial Public Class cControlCampoformulario
                     End If
                 End If
             Else
+                If Not pAuxComprobar_Si_IncluirCeldaParaElementodiseno(CType(Elemento, cCatalogFormularioElementoDiseno)) Then
+                    Continue For
+                End If
                 aIdTab = pGetIdTab(CType(Elemento, cCatalogFormularioElementoDiseno))
             End If
             ' There is one header cell per run of consecutive elements with the same tab. Every
