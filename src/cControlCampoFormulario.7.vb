@@ -46,7 +46,7 @@ Partial Public Class cControlCampoformulario
                 ' EL GUARDADO Y SALIDA SE GESTIONA DE DENTRO A FUERA
                 Me.BTGuardarYSalir.OnClientClick = " try {" & vbNewLine &
                     " var WFdebug_Limpiar=$('#" & Me.CAMPOFORM_FRMODALFORM & Me.NombreControlUnico & "').contents().find('#WFDebug_Limpiar'); " & vbNewLine &
-                    " if (WFdebug_Limpiar) { oldAlert('Voy a hacer click!!!->'); WFdebug_Limpiar.click(); }" & vbNewLine &
+                    " if (WFdebug_Limpiar) { WFdebug_Limpiar.click(); }" & vbNewLine &
                     " } catch(exxx) { oldAlert(exxx.message); }" & vbNewLine &
 " return false;"
             Else
