@@ -345,7 +345,7 @@ Partial Public Class cControlCampoformulario
             End If
 
             ' In tabs-as-headers style, a label with the field title goes before the value.
-            If pAuxConAgrupacionEnTabs Then
+            If pAuxConAgrupacionEnTabs AndAlso AuxCampo IsNot Nothing Then
                 Dim aDivTitulo As HtmlGenericControl
                 Dim IdImateriales, IdTextoLabel As String
                 aDivTitulo = New HtmlGenericControl("div")
@@ -373,8 +373,8 @@ Partial Public Class cControlCampoformulario
                     spanTexto.Style("vertical-align") = "top"
 
                     Dim AuxAnchoPx As Integer
-                    AuxAnchoPx = ConvertDim.Ancho2Px(AuxCampo.Width, MiCom)
-                    Select Case Me.ModoAjustarAnchoColumnas
+                    AuxAnchoPx = If(AuxCampo Is Nothing, 0, ConvertDim.Ancho2Px(AuxCampo.Width, MiCom))
+                    Select Case If(AuxCampo Is Nothing, String.Empty, Me.ModoAjustarAnchoColumnas)
                         Case "min_width"
                             TC.Style("min-width") = AuxAnchoPx.ToString & "px"
                         Case "max_width"
