@@ -407,7 +407,6 @@ Public Class cControlCampoFormularioEditable
                     ' Adding a row that is already in the table moves it, so the new record's row
                     ' ends up after every recordset row.
                     MiTablaDatos.Rows.Add(MiTrExcedido)
-                    Me.pContRowsMostrados = Me.pContRowsMostrados + 1
                     TrOpar = Not TrOpar
                     EstoyEditandoUnNuevoRegistro_Cambiarcontroles_Ya_Creados()
                 End If
@@ -497,6 +496,7 @@ Public Class cControlCampoFormularioEditable
                         ))
             End If
 
+            If Me.pContRowsMostrados > 0 Then TieneFormularioAsociado = True
             'Si no tiene datos redimensiosamos
             If Not TieneFormularioAsociado Then
                 DivContenedorTabla.Attributes("class") &= " PWTablaSinDatos "
@@ -837,8 +837,8 @@ Public Class cControlCampoFormularioEditable
 
                     ' The grid-level read-only state decides first. A field marked Sololectura_ is
                     ' then checked by its form, which may still allow editing.
-                    EnSoloLectura = pSoloLectura
-                    If Not EnSoloLectura And camposGrid.Sololectura_ Then
+                    EnSoloLectura = pSoloLectura Or camposGrid Is Nothing
+                    If Not EnSoloLectura AndAlso camposGrid.Sololectura_ Then
                         EnSoloLectura = controlRow.Formulario.ComprobarSiCampoEnSoloLectura(camposGrid)
                     End If
 
@@ -859,7 +859,7 @@ Public Class cControlCampoFormularioEditable
                 End If
 
             ElseIf TypeOf (obj) Is _Apunte.cCatalogFormularioElementoDiseno Then
-                If Me.ControlesFormularioPorRow.Contains(aStrParaId) Then
+                If Me.ControlesFormularioPorRow.Contains(aStrParaId) AndAlso Me.pAuxComprobar_Si_IncluirCeldaParaElementodiseno(DirectCast(obj, cCatalogFormularioElementoDiseno)) Then
                     controlRow = DirectCast(Me.ControlesFormularioPorRow(aStrParaId), cControlFormularioCampoformularioEditable)
                     elementoDiseno = DirectCast(obj, cCatalogFormularioElementoDiseno)
                     elementoDisenoFila = Nothing
@@ -878,8 +878,8 @@ Public Class cControlCampoFormularioEditable
         ' Links each field control to the controls it depends on and the controls and design
         ' elements it updates. The calculations then run once so the row shows its computed
         ' values.
-        If Me.ControlesFormularioPorRow.Contains(Id) Then
-            ControlFormularioContenedor = DirectCast(Me.ControlesFormularioPorRow(Id), cControlFormulario)
+        If Me.ControlesFormularioPorRow.Contains(aStrParaId) Then
+            ControlFormularioContenedor = DirectCast(Me.ControlesFormularioPorRow(aStrParaId), cControlFormulario)
             With ControlFormularioContenedor
                 Dim CatalogProcesoCampos As cCatalogFormulario_ParaTabla = DirectCast(.Formulario, cCatalogFormulario_ParaTabla)
                 For Each cp As cCatalogProcesoCampo In CatalogProcesoCampos.CamposFormulario
@@ -1139,8 +1139,8 @@ Public Class cControlCampoFormularioEditable
                         camp = DirectCast(controlRow.Formulario.CamposFormulario(scolumn), cCatalogProcesoCampo)
                     End If
 
-                    Dim EnSoloLectura As Boolean = pSoloLectura
-                    If Not EnSoloLectura And camp.Sololectura_ Then
+                    Dim EnSoloLectura As Boolean = pSoloLectura Or camp Is Nothing
+                    If Not EnSoloLectura AndAlso camp.Sololectura_ Then
                         EnSoloLectura = controlRow.Formulario.ComprobarSiCampoEnSoloLectura(camp)
                     End If
 
