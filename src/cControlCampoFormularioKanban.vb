@@ -398,7 +398,7 @@ Public Class cControlCampoFormularioKanban
                 ' from column name to field name. It must be set here, before
                 ' pPrepararTemplatesYColumnas runs. CamposYElemDescripcion caches its list on
                 ' first use, and it only removes the grouping field if the field is already known.
-                campoAgrupacion = IIf(pRec_Columnas.Count > 0, CType(pRec_Columnas(0), DataColumn).ColumnName, String.Empty)
+                campoAgrupacion = If(pRec_Columnas.Count > 0, CType(pRec_Columnas(0), DataColumn).ColumnName, String.Empty)
                 campoAgrupacion = CampoForm.FomularioParaColumnas.NombreCampoXNombrecolumna(campoAgrupacion)
             End If
             Contenedor.Attributes("data-group") = campoAgrupacion
@@ -538,7 +538,7 @@ Public Class cControlCampoFormularioKanban
     End Function
 
     Protected Overridable Function CrearBTNFormMover() As Control
-        If cUtilCadena.IsNull(CampoForm.TxtSQLValidarAlMoverCard) And Not pSoloLectura Then Return Nothing
+        If cUtilCadena.IsNull(CampoForm.TXTSQLFormularioParaMoverCard) Then Return Nothing
 
         Dim BTAccionMover As New Button
         BTAccionMover.Style.Item("display") = "none"
@@ -641,13 +641,19 @@ Public Class cControlCampoFormularioKanban
                 ' visibilidadcontrol show it. Nothing with no error text means the move needs no
                 ' form, so the move actions run at once and the board is rebuilt.
                 If pFormularioMovimiento IsNot Nothing Then
-                    CrearFormMovimiento()
+                    Dim AuxDivFormMov As Control = CrearFormMovimiento()
+                    If AuxDivFormMov IsNot Nothing AndAlso AuxDivFormMov.Parent IsNot ViewMov Then
+                        ViewMov.Controls.Clear()
+                        ViewMov.Controls.Add(AuxDivFormMov)
+                    End If
                     HdModo.Value = "30"
                     visibilidadcontrol(pSoloLectura)
                 Else
                     If cUtilCadena.IsNull(AuxERRORval) Then
                         pAccionesMovimiento()
                         RefrescarTabla()
+                    Else
+                        cUtilMisc.LogErrorYAlert(Me, MiCom.GetWord(AuxERRORval), MiCom, "cControlCampoFormulario.BTFormMover_Click[" & NombreControl & "]", pPag)
                     End If
                 End If
 
@@ -955,10 +961,10 @@ Public Class cControlCampoFormularioKanban
 
                 Me.ExpandirModoModal(DivForm, False, EsResponsive)
 
-                MultiViewTabOForm.ActiveViewIndex = 1
+                MultiViewTabOForm.ActiveViewIndex = MultiViewTabOForm.Views.IndexOf(ViewMov)
             ElseIf auxmodo = "10" Then 'Desde formulario de edicion
                 MultiViewTabOForm.ActiveViewIndex = 0
-                BTGuardarYMoverVisible.Style.Item("display") = "none"
+                If BTGuardarYMoverVisible IsNot Nothing Then BTGuardarYMoverVisible.Style.Item("display") = "none"
                 If pControlFormularioMovimiento IsNot Nothing Then pControlFormularioMovimiento.ResetHiddenINFO_TabVisible()
                 ContraerModoModalMovimiento()
                 If DivForm IsNot Nothing Then DivForm.EnableViewState = False 'nos beneficiamos del false del ViewState para conseguir que sea siempre el ultimo que se ha abierto
