@@ -425,8 +425,9 @@ Public Class cControlCampoFormularioVistaAgenda
             ' A missing XVISTO counts as unseen, so the row is bold.
             TR.Font.Bold = Not CType(pSel, cSelect_).CampoBoolSiExiste("XVISTO", False, False)
         End If
-        If aPermitirTipo Then
-            TR.Cells.Add(CrearCeldaTipo(aStrParaId))
+        Dim TDTipoDatos As TableCell = If(aPermitirTipo, CrearCeldaTipo(aStrParaId), Nothing)
+        If TDTipoDatos IsNot Nothing Then
+            TR.Cells.Add(TDTipoDatos)
         Else
             Dim TDTipo As New TableCell
             TDTipo.CssClass = " PWTableCell  PWTableCellHeaderIcon "
@@ -553,7 +554,7 @@ Public Class cControlCampoFormularioVistaAgenda
 
         ' On failure it returns client script that shows the error instead of the action result.
         If cUtilCadena.IsNotNull(ErrorAlEjecutarFuncioneResultado) Then
-            Return "showError(" & ErrorAlEjecutarFuncioneResultado & ",¬No se ha podido realizar la operación); "
+            Return "showError(" & System.Web.HttpUtility.JavaScriptStringEncode(ErrorAlEjecutarFuncioneResultado, True) & "," & System.Web.HttpUtility.JavaScriptStringEncode(Me.MiCom.GetWord("¬No se ha podido realizar la operación", Nothing), True) & "); "
         Else
             Return Retorno
         End If
