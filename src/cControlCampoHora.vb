@@ -192,7 +192,7 @@ Public Class cControlCampoHora
                 Me.fAux_CambiarModoObligatorioLabel(pCampoFormulario.Obligatorio_)
             End If
         End If
-        If OBlvalue Then
+        If OBlvalue.GetValueOrDefault(Me.pCampoFormulario IsNot Nothing AndAlso Me.pCampoFormulario.Obligatorio_) Then
             Me.InputText.Attributes("class") = _PWResources.cAppCSS.AddClass(InputText.Attributes("class"), " PWTextBoxObligatorio ")
         Else
             Me.InputText.Attributes("class") = _PWResources.cAppCSS.RemoveClass(InputText.Attributes("class"), " PWTextBoxObligatorio ")
