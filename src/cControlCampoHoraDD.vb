@@ -172,9 +172,10 @@ Public Class cControlCampoHoraDD
     Protected Overrides Sub AddPlaceHolder(ByVal T As System.Web.UI.Control)
         Dim PH As String = DirectCast(Me.CampoFormulario, cCatalogComponentePlan).PropiedadesAvanzadas.ItemValueSTR("placeholder", String.Empty)
         If cUtilCadena.IsNull(PH) Then
+            DirectCast(T, HtmlControl).Attributes.Item("placeholder") = "__:__"
+        Else
             MyBase.AddPlaceHolder(T)
         End If
-        DirectCast(T, HtmlControl).Attributes.Item("placeholder") = "__:__"
     End Sub
 
     Protected Overrides Function pJQuery_Activarcontrol() As String
@@ -186,7 +187,7 @@ Public Class cControlCampoHoraDD
     End Function
     Protected Overrides Function pJQuery_DesactivarcontrolHora(ByVal Idcontrol As String) As String
         Return "$('#DD_" & Idcontrol & "').removeAttr('data-toggle');" & vbNewLine &
-                        " $('#DATTXT_" & Idcontrol & "').css('width','" & Me.AnchoHora_CssStyle_Width(True) & "');" &
+                        " $('#DATTXT_" & Idcontrol & "').css('width','" & Me.AnchoHora_CssStyle_Width(False) & "');" &
                 " $('#DD_" & Idcontrol & " .caret').hide();"
     End Function
     Public Overrides Function pJQuery_ActivarcontrolHora(ByVal Idcontrol As String) As String
