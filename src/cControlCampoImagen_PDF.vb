@@ -110,7 +110,7 @@ Public Class cControlCampoImagen_PDF
             If Me.PDFViewer.Attributes("data") <> Me.RutaRelativaWeb Then
                 'Le damos al campo nuevo fichero o a cancelar...
                 Me.PDFViewer.Style("display") = "block"
-                Me.PDFViewer.Attributes("src") = Me.RutaRelativaWeb
+                Me.PDFViewer.Attributes("data") = Me.RutaRelativaWeb
             End If
         ElseIf Me.DatoArchivo.Borrar Then
             'El estado pasa a ser Quiere borrarlo
