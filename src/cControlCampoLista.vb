@@ -88,17 +88,16 @@ Public Class cControlCampoLista
             Me.CambiarModoVisible(EsVisible)
 
         Catch ex As Exception
-            ' Errors are swallowed with no logging; the list may be left partly configured.
-            Return
+            ' Errors propagate to the caller, which records them and skips adding the list.
+            Throw
         End Try
     End Sub
 
     Public Overrides Sub AddControls_Generico(ByRef Ctrl As System.Web.UI.Control, Optional ByVal SoloLectura As Boolean = False, Optional ByVal Posicionar As Boolean = True, Optional ByVal IncluirLabel As Boolean = True, Optional ByVal TopBase As Integer = 0, Optional ByVal LeftBase As Integer = 0, Optional ByVal EsVisible As Boolean = True)
         Try
 
-            ' CreateControls receives the current Visible value, not EsVisible. The label below
-            ' still uses EsVisible.
-            Me.CreateControls(SoloLectura, Posicionar, IncluirLabel, TopBase, LeftBase, Me.Visible)
+            ' CreateControls receives EsVisible, as does the label below.
+            Me.CreateControls(SoloLectura, Posicionar, IncluirLabel, TopBase, LeftBase, EsVisible)
             Me.DimensionarControl()
 
             If IncluirLabel Then
@@ -135,6 +134,7 @@ Public Class cControlCampoLista
     Private Sub CargarLista()
         ' The leading blank item lets the user pick no value. ModificarDatoProceso stores that as
         ' Nothing.
+        Me.Mylist.Items.Clear()
         Me.Mylist.Items.Add(New ListItem(String.Empty, String.Empty))
         For Each Cod As String In Me.MiCampoLista.Lista.Keys
             Dim item As New ListItem(Me.MiCampoLista.Lista(Cod), Cod)
@@ -245,9 +245,6 @@ Public Class cControlCampoLista
     Public Overrides Sub CambiarModoObligatorio(ByVal OBlvalue As Boolean?)
         MyBase.CambiarModoObligatorio(OBlvalue)
         If Mylist Is Nothing Then Exit Sub
-        ' Fields not marked mandatory keep their classes unchanged.
-        If Not CampoFormulario.Obligatorio_ Then Exit Sub
-
         'Obligatorio_
         If Me.CampoFormulario.Obligatorio_ Then
             Me.Mylist.Attributes("class") = _PWResources.cAppCSS.AddClass(Me.Mylist.Attributes("class"), " PWTextBoxObligatorio ")
