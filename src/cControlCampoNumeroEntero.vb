@@ -62,10 +62,11 @@ Public Class cControlCampoNumeroEntero
             Return True
 
         Else
-            ' Dots are treated as thousands separators, e.g. "1.234.567" is parsed as 1234567.
-            If IsNumeric(T.Text.Trim.Replace(".", "")) Then
+            ' Dots and the current culture's group separator are treated as thousands separators,
+            ' e.g. "1.234.567" is parsed as 1234567.
+            If IsNumeric(T.Text.Trim.Replace(".", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, "")) Then
                 Try
-                    Dim NumSinFormatoMil As Int64 = Int64.Parse(T.Text.Trim.Replace(".", ""))
+                    Dim NumSinFormatoMil As Int64 = Int64.Parse(T.Text.Trim.Replace(".", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, ""))
                     ' Length of the parsed value's text, so leading zeros don't count, e.g.
                     ' "00123" has length 3. A minus sign does count.
                     If IntMaxCharLength > 0 AndAlso NumSinFormatoMil.ToString.Length > IntMaxCharLength Then
@@ -84,7 +85,7 @@ Public Class cControlCampoNumeroEntero
                     Else
 
                         ' Stored as Int64, not Integer.
-                        pDatoProceso.ObjValor = Int64.Parse(T.Text.Trim.Replace(".", ""))
+                        pDatoProceso.ObjValor = NumSinFormatoMil
                         Return True
                     End If
                 Catch ex As Exception
@@ -110,7 +111,7 @@ Public Class cControlCampoNumeroEntero
     Public Overrides Function AsignarValor(Optional ByRef Mensaje As String = "") As Boolean
         Me.T.Text = Me.ToString()
         ' A stored value outside IntMin..IntMax is still shown, but marked with an error style.
-        If IsNumeric(Me.pDatoProceso.ObjValor) AndAlso (CInt(pDatoProceso.ObjValor) > IntMax Or CInt(pDatoProceso.ObjValor) < IntMin) Then
+        If IsNumeric(Me.pDatoProceso.ObjValor) AndAlso (CLng(pDatoProceso.ObjValor) > IntMax Or CLng(pDatoProceso.ObjValor) < IntMin) Then
             Me.T.CssClass &= " PWTextBoxConErrorNum"
         End If
         Return True
