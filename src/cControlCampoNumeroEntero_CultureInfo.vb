@@ -130,8 +130,8 @@ Public Class cControlCampoNumeroEntero_CultureInfo
 
 
         If IsNumeric(Me.pDatoProceso.ObjValor) Then
-            If CType(Me.pDatoProceso.ObjValor, Integer) > Me.IntMax Or CType(Me.pDatoProceso.ObjValor, Integer) < Me.IntMin Then
-                Me.T.CssClass &= "PWTextBoxConErrorNum"
+            If CLng(Me.pDatoProceso.ObjValor) > Me.IntMax Or CLng(Me.pDatoProceso.ObjValor) < Me.IntMin Then
+                Me.T.CssClass = (Me.T.CssClass & " PWTextBoxConErrorNum").Trim
             End If
         End If
 
