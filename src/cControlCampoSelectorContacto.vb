@@ -68,7 +68,7 @@ Public Class cControlCampoSelectorContacto
                 Dato2Compare2String = ""
             End If
         Catch ex As Exception
-            Dato2Compare2String = False
+            Dato2Compare2String = ""
         End Try
     End Function
 
