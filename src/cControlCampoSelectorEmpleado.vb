@@ -227,7 +227,7 @@ Public Class cControlCampoSelectorEmpleado
             Return _Apunte.cEmpleado.NombreXId(DirectCast(Me.MiFormulario, _Apunte.cClaseBaseConBd).BaseDatos, pIDContrato)
 
         Catch ex As Exception
-            Return (False)
+            Return ("")
         End Try
     End Function
 
