@@ -99,8 +99,8 @@ change: function (event, ui) {
  function AUtocompleteReestablecer_[SUSTITUIRXID]() { [SUSTITUIRXREESTABLECER] }
  function AUtocompleteALertErroClearTimeOut_[SUSTITUIRXID]() { 
     if (AutocompleteErrorTimeOut_[SUSTITUIRXID]) { clearTimeout(AutocompleteErrorTimeOut_[SUSTITUIRXID]);}
-    try {$('#[SUSTITUIRXID_EDITCONTROL]').tooltip('hide'); 
-    $('#[SUSTITUIRXID_EDITCONTROL]').tooltip('destroy');} catch(ex){} 
+    try {$('#[SUSTITUIRXID_TOOLTIPCONTROL]').tooltip('hide'); 
+    $('#[SUSTITUIRXID_TOOLTIPCONTROL]').tooltip('destroy');} catch(ex){} 
 }
  function AutocompleteRender_[SUSTITUIRXID](ul,item) { 
    if(item.active) {  var parate=0 ;} 
@@ -482,7 +482,7 @@ change: function (event, ui) {
             Return cEmpleado.NombreXId(Me.MiFormulario.BaseDatos, id)
 
         Catch ex As Exception
-            Return False
+            Return String.Empty
         End Try
     End Function
 
