@@ -85,7 +85,7 @@ Public Class cControlCampoSelectorProyecto
                 Return "" 'ya no comprobamos que exista con lo cual es correcto.
             End If
         Catch ex As Exception
-            Return Boolean.FalseString
+            Return ""
         End Try
     End Function
 #End Region
