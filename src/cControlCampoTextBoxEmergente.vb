@@ -53,7 +53,7 @@ Public Class cControlCampoTextBoxEmergente
             If oheight > 30 Then
                 TFalso.Style.Item("height") = Me.T.Style.Item("height")
                 Me.T.TextMode = TextBoxMode.MultiLine
-                If Me.ControlHeight < 30 Then TFalso.TextMode = TextBoxMode.SingleLine
+                If Me.ControlHeight < 30 Then TFalso.TextMode = TextBoxMode.SingleLine Else TFalso.TextMode = TextBoxMode.MultiLine
                 Me.T.Style.Item("height") = oheight.ToString & "px"
             Else
                 TFalso.Style.Item("height") = Me.T.Style.Item("height")
@@ -91,6 +91,8 @@ Public Class cControlCampoTextBoxEmergente
             If Me.T.Text.Length > NumeroCaracteres Then
                 Me.TFalso.Text = Me.T.Text.Substring(0, NumeroCaracteres).Trim & ".."
                 Return NumeroCaracteres
+            Else
+                Me.TFalso.Text = Me.T.Text
             End If
 
         Else
@@ -140,24 +142,24 @@ Public Class cControlCampoTextBoxEmergente
 
     Public Overrides Sub CambiarModoSoloLectura(ByVal SLvalue As Boolean)
         'me llamara la Gestor del campo cuando se desee transformar visibilidad.
-        MyBase.CambiarModoVisible(SLvalue)
+        MyBase.CambiarModoSoloLectura(SLvalue)
         If Me.TFalso Is Nothing Then Exit Sub
         ' A field forced to read-only is never made editable.
         If Me.ForzarSiempreSoloLectura And Not SLvalue Then Exit Sub
         If Me.pCampoFormulario IsNot Nothing Then Me.pCampoFormulario.Sololectura_ = SLvalue
-        If SLvalue Then Me.TFalso.Attributes.Item("readonly") = "true"
-        Me.TFalso.Attributes.Item("class") = Me.T.CssClass & " PWTABENTER "
+        If SLvalue Then Me.TFalso.Attributes.Item("readonly") = "true" Else Me.TFalso.Attributes.Remove("readonly")
+        Me.TFalso.Attributes.Item("class") = Me.T.CssClass & " PWTextBoxContraido " & " PWTABENTER "
         Dim ok As System.Web.UI.Control = pPag.FindControl(Me.T.ID)
     End Sub
     Public Overrides Sub CambiarModoObligatorio(ByVal OBlvalue As System.Nullable(Of Boolean))
         MyBase.CambiarModoObligatorio(OBlvalue)
         If Me.TFalso Is Nothing Then Exit Sub
-        Me.TFalso.Attributes.Item("class") = Me.T.CssClass & " PWTABENTER "
+        Me.TFalso.Attributes.Item("class") = Me.T.CssClass & " PWTextBoxContraido " & " PWTABENTER "
     End Sub
     Public Overrides Sub CambiarModoConError_(ByVal ConError As Boolean, ByVal MarcarTab As Boolean, ByVal NivelError As Integer)
         MyBase.CambiarModoConError_(ConError, MarcarTab, NivelError)
         If Me.TFalso Is Nothing Then Exit Sub
-        Me.TFalso.Attributes.Item("class") = Me.T.CssClass & " PWTABENTER "
+        Me.TFalso.Attributes.Item("class") = Me.T.CssClass & " PWTextBoxContraido " & " PWTABENTER "
     End Sub
     Protected Overrides Sub TabularconEnter()
         If Me.TFalso Is Nothing Then Exit Sub
