@@ -73,8 +73,8 @@ Public Class cControlCampoTextBox_Autocomplete
             "   ShowLoadField ('[SUSTITUIR_X_ID_CONTENEDOR]');" & vbCrLf &
             "   var idvsesion=document.getElementById('HiddenCurrentValueFormXPage').value;" & vbCrLf &
             "   var r = [SUSTITUIRXAUTOCOMPLETE_AJAX_SOURCE_FUNCTION](query,[SUSTITUIR_X_NOMBREFORMULARIO],[SUSTITUIR_X_ID],idvsesion,[SUSTITUIR_X_NBCAMPO]);" & vbCrLf &
-            "   if (r) if(r.value) if(r.value!='') {var myobj = eval('(' + r.value + ')');" & vbCrLf &
             "   HideLoadField ('[SUSTITUIR_X_ID_CONTENEDOR]');" & vbCrLf &
+            "   if (r) if(r.value) if(r.value!='') {var myobj = eval('(' + r.value + ')');" & vbCrLf &
             "    return myobj; }" & vbCrLf &
             "}" & vbCrLf &
             " function AUtocompletechange_[SUSTITUIRXID](ui,query) { " & vbCrLf &
