@@ -144,8 +144,8 @@ Public Class cControlCampoTextHTML
     Overrides Sub DimensionarControl_Responsive()
         MyBase.DimensionarControl_Responsive()
         Contenedor.Style("height") = ControlHeight & "px"
-        Contenedor.Style("min-width") = T.Style("width")
         If Not T Is Nothing Then
+            Contenedor.Style("min-width") = T.Style("width")
             T.Style("height") = ControlHeight & "px"
         End If
     End Sub
