@@ -203,8 +203,8 @@ Partial Public Class cControlCampoformulario
                 Loop
 
                 ' In accordion mode, if none of the rows on this page is the one being edited, the
-                ' edit state is dropped.
-                If Visualizar_Formulario_En_Modo_Acordeon_ AndAlso Not RowDeditandose Then
+                ' edit state is dropped, unless a new record is being edited and adding is allowed.
+                If Visualizar_Formulario_En_Modo_Acordeon_ AndAlso Not RowDeditandose AndAlso Not (pRec_PermitirAniadir AndAlso EdicionrowInfo.EditandoUnRegistroNuevo) Then
                     If Not IsNull(EdicionrowInfo.IdRowEditandose) Then
                         EdicionrowInfo.IdRowEditandose = String.Empty ' siempre dejamos de estar editando un registro o dejamos expandido un acoredon al cambiar de de valores en la tabla , de acuerdo con la nueva retabla
                     End If
