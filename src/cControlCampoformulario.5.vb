@@ -216,16 +216,16 @@ Partial Public Class cControlCampoformulario
                     ' A backslash is inserted only when the application path does not already end
                     ' with one.
                     Dim FILE_NAME As String = pPag.Request.PhysicalApplicationPath & IIf(pPag.Request.PhysicalApplicationPath.EndsWith("\"), "", "\") & "TmpFiles\" & NG
-                    If Not d.ExtractFichero(FILE_NAME) Then Exit Sub
+                    If Not d.ExtractFichero(FILE_NAME) Then Exit Try
                     cUtilMisc.OpenFile(pPag, FILE_NAME, NombreArchivo)
                 Case "UFDOC"
                     Dim FILE_NAME As String = pPag.Request.PhysicalApplicationPath & IIf(pPag.Request.PhysicalApplicationPath.EndsWith("\"), "", "\") & "TmpFiles\" & NG
-                    If Not d.ExtractFichero(FILE_NAME) Then Exit Sub
+                    If Not d.ExtractFichero(FILE_NAME) Then Exit Try
                     cUtilMisc.OpenFile(pPag, FILE_NAME, NombreArchivo)
 
                 Case Else
                     Dim FILE_NAME As String = PATH_PHYSYCAL & NG
-                    If Not d.ExtractFichero(FILE_NAME) Then Exit Sub
+                    If Not d.ExtractFichero(FILE_NAME) Then Exit Try
                     cUtilMisc.OpenFile(pPag, FILE_NAME, NombreArchivo)
             End Select
 
