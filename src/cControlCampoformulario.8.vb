@@ -275,7 +275,7 @@ Partial Public Class cControlCampoformulario
                 Dim IdDetalle = IdComplete.Replace(CAMPOFORM_BUTTONROWEDIT & NombreControlUnico, "")
                 ' In accordion mode, clicking the button of the row already being edited cancels
                 ' that edit instead of reopening it.
-                If Visualizar_Formulario_En_Modo_Acordeon_ And EdicionrowInfo.EditandoUnRegistro And EdicionrowInfo.IdRowEditandose = IdDetalle Then
+                If Visualizar_Formulario_En_Modo_Acordeon_ And EdicionrowInfo.EditandoUnRegistro And EdicionrowInfo.IdRowEditandose = strParaId2Id(IdDetalle) Then
                     'Se cancela la edición
                     BTcancel_Click_(sender, New System.Web.UI.ImageClickEventArgs(0, 0))
                     Exit Sub
