@@ -35,6 +35,8 @@ Partial Public Class cControlCampoformulario
 
             ' Page values are read into the form before the form's calculations run, so the
             ' calculations see what the user typed.
+            If pControlFormulario Is Nothing Then Return False
+
             If EjecutarCalculosAntesDeGrabar Then
                 If Not pControlFormulario.Web2Form() Then
                     Return False
@@ -42,8 +44,6 @@ Partial Public Class cControlCampoformulario
 
                 pControlFormulario.EjecutarCalculosDelFormulario()
             End If
-
-            If pControlFormulario Is Nothing Then Return False
 
             If Datoform Is Nothing Then Return False
 
