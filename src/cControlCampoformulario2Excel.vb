@@ -563,10 +563,10 @@ Public Class cControlCampoformulario2Excel
         ' The stored separators are swapped through placeholders so the two replacements cannot
         ' collide. With "." stored for thousands, "," stored for decimals, and the reverse
         ' configured for export, "1.234,5" becomes "1[M]234[D]5" and then "1,234.5". Replacing
-        ' directly would give "1.234.5". Both stored separators must be non-empty, because
+        ' directly would give "1.234.5". An empty stored separator is skipped, because
         ' String.Replace throws on an empty or null search string.
-        TextoColumna = TextoColumna.Replace(SeparadorDeMilesCampaniaGuardadaEnBBDD, "[%*SEpMileS*%]")
-        TextoColumna = TextoColumna.Replace(SeparadorDeDecimalesCampaniaGuardadaEnBBDD, "[%*SEpDeccS*%]")
+        If Not String.IsNullOrEmpty(SeparadorDeMilesCampaniaGuardadaEnBBDD) Then TextoColumna = TextoColumna.Replace(SeparadorDeMilesCampaniaGuardadaEnBBDD, "[%*SEpMileS*%]")
+        If Not String.IsNullOrEmpty(SeparadorDeDecimalesCampaniaGuardadaEnBBDD) Then TextoColumna = TextoColumna.Replace(SeparadorDeDecimalesCampaniaGuardadaEnBBDD, "[%*SEpDeccS*%]")
 
         TextoColumna = TextoColumna.Replace("[%*SEpMileS*%]", SeparadorDeMiles)
         TextoColumna = TextoColumna.Replace("[%*SEpDeccS*%]", SeparadorDeDecimales)
@@ -659,7 +659,7 @@ Public Class cControlCampoformulario2Excel
 
             ModoInclusion = MiCom.Get_ConfigValue2("CONFIG_EXPORT_CAMPOFORM_NEWLINE_MODO")
 
-            EsEstiloAgrupado = CampoForm.FomularioParaColumnas.Estilo = cCatalogFormulario.eEstiloTabs.Agrupado
+            EsEstiloAgrupado = CampoForm.FomularioParaColumnas IsNot Nothing AndAlso CampoForm.FomularioParaColumnas.Estilo = cCatalogFormulario.eEstiloTabs.Agrupado
             ' SaltosLinea is a String. Option Strict Off lets it be compared with 0 and multiplied
             ' further down.
             SaltosLinea = CStr(0)
@@ -679,7 +679,7 @@ Public Class cControlCampoformulario2Excel
 
 
                 AuxIconoColumna = _Apunte.cUtilCaracteresEspeciales.IdDeIcono(TextoColumna, Nothing)
-                SaltosLinea = _Comunes.cUtilCadena.CuentaOcurrencias(AuxIconoColumnaFinal, vbCrLf)
+                SaltosLinea = _Comunes.cUtilCadena.CuentaOcurrencias(TextoColumna, vbCrLf)
 
                 AuxIconoColumnaFinal = pPrepararTextoColumna_(TextoColumna, False)
             End If
