@@ -132,7 +132,7 @@ Public Class cControlElementoIframe
                     Next
 
                     If cUtilCadena.IsNotNull(URLBuil.Query) Then
-                        URLBuil.Query = URLBuil.Query & QueryParam
+                        URLBuil.Query = URLBuil.Query.Substring(1) & QueryParam
                     Else
                         URLBuil.Query = QueryParam
                     End If
@@ -175,6 +175,7 @@ Public Class cControlElementoIframe
                 Return Nothing
             End If
         Catch ex As Exception
+            Call cUtilMisc.AddInfo2Exception(Me, ex, "cControlElementoIframe.Calculo2URL[" & NombreControl & "]")
             Return Nothing
         End Try
 
