@@ -289,7 +289,7 @@ Partial Public Class cControlElementoDiseno
             Return miEjecutor.Resultado
         Catch ex As Exception
             cClaseBase.TrataErrorSTATIC(ex.Message, Me.pElementoDiseno.MiCom, "Ejecuta_Hover_Asincrono:" & Me.pElementoDiseno.Id, False)
-            Return False
+            Return String.Empty
         End Try
 
 
