@@ -116,11 +116,14 @@ Public Class cControlElementoImagen
 
         Dim Imagen As System.Drawing.Image = System.Drawing.Image.FromFile(RutaServidor & "_Borrame")
 
-        Imagen.Save(RutaServidor, System.Drawing.Imaging.ImageFormat.Jpeg)
-        ' Image.FromFile keeps the file locked until Dispose, so Dispose must come before the
-        ' Delete below.
-        Imagen.Dispose()
-        System.IO.File.Delete(RutaServidor & "_Borrame")
+        Try
+            Imagen.Save(RutaServidor, System.Drawing.Imaging.ImageFormat.Jpeg)
+        Finally
+            ' Image.FromFile keeps the file locked until Dispose, so Dispose must come before the
+            ' Delete below.
+            Imagen.Dispose()
+            System.IO.File.Delete(RutaServidor & "_Borrame")
+        End Try
         Return True
     End Function
     Protected Function DownloadImagen() As Boolean
@@ -153,9 +156,12 @@ Public Class cControlElementoImagen
 
             Dim Imagen As System.Drawing.Image = System.Drawing.Image.FromFile(RutaServidor & "_Borrame")
 
-            Imagen.Save(RutaServidor, System.Drawing.Imaging.ImageFormat.Jpeg)
-            Imagen.Dispose()
-            System.IO.File.Delete(RutaServidor & "_Borrame")
+            Try
+                Imagen.Save(RutaServidor, System.Drawing.Imaging.ImageFormat.Jpeg)
+            Finally
+                Imagen.Dispose()
+                System.IO.File.Delete(RutaServidor & "_Borrame")
+            End Try
             Return True
         Catch ex As Exception
             Return False
