@@ -360,7 +360,7 @@ Public Class cControlElementoLabel
         If Me.ElementoDiseno.PropiedadesAvanzadas.ItemValueBool("touch", False) Then
             ' The existing handler's "javascript:" prefix is stripped so the prefix appears once,
             ' with the touch call placed first.
-            Me.Span.Attributes("onclick") = "javascript:ElControlHaSidoTocado('" & Me.Ref2HiddenControlTouch.ID & "'); " & Me.Span.Attributes("onclick").Replace("javascript:", String.Empty)
+            Me.Span.Attributes("onclick") = "javascript:ElControlHaSidoTocado('" & Me.Ref2HiddenControlTouch.ID & "'); " & If(Me.Span.Attributes("onclick"), String.Empty).Replace("javascript:", String.Empty)
         End If
     End Sub
 
@@ -377,7 +377,19 @@ Public Class cControlElementoLabel
         If calculo_onload IsNot Nothing Then
             ' The label is rebuilt with the options saved at the last creation, but only when
             ' there is an onload calculation.
+            Dim VentanaAnterior As System.Web.UI.HtmlControls.HtmlGenericControl = Me.VentanaLigera
             Me.CreateControls(Me.pSoloLectura, Me.pPosicionar, Me.pIncluirLabel, Me.pTopBase, Me.pLeftBase, Me.pVisible)
+            If Me.VentanaLigera IsNot Nothing AndAlso Me.VentanaLigera.Parent Is Nothing Then
+                If VentanaAnterior IsNot Nothing AndAlso VentanaAnterior.Parent IsNot Nothing AndAlso VentanaAnterior.Parent IsNot Me.Span Then
+                    Dim contenedor As Control = VentanaAnterior.Parent
+                    contenedor.Controls.Remove(VentanaAnterior)
+                    contenedor.Controls.Add(Me.VentanaLigera)
+                Else
+                    Me.Span.Controls.Add(Me.VentanaLigera)
+                    Me.Span.Attributes.Item("onmouseover") = "document.getElementById('" & Me.VentanaLigera.ID & "').style.display='block';"
+                    Me.Span.Attributes.Item("onmouseout") = "document.getElementById('" & Me.VentanaLigera.ID & "').style.display='none';"
+                End If
+            End If
             If Not Me.Span.Parent Is Nothing And Me.pModoCreacion = cControlElementoFormulario.eModoCreacionControl.Responsive Then
                 DirectCast(Me.Span.Parent, HtmlControls.HtmlGenericControl).Style.Item("display") = IIf(pVisible, "block", "none")
             End If
