@@ -178,7 +178,7 @@ Public Class cControlElementoLabel_EnTablaDeComboFormulario
             Return sbEjecutorDeFunciones.Resultado
         Catch ex As Exception
             _Apunte.cClaseBase.TrataErrorSTATIC(ex.Message, Me.pElementoDiseno.MiCom, "Ejecuta_Hover_Asincrono:" & Me.pElementoDiseno.Id, False)
-            Return False
+            Return String.Empty
         End Try
 
     End Function
@@ -192,7 +192,7 @@ Public Class cControlElementoLabel_EnTablaDeComboFormulario
     Public Overrides Sub AniadirControlDeCambios()
         If Not Me.ComprobarCambiosAntesDeSalir Then Exit Sub
         If Not Me.pElementoDiseno.PropiedadesAvanzadas.ItemValueBool("touch", False) Then Exit Sub
-        Me.Onclick = Span.Attributes("onclick")
+        Me.Onclick = If(Span.Attributes("onclick"), String.Empty)
         Me.Onclick = "javascript:ElControlHaSidoTocado('" & Me.MiControlFormularioContenedor.Ref2HiddenControlTouch.ID & "'); " & Me.Onclick.Replace("javascript:", String.Empty)
         Span.Attributes("onclick") = Me.Onclick
     End Sub
