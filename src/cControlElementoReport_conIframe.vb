@@ -87,7 +87,7 @@ Public Class cControlElementoReport_conIframe
     Public Overrides Sub Aniadir_Controles_Adicionales_Segun_Tipo(ByVal Ctrl As System.Web.UI.Control)
         ' ElementoDiseno must be a cCatalogComponentePlan, or DirectCast throws.
         If DirectCast(ElementoDiseno, cCatalogComponentePlan).PropiedadesAvanzadas.ItemValuebool("ajustariframe") Then
-            Dim Cadena2Ejecutar As String = scriptAjustarIframe2.Replace("[*SUSTITUIRXID*]", MiIframe.ID)
+            Dim Cadena2Ejecutar As String = scriptAjustarIframe.Replace("[*SUSTITUIRXID*]", MiIframe.ID)
             Ctrl.Controls.Add(cUtilMisc.fAux_Script(Cadena2Ejecutar))
         End If
     End Sub
