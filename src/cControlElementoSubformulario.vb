@@ -125,15 +125,14 @@ Public Class cControlElementoSubformulario
             End If
             ' Outside a mode change or initial build, the existing instance is refreshed in place.
             ' ActualizarCampoXCalculo then sees the same reference and leaves MyDiv alone.
-            If ProduceModoDeEdicion Or Not RefrescoXCalculo Then ' <-- xa lo recargo
+            If ProduceModoDeEdicion Or Not RefrescoXCalculo Or MyControlSubformulario Is Nothing Then ' <-- xa lo recargo
                 MyControlSubformulario = cUtilForm.CrearControlFormulario_(pElementoDisenoSubformulario.FormularioIncrustado, MyDiv, pPag, pElementoDisenoSubformulario.SLValue, "DivcontrolformularioSub" & NombreControlUnico, MiControlFormularioContenedor.Ref2HiddenControlTouch, False, False, False, False, Me, Nothing)
                 DimensionarControl()
                 ' SLValue is remembered only after a rebuild, so the next mode change is measured
                 ' against the mode actually built.
                 AntSLvalue = pElementoDisenoSubformulario.SLValue
             Else
-                ' With no previously built control this throws. The alert is shown and Nothing is
-                ' returned.
+                ' Only reached when a control was built before; it is refreshed in place.
                 MyControlSubformulario.SetSoloLectura = Me.pElementoDisenoSubformulario.SLValue
                 MyControlSubformulario.ReConstruirControl(False, True, True)
                 Dim melvemex As Integer = 1
