@@ -68,7 +68,7 @@ Partial Public Class cControlFormulario
                 If Not aTabBq.Calculo_OnLoad Is Nothing Then
                     mi_xtab_resultado = DirectCast(aTabBq.Calculo_OnLoad.Resultado, cCalculoResultado_ParaTabOnload)
                     If mi_xtab_resultado Is Nothing Then
-                        Me.pEjecutarCalculoDelTabOBloque(aTabBq)
+                        mi_xtab_resultado = Me.pEjecutarCalculoDelTabOBloque(aTabBq)
                     End If
                     ' The count drops only when CONFIG_FORM_OCULTAR_TAB_UNICO is enabled.
                     ' Otherwise hidden and static tabs still count toward the more-than-one test
@@ -248,7 +248,7 @@ Partial Public Class cControlFormulario
                     ' needs at least one tab.
                     MiATab.InnerText = MiCom.GetWord(CType(pFormulario.Tabs(1), cCatalogFormularioTab).Titulo_, Nothing)
                     If cUtilCadena.IsNull(MiATab.InnerText) Then MiATab.InnerText = MiCom.GetWord(pFormulario.Titulo, Nothing)
-                    If cUtilCadena.IsNull(MiATab.InnerText) Then
+                    If Not cUtilCadena.IsNull(MiATab.InnerText) Then
                         UltimoLink.Controls.Add(ALink)
                         TieneTituloPrinc = True
                     End If
@@ -341,7 +341,7 @@ Partial Public Class cControlFormulario
                 ' CInt(True) is -1, with all bits set, so the And yields PonerFoco unchanged. A
                 ' static tab that stays active has its focus request cleared. False gives 0 and
                 ' leaves PonerFoco alone.
-                If (CInt(xtab_seMantieneElActivo) And xtab_resultado.PonerFoco) <> 0 Then xtab_resultado.PonerFoco = 0
+                If Not xtab_resultado Is Nothing AndAlso (CInt(xtab_seMantieneElActivo) And xtab_resultado.PonerFoco) <> 0 Then xtab_resultado.PonerFoco = 0
                 ' Static tabs keep Estatico only while they are consecutive from the first tab
                 ' with a calculation. After one calculated tab is not kept, PrimeraVez stays
                 ' False, and every later static tab in tabs style is reset to 0. Tabs without a
