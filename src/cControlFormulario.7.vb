@@ -467,8 +467,8 @@ Partial Public Class cControlFormulario
                 loControlCampo = CType(pControlesPararaCampos.Item(loCCF.Nombre), cControlCampo)
                 lMsgError = String.Empty
 
-                ' An exception from one control is swallowed so the remaining fields are still
-                ' copied; that field adds no message.
+                ' An exception from one control is caught so the remaining fields are still
+                ' copied; its message is added like any other field error.
                 Try
                     If Not (loControlCampo.ModificarDatoProceso(lMsgError)) Then
 
@@ -480,6 +480,7 @@ Partial Public Class cControlFormulario
                     End If
                 Catch ex As System.Exception
                     Dim lSinUso As Integer = 0
+                    Mensaje &= IIf(Mensaje.EndsWith(vbCrLf), String.Empty, vbCrLf) & ex.Message
                 End Try
             Next
 
