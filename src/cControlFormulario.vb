@@ -180,11 +180,11 @@ Partial Public Class cControlFormulario
                                                           & "       if (UNTab) { " & vbCrLf _
                                                           & "        UNTab.style.maxHeight=0; " & vbCrLf _
                                                           & "        UNTab.style.overflow='hidden'; " & vbCrLf _
-                                                          & "        if (UNTab.id==TabVisto.id) { UNTab.style.display=='block'; } " & vbCrLf _
-                                                          & "         else {UNTab.style.display=='none';}" & vbCrLf _
+                                                          & "        if (UNTab.id==TabVisto.id) { UNTab.style.display='block'; } " & vbCrLf _
+                                                          & "         else {UNTab.style.display='none';}" & vbCrLf _
                                                           & "       }" & vbCrLf _
                                                           & "       if (UNcTab && UNTab) { " & vbCrLf _
-                                                          & "        if (UNTab.id==TabVisto.id) { UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn','PWformularioAC_menu_btn_pushed'); } " & vbCrLf _
+                                                          & "        if (UNTab.id==TabVisto.id) { UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn_pushed','PWformularioAC_menu_btn').replace('PWformularioAC_menu_btn','PWformularioAC_menu_btn_pushed'); } " & vbCrLf _
                                                           & "        else { UNcTab.className=UNcTab.className.replace('PWformularioAC_menu_btn_pushed','PWformularioAC_menu_btn'); }" & vbCrLf _
                                                           & "       } " & vbCrLf _
                                                           & "    }" & vbCrLf _
