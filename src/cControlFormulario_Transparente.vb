@@ -123,7 +123,7 @@ Partial Public Class cControlFormulario
 
         For Each ElElementoDeDiseno In TAB.ElementosDiseno
 
-            ' Any exception for an element is caught below with no logging, and that element is
+            ' Any exception for an element is caught and logged below, and that element is
             ' simply left out.
             Try
 
@@ -188,6 +188,7 @@ Partial Public Class cControlFormulario
 
 
             Catch ex As Exception
+                cUtilMisc.LogExcepcionYAlert(Me, ex, MiCom, "Form2Web_AddElementosdisenio[" & NombreFormulario & "][" & ElElementoDeDiseno.Id & "]", pPag, "Mybody")
             End Try
 
         Next
@@ -487,6 +488,7 @@ Partial Public Class cControlFormulario
                                 DefaultSTabs.Ntab = iCon
                                 Exit For
                             End If
+                            iCon += 1
                         Next
                     End If
                     EsUnTabNovisible_NoContinuar = True
