@@ -242,6 +242,10 @@ Public Class cControlReglaCondicion
             DivFormularioOperador3.Style("margin") = "1px"
             DivFormularioOperador3.Style("vertical-align") = "baseline"
             If MiCondicion.DatoOperador3 IsNot Nothing AndAlso MiCondicion.FormularioCondicion IsNot Nothing Then
+                If ControlFormularioCondicion Is Nothing Then
+                    ControlFormularioCondicion = New cControlReglaFormularioCondicion(Me.Page, MiCondicion, DivFormularioOperador2.ID, pSoloLectura)
+                    ControlFormularioCondicion.Ref2HiddenControlTouch = pRef2HiddenControlTouch
+                End If
                 ControlFormularioCondicion.Campo2Web(MiCondicion.DatoOperador3.MiCampo, DivFormularioOperador3)
             End If
 
@@ -272,15 +276,15 @@ Public Class cControlReglaCondicion
                 ComboDatosOperador3.Style("display") = "none"
             End If
 
-            ' This runs after the SinCondicion hiding above, so its display value is the one that
-            ' lasts for ComboTipoOperador2.
+            ' This runs after the SinCondicion hiding above, so it must not show
+            ' ComboTipoOperador2 again for a conditionless rule.
             If MiCondicion.TipoOperadorCondicion = cReglaCondicion.eTipoReglaOperadorCondicion.Expresion Then
                 TRFormularioExpresion.Style("display") = "table-row"
                 TxtExpresion.Text = MiCondicion.Expresion
                 ComboTipoOperador2.Style("display") = "none"
             Else
                 TRFormularioExpresion.Style("display") = "none"
-                ComboTipoOperador2.Style("display") = "inline"
+                If Not SinCondicion Then ComboTipoOperador2.Style("display") = "inline"
 
             End If
 
