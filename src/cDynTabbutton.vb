@@ -158,7 +158,7 @@ Public Class cDynTabbutton
             Return inneranchor.InnerText <> ""
         End Get
         Set(ByVal value As Boolean)
-            inneranchor.InnerText = ""
+            If Not value Then inneranchor.InnerText = ""
         End Set
     End Property
 End Class
