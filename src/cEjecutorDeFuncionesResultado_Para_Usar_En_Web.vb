@@ -42,7 +42,7 @@ Public Class cEjecutorDeFuncionesResultado_Para_Usar_En_Web
 
             aMensaje = String.Empty
             ' A missing action produces no script.
-            If aResultadoAccion Is Nothing Then Return True
+            If aResultadoAccion Is Nothing Then Return String.Empty
 
             Select Case aResultadoAccion.TiPoFuncion
 
@@ -294,7 +294,7 @@ Public Class cEjecutorDeFuncionesResultado_Para_Usar_En_Web
             TrataError(ex, "EjecutarFuncionesResultado", "", False)
             Return False
         End Try
-        Return False
+        Return EjecutarFuncionResultado
     End Function
 
 
@@ -595,7 +595,7 @@ Public Class cEjecutorDeFuncionesResultado_Para_Usar_En_Web
         Else
 
             MiCom.CrearCredencial(URLIniciar, "")
-            cUtilMisc.AniadirScriptEnOnload(MiPagina, " if (ComprobarAntesDeCambiarDePagina) { ComprobarAntesDeCambiarDePagina('INFO_Tocado','" & _Comunes.cUtilCadena.Str2JavascriptParametro(URLIniciar, "'") & "','" & MiCom.GetWord("¬Si cierra sin grabar los cambios se perderán", Nothing) & "');}")
+            cUtilMisc.AniadirScriptEnOnload(MiPagina, " if (ComprobarAntesDeCambiarDePagina) { ComprobarAntesDeCambiarDePagina('INFO_Tocado'," & _Comunes.cUtilCadena.Str2JavascriptParametro(URLIniciar, "'") & ",'" & MiCom.GetWord("¬Si cierra sin grabar los cambios se perderán", Nothing) & "');}")
 
         End If
 
@@ -1473,9 +1473,9 @@ Public Class cEjecutorDeFuncionesResultado_Para_Usar_En_Web
 
             ' Wiki and news repositories cannot be opened by this action.
             If aRepositorio.Tipo = cRepositorio.eTipo.WIKI Then
-                Return False
+                Return String.Empty
             ElseIf aRepositorio.Tipo = cRepositorio.eTipo.NOTICIAS Then
-                Return False
+                Return String.Empty
             ElseIf aRepositorio.Tipo = cRepositorio.eTipo.BUSCADOR Then
                 URLWeb = "./WFInicioform.aspx" & parms
                 If aFuncResultadoCalculo.Parametros.Length >= 2 Then
