@@ -102,6 +102,7 @@ Public Class cInfoTabsVisiblesParaControlFormulario
                               , ByRef MensajeError As String)
         Dim FichasVisibles As Collection = Pagina.Session("INFORMACION_DE_TABS_VISIBLES_EN_FORMULARIOS")
         AddFtabXNombre(aCom, NombreControlFormulario, IdActualControlFormulario, Ntab, FichasVisibles, False, MensajeError)
+        If FichasVisibles IsNot Nothing Then Pagina.Session("INFORMACION_DE_TABS_VISIBLES_EN_FORMULARIOS") = FichasVisibles
     End Sub
     ''' <summary>
     ''' Never hands back a stored entry from another record; in that case, or when nothing is
