@@ -19,15 +19,15 @@
         Get
             Dim R As String = aCom.Get_ConfigValue2("CONFIG_LIMPIAR_SESSION_CONTIMEOUT")
             Dim V As Integer = DEFAULTTIMEOUT
-            ' An empty or non-numeric config value falls back to DEFAULTTIMEOUT.
-            If IsNumeric(R) Then V = CInt(R)
+            ' An empty, non-numeric or non-positive config value falls back to DEFAULTTIMEOUT.
+            If IsNumeric(R) AndAlso CInt(R) > 0 Then V = CInt(R)
             ExtractTimeOut = V
         End Get
     End Property
     Public TimeOut As Integer = DEFAULTTIMEOUT
     Public VariablesDeSesion As New Collection
     Public Sub New(ByVal aTimeOut As Integer)
-        If TimeOut <= 0 Then TimeOut = DEFAULTTIMEOUT
+        If aTimeOut <= 0 Then aTimeOut = DEFAULTTIMEOUT
         ' Entries live five minutes longer than the given timeout, so a timeout of 20 expires them
         ' after 25 minutes.
         TimeOut = aTimeOut + 5
