@@ -21,7 +21,7 @@ Public Class cMemoriaNodo
     End Sub
 
     ''' <summary>
-    ''' On the root this is True when chilNodes is Nothing or has at least one child. On every other
+    ''' On the root this is True when chilNodes is Nothing or has no children. On every other
     ''' node it is always False.
     ''' </summary>
     Public ReadOnly Property isNull As Boolean
@@ -29,7 +29,7 @@ Public Class cMemoriaNodo
 
             If Me Is Me.RootNode Then
                 If chilNodes Is Nothing Then Return True
-                Return chilNodes.Count > 0
+                Return chilNodes.Count = 0
 
             Else
                 Return False
@@ -71,8 +71,8 @@ Public Class cMemoriaNodo
             Return Me.RootNode.pSeleccionado
         End Get
         Set(value As cMemoriaNodo)
-            ' The assigned value is ignored; any assignment selects this node.
-            Me.RootNode.pSeleccionado = Me
+            ' The assigned node becomes the selection of the whole tree.
+            Me.RootNode.pSeleccionado = value
         End Set
     End Property
 
@@ -81,8 +81,12 @@ Public Class cMemoriaNodo
             Return Me.RootNode.pSeleccionado Is Me
         End Get
         Set(value As Boolean)
-            ' Assigning False still selects this node.
-            Me.RootNode.pSeleccionado = Me
+            ' Assigning False clears the selection only when this node is the selected one.
+            If value Then
+                Me.RootNode.pSeleccionado = Me
+            ElseIf Me.RootNode.pSeleccionado Is Me Then
+                Me.RootNode.pSeleccionado = Nothing
+            End If
         End Set
     End Property
 
