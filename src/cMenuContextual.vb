@@ -22,9 +22,9 @@ Public Class cMenuContextual
 
     Default ReadOnly Property Item(ByVal Key As String) As cMenuContextualItem
         Get
-            If MenuItems.Contains(Key) Then
-                Return CType(MenuItems(Key), cMenuContextualItem)
-            End If
+            For Each MenuItem As cMenuContextualItem In MenuItems
+                If MenuItem.key = Key Then Return MenuItem
+            Next
             Return Nothing
         End Get
     End Property
@@ -56,8 +56,9 @@ Public Class cMenuContextual
                 tStr &= Separador & Item.ToHtml & vbNewLine
                 Separador = ","
             Next
-            tStr &= "] };" & vbNewLine & vbNewLine
+            tStr &= "]"
         End If
+        tStr &= " };" & vbNewLine & vbNewLine
 
         ' Every call registers the menu and then calls initialize again.
         tStr &= "RightContext.addMenu('" & context & "'," & MenuName & ");" & vbNewLine
