@@ -9,6 +9,9 @@ Public Class cRegistradorDeAccesos_BBVATLE
     Public OPCION_REGISTRO_ACCESOS_TLE_CREDENCIALES As String = "REGACCESOS_TLE_CRED"
     Public OPCION_REGISTRO_ACCESOS_TLE_SEPARADOR As String = "REGACCESOS_TLE_SEPARADOR"
 
+    ' Serialises the writes to the log file so that simultaneous accesses do not collide on the open.
+    Private Shared ReadOnly CerrojoFichero As New Object()
+
 
     Public Sub New(aCom As _Apunte.cComunArea)
         MyBase.New(aCom)
@@ -19,6 +22,7 @@ Public Class cRegistradorDeAccesos_BBVATLE
 
         Dim fs As System.IO.FileStream = Nothing
         Dim w As System.IO.StreamWriter = Nothing
+        SyncLock CerrojoFichero
         Try
             Try
                 Dim sSessionID As String = aP.Session.SessionID
@@ -68,6 +72,7 @@ Public Class cRegistradorDeAccesos_BBVATLE
             If w IsNot Nothing Then w.Close()
             If fs IsNot Nothing Then fs.Close()
         End Try
+        End SyncLock
 
 
     End Function
