@@ -73,8 +73,14 @@ Public Class cSOLVARENLoginExt
                 Return False
             End If
 
-            Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
-            Dim retorno As String = sr.ReadToEnd()
+            Dim retorno As String = Nothing
+            Try
+                Using sr As StreamReader = New StreamReader(response.GetResponseStream())
+                    retorno = sr.ReadToEnd()
+                End Using
+            Finally
+                response.Close()
+            End Try
             MiCom.Log("ExecUrl.Retorno:" & retorno, "OpenUrl", "", "")
             'servlet.doGet (Linea: 50) :: Codigo de retorno: 1
             Select Case retorno
