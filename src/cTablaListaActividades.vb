@@ -20,7 +20,8 @@ Partial Public Class cTablaListaActividades
 
         ' Clearing first keeps repeated calls from stacking tables.
         Container.Controls.Clear()
-        Container.Controls.Add(GenerarTabla(ConCkeksDeSeleccion, False, False, ActualizarDatos))
+        Dim tabla As WebControls.Table = GenerarTabla(ConCkeksDeSeleccion, False, False, ActualizarDatos)
+        If tabla IsNot Nothing Then Container.Controls.Add(tabla)
         Container.Controls.Add(cUtilMisc.fAux_SaltoLinea())
         Container.Controls.Add(cUtilMisc.fAux_SaltoLinea())
     End Sub
@@ -31,7 +32,8 @@ Partial Public Class cTablaListaActividades
     ''' </summary>
     Public Sub InsertarTablaParaImprimir(ByRef Container As HtmlControls.HtmlGenericControl)
         Container.Controls.Clear()
-        Container.Controls.Add(GenerarTabla(False, True))
+        Dim tabla As WebControls.Table = GenerarTabla(False, True)
+        If tabla IsNot Nothing Then Container.Controls.Add(tabla)
     End Sub
 
 
@@ -40,7 +42,8 @@ Partial Public Class cTablaListaActividades
     ''' </summary>
     Public Sub InsertarTablaParaExportarAExcel(ByRef Container As HtmlControls.HtmlGenericControl)
         Container.Controls.Clear()
-        Container.Controls.Add(GenerarTabla(False, True, True))
+        Dim tabla As WebControls.Table = GenerarTabla(False, True, True)
+        If tabla IsNot Nothing Then Container.Controls.Add(tabla)
     End Sub
 
 
@@ -146,10 +149,10 @@ Partial Public Class cTablaListaActividades
 
                 ' A row can carry both " rowmarcado " and " rowdestacado ": Marca "1" adds the
                 ' first class and Visto "0" adds the second.
-                If Sel.CampoSiExiste("Marca", Nothing).ToString = "1" Then
+                If Convert.ToString(Sel.CampoSiExiste("Marca", Nothing)) = "1" Then
                     TR.CssClass &= " rowmarcado "
                 End If
-                If Sel.CampoSiExiste("Visto", Nothing).ToString = "0" Then
+                If Convert.ToString(Sel.CampoSiExiste("Visto", Nothing)) = "0" Then
                     TR.CssClass &= " rowdestacado "
                 End If
                 pSel.MoveNext()
@@ -379,7 +382,7 @@ Partial Public Class cTablaListaActividades
         If (MiCom.EsVisible("LISTAACTIVIDADES_VISTA_PREVIA")) Then
             Dim tdVistaPrevia As New WebControls.TableCell
             Tr.Cells.Add(tdVistaPrevia)
-            tdVistaPrevia.Attributes("onclick") = "PreviewAgendaIfr('" & idRowAux & "');"
+            tdVistaPrevia.Attributes("onclick") = "PreviewAgendaIfr(" & cUtilCadena.Str2JavascriptParametro(idRowAux) & ");"
             tdVistaPrevia.Attributes("class") = " PWTableCell  PWCeldaIcono PWPreviewOpen "
             tdVistaPrevia.ID = "BtnPreview" & idRowAux
             tdVistaPrevia.ToolTip = MiCom.GetWord("¬Vista previa", Nothing)
