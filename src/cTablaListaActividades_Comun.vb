@@ -18,6 +18,7 @@ Imports _Comunes
             Dim Order As String = pSqlOrder
             ' A column chosen by the user overrides the default order.
             If ColumnOrder IsNot Nothing Then Order = ColumnOrder.SqlOrderColumn
+            SqlOrder = Order
 
             ' -1 is passed when the timeout setting is not enabled.
             Dim mTimeOutConsulta As Integer = -1
