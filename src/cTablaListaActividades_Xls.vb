@@ -181,10 +181,15 @@ Imports _Utlxls
 
         For Each Columna As cColumnaListaActividades In Me.Columnas
 
-            ' A column whose key is missing from the result set gets no header cell and does not
-            ' advance ContCols.
+            ' A column whose key is missing from the result set still gets its header cell, so
+            ' titles stay aligned with the data cells.
             If pSel.DataTable.Columns(Columna.Clave) Is Nothing Then
                 ' NO EXISTE la Columna en la tabla
+                auxc = MiRow.CreateCell(ContCols)
+                ContCols += 1
+                auxc.CellStyle = MiWorkbook.HeaderCellStyle
+                auxc.SetCellType(CellType.String)
+                auxc.SetCellValue(Columna.Titulo)
 
 
             Else
@@ -280,10 +285,10 @@ Imports _Utlxls
 
                     Case eTipoCampoformulario.ENTIDAD_COMPLETA, eTipoCampoformulario.ENTIDAD_COMPLETA_CON_ESTADO, eTipoCampoformulario.ENTIDAD_CON_AUTONUMERICO, eTipoCampoformulario.USUARIO_CON_EMAIL
 
+                        If Columna.Style Is Nothing Then Columna.Style = ClonarEstilo(MiWorkbook.GenericCellStyle)
                         RellenarCelda_Generico(MiCell, Columna, IdRowAux, False)
-                        ' Alignment is set on the style the cell shares with its column. When that
-                        ' style is the shared GenericCellStyle, every column using it becomes
-                        ' right-aligned too.
+                        ' Alignment is set on the style the cell shares with its column. That
+                        ' style is this column's own copy of GenericCellStyle.
                         MiCell.CellStyle.Alignment = HorizontalAlignment.Right
 
                     Case eTipoCampoformulario.WEB
@@ -353,10 +358,10 @@ Imports _Utlxls
             cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, CadenaValorTexto, aCaption, VisiblePC)
 
 
-            If C.Style Is Nothing Then C.Style = MiWorkbook.GenericCellStyle
+            If C.Style Is Nothing Then C.Style = ClonarEstilo(MiWorkbook.GenericCellStyle)
 
             FCell.CellStyle = C.Style
-            ' WrapText also goes on the shared style, so every cell using it wraps.
+            ' WrapText goes on this column's own copy of GenericCellStyle.
             FCell.CellStyle.WrapText = True
 
             FCell.SetCellType(CellType.String)
@@ -460,7 +465,7 @@ Imports _Utlxls
 
     Protected Sub RellenarCelda_NumeroEntero(ByVal FCell As NPOI.SS.UserModel.ICell, ByVal C As cColumnaListaActividades)
 
-        If C.Style Is Nothing Then C.Style = MiWorkbook.NumericCellStyle
+        If C.Style Is Nothing Then C.Style = ClonarEstilo(MiWorkbook.NumericCellStyle)
 
         FCell.CellStyle = C.Style
 
@@ -478,8 +483,7 @@ Imports _Utlxls
                 End If
 
                 ' C.Style is the style object itself, so setting DataFormat here changes every
-                ' cell using it. That includes other columns when C.Style is the workbook's shared
-                ' NumericCellStyle.
+                ' cell using it. C.Style is this column's own copy of NumericCellStyle.
                 FCell.CellStyle.DataFormat = C.sDf
 
             End If
@@ -501,7 +505,7 @@ Imports _Utlxls
     Protected Sub RellenarCelda_NumeroDecimal(ByVal FCell As NPOI.SS.UserModel.ICell, ByVal C As cColumnaListaActividades)
 
 
-        If C.Style Is Nothing Then C.Style = MiWorkbook.NumericCellStyle
+        If C.Style Is Nothing Then C.Style = ClonarEstilo(MiWorkbook.NumericCellStyle)
 
         FCell.CellStyle = C.Style
 
@@ -564,8 +568,8 @@ Imports _Utlxls
         ' The separators pass through placeholder tokens so one swap cannot undo the other. With
         ' source "." for thousands and "," for decimals, and target "," and ".", "1.234,5" becomes
         ' "1,234.5". Replacing directly would give "1.234.5".
-        Valor = Valor.Replace(OrigenSeparadorMiles, "[%*SEpMileS*%]")
-        Valor = Valor.Replace(OrigenSeparadorDecimal, "[%*SEpDeccS*%]")
+        If Not String.IsNullOrEmpty(OrigenSeparadorMiles) Then Valor = Valor.Replace(OrigenSeparadorMiles, "[%*SEpMileS*%]")
+        If Not String.IsNullOrEmpty(OrigenSeparadorDecimal) Then Valor = Valor.Replace(OrigenSeparadorDecimal, "[%*SEpDeccS*%]")
 
         Valor = Valor.Replace("[%*SEpMileS*%]", PARAMETRO_PROGRAMA_SEPARADOR_MILES)
         Valor = Valor.Replace("[%*SEpDeccS*%]", PARAMETRO_PROGRAMA_SEPARADOR_DECIMAL)
@@ -586,7 +590,7 @@ Imports _Utlxls
         ' Without CONFIG_CULTURA the date is written as plain text.
         If MiCom.Habilitado("CONFIG_CULTURA") Then
 
-            If C.Style Is Nothing Then C.Style = MiWorkbook.DateCellStyle
+            If C.Style Is Nothing Then C.Style = ClonarEstilo(MiWorkbook.DateCellStyle)
 
             FCell.CellStyle = C.Style
 
@@ -635,7 +639,7 @@ Imports _Utlxls
 
     Protected Sub RellenarCelda_Hora_Con_formato(ByVal FCell As NPOI.SS.UserModel.ICell, ByVal C As cColumnaListaActividades, ByVal IdRow As String)         'ok 28-ene-2011
 
-        If C.Style Is Nothing Then C.Style = MiWorkbook.DateCellStyle
+        If C.Style Is Nothing Then C.Style = ClonarEstilo(MiWorkbook.DateCellStyle)
 
         FCell.CellStyle = C.Style
 
@@ -717,6 +721,13 @@ Imports _Utlxls
 
 
     End Sub
+
+
+    Private Function ClonarEstilo(ByVal Origen As ICellStyle) As ICellStyle
+        Dim Estilo As ICellStyle = MiWorkbook.Sheet.Workbook.CreateCellStyle()
+        Estilo.CloneStyleFrom(Origen)
+        Return Estilo
+    End Function
 
 
 End Class
