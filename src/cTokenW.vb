@@ -93,7 +93,7 @@ Public Class cTokenW
             res.SoloLectura = IIf(SoloLectura = "0", False, True)
 
             If IsNull(res.Nombre) Then
-                aPag.Response.Redirect("HTMLVacia.htm")
+                aPag.Response.Redirect("HTMLVacia.htm", False)
                 Return True
             End If
 
@@ -154,7 +154,7 @@ Public Class cTokenW
         Try
             Dim PaginaDeInicio As String = Me.MiCom.Get_ConfigValue2("CONFIG_PAGINA_DE_INICIO")
             Me.MiCom.AniadirURLHabitualParaControlDeCredenciales(PaginaDeInicio)
-            aPag.Response.Redirect(PaginaDeInicio)
+            aPag.Response.Redirect(PaginaDeInicio, False)
             Return True
         Catch ex As Exception
             Me.TrataError(ex.Message, "IrAPaginaDeInicio")
