@@ -83,5 +83,12 @@ Public Class cUtilAdCookie
     Public Sub Remove(ByVal P As System.Web.UI.Page)
         P.Session.Remove(cAppVSession.CustomCookie)
         P.Response.Cookies.Remove(cAppVSession.CustomCookieName)
+        For Each CookieName As String In P.Request.Cookies.AllKeys
+            If CookieName IsNot Nothing AndAlso CookieName.StartsWith(cAppVSession.CustomCookieName) Then
+                Dim oldcookie As New System.Web.HttpCookie(CookieName)
+                oldcookie.Expires = DateTime.Now.AddDays(-1)
+                P.Response.Cookies.Set(oldcookie)
+            End If
+        Next
     End Sub
 End Class
