@@ -119,15 +119,25 @@ Public Class cUtilCookies
     Else
       ' A cookie holding sub-keys must not be overwritten with a single value, because its
       ' sub-keys would be lost.
-      If HttpContext.Current.Response.Cookies(nombre).HasKeys Then
+      If HttpContext.Current.Request.Cookies(nombre).HasKeys Then
         Throw New Exception("Se está intentando guardar un valor simple en una cookie que almacena subcookies. Si se guardara, se perderían los valores de las posibles subcookies preexistentes. Nombre de la cookie: """ & nombre & """.")
       End If
 
-      If MinutosDeVida <> 0 Then
-        HttpContext.Current.Response.Cookies(nombre).Expires = DateTime.Now.AddMinutes(MinutosDeVida)
+      Dim MiCookie As HttpCookie = New HttpCookie(nombre)
+      MiCookie.Domain = Dominio
+
+      If Ruta IsNot Nothing Then
+        MiCookie.Path = Ruta
       End If
 
-      HttpContext.Current.Response.Cookies(nombre).Value = valor
+      MiCookie.HttpOnly = SoloHttp
+
+      If MinutosDeVida <> 0 Then
+        MiCookie.Expires = DateTime.Now.AddMinutes(MinutosDeVida)
+      End If
+
+      MiCookie.Value = valor
+      HttpContext.Current.Response.Cookies.Set(MiCookie)
     End If
   End Sub
 
@@ -200,11 +210,25 @@ Public Class cUtilCookies
 
       Else
         'se reemplaza el valor de la subclave
-        If MinutosDeVida <> 0 Then
-          System.Web.HttpContext.Current.Response.Cookies(nombre).Expires = DateTime.Now.AddMinutes(MinutosDeVida)
+        iCook = New HttpCookie(nombre)
+        iCook.Domain = Dominio
+
+        If Ruta IsNot Nothing Then
+          iCook.Path = Ruta
         End If
 
-        System.Web.HttpContext.Current.Response.Cookies(nombre)(clave) = valor
+        If MinutosDeVida <> 0 Then
+          iCook.Expires = DateTime.Now.AddMinutes(MinutosDeVida)
+        End If
+
+        iCook.HttpOnly = SoloHttp
+
+        For Each iKey In System.Web.HttpContext.Current.Request.Cookies(nombre).Values.AllKeys
+          iCook.Values(iKey) = System.Web.HttpContext.Current.Request.Cookies(nombre).Values(iKey)
+        Next
+
+        iCook.Values(clave) = valor
+        System.Web.HttpContext.Current.Response.Cookies.Set(iCook)
       End If
 
     Else
