@@ -8,7 +8,7 @@ Public Class cUtilForm
 
     Public Shared Sub Formulario_Vacio(ByVal DivDelFormulario As System.Web.UI.HtmlControls.HtmlControl)
         DivDelFormulario.Controls.Clear()
-        DivDelFormulario.Style("class") = " PWFondo "
+        DivDelFormulario.Attributes("class") = " PWFondo "
     End Sub
 
     ''' <summary>
@@ -130,7 +130,7 @@ Public Class cUtilForm
                         NBFICHER = DA.ObjValor.ToString()
                     End If
 
-                    NBFICHER = _Comunes.cUtilCadena.NormalizarCadenaParaNombreDeFichero_ElminandoacentosYSimilares(DA.ObjValor, ConvertirCaracteresEspeciales)
+                    NBFICHER = _Comunes.cUtilCadena.NormalizarCadenaParaNombreDeFichero_ElminandoacentosYSimilares(NBFICHER, ConvertirCaracteresEspeciales)
 
 
                     ' The timestamp, the 10 random characters and the name hash keep concurrent
