@@ -163,7 +163,7 @@ Public Class cUtilLoginLDAP3
             If d.Length >= 2 Then ADPath = d(1)
             If d.Length >= 3 Then PlantillaUsuario = d(2)
             If d.Length >= 4 Then Modoautenticacion = d(3)
-            If d.Length >= 5 Then NReintentos = IIf(IsNumeric((d(4))), CInt(d(4)), 0)
+            If d.Length >= 5 Then NReintentos = If(IsNumeric((d(4))), CInt(d(4)), 0)
             If NReintentos < 0 Then NReintentos = 0
 
             ' Only Dominio and ADPath are required. PlantillaUsuario, Modoautenticacion and the
