@@ -98,7 +98,7 @@ Public Class cUtilReport
 
             If a.Contains("sizetoreportcontent") Then RW.SizeToReportContent = _Comunes.cUtilCadena.Str2Bool(a("sizetoreportcontent"), False)
 
-            If a.Contains("documentname") Then RW.SizeToReportContent = _Comunes.cUtilCadena.Str2Bool(a("documentname"), False)
+            If a.Contains("documentname") Then RW.ServerReport.DisplayName = CStr(a("documentname"))
             '-------------------Tipo de presentación.
             If a.Contains("format") Then
 

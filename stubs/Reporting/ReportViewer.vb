@@ -69,6 +69,7 @@ Namespace Microsoft.Reporting.WebForms
 
         Public Property ReportServerUrl As Uri
         Public Property ReportPath As String = String.Empty
+        Public Property DisplayName As String = String.Empty
         Public Property ReportServerCredentials As IReportServerCredentials
 
         Public Sub SetParameters(ByVal parameters As IEnumerable(Of ReportParameter))
