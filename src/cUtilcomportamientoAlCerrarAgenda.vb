@@ -29,7 +29,7 @@ Public Class cUtilcomportamientoAlCerrarAgenda
         ColOrigenes = HttpContext.Current.Session("MEMORIA_DE_ORIGEN_DE_PROCESOS_ABIERTOS")
         ' The URL must be absolute or the Uri constructor throws. An unrecognised page stores an
         ' empty string, which reading treats as having no origin.
-        UrLVuelta = pAux_COMPORTAMIENTO_ALCERRAR_ConvertirEnURLRelativa_MemoriaOrigen(UrLVuelta)
+        UrLVuelta = pAux_COMPORTAMIENTO_ALCERRAR_ConvertirEnURLRelativa_MemoriaOrigen(UrLVuelta.ToLower)
         If ColOrigenes Is Nothing Then ColOrigenes = New Collection
         ' Collection.Add throws on a duplicate key, so the old entry is removed first; the latest
         ' opening wins.
