@@ -1138,7 +1138,7 @@ Public Class ajxtoolDesigner
                         _Apunte.cClaseBase.TrataErrorSTATIC(Com.GetWord("¬Seleccione tipo de campo", Nothing), Com, "DESIGNER_AddNewElem", True)
                         Return cUtilCadena.AddError(Com.GetWord("¬Seleccione tipo de campo", Nothing))
                     End If
-                    Dim tipo As Integer = CInt(IIf(IsNumeric(arg(2)), CInt(arg(2)), 0))
+                    Dim tipo As Integer = If(IsNumeric(arg(2)), CInt(arg(2)), 0)
                     Dim visible As Boolean = CBool(arg(3))
                     Dim caption As String = cUtilCadena.Capitalizar(arg(4))
                     Dim tooltip As String = arg(5)
@@ -1767,7 +1767,7 @@ Public Class ajxtoolDesigner
 
             cCom = Formulario.MiCom
             If cCom Is Nothing Then
-                _Apunte.cClaseBase.TrataErrorSTATIC(cCom.GetWord("¬Error al cargar la estructura del formulario", Nothing), cCom, "DESIGNER_InicializarOperacion_" & Procedimiento, True)
+                _Apunte.cClaseBase.TrataErrorSTATIC("¬Error al cargar la estructura del formulario", AuxCom, "DESIGNER_InicializarOperacion_" & Procedimiento, True)
                 Return False
             End If
 
