@@ -99,9 +99,10 @@ Public Class cControlCampoNumeroDecimal
             pDatoProceso.ObjValor = Nothing
             Return True
         End If
-        ' Dots are treated as group separators and removed, so "1.234,5" becomes "1234,5" before
-        ' parsing.
-        s = s.Replace(".", "")
+        ' The culture's group separator is removed, and so are dots where the decimal separator is
+        ' another, so "1.234,5" becomes "1234,5" before parsing.
+        s = s.Replace(CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, "")
+        If CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator <> "." Then s = s.Replace(".", "")
         If IsNumeric(s) Then
             Dim DblValor As Double
             Try
