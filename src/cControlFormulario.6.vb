@@ -772,6 +772,7 @@ Partial Public Class cControlFormulario
             Dim strA As String = String.Empty
             Dim NewColl As Collection = CType(System.Web.HttpContext.Current.Session("INFORMACION_DE_TABS_VISIBLES_EN_FORMULARIOS"), Collection)
             cInfoTabsVisiblesParaControlFormulario.AddFtabXNombre(Me.MiCom, Me.NombreControl, Me.pFormulario.IdRegistroDatos, DefaultTab, NewColl, True, strA)
+            If NewColl IsNot Nothing Then System.Web.HttpContext.Current.Session("INFORMACION_DE_TABS_VISIBLES_EN_FORMULARIOS") = NewColl
         End If
 
 
