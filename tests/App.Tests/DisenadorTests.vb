@@ -450,6 +450,11 @@ Public Class DisenadorTests
         Assert.Equal("Datos generales|Listas|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
         Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, tab, 4, "value", 0))
         Assert.Equal("Listas|Datos generales|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
+        ' The tab stays in the form the designer holds, so it moves on and back again.
+        Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, tab, 4, "value", 0))
+        Assert.Equal("Listas|Números y fechas|Datos generales|Documentos|Líneas", pFila(ORDEN, nombre))
+        Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, tab, 4, "value", -2))
+        Assert.Equal("Listas|Datos generales|Números y fechas|Documentos|Líneas", pFila(ORDEN, nombre))
         ' A field moved in a tab, once the designer has drawn the tabs again, leaves them in turn.
         pDisenar("CargarFormDiseno", cookies, "nbForm", nombre)
         Assert.Equal(True, pResponsive("ChangeOrder", cookies, nombre, "telefono", 1, "value", 1))

@@ -54,6 +54,7 @@ Public Class InvoxTests
     <Theory>
     <InlineData("<ObtenerURL><IdOrigen>" & ORIGEN & "</IdOrigen><Telefono>1</Telefono></ObtenerURL>", "No se ha enviado el parámetro obligatorio 'TipoOperacion'.")>
     <InlineData("<ObtenerURL><TipoOperacion>LLAMADA</TipoOperacion><Telefono>1</Telefono></ObtenerURL>", "No se ha enviado el parámetro obligatorio 'IdOrigen'.")>
+    <InlineData("<ObtenerURL><TipoOperacion>A&amp;B</TipoOperacion><IdOrigen>" & ORIGEN & "</IdOrigen><Telefono>1</Telefono></ObtenerURL>", "No se encontró el procedimiento asociado al Tipo de Operacion 'A&B'.")>
     <InlineData("<ObtenerURL><TipoOperacion>FAX</TipoOperacion><IdOrigen>" & ORIGEN & "</IdOrigen><Telefono>1</Telefono></ObtenerURL>", "No se encontró el procedimiento asociado al Tipo de Operacion 'FAX'.")>
     <InlineData("<ObtenerURL><TipoOperacion>LLAMADA</TipoOperacion><IdOrigen>" & ORIGEN & "</IdOrigen></ObtenerURL>", "No se ha enviado el parámetro obligatorio 'Telefono'.")>
     <InlineData("<ObtenerURL><TipoOperacion>LLAMADA</TipoOperacion><IdOrigen>" & ORIGEN & "</IdOrigen><Telefono>1", "Se ha producido un error: ")>
@@ -110,6 +111,11 @@ Public Class InvoxTests
         Dim otro As String = pTelefonoNuevo()
         Assert.False(pEjecutar("[@PGSFunc!Accion_Inbox_SMS(1, u1, s1, " & otro & ", PLAN, 31/02/2030, Hola)]", mensaje))
         Assert.DoesNotContain(pPeticionesInvox(_INVOX.InvoxRegistro.Ruta), Function(l) l.Contains(otro))
+
+        ' An action that went well before it, such as an information, lets it go.
+        Dim tras As String = pTelefonoNuevo()
+        Assert.True(pEjecutar("[@PGSFunc!Info()][@PGSFunc!Accion_Inbox_SMS(1, u1, s1, " & tras & ", PLAN, 24/12/2030, Hola)]", mensaje), mensaje)
+        Assert.Single(pPeticionesInvox(_INVOX.InvoxRegistro.Ruta), Function(l) l.Contains(tras))
     End Sub
 
     <Fact>

@@ -45,6 +45,15 @@ Public Class MovilTests
         Assert.Equal("El token es incorrecto", r.Value(Of String)("mensaje"))
     End Sub
 
+    <Fact>
+    Public Sub J9_the_14_methods_serve_a_token_of_Login_without_a_session()
+        Dim tk As String = Resultado(Llamar("Login", Nothing, "parametro1", "lmartin", "parametro2", "lmartin", "parametro3", 1))
+        Assert.Equal("lmartin", Fila(Llamar("Init14", Nothing, "token", tk)).Value(Of String)("alias"))
+        Assert.Equal(Llamar("Resumen13", Nothing, "token", tk, "idDinamico", -1).ToString(), Llamar("Resumen14", Nothing, "token", tk, "idDinamico", -1).ToString())
+        Assert.Equal("1", Resultado(Llamar("Logout14", Nothing, "token", tk)))
+        Assert.Equal("-1", Resultado(Llamar("Init", Nothing, "token", tk)))
+    End Sub
+
     <Theory>
     <InlineData("agarcia", "otra", "Usuario o contraseña incorrectos")>
     <InlineData("nadie", "nadie", "El usuario no existe")>

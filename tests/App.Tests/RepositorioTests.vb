@@ -371,6 +371,8 @@ Public Class RepositorioTests
             Assert.Equal("Identidad no válida", Jasper("reports", otro))
             Assert.Equal("Identidad no válida", Jasper("reports", "no-es-un-token"))
             Assert.Equal(String.Empty, Jasper("newreport", "no-es-un-token", "name", "X", "content", "c"))
+            ' An application without a database of its own is refused with its reason.
+            Assert.Contains("ConexionBD_NOEXISTE", CStr(Respuesta(Post("/JasperVisualize4Plan.asmx/reports", "{""app"":""NOEXISTE"",""identity"":""" & identidad & """}"))))
             Assert.Equal("Privado J28", Convert.ToString(Escalar("SELECT NOMBRE FROM JASPER_INFORME WHERE ID = @p0", CInt(id))))
         Finally
             Jasper("remreport", identidad, "id", id)
