@@ -103,7 +103,7 @@ Namespace _WebservicesIntegradoPlan
         Public Sub New()
         End Sub
 
-#Region " Sign-in (J9) "
+#Region " Sign-in "
 
         ''' <summary>
         ''' Signs in aUsuario (alias, or DNI when option ASPX_DEFAULT_PLAN_ALIAS is off) with
@@ -281,7 +281,7 @@ Namespace _WebservicesIntegradoPlan
 
 #End Region
 
-#Region " Agenda reads (J10) "
+#Region " Agenda reads "
 
         ''' <summary>
         ''' The summary: for each list (all, or only list aIdDinamico when it is 0 or more) its id,
@@ -651,7 +651,7 @@ Namespace _WebservicesIntegradoPlan
 
 #End Region
 
-#Region " Agenda actions (J11) "
+#Region " Agenda actions "
 
         ''' <summary>
         ''' Runs action aAccion (eAccion) on activity aIdElemento for the user. resultado "1", or
@@ -983,7 +983,7 @@ Namespace _WebservicesIntegradoPlan
 
 #End Region
 
-#Region " Contacts and clients (J12) "
+#Region " Contacts and clients "
 
         ''' <summary>
         ''' The people of the program: the active employees (tipo "E", their contract) and the
@@ -1042,7 +1042,7 @@ Namespace _WebservicesIntegradoPlan
 
 #End Region
 
-#Region " Holidays of outside staff (J13) "
+#Region " Holidays of outside staff "
 
         ''' <summary>
         ''' The holidays of the outside person of phone aTelefono (every outside person's from
