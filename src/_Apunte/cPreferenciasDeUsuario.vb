@@ -21,14 +21,14 @@ Namespace _Apunte
         End Property
 
         Private Function Leer(ByVal aClave As String) As String
-            Dim V As Object = pCom.BaseDatos.Escalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = @p0 AND CLAVE = @p1", CStr(pCom.MiDNI), aClave)
+            Dim V As Object = pCom.BaseDatos.Escalar("SELECT VALOR FROM SYS_PREFERENCIAUSUARIO WHERE DNI = @p0 AND CLAVE = @p1", pCom.MiDNI, aClave)
             If V Is Nothing Then Return Nothing
             Return V.ToString
         End Function
 
         Private Sub Guardar(ByVal aClave As String, ByVal aValor As String)
-            pCom.BaseDatos.Ejecutar("DELETE FROM SYS_PREFERENCIAUSUARIO WHERE DNI = @p0 AND CLAVE = @p1", CStr(pCom.MiDNI), aClave)
-            pCom.BaseDatos.Ejecutar("INSERT INTO SYS_PREFERENCIAUSUARIO (DNI, CLAVE, VALOR) VALUES (@p0, @p1, @p2)", CStr(pCom.MiDNI), aClave, aValor)
+            pCom.BaseDatos.Ejecutar("DELETE FROM SYS_PREFERENCIAUSUARIO WHERE DNI = @p0 AND CLAVE = @p1", pCom.MiDNI, aClave)
+            pCom.BaseDatos.Ejecutar("INSERT INTO SYS_PREFERENCIAUSUARIO (DNI, CLAVE, VALOR) VALUES (@p0, @p1, @p2)", pCom.MiDNI, aClave, aValor)
         End Sub
 
         ''' <summary>

@@ -231,7 +231,7 @@ Namespace _Apunte
                 Case "USUARIO"
                     If aCom IsNot Nothing Then Return aCom.MiNombre
                 Case "DNI"
-                    If aCom IsNot Nothing Then Return CStr(aCom.MiDNI)
+                    If aCom IsNot Nothing Then Return aCom.MiDNI
                 Case "IDEMPRESA"
                     If aCom IsNot Nothing Then Return aCom.IdEmpresa
                 Case "FECHA"

@@ -717,7 +717,7 @@ Namespace _Comunes
         ''' datepicker writes it (dd/MM/yyyy gives dd/mm/yy).
         ''' </summary>
         Public Function CultureInfo2DateformatDatepicker(ByVal aCom As cComunArea) As String
-            Dim Formato As String = CStr(aCom.FormatoFecha)
+            Dim Formato As String = aCom.FormatoFecha
             Dim Sb As New StringBuilder()
             Dim I As Integer = 0
             While I < Formato.Length
