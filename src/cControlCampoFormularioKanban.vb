@@ -1068,7 +1068,7 @@ Public Class cControlCampoFormularioKanban
         ElseIf Visualizar_Formulario_En_Modo_Acordeon_ Then
             ' A form 600 px wide gives a div width of "605px". When this control is wider than the
             ' form, the width becomes 100% instead.
-            DivForm.Style.Item("width") = "" & (pControlFormularioMovimiento.Anchoform + 5).ToString & "px" 'Son 5por cada lado del padding del div
+            DivForm.Style.Item("width") = "" & (pControlFormularioMovimiento.Anchoform + MARGEN_HORIZONTAL_FORMULARIO_AC).ToString & "px" 'Son 5por cada lado del padding del div
             If Me.ControlWidth > pControlFormularioMovimiento.Anchoform Then Me.DivForm.Style.Item("width") = "100%"
             DivForm.Controls.Add(controlformularioyBarra)
         Else

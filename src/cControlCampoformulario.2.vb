@@ -77,7 +77,7 @@ Partial Public Class cControlCampoformulario
             If ConMenuDePaginacion Then
                 ' The paging menu adds 30 px to the data div only. For example, a height of 200
                 ' gives the data div 232px while the container keeps 200px.
-                Pag = 30
+                Pag = MARGEN_PAGINADOR
 
             End If
             Dim StyleExpansionVertical As String = "height"
@@ -138,7 +138,7 @@ Partial Public Class cControlCampoformulario
             ' The accordion form is given Anchoform plus 5 px, but it becomes 100% when the
             ' control is wider than the form. For example, with Anchoform at 400 and ControlWidth
             ' at 600, the width is 100%.
-            DivForm.Style("width") = "" & pControlFormulario.Anchoform + 5 & "px"
+            DivForm.Style("width") = "" & pControlFormulario.Anchoform + MARGEN_HORIZONTAL_FORMULARIO_AC & "px"
             If Me.ControlWidth > pControlFormulario.Anchoform Then DivForm.Style("width") = "100%"
             DivForm.Controls.Add(ControlFormularioYBarra)
 

@@ -116,7 +116,7 @@ Partial Public Class cControlFormulario
                 pRowOpcionesTab.Cells.Add(col)
 
                 'Y reservo espacio en el formulario
-                EspacioReservadoParaTabs = 60
+                EspacioReservadoParaTabs = ESPACIO_RESERVADO_PARA_TABS_X_DEFECTO
 
                 Me.pControlsAdd_(NuevaTablaEnBotonera)
 

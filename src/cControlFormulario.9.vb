@@ -38,21 +38,21 @@ Partial Public Class cControlFormulario
 
         ClearFix.Attributes("class") = " clearfix "
 
-        If ContadorNcol.NcolLg + elemNcol.NcolLg > 12 Then
+        If ContadorNcol.NcolLg + elemNcol.NcolLg > cNcol.MAXNCOL Then
             ClearFix.Attributes("class") &= " visible-lg-block "
             ContadorNcol.NcolLg = 0
         End If
-        If ContadorNcol.NcolMd + elemNcol.NcolMd > 12 Then
+        If ContadorNcol.NcolMd + elemNcol.NcolMd > cNcol.MAXNCOL Then
             ClearFix.Attributes("class") &= " visible-md-block "
             ContadorNcol.NcolMd = 0
         End If
 
-        If ContadorNcol.NcolSm + elemNcol.NcolSm > 12 Then
+        If ContadorNcol.NcolSm + elemNcol.NcolSm > cNcol.MAXNCOL Then
             ClearFix.Attributes("class") &= " visible-sm-block "
             ContadorNcol.NcolSm = 0
         End If
 
-        If ContadorNcol.NcolXs + elemNcol.NcolXs > 12 Then
+        If ContadorNcol.NcolXs + elemNcol.NcolXs > cNcol.MAXNCOL Then
             ClearFix.Attributes("class") &= " visible-xs-block "
             ContadorNcol.NcolXs = 0
         End If
