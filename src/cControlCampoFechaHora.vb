@@ -252,7 +252,7 @@ Public Class cControlCampoFechaHora
             End If
         End If
 
-        If (If(OBlvalue.HasValue, OBlvalue.Value, Me.pCampoFormulario IsNot Nothing AndAlso Me.pCampoFormulario.Obligatorio_)) Then
+        If OBlvalue.GetValueOrDefault(Me.pCampoFormulario IsNot Nothing AndAlso Me.pCampoFormulario.Obligatorio_) Then
             Me.InputText.Attributes("class") = cAppCSS.AddClass(Me.InputText.Attributes("class"), " PWTextBoxObligatorio ")
             Me.InputTextHora.Attributes("class") = Me.InputText.Attributes("class")
         Else

@@ -319,7 +319,7 @@ Public Class cControlCampoFechaHoraSegundos
             End If
         End If
         ' A Nothing value falls back to the form definition's required flag, as the label does.
-        If OBlvalue.GetValueOrDefault(Not Me.pCampoFormulario Is Nothing AndAlso Me.pCampoFormulario.Obligatorio_) Then
+        If OBlvalue.GetValueOrDefault(Me.pCampoFormulario IsNot Nothing AndAlso Me.pCampoFormulario.Obligatorio_) Then
             InputText.Attributes("class") = cAppCSS.AddClass(InputText.Attributes("class"), " PWTextBoxObligatorio ")
             InputTextHora.Attributes("class") = InputText.Attributes("class")
         Else

@@ -64,9 +64,10 @@ Public Class cControlCampoNumeroEntero
         Else
             ' Dots and the current culture's group separator are treated as thousands separators,
             ' e.g. "1.234.567" is parsed as 1234567.
-            If IsNumeric(T.Text.Trim.Replace(".", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, "")) Then
+            Dim SinSeparadores As String = T.Text.Trim.Replace(".", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, "")
+            If IsNumeric(SinSeparadores) Then
                 Try
-                    Dim NumSinFormatoMil As Int64 = Int64.Parse(T.Text.Trim.Replace(".", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, ""))
+                    Dim NumSinFormatoMil As Int64 = Int64.Parse(SinSeparadores)
                     ' Length of the parsed value's text, so leading zeros don't count, e.g.
                     ' "00123" has length 3. A minus sign does count.
                     If IntMaxCharLength > 0 AndAlso NumSinFormatoMil.ToString.Length > IntMaxCharLength Then

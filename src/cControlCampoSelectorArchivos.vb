@@ -222,7 +222,7 @@ Public Class cControlCampoSelectorArchivos
             ' name with no extension gives "" and is always refused.
             Dim EXT As String = fi.Extension.ToLower.Trim.Replace(".", "")
 
-            If IsNull(EXT) Or Array.IndexOf(System.Text.RegularExpressions.Regex.Split(CampoArchivo.ListaPermitidos, "\W+"), EXT) < 0 Then
+            If IsNull(EXT) Or Not CampoArchivo.ListaPermitidos.Split(","c).Contains(EXT) Then
                 ErrFormat = _
                 MiCom.GetWord("¬El tipo de fichero no está permitido", Nothing) & " (" & "." & EXT & ") " & vbCrLf & _
                 IIf(IsNull(MiCom.GetWord("¬este campo solo admite", Nothing)), "", MiCom.GetWord("¬este campo solo admite", Nothing) & ": " & CampoArchivo.ListaPermitidos)

@@ -704,8 +704,9 @@ Namespace _Apunte
 
         ''' <summary>
         ''' Creates and stores the activity that follows this one: kind aTipo on aFecha at its time
-        ''' (as the caller gives it, in the system's zone; aHora is the time as entered), aMinutos long, about aAsunto, with this one's client and project, created by the current
-        ''' user, who takes part in it, as do this one's other participants with aCopiarParticipantes.
+        ''' (as the caller gives it, in the system's zone; aHora is the time as entered), aMinutos
+        ''' long, about aAsunto, with this one's client and project, created by the current user,
+        ''' who takes part in it, as do this one's other participants with aCopiarParticipantes.
         ''' A process gets its kind of process aTipoProceso. Nothing (with UltimoError) when it
         ''' could not be stored.
         ''' </summary>

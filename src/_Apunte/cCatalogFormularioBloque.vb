@@ -411,7 +411,8 @@ Namespace _Apunte
                     Dim TipoSQL As String = cCatalogFormularioTipoDatos.TipoSQL(BD, aIdTipoDatos)
                     BD.Ejecutar("ALTER TABLE " & pFormulario.TablaDatos & " ADD COLUMN " & aColumna.ToLower & " " & TipoSQL)
                 End If
-                ' A new field goes under the block's last field (50 below its foot; the first at 40, under the tabs), with a width.
+                ' A new field goes under the block's last field (50 below its foot; the first at 40,
+                ' under the tabs), with a width.
                 Dim Id As Object = BD.Escalar("INSERT INTO wf_catalogcampo (idformulario, idbloque, nombre, titulo, columnname, idtipodatos, orden, visible, obligatorio, ayuda, catalogo, ptop, pleft, width) " &
                                               "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, (SELECT COALESCE(MAX(ptop + height), -10) + 50 FROM wf_catalogcampo WHERE idbloque = @p1), 20, 200) RETURNING id",
                                               CInt(pFormulario.Id), CInt(pId), aColumna.ToLower, aTitulo, aColumna.ToLower, aIdTipoDatos, pControles.Count + 1, aVisible, aObligatorio, aAyuda, aCatalogo)
