@@ -1011,6 +1011,7 @@ Public Class Service
                 End If
             End If
         Else
+            If xComunArea Is Nothing Then Return
             'Token de sesión:
             Dim token_sesion As String = "-1"
             token_sesion = Session("tokenWebservice")

@@ -509,7 +509,7 @@ Public Class WSagenda
                     End If
                 Else
                     mFrm = mAgenda.Formulario
-                    SoloLectura = Not (micom.SUPERADMINISTRADOR Or CDbl(mAgenda.Creador.DNI) <> micom.MiDNI)
+                    SoloLectura = Not (micom.SUPERADMINISTRADOR Or CDbl(mAgenda.Creador.DNI) = micom.MiDNI)
                 End If
 
                 If mFrm Is Nothing Then
@@ -574,7 +574,8 @@ Public Class WSagenda
             End If
             Me.ControlInfo = aControlInfo
 
-            If Not EsIdentificadorSql(aTab) OrElse Not EsIdentificadorSql(aField) OrElse Not EsIdentificadorSql(aIdField) Then
+            ' Any table can be named here, so only a superadministrator reads through it.
+            If Not micom.SUPERADMINISTRADOR OrElse Not EsIdentificadorSql(aTab) OrElse Not EsIdentificadorSql(aField) OrElse Not EsIdentificadorSql(aIdField) Then
                 Context.Response.Write("error")
                 Exit Sub
             End If
@@ -733,6 +734,8 @@ Public Class WSagenda
                 Else
                     Res.MensajeError = "Error al cargar el fichero"
                 End If
+            Else
+                Res.MensajeError = "Error al cargar el fichero"
             End If
         Else
             Res.MensajeError = "Error al cargar el formulario"

@@ -405,6 +405,10 @@ Partial Public Class ajxtool
             If IsNull(ProcedimientoFormularioAsincrono) Then
                 Return String.Empty
             End If
+            ' Only a procedure that a form field names as its asynchronous one is run.
+            If CInt(oCom.BaseDatos.Escalar("SELECT COUNT(*) FROM wf_catalogpropiedad WHERE tipocomponente = 'C' AND nombre = 'procedimientoasincrono' AND valor = @p0", ProcedimientoFormularioAsincrono)) = 0 Then
+                Return String.Empty
+            End If
             Dim dic As New Dictionary(Of String, Object)
             If IsNumeric(Id) Then
                 dic.Add("ID", CInt(Id))

@@ -183,6 +183,10 @@ Public Class MovilTests
         Llamar("Logout14", c, "token", "")
         Assert.NotEmpty(pendientes)
         Assert.Equal(listas.OrderBy(Function(x) x), pendientes.OrderBy(Function(x) x))
+        ' A session that holds the token of Login but no data of its own is answered nothing.
+        c = New CookieContainer()
+        Llamar("Login", c, "parametro1", "lmartin", "parametro2", "lmartin", "parametro3", 1)
+        Assert.Equal("{""d"":null}", Post("/Service.asmx/ObtenerDatos", "{""idElemento"":""1001"",""datosXML"":""""}", True, c))
     End Sub
 
 #End Region

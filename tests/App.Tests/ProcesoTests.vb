@@ -221,6 +221,8 @@ Public Class ProcesoTests
         r = pWS("WSProceso_SetFormFileApp", "{""app"":"""",""aControlInfo"":""" & tk & """,""aFormName"":""ej_ficha.ficha"",""aField"":""contrato"",""aIdRowvalue"":""" & id & """,""aFileName"":""c.pdf"",""aFile"":[37,80,68,70]}")
         Assert.Equal("", r("MensajeError"))
         Assert.Equal("nota.txt c.pdf", pEscalar("SELECT DOCUMENTO || ' ' || CONTRATO FROM EJ_FICHA WHERE ID = @p0", CInt(id)))
+        r = pWS("WSProceso_SetFormFileApp", "{""app"":"""",""aControlInfo"":""" & tk & """,""aFormName"":""ej_ficha.ficha"",""aField"":""nombre"",""aIdRowvalue"":""" & id & """,""aFileName"":""c.pdf"",""aFile"":[37,80,68,70]}")
+        Assert.Equal("Error al cargar el fichero", r("MensajeError"))
 
         r = pWS("WSProceso_GetFormFileApp", "{""app"":"""",""aControlInfo"":""" & tk & """,""aFormName"":""ej_ficha.ficha"",""aField"":""documento"",""aIdRowvalue"":""" & id & """}")
         Assert.Equal("nota.txt", r("strValue"))
@@ -284,6 +286,7 @@ Public Class ProcesoTests
         html = [Get]("/WFProceso.aspx?Id=" & ag, cookies)
         Assert.Equal("contenido de presupuesto.txt", pPostBack("/WFProceso.aspx?Id=" & ag, html, cookies, {"ButtonDFicheroH", ids(2), "ButtonDFichero", ""}))
         Assert.Equal("contenido de factura.txt", Post("/WSagenda.asmx/WSProceso_GetDBFile", "aControlInfo=" & pToken("admin") & "&aTab=agenda_archivo&aField=contenido&aIdField=idarchivo&aIdValue=" & ids(1), False))
+        Assert.Equal("error", Post("/WSagenda.asmx/WSProceso_GetDBFile", "aControlInfo=" & pToken("agarcia") & "&aTab=agenda_archivo&aField=contenido&aIdField=idarchivo&aIdValue=" & ids(1), False))
 
         lista = pD(Post("/ajxtool.asmx/ListaArchivos_Remove", "{""identif"":""" & identif & """,""fid"":""" & ids(0) & """}", True, cookies))
         Assert.Equal("Documentos (2)", CStr(lista(2)))
