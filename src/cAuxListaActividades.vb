@@ -64,8 +64,8 @@ Public Class cAuxListaActividades
             ' An empty combined value gives an empty cell.
             If FechaHoraPrev.IsNothing Then Return String.Empty
             If Com Is Nothing Then
-                If xHora.IsNothing Then Return FechaHoraPrev.ToString(Com.FormatoFecha)
-                Return FechaHoraPrev.ToString(Com.FormatoFechaHora)
+                If xHora.IsNothing Then Return FechaHoraPrev.ToString("dd/MM/yyyy")
+                Return FechaHoraPrev.ToString("dd/MM/yyyy HH:mm")
             End If
 
             'Conversion con el USUARIO

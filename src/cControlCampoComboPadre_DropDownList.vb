@@ -285,6 +285,7 @@ Public Class cControlCampoComboPadre_DropDownList : Inherits cControlCampoCombo_
 
             '9842: Error al renderizar el control
             Dim aCritic As Integer = 0
+            Me.MiCom.TrataError(ex.Message, "cControlCampoComboPadre_DropDownList.CreateControls: " & NombreControl, "", False)
         Finally
             ' Runs on every exit, including the early Exit Sub returns and caught exceptions.
             Me.TabularconEnter()

@@ -160,7 +160,7 @@ Public Class cControlCampoDiagramaProceso
         ' absolute. Left and top then offset the box from where it would otherwise sit.
         Me.Contenedor.Style("position") = "relative"
 
-        If Me.DatoDiagrama.HayDiagrama Then
+        If Me.DatoDiagrama IsNot Nothing AndAlso Me.DatoDiagrama.HayDiagrama Then
         End If
 
     End Sub
@@ -265,12 +265,14 @@ Public Class cControlCampoDiagramaProceso
 
     ''' <summary>
     ''' Stores the posted hidden text unchanged as the whole diagram value. Returns False only when
-    ''' the hidden field does not exist.
+    ''' the hidden field does not exist; a page that never held it (an old browser) keeps the
+    ''' stored diagram.
     ''' </summary>
     Public Overrides Function ModificarDatoProceso(Optional ByRef Mensaje As String = "") As Boolean
         If Me.HiddenValueDiagrama Is Nothing Then
             Return False
         End If
+        If Me.HiddenValueDiagrama.Parent Is Nothing Then Return True
 
         Me.pDatoProceso.ObjValor = Me.HiddenValueDiagrama.Value
 

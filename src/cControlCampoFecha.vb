@@ -250,9 +250,9 @@ Public Class cControlCampoFecha
 
         ' Removed before it is re-added, so at most one copy of the error class remains. Doubled
         ' spaces are collapsed.
-        class_i = class_i.Replace(Me(NivelError), "").Replace("  ", " ")
+        class_i = class_i.Replace(Me.pArrConErrorClass(NivelError), "").Replace("  ", " ")
         If ConError Then
-            class_i &= " " & Me(NivelError)
+            class_i &= " " & Me.pArrConErrorClass(NivelError)
         End If
         InputText.Attributes("class") = class_i
     End Sub

@@ -265,9 +265,9 @@ Public Class cControlCampoFechaHora
         If (Me.InputText Is Nothing = True Or Me.InputTextHora Is Nothing = True) Then Exit Sub
         Dim i As String = Me.InputText.Attributes("class")
         If i Is Nothing Then i = ""
-        i = i.Replace(Me.AnchoFecha_CssStyle_Width(NivelError), "").Replace("  ", " ")
+        i = i.Replace(Me.pArrConErrorClass(NivelError), "").Replace("  ", " ")
         If ConError = True Then
-            i &= " " & Me.AnchoFecha_CssStyle_Width(NivelError)
+            i &= " " & Me.pArrConErrorClass(NivelError)
         End If
         Me.InputText.Attributes("class") = i
         Me.InputTextHora.Attributes("class") = i

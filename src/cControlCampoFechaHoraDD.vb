@@ -307,8 +307,8 @@ Public Class cControlCampoFechaHoraDD
         ' Treat a missing class attribute as empty so that Replace can run.
         If ClassH Is Nothing Then ClassH = String.Empty
 
-        ClassH = ClassH.Replace(Me.AnchoHora_CssStyle_Width(NivelError), String.Empty).Replace("  ", " ")
-        If ConError Then ClassH = ClassH & " " & Me.AnchoHora_CssStyle_Width(NivelError)
+        ClassH = ClassH.Replace(Me.AnchoHora_CssStyle_Error(NivelError), String.Empty).Replace("  ", " ")
+        If ConError Then ClassH = ClassH & " " & Me.AnchoHora_CssStyle_Error(NivelError)
 
 
         SpanDD.Attributes.Item("class") = ClassH

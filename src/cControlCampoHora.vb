@@ -209,9 +209,9 @@ Public Class cControlCampoHora
         If InputText Is Nothing Then Exit Sub
         Dim aa As String = InputText.Attributes("class")
         If aa Is Nothing Then aa = ""
-        aa = aa.Replace(Me(NivelError), "").Replace("  ", " ")
+        aa = aa.Replace(Me.pArrConErrorClass(NivelError), "").Replace("  ", " ")
         If ConError Then
-            aa = aa & " " & Me(NivelError)
+            aa = aa & " " & Me.pArrConErrorClass(NivelError)
         End If
         InputText.Attributes("class") = aa
     End Sub

@@ -422,9 +422,9 @@ Public Class cControlCampoTextBox
         End If
 
 
-        ' This uppercases the stored value for any field type when the option is on. The CSS
-        ' text-transform in CreateControls only changes how the text is displayed.
-        If MiCom.Habilitado("FORMATO_TEXTO_MAYUSCULAS") Then T.Text = T.Text.ToUpper
+        ' This uppercases the stored value for any field type but a password when the option is
+        ' on. The CSS text-transform in CreateControls only changes how the text is displayed.
+        If MiCom.Habilitado("FORMATO_TEXTO_MAYUSCULAS") AndAlso T.TextMode <> WebControls.TextBoxMode.Password Then T.Text = T.Text.ToUpper
 
         ' Password fields skip the forbidden-character check.
         If T.TextMode = WebControls.TextBoxMode.Password OrElse

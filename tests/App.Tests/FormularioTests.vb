@@ -40,6 +40,27 @@ Public Class FormularioTests
             Assert.Equal("600123123", fila("telefono"))
             Assert.Equal("Proveedor de la J14.", fila("descripcion"))
             Assert.Equal(2.5D, CDec(fila("precio")))
+
+            ' A date, date and time or time that is no such value is marked with the error class.
+            html = PostBack(ruta, [Get](ruta, c), New Dictionary(Of String, String) From {
+                     {"DATTXT_ej_ficha_ficha__fecha", "32/13/2024"}, {"DATTXT_ej_ficha_ficha__fechahora", "32/13/2024"},
+                     {"DATTXT_ej_ficha_ficha__hora", "99:99"}, {"WFFormulario_Tocado", "1"}},
+                     "FORM_ButtonGuardarFormej_ficha_ficha0", c)
+            For Each nombre As String In {"fecha", "fechahora", "hora"}
+                Assert.Matches("<input name=""DATTXT_ej_ficha_ficha__" & nombre & """[^>]*class=""[^""]* PWTextBoxError ", html)
+            Next
+
+            ' With the option of capitals, a text is saved in capitals and a password as typed.
+            Bd.Ejecutar("INSERT INTO sys_opcion (clave, habilitado) VALUES ('FORMATO_TEXTO_MAYUSCULAS', true)")
+            Try
+                c = Sesion()
+                PostBack(ruta, [Get](ruta, c), New Dictionary(Of String, String) From {
+                         {"TXT_ej_ficha_ficha__nombre", "Ficha j14"}, {"TXT_ej_ficha_ficha__clave", "Secreto1"}, {"WFFormulario_Tocado", "1"}},
+                         "FORM_ButtonGuardarFormej_ficha_ficha0", c)
+            Finally
+                Bd.Ejecutar("DELETE FROM sys_opcion WHERE clave = 'FORMATO_TEXTO_MAYUSCULAS'")
+            End Try
+            Assert.Equal("FICHA J14|Secreto1", Bd.Escalar("SELECT nombre || '|' || clave FROM ej_ficha WHERE id = @p0", CInt(id)))
         Finally
             BorrarFicha(id)
         End Try
@@ -448,10 +469,14 @@ Public Class FormularioTests
             NuevaLinea(id, "Cinta")
             Bd.Ejecutar("UPDATE ej_ficha SET importe = 7.5 WHERE id = @p0", CInt(id))
             Dim c As CookieContainer = Sesion()
+            ' Only a procedure that a field names as its asynchronous one is run.
+            Assert.Equal("", CStr(Ajax("ContenidoHTMLAsincrono", New With {.Id = id, .ProcedimientoFormularioAsincrono = "PA_EJ_FICHA_RESUMEN"}, c)))
+            Bd.Ejecutar("INSERT INTO wf_catalogpropiedad (tipocomponente, idcomponente, idformulario, nombre, valor) SELECT 'C', id, idformulario, 'procedimientoasincrono', 'PA_EJ_FICHA_RESUMEN' FROM wf_catalogcampo WHERE idformulario = 1 AND nombre = 'lineas'")
             Assert.Equal("<div class=""PWResumen""><b>Ficha &lt;J15&gt;</b>: 3 x 2.50 = 7.50 (1 líneas)</div>",
                          CStr(Ajax("ContenidoHTMLAsincrono", New With {.Id = id, .ProcedimientoFormularioAsincrono = "PA_EJ_FICHA_RESUMEN"}, c)))
             Assert.Equal("", CStr(Ajax("ContenidoHTMLAsincrono", New With {.Id = id, .ProcedimientoFormularioAsincrono = ""}, c)))
         Finally
+            Bd.Ejecutar("DELETE FROM wf_catalogpropiedad WHERE nombre = 'procedimientoasincrono'")
             BorrarFicha(id)
         End Try
     End Sub
@@ -517,6 +542,13 @@ Public Class FormularioTests
             ' The session alone, without the token, goes through the licence check, which refuses.
             r = Servicio("WSProceso_XMLFormularioActual", New With {.aControlInfo = "", .aIdAgenda = idAgenda}, c)
             Assert.Equal("La licencia de la aplicación no es válida", r("MensajeError"))
+            ' Its creator may change it; another user who is no superadministrator only reads it.
+            Bd.Ejecutar("UPDATE agenda SET idcreador = 2 WHERE idagenda = @p0", CInt(idAgenda))
+            For Each usuario As String In {"agarcia", "lmartin"}
+                c = SesionConToken(token, usuario)
+                Assert.Contains("""@idpadre"":"""",""@sololectura"":""" & If(usuario = "agarcia", "0", "1") & """",
+                                CStr(Servicio("WSProceso_XMLFormularioActual", New With {.aControlInfo = token, .aIdAgenda = idAgenda}, c)("strValue")))
+            Next
         Finally
             Bd.Ejecutar("DELETE FROM ej_ficha WHERE id = @p0", CInt(idAgenda))
             Bd.Ejecutar("DELETE FROM agenda WHERE idagenda = @p0", CInt(idAgenda))
@@ -643,9 +675,9 @@ Public Class FormularioTests
     ''' A session signed in through Login14, as Sesion(), keeping the token Login14 answers (the
     ''' aControlInfo of the web services called within the session).
     ''' </summary>
-    Private Shared Function SesionConToken(ByRef aToken As String) As CookieContainer
+    Private Shared Function SesionConToken(ByRef aToken As String, Optional ByVal aUsuario As String = "admin") As CookieContainer
         Dim c As New CookieContainer()
-        Dim r As String = Post("/Service.asmx/Login14", "{""parametro1"":""admin"",""parametro2"":""admin"",""parametro3"":1,""deviceToken"":"""",""udid"":"""",""nombreDispositivo"":""""}", True, c)
+        Dim r As String = Post("/Service.asmx/Login14", "{""parametro1"":""" & aUsuario & """,""parametro2"":""" & aUsuario & """,""parametro3"":1,""deviceToken"":"""",""udid"":"""",""nombreDispositivo"":""""}", True, c)
         aToken = Regex.Match(r, """resultado"":""(\w+)""").Groups(1).Value
         Assert.NotEqual("", aToken)
         Return c
