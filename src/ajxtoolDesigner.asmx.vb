@@ -1687,7 +1687,7 @@ Public Class ajxtoolDesigner
         Dim str As New System.Text.StringBuilder
         Select Case Prop.TipoValor
             Case _Apunte.cPropiedad.eTipoValor.BOOL
-                str.Append("<input type ='checkbox' disabled checked=" & cUtilCadena.Str2Bool(Prop.Valor, False) & "/>")
+                str.Append("<input type ='checkbox' disabled" & IIf(cUtilCadena.Str2Bool(Prop.Valor, False), " checked", String.Empty) & "/>")
             Case _Apunte.cPropiedad.eTipoValor.INT
                 str.Append(Server.HtmlEncode(cUtilCadena.Str2StrNum(Prop.Valor, String.Empty)))
             Case _Apunte.cPropiedad.eTipoValor.Combo

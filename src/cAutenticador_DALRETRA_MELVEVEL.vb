@@ -191,7 +191,7 @@ Public Class cAutenticador_DALRETRA_MELVEVEL
             'Parseo XML obtenido
 
             If verificacionFCFlag = True Then
-                Dim parseoXMLCorrecto As Boolean = parseoXMLObtenidoDeCookie(cuerpoCookie, userID, Mensaje)
+                Dim parseoXMLCorrecto As Boolean = parseoXMLObtenidoDeCookie(cuerpoCookie, emisorCookie, Mensaje)
                 If parseoXMLCorrecto = True Then
                     If verificarFirma = "1" Then
                         Dim certificadoLDAP() As Byte = Nothing

@@ -134,6 +134,7 @@ Partial Public Class cControlFormulario_Responsive
 			End If
 
 			Me.pControlesPararaCampos = New Collection()
+			Dim ContCamposRepetidos As New Collection
 			Me.pTabsElemDiseno = New Collection
 			Me.pControlesEDSubformularios = New Collection
 			Me.pControlesEDEmbebApp = New Collection
@@ -197,8 +198,10 @@ Partial Public Class cControlFormulario_Responsive
 					Dim EstiloVisible As Boolean = True
 					Dim EliminarTab As Boolean = False
 					Evaluar_Calculo_del_tab(TAB, contTabs, InfoTabVisible, Tabvisible, Tabsolololectura, totalCol, EliminarTab)
+					If EliminarTab Then Continue For
 
-					VControl2AddControls = Me.MultiViewformulario.Views.Item(contTabs - 1)
+					' A list has its one view for all its tabs.
+					VControl2AddControls = Me.MultiViewformulario.Views.Item(0)
 
 
 					'cCatalogFormularioTab: Coleccion de Ctrls disenno y Subformularios
@@ -225,7 +228,7 @@ Partial Public Class cControlFormulario_Responsive
 					Dim contNcols As New cNcol
 
 
-					Me.ConstructorRecursivo(TAB, Nothing, bloques, campos, Eds, contNcols, VControl2AddControls, VControl2AddControls, Tabsolololectura, EDxTAb, EDSUBFORMxTAb, Me.pControlesPararaCampos,
+					Me.ConstructorRecursivo(TAB, Nothing, bloques, campos, Eds, contNcols, VControl2AddControls, VControl2AddControls, Tabsolololectura, EDxTAb, EDSUBFORMxTAb, ContCamposRepetidos,
 											 TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
 
 
@@ -328,6 +331,7 @@ Partial Public Class cControlFormulario_Responsive
 			End If
 
 			Me.pControlesPararaCampos = New Collection()
+			Dim ContCamposRepetidos As New Collection
 			Me.pTabsElemDiseno = New Collection
 			Me.pControlesEDSubformularios = New Collection
 			Me.pControlesEDEmbebApp = New Collection
@@ -462,7 +466,7 @@ Partial Public Class cControlFormulario_Responsive
 
 					Dim contNcols As New cNcol
 					Me.ConstructorRecursivo(TAB, Nothing, bloques, campos, Eds, contNcols, VControl2AddControls, VControl2AddControls, Tabsolololectura, EDxTAb, EDSUBFORMxTAb,
-											pControlesPararaCampos, TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
+											ContCamposRepetidos, TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
 
 					' Añadimos el conjunto ControlesCamposformularioExpandibles con respecto del tab al objeto pControlesCamposformularioExpandibles
 					Dim htmltab As Integer = 1
@@ -471,7 +475,7 @@ Partial Public Class cControlFormulario_Responsive
 					'###################################   AÑADIMOS LA FUNCIONALIDAD ###########################################################
 					'#################################################################################################################
 
-					If EliminarTab Then
+					If Not EliminarTab Then
 
 						Me.form2Web_Aniadir_Al_Tab_Funcionalidad_para_CamposFormularioExpandibles(TAB, totalCamposFormularioExpandibles, VControl2AddControls, DivNavegadorTab, Altoform)
 
@@ -556,6 +560,7 @@ Partial Public Class cControlFormulario_Responsive
 
 
 			Me.pControlesPararaCampos = New Collection()
+			Dim ContCamposRepetidos As New Collection
 			Me.pTabsElemDiseno = New Collection
 			Me.pControlesEDSubformularios = New Collection
 			Me.pControlesEDEmbebApp = New Collection
@@ -719,7 +724,7 @@ Partial Public Class cControlFormulario_Responsive
 
 
 					Me.ConstructorRecursivo(TAB, Nothing, bloques, campos, Eds, contNcols, VControl2AddControls, VControl2AddControls, Tabsolololectura, EDxTAb, EDSUBFORMxTAb,
-											 Me.pControlesPararaCampos, TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
+											 ContCamposRepetidos, TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
 
 
 					'#################################################################################################################
@@ -778,6 +783,7 @@ Partial Public Class cControlFormulario_Responsive
 			Dim Elementosdetabs As New Collection
 			'---------------------------------------------------
 			Me.pControlesPararaCampos = New Collection()
+			Dim ContCamposRepetidos As New Collection
 			Me.pTabsElemDiseno = New Collection
 			Me.pControlesEDSubformularios = New Collection
 			Me.pControlesEDEmbebApp = New Collection
@@ -963,7 +969,7 @@ Partial Public Class cControlFormulario_Responsive
 					Dim ContadorNcols = 0
 
 					Me.ConstructorRecursivo(TAB, Nothing, bloques, campos, Eds, contNcols, VControl2AddControls, VControl2AddControls, Tabsolololectura, EDxTAb, EDSUBFORMxTAb,
-											Me.pControlesPararaCampos, TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
+											ContCamposRepetidos, TAB.ContieneUnElementoExpandible_, totalCamposFormularioExpandibles)
 
 
 					'#################################################################################################################

@@ -200,6 +200,8 @@ Public Class AccesoTests
             Sub()
                 Assert.Equal(2, CInt(EntrarDesdeLaPagina("ASPX_DEFDALRETRA", New cPeticion(), aCookies:={CookieDeLaIntranet("agarcia")}).MiContratoId))
                 Assert.Equal(0, CInt(EntrarDesdeLaPagina("ASPX_DEFDALRETRA", New cPeticion()).MiContratoId))
+                ' A cookie of the corporate emitter carries the person as its corporate user.
+                Assert.Equal(2, CInt(EntrarDesdeLaPagina("ASPX_DEFDALRETRA", New cPeticion(), aCookies:={CookieDeLaIntranet("x123", "userCorp", "agarcia")}).MiContratoId))
             End Sub)
     End Sub
 
@@ -467,9 +469,9 @@ Public Class AccesoTests
     ''' session, address, expiry, header, body, issuer, address, user, issuer, company and
     ''' signature), with aUsuarioDelCuerpo as the user of its body.
     ''' </summary>
-    Private Shared Function CookieDeLaIntranet(ByVal aUsuarioDelCuerpo As String) As HttpCookie
-        Dim cuerpo As String = Convert.ToBase64String(Encoding.ASCII.GetBytes("<cookie><definitionName>NewUniversalCookie</definitionName><userID>" & aUsuarioDelCuerpo & "</userID><alias>" & aUsuarioDelCuerpo & "</alias><name>Ana Garcia Lopez</name><userCorp>EMPRESA</userCorp><localEmitter>INTRANET</localEmitter></cookie>"))
-        Dim campos As String() = {"-", "127.0.0.1", "4102444800000", "NUC1", "-", cuerpo, cuerpo, "INTRANET", "127.0.0.1", "agarcia", "INTRANET", "EMPRESA"}
+    Private Shared Function CookieDeLaIntranet(ByVal aUsuarioDelCuerpo As String, Optional ByVal aEmisor As String = "INTRANET", Optional ByVal aUsuarioCorp As String = "EMPRESA") As HttpCookie
+        Dim cuerpo As String = Convert.ToBase64String(Encoding.ASCII.GetBytes("<cookie><definitionName>NewUniversalCookie</definitionName><userID>" & aUsuarioDelCuerpo & "</userID><alias>" & aUsuarioDelCuerpo & "</alias><name>Ana Garcia Lopez</name><userCorp>" & aUsuarioCorp & "</userCorp><localEmitter>INTRANET</localEmitter></cookie>"))
+        Dim campos As String() = {"-", "127.0.0.1", "4102444800000", "NUC1", "-", cuerpo, cuerpo, aEmisor, "127.0.0.1", "agarcia", "INTRANET", "EMPRESA"}
         Return New HttpCookie("NewUniversalCookie", String.Join("#", campos) & "#" & FIRMA_AGARCIA)
     End Function
 

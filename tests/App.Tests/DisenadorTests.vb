@@ -71,6 +71,10 @@ Public Class DisenadorTests
 
         ' Each kind's properties, with its value and its kind and id for changeProp.
         Assert.Contains("data-tp='TAB' data-id='" & tab2 & "'", CStr(pDisenar("CargarPropTAB", cookies, "IdTipoDato", "TAB" & tab2)))
+        ' A yes/no property the design may not change is ticked only when it is on.
+        pValor("INSERT INTO wf_catalogpropiedadposible (tipocomponente, nombre, titulo, grupo, tipovalor, modificablexdisenio) VALUES ('T', 'pruebafija', 'Prueba fija', '¬Definición', 1, false)")
+        pLimpiar.Add("DELETE FROM wf_catalogpropiedadposible WHERE nombre = 'pruebafija'")
+        Assert.Contains("<input type ='checkbox' disabled/>", CStr(pDisenar("CargarPropTAB", cookies, "IdTipoDato", "TAB" & tab2)))
         Assert.Contains("data-tp='BL' data-id='" & bloque & "'", CStr(pDisenar("CargarPropBloque", cookies, "IdTipoDato", "BL" & bloque)))
         Dim propsTexto As String = CStr(pDisenar("CargarPropED", cookies, "IdED", "ED" & texto))
         Assert.Contains("value=""Nuevo texto""", propsTexto)
@@ -374,6 +378,14 @@ Public Class DisenadorTests
             N.Driver.FindElement(OpenQA.Selenium.By.CssSelector("#PWDRespTab button")).Click()
             Assert.True(N.Esperar(Function() pFila(ORDEN, nombre) = "Datos generales|Listas|Números y fechas|Documentos|Líneas"))
         End Using
+
+        ' As a list, every tab that its calculation keeps is shown, one after another.
+        Dim id As Integer = CInt(pValor("SELECT id FROM wf_catalogformulario WHERE nombre = @p0", nombre))
+        pValor("UPDATE wf_catalogformulariobloque SET calculo_onload = 'SELECT 0 AS visible' WHERE idformulario = @p0 AND titulo = 'Listas'", id)
+        pValor("UPDATE wf_catalogformulario SET estilo = @p0 WHERE id = @p1", CInt(_Apunte.cCatalogFormulario.eEstiloTabs.LISTA_VERTICAL_CONSECUTIVA), id)
+        formulario = pVer(nombre, cookies)
+        Assert.Contains("id=""CNcol_notas_", formulario)
+        Assert.DoesNotContain("id=""CNcol_color_", formulario)
 
         Assert.Equal(True, pResponsive("ConvertToResponsive", cookies, nombre, Nothing, 0, "mode", "0"))
         formulario = pVer(nombre, cookies)
