@@ -247,9 +247,9 @@ Partial Public Class cControlFormulario_Responsive
 
 
 			If Me.MultiViewformulario.Views.Count > 0 Then
-				' The active view and the hidden field both take the visible tab number, so the
-				' hidden field carries it back on the next postback.
-				Me.MultiViewformulario.ActiveViewIndex = InfoTabVisible.Ntab
+				' The list shows its one view; the hidden field takes the visible tab number, so it
+				' carries it back on the next postback.
+				Me.MultiViewformulario.ActiveViewIndex = 0
 				Dim TabActual As String = HiddenINFO_TabVisible.Value
 				Me.HiddenINFO_TabVisible.Value = InfoTabVisible.Ntab.ToString
 				If pFormulario.Estilo = cCatalogFormulario.eEstiloTabs.Arbol Then

@@ -381,11 +381,15 @@ Public Class DisenadorTests
 
         ' As a list, every tab that its calculation keeps is shown, one after another.
         Dim id As Integer = CInt(pValor("SELECT id FROM wf_catalogformulario WHERE nombre = @p0", nombre))
-        pValor("UPDATE wf_catalogformulariobloque SET calculo_onload = 'SELECT 0 AS visible' WHERE idformulario = @p0 AND titulo = 'Listas'", id)
+        pValor("UPDATE wf_catalogformulariobloque SET calculo_onload = 'SELECT 0 AS visible' WHERE idformulario = @p0 AND titulo IN ('Datos generales', 'Listas')", id)
         pValor("UPDATE wf_catalogformulario SET estilo = @p0 WHERE id = @p1", CInt(_Apunte.cCatalogFormulario.eEstiloTabs.LISTA_VERTICAL_CONSECUTIVA), id)
+        Dim desde As Long = CLng(pValor("SELECT COALESCE(MAX(id), 0) FROM sys_log"))
         formulario = pVer(nombre, cookies)
         Assert.Contains("id=""CNcol_notas_", formulario)
         Assert.DoesNotContain("id=""CNcol_color_", formulario)
+        Assert.DoesNotContain("id=""CNcol_nombre_", formulario)
+        Assert.Equal(0L, CLng(pValor("SELECT COUNT(*) FROM sys_log WHERE id > @p0 AND tipo = 'ERROR'", desde)))
+        pValor("UPDATE wf_catalogformulariobloque SET calculo_onload = NULL WHERE idformulario = @p0", id)
 
         Assert.Equal(True, pResponsive("ConvertToResponsive", cookies, nombre, Nothing, 0, "mode", "0"))
         formulario = pVer(nombre, cookies)
